@@ -1,0 +1,90 @@
+Imports System.Net
+Imports System.Web.Http
+Imports AlraTec.PoS.WebAPI.Models
+Imports System.Net.Http
+Imports AlraTec.PoS.ClassLibrary
+Imports System.Data.Entity
+Imports AlraTec.PoS.WebAPI.FuncionesCFDI
+Imports System.Web
+
+Namespace Controllers
+    Public Class UsuariosController
+        Inherits ApiController
+
+        Private _dbEntities As New AlraTecPoSEntities
+
+        <HttpPost, Route("usuarios/eliminar/{UUID}/{token}")>
+        Public Function eliminar(<FromBody()> user As UsuarioSaveModel, <FromUri()> UUID As String, <FromUri()> token As String) As HttpResponseMessage
+            Dim url As String = "usuarios/delete/" & UUID & "/" & token
+            Dim unUserHostAddress As String = HttpContext.Current.Request.UserHostAddress
+            Dim validar_token = GlobalFunctions.ValidateToken(token, True, unUserHostAddress)
+            If Not validar_token.Valido Then
+                Return Request.CreateResponse(HttpStatusCode.Unauthorized, GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, url, "El token es inválido"))
+            End If
+            Dim nombreUsuario As String
+            Dim ouser As Usuario
+            Dim oup As UsuarioPerfil
+            Dim operfil As Perfil
+            Dim id_perfil As Integer
+            Dim id_usuario As Integer
+            Dim resp As String = "OK"
+            ouser = _dbEntities.Usuario.Where(Function(e) e.IdUsuario = user.IdUsuario).Select(Function(e) e).SingleOrDefault
+            If ouser Is Nothing Then
+                resp = "No existe el usuario"
+            Else
+                oup = _dbEntities.UsuarioPerfil.Where(Function(up) up.IdUsuario = user.IdUsuario).Select(Function(up) up).SingleOrDefault
+                operfil = _dbEntities.Perfil.Where(Function(p) p.IdPerfil = oup.IdPerfil).Select(Function(p) p).Single
+                id_usuario = ouser.IdUsuario
+                nombreUsuario = ouser.Usuario1
+                id_perfil = operfil.IdPerfil
+                _dbEntities.UsuarioPerfil.Remove(oup)
+                _dbEntities.Perfil.Remove(operfil)
+                _dbEntities.Usuario.Remove(ouser)
+                Try
+                    _dbEntities.SaveChanges()
+                Catch ex As Exception
+                    resp = "Por integridad de la información no se puede borrar este usuario."
+                    Return Request.CreateResponse(HttpStatusCode.OK, resp)
+                End Try
+
+                Dim ologost As Log = New Log()
+                ologost.Equipo = UUID
+                ologost.IP = GlobalFunctions.ValidateToken(token, False, "").IP
+                ologost.Fecha = GlobalFunctions.MexicoTime(Now)
+                ologost.Usuario = GlobalFunctions.ValidateToken(token, False, "").Usuario
+                ologost.TipoItem1 = "Usuario"
+                ologost.Item1 = nombreUsuario
+                ologost.TipoItem2 = "Usuario"
+                ologost.Item2 = CStr(id_usuario)
+                ologost.TipoItem3 = "Perfil"
+                ologost.Item3 = CStr(id_perfil)
+                ologost.Detalle = "SE ELIMINO UN USUARIO"
+                _dbEntities.Log.Add(ologost)
+                _dbEntities.SaveChanges()
+            End If
+            Return Request.CreateResponse(HttpStatusCode.OK, resp)
+        End Function
+
+        Private Function ExisteUsuario(idUsuario As Integer, usuario As String) As Boolean
+            Return _dbEntities.Usuario.Where(Function(u) u.Usuario1 = usuario And
+                                                         u.IdUsuario <> idUsuario).Select(Function(u) u).Count > 0
+        End Function
+
+        Private Function EmiteFactura(idSucursal As String) As Boolean
+            Dim _regresa As Boolean = False
+            Dim oConfig = _dbEntities.Configuracion.Where(Function(c) c.IdConfiguracion = "Factura").Select(Function(c) c).Single
+            If oConfig.Valor <> "Sucursal" Then
+                _regresa = Convert.ToBoolean(oConfig.Valor)
+            ElseIf oConfig.Valor = "Sucursal" Then
+                Dim oConfigSucursal = _dbEntities.SucursalConfiguracion.Where(Function(c) c.IdConfiguracion = "Factura" AndAlso
+                                                                                           c.IdSucursal = idSucursal).Select(Function(c) c).SingleOrDefault
+                If oConfigSucursal Is Nothing Then
+                    _regresa = False
+                Else
+                    _regresa = Convert.ToBoolean(oConfigSucursal.Valor)
+                End If
+            End If
+            Return _regresa
+        End Function
+    End Class
+End Namespace
