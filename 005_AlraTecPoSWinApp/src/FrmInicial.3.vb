@@ -2,6 +2,7 @@ Imports Ionic.Zip
 Imports System.IO
 Imports System.ServiceProcess
 Imports Microsoft.Web.Administration
+Imports Application = System.Windows.Forms.Application
 Imports AlraTec.PoS.ClassLibrary
 
 Partial Public Class FrmInicial

@@ -1498,7 +1498,7 @@ Partial Public Class FrmInicial
 
             ' This is the number of rows received in the lists summed here, not the number
             ' written. Rows that failed and were only logged still count.
-            Get_Catalogos = catalogos.AllSATMetodoPago.Count + catalogos.AllSATMoneda.Count + catalogos.AllSATProductoServicio.Count + catalogos.AllSATUnidad.Count + _
+            Return catalogos.AllSATMetodoPago.Count + catalogos.AllSATMoneda.Count + catalogos.AllSATProductoServicio.Count + catalogos.AllSATUnidad.Count + _
                             catalogos.AllSATUsoCFDI.Count + catalogos.AllTipoAlmacen.Count + catalogos.AllTipoBaja.Count + catalogos.AllTipoAlta.Count + _
                             catalogos.AllTipoCatProdSeg.Count + catalogos.AllTipoCompraDescuento.Count + catalogos.AllTipoConfiguracion.Count + catalogos.AllTipoDevolucion.Count + _
                             catalogos.AllTipoDevolucionCategoria.Count + catalogos.AllTipoFrecuencia.Count + catalogos.AllTipoInventario.Count + _

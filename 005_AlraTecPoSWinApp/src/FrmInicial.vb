@@ -2,6 +2,7 @@ Imports System.Configuration
 Imports System.ServiceProcess
 Imports System.IO
 Imports Microsoft.Web.Administration
+Imports Application = System.Windows.Forms.Application
 Imports AlraTec.PoS.ClassLibrary
 Imports System.Data.SqlClient
 Imports System.Data.Entity

@@ -13,7 +13,7 @@ Namespace My
         
         <Global.System.Diagnostics.DebuggerStepThroughAttribute()>  _
         Protected Overrides Sub OnCreateMainForm()
-            Me.MainForm = Global.AlraTec.PoS.WinApp.Main
+            Me.MainForm = Global.AlraTec.PoS.WinApp.frmSplash
         End Sub
     End Class
 End Namespace
