@@ -20,6 +20,9 @@ start_bg() {
     echo $! >"$run/$name.pid"
 }
 
+mkdir -p "$run/pac"
+start_bg pac mono "$root/stubs/PacServer/bin/Debug/PacServer.exe" 8090 "$run/pac/timbrados.txt"
+
 web=$root/004_AlraTecPoSWebAPI/src
 mkdir -p "$web/uploads" "$web/cfdi" "$web/tmp" "$web/images/productos" "$web/images/promociones"
 start_bg fastcgi fastcgi-mono-server4 --applications=/:"$web" --socket=tcp:127.0.0.1:9000
