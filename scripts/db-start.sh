@@ -58,4 +58,5 @@ load() {
 
 for db in alratecpos alratecalmacen alratecweb alratecsuc; do load "$db" "$model/schema.sql"; done
 load alratecgestor "$model/gestor.sql"
+load alratecsap "$root/stubs/SapServer/sap.sql"
 echo "MariaDB: 127.0.0.1:3306"

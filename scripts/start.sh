@@ -20,6 +20,7 @@ start_bg() {
     echo $! >"$run/$name.pid"
 }
 
+start_bg sap mono "$root/stubs/SapServer/bin/Debug/SapServer.exe" 8091
 mkdir -p "$run/pac"
 start_bg pac mono "$root/stubs/PacServer/bin/Debug/PacServer.exe" 8090 "$run/pac/timbrados.txt"
 

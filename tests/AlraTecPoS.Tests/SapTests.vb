@@ -1,0 +1,91 @@
+Imports System.Net
+Imports System.Net.Http
+Imports System.Text
+Imports MySql.Data.MySqlClient
+Imports Newtonsoft.Json.Linq
+Imports Xunit
+
+''' <summary>
+''' The SAP hand-off over HTTP: the central Web API (127.0.0.1:8080, SAPEnabled) and the SAP
+''' stand-in (stubs/SapServer, 8091) that scripts/start.sh starts. Each test puts its rows, under a
+''' fresh code used as branch, warehouse, item, ticket and invoice id, in the PoS database
+''' (alratecpos) and the SAP one (alratecsap), and removes them afterwards.
+''' </summary>
+Public Class SapTests
+    Implements IDisposable
+
+    Private Const Api As String = "http://127.0.0.1:8080/"
+    Private ReadOnly codigo As String = "S" & Guid.NewGuid.ToString("N").Substring(0, 7)
+    Private ReadOnly http As New HttpClient
+
+    ''' <summary>Runs SQL on one database with the test's code as @c; the first value of the last result.</summary>
+    Private Function Sql(db As String, texto As String) As Object
+        Using cn As New MySqlConnection("server=127.0.0.1;port=3306;user id=alratec;password=alratec;SslMode=None;database=" & db),
+              cmd As New MySqlCommand(texto, cn)
+            cmd.Parameters.AddWithValue("@c", codigo)
+            cn.Open()
+            Return cmd.ExecuteScalar()
+        End Using
+    End Function
+
+    ''' <summary>Signs in a user of this test and returns its token.</summary>
+    Private Function Token() As String
+        Sql("alratecpos", "INSERT INTO Usuario (Usuario, Password, IdStatus) VALUES (@c, 'clave', 'A')")
+        Dim cuerpo = New JObject From {{"Usuario", codigo}, {"Password", "clave"}}.ToString()
+        Dim r = http.PostAsync(Api & "usuarios/login", New StringContent(cuerpo, Encoding.UTF8, "application/json")).Result
+        Return JObject.Parse(r.Content.ReadAsStringAsync().Result)("Token").ToString()
+    End Function
+
+    <Fact>
+    Public Sub WarehouseStockComesFromSap()
+        Sql("alratecsap", "INSERT INTO OITM (ItemCode, ItemName) VALUES (@c, 'PAN DE PRUEBA');
+                           INSERT INTO OITW (ItemCode, WhsCode, OnHand, MaxStock) VALUES (@c, @c, 12.7, 30)")
+
+        Dim fila = JArray.Parse(http.GetStringAsync($"{Api}sync/getAllExistenciasSAP/{codigo}/{Token()}").Result).Single()
+
+        Assert.Equal(codigo, fila("CodigoProducto").ToString())
+        Assert.Equal("PAN DE PRUEBA", fila("Nombre").ToString())
+        ' SQL Server's cast to int drops the fraction.
+        Assert.Equal(12, CInt(fila("Cantidad")))
+        Assert.Equal(30, CInt(fila("Max")))
+    End Sub
+
+    <Fact>
+    Public Sub CustomerInvoiceOfTodayIsPostedToSapOnce()
+        Sql("alratecpos", "INSERT INTO Sucursal (IdSucursal, IdAlmacen, Nombre, IdStatus, IdTipoSucursal, Ticket, TraspasoSucursal, Baja, Factura, Cliente, Alta, Pedido, StockSugerido, FechaCreacion)
+                               VALUES (@c, @c, 'SUCURSAL SAP', 'A', 'PLS', 0, 0, 0, 0, 0, 0, 0, 0, NOW());
+                           INSERT INTO Venta (Fecha, IdSucursal, Ticket, IdStatus, Partidas, Cantidad, DescuentoMonto, IEPSMonto, IEPSPorcentaje, IVAMonto, IVAPorcentaje, SubtotalAntesDeImpuestos, Total, Facturado, Cobrado, Uber, Rappi, Didi, Vale, FechaCreacion)
+                               VALUES (NOW(), @c, @c, 'A', 2, 3, 0, 0, 0, 16, 16, 100, 116, 1, 1, 0, 0, 0, 0, NOW());
+                           INSERT INTO VentaProducto (IdVenta, NumeroPartida, IdProducto, CodigoProducto, Cantidad, IdListaPrecio, PrecioLista, PrecioPublico, DescuentoMontoUnitario, DescuentoMontoTotal, DescuentoPorcentaje, IEPSMonto, IEPSPorcentaje, IVAMonto, IVAPorcentaje, SubtotalAntesDeImpuestos, Subtotal)
+                               SELECT IdVenta, n, 1, @c, n, 1, 20, 23.2, 0, 0, 0, 0, 0, 0, 0, 0, 0 FROM Venta, (SELECT 1 n UNION SELECT 2) l WHERE Ticket = @c;
+                           INSERT INTO Factura (IdFactura, IdTipoFactura, Fecha, IdSucursal, IdStatus, Version, SubTotal, Descuento, Total, FechaCreacion)
+                               VALUES (@c, 'CLI', NOW(), @c, 'A', 4, 100, 0, 116, NOW());
+                           INSERT INTO FacturaVenta (IdFacturaVenta, IdFactura, IdVenta, Ticket) SELECT @c, @c, IdVenta, Ticket FROM Venta WHERE Ticket = @c")
+        Dim token = Me.Token()
+
+        For vez = 1 To 2
+            Dim r = http.PostAsync($"{Api}sync/sap/invPayStTr/{codigo}/{token}", New StringContent($"""{codigo}""", Encoding.UTF8, "application/json")).Result
+            Assert.Equal(HttpStatusCode.Accepted, r.StatusCode)
+            Assert.Equal("true", r.Content.ReadAsStringAsync().Result)
+        Next
+
+        ' One invoice with the sale's two lines and one payment, though the route ran twice: the
+        ' second run skips the invoice because the stand-in wrote their numbers into the PoS rows.
+        Assert.Equal(1L, Sql("alratecsap", "SELECT COUNT(*) FROM OINV WHERE NumAtCard = @c"))
+        Assert.Equal(2L, Sql("alratecsap", "SELECT COUNT(*) FROM INV1 JOIN OINV ON OINV.DocEntry = INV1.DocEntry WHERE NumAtCard = @c"))
+        Assert.Equal(116D, Sql("alratecsap", "SELECT DocTotal FROM ORCT WHERE NumAtCard = @c"))
+        Dim factura = Sql("alratecsap", "SELECT CONCAT(i.DocEntry, '/', p.DocEntry) FROM OINV i, ORCT p WHERE i.NumAtCard = @c AND p.NumAtCard = @c")
+        Assert.Equal(factura, Sql("alratecpos", "SELECT CONCAT(SAPInvoiceDocNum, '/', SAPIncomingPaymentDocNum) FROM Factura WHERE IdFactura = @c"))
+        Assert.Equal(factura, Sql("alratecpos", "SELECT CONCAT(SAPInvoiceDocEntry, '/', SAPIncomingPaymentDocEntry) FROM Venta WHERE Ticket = @c"))
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Sql("alratecpos", "DELETE FROM VentaProducto WHERE IdVenta IN (SELECT IdVenta FROM Venta WHERE Ticket = @c);
+                           DELETE FROM Venta WHERE Ticket = @c; DELETE FROM FacturaVenta WHERE IdFactura = @c; DELETE FROM Factura WHERE IdFactura = @c;
+                           DELETE FROM Sucursal WHERE IdSucursal = @c; DELETE FROM Usuario WHERE Usuario = @c")
+        Sql("alratecsap", "DELETE FROM INV1 WHERE DocEntry IN (SELECT DocEntry FROM OINV WHERE NumAtCard = @c); DELETE FROM OINV WHERE NumAtCard = @c;
+                           DELETE FROM ORCT WHERE NumAtCard = @c; DELETE FROM OITW WHERE ItemCode = @c; DELETE FROM OITM WHERE ItemCode = @c")
+        http.Dispose()
+    End Sub
+
+End Class
