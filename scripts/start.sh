@@ -20,12 +20,32 @@ start_bg() {
     echo $! >"$run/$name.pid"
 }
 
+# Mail (EmailController): the code's host smtp.tienda.example:587 (STARTTLS and a login) is this
+# machine, where the SMTP sink of stubs/ stores each message under .run/mail. Its certificate is made
+# here and trusted by the system and by Mono (update-ca-certificates runs Mono's cert-sync); each
+# certificate gets a subject of its own, since cert-sync drops a new one whose subject equals the old one's.
+grep -q "smtp\.tienda\.example" /etc/hosts || echo "127.0.0.1 smtp.tienda.example" >>/etc/hosts
+smtp=$run/smtp
+if [ ! -f "$smtp/smtp.pfx" ]; then
+    mkdir -p "$smtp"
+    openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/O=SmtpSink $(date +%s%N)/CN=smtp.tienda.example" \
+        -addext subjectAltName=DNS:smtp.tienda.example -keyout "$smtp/key.pem" -out "$smtp/cert.pem" 2>/dev/null
+    openssl pkcs12 -export -in "$smtp/cert.pem" -inkey "$smtp/key.pem" -out "$smtp/smtp.pfx" -passout pass: \
+        -certpbe PBE-SHA1-3DES -keypbe PBE-SHA1-3DES -macalg sha1
+fi
+if ! cmp -s "$smtp/cert.pem" /usr/local/share/ca-certificates/smtp.tienda.example.crt; then
+    cp "$smtp/cert.pem" /usr/local/share/ca-certificates/smtp.tienda.example.crt
+    update-ca-certificates >/dev/null 2>&1
+fi
+start_bg smtpsink mono "$root/stubs/SmtpSink/bin/Debug/SmtpSink.exe" 587 "$smtp/smtp.pfx" "$run/mail"
+
 start_bg sap mono "$root/stubs/SapServer/bin/Debug/SapServer.exe" 8091
 mkdir -p "$run/pac"
 start_bg pac mono "$root/stubs/PacServer/bin/Debug/PacServer.exe" 8090 "$run/pac/timbrados.txt"
 
 web=$root/004_AlraTecPoSWebAPI/src
 mkdir -p "$web/uploads" "$web/cfdi" "$web/tmp" "$web/images/productos" "$web/images/promociones"
+mkdir -p "$web/SQLScripts" && cp "$root/001_AlraTecPoSClassLibrary/src/Model/schema.sql" "$web/SQLScripts/"
 start_bg fastcgi fastcgi-mono-server4 --applications=/:"$web" --socket=tcp:127.0.0.1:9000
 sed -e "s|@RUN@|$run|g" -e "s|@WEB@|$web|g" "$root/scripts/nginx.conf.in" >"$run/nginx.conf"
 [ -f "$run/nginx.pid" ] && kill -0 "$(cat "$run/nginx.pid")" 2>/dev/null || nginx -c "$run/nginx.conf"

@@ -1,0 +1,138 @@
+Imports System.IO
+Imports System.Net
+Imports System.Text
+Imports AlraTec.PoS.ClassLibrary
+Imports OfficeOpenXml
+Imports Xunit
+
+''' <summary>
+''' Over HTTP against the Web API that scripts/start.sh starts on 127.0.0.1:8080: report routes
+''' fill their ~/templates workbook from rows the test commits (and deletes afterwards), and
+''' email/test reaches the SMTP sink (stubs/SmtpSink), which stores the message under .run/mail.
+''' </summary>
+Public Class ReportEmailTests
+
+    Private Const Api As String = "http://127.0.0.1:8080/"
+    Private Shared ReadOnly Raiz As String = BuscarRaiz()
+
+    Private Shared Function BuscarRaiz() As String
+        Dim d = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        Do Until File.Exists(Path.Combine(d.FullName, "AlraTecPoS.sln"))
+            d = d.Parent
+        Loop
+        Return d.FullName
+    End Function
+
+    Private Shared Function Libro(ruta As String) As ExcelPackage
+        Using web As New WebClient
+            Dim bytes = web.DownloadData(Api & ruta)
+            Assert.Equal("application/vnd.openxmlformats-officedocument.spreadsheetml.sheet", web.ResponseHeaders("Content-Type"))
+            Return New ExcelPackage(New MemoryStream(bytes))
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub VentasPorSucursalSumsTheSalesOfTheDay()
+        Dim id = "T" & Guid.NewGuid.ToString("N").Substring(0, 6)
+        Dim dia As New Date(2031, 3, 17)
+        Dim usuario As New Usuario With {.Usuario1 = id, .Nombre = "Reportes", .IdStatus = "A", .Sucursales = id}
+        Dim ventas = {
+            New Venta With {.Fecha = dia.AddHours(10), .IdSucursal = id, .Ticket = "1", .IdStatus = "A", .Cantidad = 3,
+                .SubtotalAntesDeImpuestos = 100, .DescuentoMonto = 10, .IVAMonto = 16, .Total = 116, .FechaCreacion = Now},
+            New Venta With {.Fecha = dia.AddHours(12), .IdSucursal = id, .Ticket = "2", .IdStatus = "A", .Cantidad = 2,
+                .SubtotalAntesDeImpuestos = 50, .IVAMonto = 8, .Total = 58, .FechaCreacion = Now},
+            New Venta With {.Fecha = dia.AddHours(13), .IdSucursal = id, .Ticket = "3", .IdStatus = "CAN", .Cantidad = 9,
+                .SubtotalAntesDeImpuestos = 900, .Total = 900, .FechaCreacion = Now}}
+        Using db As New AlraTecPoSEntities
+            db.Sucursal.Add(New Sucursal With {.IdSucursal = id, .IdAlmacen = id & "A", .Nombre = "Prueba Reportes", .IdStatus = "A", .FechaCreacion = Now})
+            db.Usuario.Add(usuario)
+            db.Venta.AddRange(ventas)
+            db.SaveChanges()
+            Try
+                Using xlsx = Libro($"reportes/ventas/002/{usuario.IdUsuario}/20310317/20310317")
+                    Dim ws = xlsx.Workbook.Worksheets(1)
+                    ' Branch rows from row 9, ordered by IdAlmacen; totals two rows below the last one.
+                    Dim r = 9
+                    Do Until CStr(ws.Cells(r, 2).Value) = id & "A - Prueba Reportes"
+                        Assert.NotNull(ws.Cells(r, 2).Value)
+                        r += 1
+                    Loop
+                    ' Cantidad, clients, average ticket, subtotal with discount, discount, before taxes, IVA, total.
+                    Assert.Equal({5.0, 2, 87, 160, -10, 150, 24, 174},
+                                 {3, 7, 8, 9, 10, 11, 13, 14}.Select(Function(c) CDbl(ws.Cells(r, c).Value)))
+                    Dim plantilla = r + 1
+                    Do While ws.Cells(plantilla, 2).Value IsNot Nothing
+                        plantilla += 1
+                    Loop
+                    Assert.Equal(Enumerable.Range(9, plantilla - 9).Sum(Function(k) CDbl(ws.Cells(k, 14).Value)), CDbl(ws.Cells(plantilla + 2, 14).Value), 6)
+                End Using
+            Finally
+                db.Venta.RemoveRange(ventas)
+                db.Usuario.Remove(usuario)
+                db.Sucursal.Remove(db.Sucursal.Find(id))
+                db.SaveChanges()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ProductCatalogCountsTheProductsOfACategory()
+        Dim id = "T" & Guid.NewGuid.ToString("N").Substring(0, 6)
+        Dim productos = {"Concha", "Bolillo", "Dona"}.Select(Function(n, i) New Producto With {
+            .CodigoProducto = id & i, .Nombre = n, .IdCategoria = id, .IdStatus = "A", .PesoEnKilos = 0.25 * (i + 1), .FechaCreacion = Now}).ToArray()
+        Using db As New AlraTecPoSEntities
+            db.Categoria.Add(New Categoria With {.IdCategoria = id, .Nombre = "Pan " & id, .Orden = 1, .FechaCreacion = Now})
+            db.Producto.AddRange(productos)
+            db.SaveChanges()
+            Try
+                Using xlsx = Libro($"reportes/productos/001/{id}/A/1")
+                    ' Sheet 1: one row per product from row 8, sorted by name, with its weight.
+                    Dim ws = xlsx.Workbook.Worksheets(1)
+                    Assert.Equal({"Bolillo", "Concha", "Dona"}, {8, 9, 10}.Select(Function(r) CStr(ws.Cells(r, 4).Value)))
+                    Assert.Equal({0.5, 0.25, 0.75}, {8, 9, 10}.Select(Function(r) CDbl(ws.Cells(r, 5).Value)))
+                    ' Sheet 2: one row per category from row 9 with its product count.
+                    ws = xlsx.Workbook.Worksheets(2)
+                    Assert.Equal("Pan " & id, ws.Cells(9, 2).Value)
+                    Assert.Equal(3.0, CDbl(ws.Cells(9, 3).Value))
+                End Using
+            Finally
+                db.Producto.RemoveRange(productos)
+                db.Categoria.Remove(db.Categoria.Find(id))
+                db.SaveChanges()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TestMailReachesTheSinkWithItsAttachments()
+        ' The files email/test attaches; stamping writes such files to ~/cfdi.
+        Dim cfdi = Path.Combine(Raiz, "004_AlraTecPoSWebAPI", "src", "cfdi")
+        Directory.CreateDirectory(cfdi)
+        Dim xml = "<cfdi:Comprobante xmlns:cfdi=""http://www.sat.gob.mx/cfd/4"" Folio=""" & Guid.NewGuid.ToString & """/>"
+        File.WriteAllText(Path.Combine(cfdi, "cfdi.ART-F210008.20210302.203543.xml"), xml)
+        File.WriteAllBytes(Path.Combine(cfdi, "cfdi.ART-F210008.20210302.203543.pdf"), Encoding.ASCII.GetBytes("%PDF-1.4" & vbLf & "%%EOF" & vbLf))
+        Dim buzon = Path.Combine(Raiz, ".run", "mail")
+        Dim antes = If(Directory.Exists(buzon), Directory.GetFiles(buzon, "*.eml"), Array.Empty(Of String)())
+
+        Using web As New WebClient
+            Assert.Equal("true", web.DownloadString(Api & "email/test/prueba"))
+        End Using
+
+        ' The XML carries a new GUID, so it tells this run's message from earlier ones.
+        Dim nuevo = Directory.GetFiles(buzon, "*.eml").Except(antes).Select(Function(f) File.ReadAllText(f)).
+            Single(Function(m) Adjunto(m, "cfdi.ART-F210008.20210302.203543.xml") = xml)
+        Assert.Contains("cliente@correo.example", nuevo)
+        Assert.Contains("Subject: Prueba", nuevo)
+        Assert.StartsWith("%PDF-1.4", Adjunto(nuevo, "cfdi.ART-F210008.20210302.203543.pdf"))
+    End Sub
+
+    ''' <summary>The decoded text of the base64 MIME part of the message named nombre, or Nothing.</summary>
+    Private Shared Function Adjunto(mensaje As String, nombre As String) As String
+        Dim i = mensaje.IndexOf("filename=" & nombre, StringComparison.OrdinalIgnoreCase)
+        If i < 0 Then Return Nothing
+        Dim inicio = mensaje.IndexOf(vbCrLf & vbCrLf, i) + 4
+        Dim fin = mensaje.IndexOf(vbCrLf & "--", inicio)
+        Return Encoding.UTF8.GetString(Convert.FromBase64String(mensaje.Substring(inicio, fin - inicio).Replace(vbCrLf, "")))
+    End Function
+
+End Class
