@@ -46,7 +46,7 @@ Public Class GlobalFunctions
     ''' </summary>
     ''' <param name="token">The FULL token</param>
     ''' <returns></returns>
-    Public Shared Function ValidateToken(token As String, validarIP As Boolean, Optional IP As String = "") As Models.TokenModel
+    Public Shared Function ValidateToken(token As String, Optional validarIP As Boolean = True, Optional IP As String = "") As Models.TokenModel
         Dim _decrypt As String
         token = token.Replace("{", "/")
         token = token.Replace("-", "\")

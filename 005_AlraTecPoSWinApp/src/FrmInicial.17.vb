@@ -30,7 +30,7 @@ Partial Public Class FrmInicial
 
         Dim ok As Boolean = False
 
-        Dim _URL = _webAPIUrl & "/sync/sap/invPay/" & SucursalID
+        Dim _URL = _webAPIUrl & "/sync/sap/invPayStTr/" & SucursalID
 
         LlenarTxtMsg("Send >> SAP Sync Invoices/payments >> " & _URL)
 

@@ -180,6 +180,7 @@ Partial Public Class FrmInicial
         ' Handlers written without a Handles clause.
         AddHandler Me.btnLog.Click, AddressOf btnLog_Click
         AddHandler Me.btnSalir2.Click, AddressOf btnSalir2_Click
+        AddHandler Me.btnSalir.Click, AddressOf btnSalir2_Click
         AddHandler Me.btnDownloadDotNetFramework35.Click, AddressOf btnDownloadDotNetFramework35_Click
         AddHandler Me.btnDownloadDotNetFramework48.Click, AddressOf btnDownloadDotNetFramework48_Click
         AddHandler Me.btnDownloadSQLServer.Click, AddressOf btnDownloadSQLServer_Click
@@ -190,6 +191,7 @@ Partial Public Class FrmInicial
         AddHandler Me.btnDownloadWinApp.Click, AddressOf btnDownloadWinApp_Click
         AddHandler Me.btnDownloadWebApp.Click, AddressOf btnDownloadWebApp_Click
         AddHandler Me.btnOpenWebApp.Click, AddressOf btnOpenWebApp_Click
+        AddHandler Me.btnOpenSistema.Click, AddressOf btnOpenWebApp_Click
         AddHandler Me.btnOpenWebAPI.Click, AddressOf btnOpenWebAPI_Click
         AddHandler Me.btnAbrirDirectorio.Click, AddressOf btnAbrirDirectorio_Click
         AddHandler Me.btnAbrirDirectorioPoS.Click, AddressOf btnAbrirDirectorioPoS_Click

@@ -18,7 +18,7 @@ Namespace Controllers
             If Not ValidateToken(token, True, pe_ip).Valido Then
                 Return Request.CreateResponse(HttpStatusCode.Unauthorized, CreateError(HttpStatusCode.Unauthorized, pe_url, "El token es inválido"))
             End If
-            Log(token, "CajaController.getProducto()", "url", pe_url, "codigo", codigo, Nothing, Nothing)
+            GlobalFunctions.Log(token, "CajaController.getProducto()", "url", pe_url, "codigo", codigo, Nothing, Nothing)
 
             ' The user comes from the token, not from the URL.
             Dim pe_usuario As String = ValidateToken(token, True, pe_ip).Usuario

@@ -145,6 +145,48 @@ Namespace Controllers
             Return allProductos
         End Function
 
+        ''' <summary>
+        ''' Fills the list price and the public price of each product from the branch's price list
+        ''' in force today, chosen and rounded as in getProducto. Products the list has no price for
+        ''' keep 0; the same list instance is returned.
+        ''' </summary>
+        Private Function getPrecioPublico(ByVal idSucursal As String, ByVal allProductos As List(Of ProductoVentaModel), ByVal uber As Boolean, ByVal rappi As Boolean, ByVal didi As Boolean) As List(Of ProductoVentaModel)
+            Dim fecha As Date = GlobalFunctions.MexicoTime(Now).Date
+            Dim listasPrecios = (From l In _dbEntities.ListaPrecio
+                                 Join suc In _dbEntities.ListaPrecioSucursal On l.IdListaPrecio Equals suc.IdListaPrecio
+                                 Where suc.IdSucursal = idSucursal AndAlso fecha >= l.FechaInicial AndAlso fecha <= l.FechaFinal AndAlso l.IdStatus = "A"
+                                 Select l).ToList()
+            ' Only the first platform flag set counts (Uber, Rappi, Didi); in-store sales take the
+            ' lists flagged for no platform.
+            Dim listaPrecio = (From a In listasPrecios
+                               Where If(uber, a.Uber, If(rappi, a.Rappi, If(didi, a.Didi, Not (a.Uber Or a.Rappi Or a.Didi))))
+                               Order By a.IdListaPrecio Descending
+                               Select a).FirstOrDefault
+            If listaPrecio Is Nothing Then
+                Return allProductos
+            End If
+
+            Dim idListaPrecio As Integer = listaPrecio.IdListaPrecio
+            Dim precios = (From p In _dbEntities.ListaPrecioProducto
+                           Where p.IdListaPrecio = idListaPrecio
+                           Select p).ToList()
+
+            For Each producto In allProductos
+                Dim idProducto As Integer = producto.IdProducto
+                Dim precio = precios.FirstOrDefault(Function(p) p.IdProducto = idProducto)
+                If precio IsNot Nothing Then
+                    producto.IdListaPrecio = idListaPrecio
+                    producto.ListaPrecioTxt = listaPrecio.Nombre
+                    producto.PrecioLista = precio.PrecioLista
+                    Dim ieps As Double = Math.Round(producto.PrecioLista * producto.IEPSPorcentaje / 100, 2, MidpointRounding.AwayFromZero)
+                    Dim iva As Double = Math.Round(producto.PrecioLista * producto.IVAPorcentaje / 100, 2, MidpointRounding.AwayFromZero)
+                    producto.PrecioPublico = Math.Round(producto.PrecioLista + ieps + iva, 0, MidpointRounding.AwayFromZero)
+                End If
+            Next
+
+            Return allProductos
+        End Function
+
         <HttpPost>
         <Route("caja/logCajaPagoOpen/{UUID}/{token}")>
         Public Function logCajaPagoOpen(<FromBody> ByVal logTxt As String, <FromUri> ByVal UUID As String, <FromUri> ByVal token As String) As HttpResponseMessage

@@ -440,5 +440,154 @@ Namespace Controllers
 
         End Function
 
+        ''' <summary>
+        ''' The branch's cut for a whole day: the sections of getDatosCorte over every sale of
+        ''' idSucursal dated that day, whatever its till opening or cut, with the same filters,
+        ''' plus the day's invoices by type and the charged sales not yet invoiced
+        ''' (TotalFacturacion).
+        ''' </summary>
+        Public Function getDatosCorteDiario(ByVal idSucursal As String, ByVal fecha As Date) As CajaCorteTotalModel
+            Dim inicio As Date = fecha.Date
+            Dim final As Date = inicio.AddDays(1)
+            Dim CajaCorteTotal As New CajaCorteTotalModel
+
+            Dim ventas = _dbEntities.Venta.Where(Function(v) v.IdSucursal = idSucursal AndAlso v.Fecha >= inicio AndAlso v.Fecha < final).ToList()
+            Dim ventaDe = ventas.ToDictionary(Function(v) v.IdVenta)
+            Dim idsVenta = ventaDe.Keys.ToList()
+            Dim activa = Function(idVenta As Integer) ventaDe(idVenta).IdStatus <> "CAN"
+            Dim cobrada = Function(idVenta As Integer) activa(idVenta) AndAlso ventaDe(idVenta).Cobrado
+
+            ' As in getDatosCorte, a line counts only when its code matches its product's code.
+            Dim partidas = _dbEntities.VentaProducto.Where(Function(vp) idsVenta.Contains(vp.IdVenta)).ToList()
+            Dim idsProducto = partidas.Select(Function(vp) vp.IdProducto).Distinct().ToList()
+            Dim productos = _dbEntities.Producto.Include("Categoria").Where(Function(p) idsProducto.Contains(p.IdProducto)).ToDictionary(Function(p) p.IdProducto)
+            partidas = partidas.Where(Function(vp) productos.ContainsKey(vp.IdProducto) AndAlso productos(vp.IdProducto).CodigoProducto = vp.CodigoProducto).ToList()
+            Dim partidasCobradas = partidas.Where(Function(vp) cobrada(vp.IdVenta)).ToList()
+
+            CajaCorteTotal.TotalPorCategoria = partidasCobradas.Where(Function(vp) productos(vp.IdProducto).Categoria IsNot Nothing).
+                GroupBy(Function(vp) productos(vp.IdProducto).Categoria).OrderBy(Function(g) g.Key.Orden).
+                Select(Function(g) New CajaCorteDatosModel With {.Orden = g.Key.Orden, .Seccion = "TOTAL POR CATEGORIA", .Descripcion = g.Key.Nombre,
+                                                                 .Cantidad = g.Sum(Function(vp) vp.Cantidad), .Total = g.Sum(Function(vp) vp.Subtotal)}).ToList()
+
+            CajaCorteTotal.TotalPTCompraVenta = partidasCobradas.Where(Function(vp) productos(vp.IdProducto).Categoria IsNot Nothing).
+                GroupBy(Function(vp) productos(vp.IdProducto).Categoria.CompraVenta).
+                Select(Function(g) New CajaCorteDatosModel With {.Seccion = "TOTAL PT/COMPRA-VENTA",
+                                                                 .Descripcion = If(g.Key.HasValue, If(g.Key.Value, "Compra Venta", "Producto Terminado"), Nothing),
+                                                                 .Cantidad = g.Sum(Function(vp) vp.Cantidad), .Total = g.Sum(Function(vp) vp.Subtotal)}).ToList()
+
+            Dim pagos = (From vp In _dbEntities.VentaPago
+                         Where idsVenta.Contains(vp.IdVenta)
+                         Select vp.IdVenta, vp.Monto, vp.TipoPago.Nombre).ToList()
+            CajaCorteTotal.TotalPorFormaDePago = pagos.Where(Function(p) cobrada(p.IdVenta)).GroupBy(Function(p) p.Nombre).
+                Select(Function(g) New CajaCorteDatosModel With {.Seccion = "TOTAL POR FORMA DE PAGO", .Descripcion = g.Key,
+                                                                 .Conteo = g.Count(), .Total = g.Sum(Function(p) p.Monto)}).ToList()
+
+            CajaCorteTotal.TotalPorProducto = totalesPorProducto(partidasCobradas, productos)
+
+            CajaCorteTotal.CancelacionesPorProducto = totalesPorProducto(partidas.Where(Function(vp) Not activa(vp.IdVenta)), productos)
+            If CajaCorteTotal.CancelacionesPorProducto.Count = 0 Then
+                CajaCorteTotal.CancelacionesPorProducto.Add(New CajaCorteDatosModel With {.Descripcion = "No hay ventas canceladas", .Total = 0})
+            End If
+
+            Dim promociones = _dbEntities.Promocion.Select(Function(p) New With {p.IdPromocion, p.Nombre}).ToList().ToDictionary(Function(p) p.IdPromocion, Function(p) p.Nombre)
+            Dim conPromocion As Func(Of VentaProducto, Boolean) = Function(vp) vp.IdPromocion.HasValue AndAlso promociones.ContainsKey(vp.IdPromocion.Value)
+            CajaCorteTotal.TotalPromociones = partidasCobradas.Where(conPromocion).GroupBy(Function(vp) promociones(vp.IdPromocion.Value)).OrderBy(Function(g) g.Key).
+                Select(Function(g) New CajaCorteDatosModel With {.Seccion = "DESCUENTOS POR PROMOCION", .Descripcion = g.Key,
+                                                                 .Cantidad = g.Select(Function(vp) vp.IdVenta).Distinct().Count(),
+                                                                 .Descuento = g.Sum(Function(vp) vp.DescuentoMontoTotal) * -1}).ToList()
+            CajaCorteTotal.PromocionesPorProducto = partidas.Where(Function(vp) activa(vp.IdVenta) AndAlso conPromocion(vp)).
+                GroupBy(Function(vp) promociones(vp.IdPromocion.Value)).OrderBy(Function(g) g.Key).
+                SelectMany(Function(g) totalesPorProducto(g, productos)).ToList()
+
+            ' Sales of the day that were charged, as the SQL sections of getDatosCorte take them.
+            Dim cobradas = ventas.Where(Function(v) cobrada(v.IdVenta)).ToList()
+            Dim sucursal = ventas.Where(Function(v) activa(v.IdVenta) AndAlso Not (v.Uber Or v.Rappi Or v.Didi)).ToList()
+            Dim apps = ventas.Where(Function(v) activa(v.IdVenta) AndAlso (v.Uber Or v.Rappi Or v.Didi)).ToList()
+            CajaCorteTotal.TotalNetoEImpuestos = New List(Of CajaCorteDatosModel)
+            CajaCorteTotal.TotalFinal = New List(Of CajaCorteDatosModel)
+            If cobradas.Count > 0 Then
+                Dim descuentos As Double = cobradas.Sum(Function(v) v.DescuentoMonto)
+                Dim subtotal As Double = cobradas.Sum(Function(v) v.SubtotalAntesDeImpuestos)
+                Dim ieps As Double = cobradas.Sum(Function(v) v.IEPSMonto)
+                Dim iva As Double = cobradas.Sum(Function(v) v.IVAMonto)
+                Dim total As Double = cobradas.Sum(Function(v) v.Total)
+                With CajaCorteTotal.TotalNetoEImpuestos
+                    .Add(New CajaCorteDatosModel With {.Orden = 1, .Seccion = "TOTAL VENTA NETA E IMPUESTOS", .Descripcion = "Venta Neta", .Total = subtotal})
+                    .Add(New CajaCorteDatosModel With {.Orden = 2, .Seccion = "TOTAL VENTA NETA E IMPUESTOS", .Descripcion = "Impuestos", .Total = ieps + iva})
+                    .Add(New CajaCorteDatosModel With {.Orden = 3, .Seccion = "TOTAL VENTA NETA E IMPUESTOS", .Descripcion = "Total", .Total = total})
+                    .Add(New CajaCorteDatosModel With {.Orden = 4, .Seccion = "TOTAL VENTA NETA E IMPUESTOS", .Descripcion = "Descuentos", .Total = descuentos * -1})
+                    .Add(New CajaCorteDatosModel With {.Orden = 5, .Seccion = "TOTAL VENTA NETA E IMPUESTOS", .Descripcion = "Clientes Atendidos", .Conteo = cobradas.Count, .Total = 0})
+                End With
+                With CajaCorteTotal.TotalFinal
+                    .Add(New CajaCorteDatosModel With {.Orden = 0, .Seccion = "TOTAL FINAL", .Descripcion = "Sub-total", .Total = descuentos + subtotal})
+                    .Add(New CajaCorteDatosModel With {.Orden = 1, .Seccion = "TOTAL FINAL", .Descripcion = "Descuentos", .Total = descuentos * -1})
+                    .Add(New CajaCorteDatosModel With {.Orden = 2, .Seccion = "TOTAL FINAL", .Descripcion = "Sub-total antes de Imp", .Total = subtotal})
+                    .Add(New CajaCorteDatosModel With {.Orden = 3, .Seccion = "TOTAL FINAL", .Descripcion = "Impuesto IEPS", .Total = ieps})
+                    .Add(New CajaCorteDatosModel With {.Orden = 4, .Seccion = "TOTAL FINAL", .Descripcion = "Impuesto IVA", .Total = iva})
+                    .Add(New CajaCorteDatosModel With {.Orden = 5, .Seccion = "TOTAL FINAL", .Descripcion = "Total Final", .Total = total})
+                End With
+            End If
+            If sucursal.Count > 0 Then
+                CajaCorteTotal.TotalFinal.Add(New CajaCorteDatosModel With {.Orden = 6, .Seccion = "TOTAL FINAL", .Descripcion = "Clientes Atendidos Sucursal", .Conteo = sucursal.Count, .Total = 0})
+            End If
+            If apps.Count > 0 Then
+                CajaCorteTotal.TotalFinal.Add(New CajaCorteDatosModel With {.Orden = 7, .Seccion = "TOTAL FINAL", .Descripcion = "Clientes Apps", .Conteo = apps.Count, .Total = 0})
+            End If
+
+            ' Delivery apps in the order Uber Eats, Rappi, Didi Food (Orden 0, 1, 2).
+            Dim nombresApp = {"Uber Eats", "Rappi", "Didi Food"}
+            Dim esApp As Func(Of Venta, Boolean)() = {Function(v) v.Uber, Function(v) v.Rappi, Function(v) v.Didi}
+            Dim partidasApp = esApp.Select(Function(esDeApp) partidas.Where(Function(vp) activa(vp.IdVenta) AndAlso esDeApp(ventaDe(vp.IdVenta))).ToList()).ToList()
+            CajaCorteTotal.TotalPorAppReparto = New List(Of CajaCorteDatosModel)
+            For i As Integer = 0 To nombresApp.Length - 1
+                If partidasApp(i).Count > 0 Then
+                    CajaCorteTotal.TotalPorAppReparto.Add(New CajaCorteDatosModel With {.Orden = i, .Seccion = "TOTAL APP REPARTO", .Descripcion = nombresApp(i),
+                                                                                        .Cantidad = partidasApp(i).Sum(Function(vp) vp.Cantidad), .Total = partidasApp(i).Sum(Function(vp) vp.Subtotal)})
+                End If
+            Next
+            CajaCorteTotal.TotalUberPorProducto = totalesPorProducto(partidasApp(0), productos)
+            CajaCorteTotal.TotalRappiPorProducto = totalesPorProducto(partidasApp(1), productos)
+            CajaCorteTotal.TotalDidiPorProducto = totalesPorProducto(partidasApp(2), productos)
+
+            ' Lines that redeemed points, per loyalty user (UsuarioWeb by folio).
+            Dim folios = partidasCobradas.Where(Function(vp) If(vp.PuntosCanjeados, 0) > 0 AndAlso vp.FolioUsuarioWeb IsNot Nothing).Select(Function(vp) vp.FolioUsuarioWeb).Distinct().ToList()
+            Dim usuariosWeb = _dbEntities.UsuarioWeb.Where(Function(u) folios.Contains(u.Folio)).ToList()
+            CajaCorteTotal.TotalPorFidelidad = New List(Of CajaCorteDatosModel)
+            For Each usuarioWeb In usuariosWeb
+                Dim folio As String = usuarioWeb.Folio
+                For Each item In totalesPorProducto(partidasCobradas.Where(Function(vp) If(vp.PuntosCanjeados, 0) > 0 AndAlso vp.FolioUsuarioWeb = folio), productos)
+                    item.Seccion = "PRODUCTOS CANJEADOS POR FIDELIDAD"
+                    item.UsuarioTxt = usuarioWeb.Folio & " - " & usuarioWeb.Nombre
+                    CajaCorteTotal.TotalPorFidelidad.Add(item)
+                Next
+            Next
+
+            Dim facturas = (From f In _dbEntities.Factura
+                            Join t In _dbEntities.TipoFactura On f.IdTipoFactura Equals t.IdTipoFactura
+                            Where f.IdSucursal = idSucursal AndAlso f.Fecha >= inicio AndAlso f.Fecha < final AndAlso f.IdStatus <> "CAN"
+                            Select t.Orden, t.Nombre, f.Total).ToList()
+            CajaCorteTotal.TotalFacturacion = facturas.GroupBy(Function(f) New With {Key f.Orden, Key f.Nombre}).OrderBy(Function(g) g.Key.Orden).
+                Select(Function(g) New CajaCorteDatosModel With {.Seccion = "FACTURACION", .Descripcion = g.Key.Nombre,
+                                                                 .Cantidad = g.Count(), .Total = g.Sum(Function(f) f.Total)}).ToList()
+            CajaCorteTotal.TotalFacturacion.Add(New CajaCorteDatosModel With {.Seccion = "FACTURACION", .Descripcion = "Sin facturar",
+                                                                               .Total = cobradas.Where(Function(v) Not v.Facturado).Sum(Function(v) v.Total)})
+
+            Return CajaCorteTotal
+        End Function
+
+        ''' <summary>
+        ''' One row per product and list price, like the product sections of getDatosCorte, sorted
+        ''' by code length and code; Descuento is negated.
+        ''' </summary>
+        Private Function totalesPorProducto(ByVal partidas As IEnumerable(Of VentaProducto), ByVal productos As Dictionary(Of Integer, Producto)) As List(Of CajaCorteDatosModel)
+            Return partidas.GroupBy(Function(vp) New With {Key vp.CodigoProducto, Key productos(vp.IdProducto).Nombre, Key vp.PrecioLista}).
+                OrderBy(Function(g) g.Key.CodigoProducto.Length).ThenBy(Function(g) g.Key.CodigoProducto).
+                Select(Function(g) New CajaCorteDatosModel With {.Seccion = "TOTAL POR PRODUCTO", .Descripcion = g.Key.CodigoProducto & " - " & g.Key.Nombre,
+                                                                 .Cantidad = g.Sum(Function(vp) vp.Cantidad), .Precio = g.Key.PrecioLista,
+                                                                 .Descuento = g.Sum(Function(vp) vp.DescuentoMontoTotal) * -1,
+                                                                 .PuntosCanjeados = g.Sum(Function(vp) vp.PuntosCanjeados),
+                                                                 .Total = g.Sum(Function(vp) vp.Subtotal)}).ToList()
+        End Function
+
     End Class
 End Namespace

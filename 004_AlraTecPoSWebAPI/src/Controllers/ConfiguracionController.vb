@@ -25,7 +25,7 @@ Public Class ConfiguracionController
         Dim _ip As String = System.Web.HttpContext.Current.Request.UserHostAddress
 
         'Si el token es inválido...
-        Dim _tokenResponse As TokenResponseModel = ValidateToken(token, True, _ip)
+        Dim _tokenResponse As TokenModel = ValidateToken(token, True, _ip)
         ' The token is checked before anything is read.
         If Not _tokenResponse.Valido Then
             Return Request.CreateResponse(HttpStatusCode.Unauthorized, CreateError(HttpStatusCode.Unauthorized, _service, "El token es inválido"))
@@ -84,7 +84,7 @@ Public Class ConfiguracionController
         Dim _ip As String = System.Web.HttpContext.Current.Request.UserHostAddress
 
         'Si el token es inválido...
-        Dim _tokenResponse As TokenResponseModel = ValidateToken(token, True, _ip)
+        Dim _tokenResponse As TokenModel = ValidateToken(token, True, _ip)
         If Not _tokenResponse.Valido Then
             Return Request.CreateResponse(HttpStatusCode.Unauthorized, CreateError(HttpStatusCode.Unauthorized, _service, "El token es inválido"))
         End If

@@ -23,7 +23,7 @@ Namespace Controllers
             Dim NombreMetodo As String = "existencias/getExistenciasAllSucursales/" & codigo & "/" & token
             Dim IP As String = HttpContext.Current.Request.UserHostAddress
 
-            Dim TokenResult As TokenResultModel = GlobalFunctions.ValidateToken(token, False, IP)
+            Dim TokenResult As TokenModel = GlobalFunctions.ValidateToken(token, False, IP)
             If Not TokenResult.Valido Then
                 Return Me.Request.CreateResponse(HttpStatusCode.Unauthorized,
                                                  GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, NombreMetodo, "El token es inválido"))
@@ -68,7 +68,7 @@ Namespace Controllers
             Dim NombreMetodo As String = "existencias/getAllDatosParaChart/" & idSucursal & "/" & idProducto & "/" & fechaInicialTxt & "/" & fechaFinalTxt & "/" & token
             Dim IP As String = HttpContext.Current.Request.UserHostAddress
 
-            Dim TokenResult As TokenResultModel = GlobalFunctions.ValidateToken(token, True, IP)
+            Dim TokenResult As TokenModel = GlobalFunctions.ValidateToken(token, True, IP)
             If Not TokenResult.Valido Then
                 Return Me.Request.CreateResponse(HttpStatusCode.Unauthorized,
                                                  GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, NombreMetodo, "El token es inválido"))

@@ -35,7 +35,7 @@ Namespace Controllers
                     Dim kits = _dbEntities.ProductoKit.Where(Function(a) a.IdProductoCompra = pr.IdProducto).ToList()
                     For Each k In kits
                         ' SingleOrDefault throws if allProductos holds the same IdProducto twice.
-                        Dim comps = allProductos.Where(Function(e) e.IdProducto = k.IdProducto)
+                        Dim comps = allProductos.Where(Function(e) e.IdProducto = k.IdProductoIncluido)
                         Dim pComp = comps.Select(Function(p) p).SingleOrDefault()
 
                         ' One missing component zeroes the kit on every day. Exit For also stops

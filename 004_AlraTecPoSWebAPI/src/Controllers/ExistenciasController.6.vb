@@ -15,7 +15,7 @@ Namespace Controllers
             Dim sURL As String = "sucursal/syncMaximos/" & UUID & "/" & token
             Dim IP As String = HttpContext.Current.Request.UserHostAddress
 
-            Dim rspValidation As RespuestaValidacionToken
+            Dim rspValidation As TokenModel
 
             ' The token is checked before anything is read or written, so an invalid token changes
             ' nothing.
@@ -185,6 +185,97 @@ Namespace Controllers
             End Try
 
             Return movim
+        End Function
+
+        ''' <summary>
+        ''' One "I" movement per completed count (IdStatus "TER") of the branch between both dates.
+        ''' Its stock is the product's counted quantity (0 when it was not counted); the running
+        ''' balance of getAllMovimientos restarts from it.
+        ''' </summary>
+        Private Function AddInventarios(ByVal idSucursal As String, ByVal idProducto As Integer, ByVal codigoProducto As String, ByVal fechaInicial As Date, ByVal fechaFinal As Date) As List(Of ProductoMovimientoModel)
+            Dim fechaLimite As Date = fechaFinal.AddDays(1)
+            Dim inventarios = (From i In _dbEntities.SucursalInventario
+                               Where If(i.IdSucursal = idSucursal AndAlso i.IdStatus = "TER" AndAlso
+                                        i.FechaInventario >= fechaInicial AndAlso i.FechaInventario < fechaLimite, False)
+                               Order By i.FechaInventario
+                               Select i.IdSucursalInventario, i.FechaInventario).ToList()
+
+            Dim movimientos As New List(Of ProductoMovimientoModel)
+            For Each inventario In inventarios
+                Dim idInventario As Integer = inventario.IdSucursalInventario
+                Dim movim As New ProductoMovimientoModel
+                movim.IdTipoMovimiento = "I"
+                movim.MovimientoTxt = "INVENTARIO"
+                movim.Fecha = inventario.FechaInventario.Value
+                movim.FechaTxt = GlobalFunctions.FechaHoraSegundosMayusculasMinusculas(movim.Fecha)
+                movim.CantidadExistencias = (From p In _dbEntities.SucursalInventarioProducto
+                                             Where p.IdSucursalInventario = idInventario AndAlso p.CodigoProducto = codigoProducto
+                                             Select p.CantidadInventario).ToList().Sum()
+                movim.SAPTxt = "-"
+                movim.SAPOk = "-"
+                movimientos.Add(movim)
+            Next
+
+            Return movimientos
+        End Function
+
+        Private Function AddEntradas(ByVal idSucursal As String, ByVal idProducto As Integer, ByVal codigoProducto As String, ByVal fechaInicial As Date, ByVal fechaFinal As Date, ByVal idOrdenesCV As List(Of ExistenciasSAPModel)) As List(Of ProductoMovimientoModel)
+            Return AddMovimientos("E", idSucursal, codigoProducto, fechaInicial, fechaFinal, idOrdenesCV)
+        End Function
+
+        Private Function AddSalidas(ByVal idSucursal As String, ByVal idProducto As Integer, ByVal codigoProducto As String, ByVal fechaInicial As Date, ByVal fechaFinal As Date, ByVal idOrdenesCV As List(Of ExistenciasSAPModel)) As List(Of ProductoMovimientoModel)
+            Return AddMovimientos("S", idSucursal, codigoProducto, fechaInicial, fechaFinal, idOrdenesCV)
+        End Function
+
+        Private Function AddCancelaciones(ByVal idSucursal As String, ByVal idProducto As Integer, ByVal codigoProducto As String, ByVal fechaInicial As Date, ByVal fechaFinal As Date, ByVal idOrdenesCV As List(Of ExistenciasSAPModel)) As List(Of ProductoMovimientoModel)
+            Return AddMovimientos("C", idSucursal, codigoProducto, fechaInicial, fechaFinal, idOrdenesCV)
+        End Function
+
+        ''' <summary>
+        ''' The product's SucursalMovimiento rows of one type between both dates: entries ("E") and
+        ''' cancellations ("C") go to CantidadEntrada, exits ("S", stored negative) to
+        ''' CantidadSalida. Each takes the first SAP document of idOrdenesCV not yet taken with its
+        ''' date and quantity, and marks it OK so the later calls skip it.
+        ''' </summary>
+        Private Function AddMovimientos(ByVal idTipoMovimiento As String, ByVal idSucursal As String, ByVal codigoProducto As String, ByVal fechaInicial As Date, ByVal fechaFinal As Date, ByVal idOrdenesCV As List(Of ExistenciasSAPModel)) As List(Of ProductoMovimientoModel)
+            Dim fechaLimite As Date = fechaFinal.AddDays(1)
+            Dim lstMovimientos = (From m In _dbEntities.SucursalMovimiento
+                                  Where m.IdSucursal = idSucursal AndAlso m.CodigoProducto = codigoProducto AndAlso
+                                        m.IdTipoMovimiento = idTipoMovimiento AndAlso
+                                        m.FechaCreacion >= fechaInicial AndAlso m.FechaCreacion < fechaLimite
+                                  Order By m.FechaCreacion
+                                  Select m.FechaCreacion, m.IdTipoProceso, m.Cantidad,
+                                         MovimientoTxt = m.TipoMovimiento.Nombre & " - " & m.TipoProceso.Nombre).ToList()
+
+            Dim movimientos As New List(Of ProductoMovimientoModel)
+            For Each m In lstMovimientos
+                Dim movim As New ProductoMovimientoModel
+                movim.IdTipoMovimiento = idTipoMovimiento
+                movim.IdTipoProceso = m.IdTipoProceso
+                movim.MovimientoTxt = If(m.MovimientoTxt, "").ToUpper()
+                movim.Fecha = m.FechaCreacion
+                movim.FechaTxt = GlobalFunctions.FechaHoraSegundosMayusculasMinusculas(m.FechaCreacion)
+                If idTipoMovimiento = "S" Then
+                    movim.CantidadSalida = m.Cantidad
+                Else
+                    movim.CantidadEntrada = m.Cantidad
+                End If
+
+                Dim cantidad As Integer = m.Cantidad
+                Dim fecha As Date = m.FechaCreacion.Date
+                Dim docSAP = idOrdenesCV.FirstOrDefault(Function(d) Not d.OK AndAlso d.DocDate.Date = fecha AndAlso d.InQty - d.OutQty = cantidad)
+                If docSAP Is Nothing Then
+                    movim.SAPTxt = "-"
+                    movim.SAPOk = "NOT OK"
+                Else
+                    docSAP.OK = True
+                    movim.SAPTxt = docSAP.DocType & " " & docSAP.DocId & "<br/>" & docSAP.Comments
+                    movim.SAPOk = "OK"
+                End If
+                movimientos.Add(movim)
+            Next
+
+            Return movimientos
         End Function
 
     End Class

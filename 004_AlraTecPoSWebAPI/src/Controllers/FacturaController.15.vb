@@ -116,5 +116,78 @@ Namespace Controllers
             Return info
         End Function
 
+        ''' <summary>
+        ''' CFDI 3.3 twin of generarXMLInfoAdicionalGlobal_v4: the global invoice's receptor has the
+        ''' fixed city, state and country, the client is "FacturaGlobalCliente" from allConfig, and
+        ''' the emitter address and email text are built as in generarXMLInfoAdicional.
+        ''' </summary>
+        Public Function generarXMLInfoAdicionalGlobal(ByVal fac As Factura, ByVal allConfig As List(Of ConfiguracionModel)) As InfAdicional
+            Dim info As New InfAdicional
+
+            Dim domrec As New InfAdicionalDomicilioReceptor
+            domrec.noExterior = Nothing
+            domrec.codigoPostal = Nothing
+            domrec.municipio = "SALTILLO"
+            domrec.estado = "COAHUILA"
+            domrec.pais = "MEXICO"
+            info.DomicilioReceptor = domrec
+
+            Dim sucursal = (From s In _dbEntities.Sucursal
+                            Where s.IdSucursal = fac.IdSucursal
+                            Select New SucursalModel With {
+                                .Nombre = s.Nombre,
+                                .Calle = s.Calle,
+                                .CodigoPostal = s.CodigoPostal,
+                                .NumeroExterior = s.NumeroExterior,
+                                .NumeroInterior = s.NumeroInterior,
+                                .IdColonia = s.IdColonia,
+                                .MunicipioTxt = s.Municipio.Nombre,
+                                .EstadoTxt = s.Estado.Nombre,
+                                .PaisTxt = s.Pais.Nombre
+                            }).Single
+            Dim domemi As New InfAdicionalDomicilioEmisor
+            Try
+                With domemi
+                    .calle = sucursal.Calle.ToUpper
+                    .noExterior = String.Concat(sucursal.NumeroExterior, If(sucursal.NumeroInterior IsNot Nothing, " Int. " & sucursal.NumeroInterior, "")).ToUpper
+                    .colonia = (From c In _dbEntities.Colonia
+                                Where c.IdColonia = sucursal.IdColonia And c.CodigoPostal = sucursal.CodigoPostal
+                                Select c.Nombre).FirstOrDefault
+                    .colonia = .colonia.ToUpper
+                    .codigoPostal = sucursal.CodigoPostal
+                    .estado = sucursal.EstadoTxt
+                    .municipio = sucursal.MunicipioTxt
+                    .pais = sucursal.PaisTxt
+                End With
+                info.DomicilioEmisor = domemi
+            Catch ex As Exception
+                Throw New Exception("-------Existe un error en los datos del domicilio del emisor / sucursal--------")
+            End Try
+
+            Dim vta As New InfAdicionalVenta
+            With vta
+                .NoCliente = (From p In allConfig Where p.IdConfiguracion = "FacturaGlobalCliente" Select p.Valor).Single
+                .Notas = ""
+                .Idpdf = "PLS_I"
+                .OC = ""
+                .Vencimiento = Today.ToString("dd/MM/yyyy")
+                .ExpedidoEn = sucursal.MunicipioTxt
+            End With
+            info.Venta = vta
+
+            Dim correos As New InfAdicionalCorreos
+            correos.correos = "facturacion@empresa.example"
+            Dim leyenda As String = File.ReadAllText(HttpContext.Current.Server.MapPath("~/email/Factura.v01.txt"))
+            leyenda = leyenda.Replace("<<ReceptorRazonSocial>>", fac.ReceptorRazonSocial)
+            leyenda = leyenda.Replace("<<Folio>>", fac.Folio)
+            leyenda = leyenda.Replace("<<SucursalTxt>>", sucursal.Nombre.ToUpper)
+            leyenda = leyenda.Replace("<<MunicipioTxt>>", sucursal.MunicipioTxt)
+            leyenda = leyenda.Replace("<<EstadoTxt>>", sucursal.EstadoTxt)
+            correos.Leyenda = leyenda
+            info.Correos = correos
+
+            Return info
+        End Function
+
     End Class
 End Namespace

@@ -25,7 +25,7 @@ Namespace Controllers
         Async Function guardarGlobal(<Web.Http.FromBody()> factura As FacturaSaveModel, <Web.Http.FromUri()> UUID As String, <Web.Http.FromUri()> token As String) As Task(Of HttpResponseMessage)
             Dim route As String = "factura/guardarGlobal/" & UUID & "/" & token
 
-            Dim TokenResult As GlobalFunctions.VTokenInfo
+            Dim TokenResult As TokenModel
             Dim ips As String = HttpContext.Current.Request.UserHostAddress
 
             ' The IP check uses the caller's address, and an invalid token returns 401 before any
@@ -79,9 +79,9 @@ Namespace Controllers
             ' keeps the rest. Distinct stops a sale listed under several payment rows from being
             ' counted twice.
             If factura.IdTipoPagoFiltro = "Mixto" Then
-                IdVentas = factura.AllVentas.Where(Function(x) x.IdTipoPago = "TOTAL").Select(Function(x) x.IdVenta).Distinct.ToList
+                IdVentas = factura.AllVentas.Where(Function(x) x.IdTipoPagoFiltro = "TOTAL").Select(Function(x) x.IdVenta).Distinct.ToList
             Else
-                IdVentas = factura.AllVentas.Where(Function(x) x.IdTipoPago <> "TOTAL").Select(Function(x) x.IdVenta).Distinct.ToList
+                IdVentas = factura.AllVentas.Where(Function(x) x.IdTipoPagoFiltro <> "TOTAL").Select(Function(x) x.IdVenta).Distinct.ToList
             End If
 
             ' Sales are ordered by ticket before being linked to the invoice and passed to XML

@@ -174,6 +174,44 @@ Namespace Controllers
             End If
         End Function
 
+        ''' <summary>
+        ''' Mails the stamped invoice's XML from ~/cfdi, with its PDF when one was made, to the
+        ''' receptor's addresses, the way EmailController's test route sends. Returns sendEmail's
+        ''' answer ("True" or the error), or why nothing was sent.
+        ''' </summary>
+        Public Function EnviarEmail(ByVal idFactura As String) As String
+            Dim fac = (From f In _dbEntities.Factura Where f.IdFactura = idFactura Select f).SingleOrDefault
+            If fac Is Nothing OrElse String.IsNullOrEmpty(fac.XMLFile) Then
+                Return "La factura no está timbrada"
+            End If
+
+            ' Each receptor field may hold several addresses separated by "," or ";".
+            Dim destinatarios = {fac.ReceptorEmail, fac.ReceptorEmail2, fac.ReceptorEmail3, fac.ReceptorEmail4, fac.ReceptorEmail5}.
+                Where(Function(e) e IsNot Nothing).
+                SelectMany(Function(e) e.Split({","c, ";"c})).
+                Select(Function(e) e.Trim()).
+                Where(Function(e) e <> "").Distinct().ToList()
+            If destinatarios.Count = 0 Then
+                Return "La factura no tiene correo del receptor"
+            End If
+
+            Dim email As New EmailModel()
+            email.Sender = New EmailAddressModel("facturas@tienda.example", "Factura", "<SMTP_PASSWORD>")
+            With email
+                For Each destinatario In destinatarios
+                    .AllRecipients.Add(New EmailAddressModel(destinatario, fac.ReceptorRazonSocial))
+                Next
+                .Subject = "Factura " & fac.Folio
+                .Body = "<br><hr><center>Factura " & fac.Folio & "<br>" & fac.ReceptorRazonSocial & "</center>"
+                .AllAtachments.Add("~/cfdi/" & fac.XMLFile & ".xml")
+                If System.IO.File.Exists(HttpContext.Current.Server.MapPath("~/cfdi/" & fac.XMLFile & ".pdf")) Then
+                    .AllAtachments.Add("~/cfdi/" & fac.XMLFile & ".pdf")
+                End If
+            End With
+
+            Return New EmailController().sendEmail(email)
+        End Function
+
 #End Region
 
     End Class

@@ -95,7 +95,7 @@ Namespace Controllers
                 ' The end date is pushed one day later, so a final date of day 10 is passed as day
                 ' 11 at midnight.
                 Dim fechaFinal = DateFromWebApp(fechaFinalTxt).AddDays(1)
-                ventasAll = getAllVentasSinFacturar3(idSucursal, fechaInicial, fechaFinal, idTipoPago)
+                ventasAll = getAllVentasSinFacturar2(idSucursal, fechaInicial, fechaFinal, idTipoPago)
             ElseIf version = "4.0" Then
                 Dim fechaInicial As DateTime
                 ' When the start is "-", fechaInicial keeps the DateTime default, 01/01/0001.

@@ -104,6 +104,61 @@ Namespace Controllers
             Return ventasModel
         End Function
 
+        ''' <summary>
+        ''' Returns the not yet invoiced, uncancelled sales with a positive total of one delivery
+        ''' platform in the given branches, dated from fechaInicial up to but not including
+        ''' fechaFinal, with their lines and branch name. The platform's id or name tells whether it
+        ''' is Uber, Rappi or Didi, the sale flags.
+        ''' </summary>
+        Private Function getAllVentasSinFacturarPlataformas2(idPlataforma As String, allSucursales As List(Of String), fechaInicial As Date, fechaFinal As Date) As List(Of VentaModel)
+            Dim plataformaTxt As String = (idPlataforma & " " & (From t In _dbEntities.TipoPlataforma
+                                                                  Where t.IdTipoPlataforma = idPlataforma
+                                                                  Select t.Nombre).FirstOrDefault).ToUpper
+            Dim uber As Boolean = plataformaTxt.Contains("UBER")
+            Dim rappi As Boolean = plataformaTxt.Contains("RAPPI")
+            Dim didi As Boolean = plataformaTxt.Contains("DIDI")
+
+            Dim ventasModel = (From v In _dbEntities.Venta
+                               Where (v.Facturado = False Or v.IdStatusFactura <> "FAC") And
+                                     v.IdStatus <> "CAN" And
+                                     v.Total > 0 And
+                                     allSucursales.Contains(v.IdSucursal) And
+                                     ((uber And v.Uber) Or (rappi And v.Rappi) Or (didi And v.Didi)) And
+                                     v.Fecha >= fechaInicial And v.Fecha < fechaFinal
+                               Order By v.Ticket
+                               Select New VentaModel With {
+                                   .IdVenta = v.IdVenta, .Ticket = v.Ticket, .Fecha = v.Fecha,
+                                   .IdSucursal = v.IdSucursal, .SucursalTxt = v.Sucursal.Nombre,
+                                   .Uber = v.Uber, .Rappi = v.Rappi, .Didi = v.Didi,
+                                   .DescuentoMonto = v.DescuentoMonto,
+                                   .IEPSPorcentaje = v.IEPSPorcentaje, .IEPSMonto = v.IEPSMonto,
+                                   .IVAPorcentaje = v.IVAPorcentaje, .IVAMonto = v.IVAMonto,
+                                   .SubtotalAntesDeImpuestos = v.SubtotalAntesDeImpuestos, .Total = v.Total
+                               }).ToList()
+
+            Dim idsVenta As List(Of Integer) = ventasModel.Select(Function(v) v.IdVenta).ToList()
+            Dim partidas = (From p In _dbEntities.VentaProducto
+                            Where idsVenta.Contains(p.IdVenta)
+                            Order By p.NumeroPartida
+                            Select New ProductoVentaModel With {
+                                .IdVentaProducto = p.IdVentaProducto, .IdVenta = p.IdVenta,
+                                .NumeroPartida = p.NumeroPartida, .IdProducto = p.IdProducto,
+                                .CodigoProducto = p.CodigoProducto,
+                                .PrecioLista = p.PrecioLista, .PrecioPublico = p.PrecioPublico,
+                                .DescuentoMontoTotal = p.DescuentoMontoTotal,
+                                .IEPSPorcentaje = p.IEPSPorcentaje, .IEPSMonto = p.IEPSMonto,
+                                .IVAPorcentaje = p.IVAPorcentaje, .IVAMonto = p.IVAMonto,
+                                .SubtotalAntesDeImpuestos = p.SubtotalAntesDeImpuestos, .Subtotal = p.Subtotal
+                            }).ToList()
+
+            For Each ventaModel In ventasModel
+                Dim idVenta As Integer = ventaModel.IdVenta
+                ventaModel.AllPartidas = partidas.Where(Function(p) p.IdVenta = idVenta).ToList()
+            Next
+
+            Return ventasModel
+        End Function
+
         'facturar ventas del día por totales' se agrega para periodicidad acumulada diario
         Private Function getAllVentasSinFacturar4(idSucursal As String,
                                                   idPeriodicidad As String,
@@ -170,7 +225,7 @@ Namespace Controllers
                     fechafinalaBuscarVentas = New DateTime(año, mesFinal, ultimoDiadelMes)
                 End If
 
-                ventasModel = getAllVentasSinFacturar3(idSucursal, fechainilaAbuscarVentas, fechafinalaBuscarVentas, idTipoPago)
+                ventasModel = getAllVentasSinFacturar2(idSucursal, fechainilaAbuscarVentas, fechafinalaBuscarVentas, idTipoPago)
             End If
 
             Return ventasModel

@@ -63,7 +63,7 @@ Namespace Controllers
                         .IdStatus = p.IdStatus
 
                         Dim cantidadExistencias = (From e As Models.ExistenciasSAPModel2 In allExistencias
-                                                   Where e.Producto = p.CodigoProducto).Sum(Function(e As Models.ExistenciasSAPModel2) Convert.ToDouble(e.Existencias))
+                                                   Where e.ItemCode = p.CodigoProducto).Sum(Function(e As Models.ExistenciasSAPModel2) Convert.ToDouble(e.Existencias))
                         .CantidadExistencias = cantidadExistencias
 
                         If p.CodigoProducto.Length = "4" Then

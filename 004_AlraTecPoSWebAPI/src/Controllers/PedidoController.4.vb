@@ -30,7 +30,7 @@ Namespace Controllers
         <Route("pedido/getTemporada/{idSucursal}/{token}")>
         Public Function getTemporada(<FromUri> ByVal idSucursal As String, <FromUri> ByVal token As String) As System.Net.Http.HttpResponseMessage
             Dim localAddress = System.Web.HttpContext.Current.Request.UserHostAddress
-            Dim valid As TokenValidated = GlobalFunctions.ValidateToken(token, True, localAddress)
+            Dim valid As TokenModel = GlobalFunctions.ValidateToken(token, True, localAddress)
             Dim url As String = "pedido/getTemporada/" & idSucursal & "/" & token
             If Not valid.Valido Then
                 Return Request.CreateResponse(HttpStatusCode.Unauthorized, GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, url, "El token es inválido"))
@@ -53,7 +53,7 @@ Namespace Controllers
         <Route("pedido/getNivel/{idSucursal}/{token}")>
         Public Function getNivel(<FromUri> ByVal idSucursal As String, <FromUri> ByVal token As String) As System.Net.Http.HttpResponseMessage
             Dim localAddress = System.Web.HttpContext.Current.Request.UserHostAddress
-            Dim valid As TokenValidated = GlobalFunctions.ValidateToken(token, True, localAddress)
+            Dim valid As TokenModel = GlobalFunctions.ValidateToken(token, True, localAddress)
             Dim url As String = "pedido/getNivel/" & idSucursal & "/" & token
             If Not valid.Valido Then
                 Return Request.CreateResponse(HttpStatusCode.Unauthorized, GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, url, "El token es inválido"))
@@ -123,7 +123,7 @@ Namespace Controllers
         Public Function guardar(<FromBody()> ByVal pedido As PedidoSaveModel, <FromUri> ByVal UUID As String, <FromUri> ByVal token As String) As System.Net.Http.HttpResponseMessage
 
             Dim localAddress = System.Web.HttpContext.Current.Request.UserHostAddress
-            Dim valid As TokenValidated = GlobalFunctions.ValidateToken(token, True, localAddress)
+            Dim valid As TokenModel = GlobalFunctions.ValidateToken(token, True, localAddress)
             Dim url As String = "pedido/guardar/" & UUID & "/" & token
             If Not valid.Valido Then
                 Return Request.CreateResponse(HttpStatusCode.Unauthorized, GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, url, "El token es inválido"))
@@ -144,7 +144,7 @@ Namespace Controllers
             Dim log As New Log()
             ' This second ValidateToken call has no address and is used only to read the IP and
             ' user for the log.
-            Dim valid1 As AlraTec.PoS.WebAPI.Models.TokenValidated = GlobalFunctions.ValidateToken(token, False, "")
+            Dim valid1 As AlraTec.PoS.WebAPI.Models.TokenModel = GlobalFunctions.ValidateToken(token, False, "")
 
             log.Equipo = UUID
             log.IP = valid1.IP
@@ -205,10 +205,10 @@ Namespace Controllers
                 editPedido.IdTipoPedido = "SUC"
 
                 editPedido.FechaCreacion = GlobalFunctions.MexicoTime(Now)
-                editPedido.UsuarioCreacion = AlraTec.PoS.WebAPI.Models.GlobalFunctions.ValidateToken(token, False, "").Usuario
+                editPedido.UsuarioCreacion = GlobalFunctions.ValidateToken(token, False, "").Usuario
             Else
                 editPedido.FechaEdicion = GlobalFunctions.MexicoTime(Now)
-                editPedido.UsuarioEdicion = AlraTec.PoS.WebAPI.Models.GlobalFunctions.ValidateToken(token, False, "").Usuario
+                editPedido.UsuarioEdicion = GlobalFunctions.ValidateToken(token, False, "").Usuario
             End If
 
             ' Creation and edit paths both overwrite these header fields from the request.
@@ -229,7 +229,8 @@ Namespace Controllers
 
         End Function
 
-        Public Sub saveProductos(pedido As PedidoSaveModel, newPedido As Pedido, token As String)
+        Public Function saveProductos(pedido As PedidoSaveModel, newPedido As Pedido, token As String) As List(Of ProductoPedidoModel)
+            Dim guardados As New List(Of ProductoPedidoModel)
             ' All existing lines for the order are deleted first. AllProductos must therefore
             ' carry the full product list, because the save replaces lines rather than adding to
             ' them.
@@ -240,7 +241,7 @@ Namespace Controllers
                 _dbEntities.PedidoProducto.RemoveRange(pedidoProductos)
                 _dbEntities.SaveChanges()
             End If
-            Dim nUsuario As String = AlraTec.PoS.WebAPI.Models.GlobalFunctions.ValidateToken(token, False, "").Usuario
+            Dim nUsuario As String = GlobalFunctions.ValidateToken(token, False, "").Usuario
             ' First throws if the order's branch has no Sucursal row.
             Dim idAlmacen As String = (From s In _dbEntities.Sucursal
                                        Where s.IdSucursal = newPedido.IdSucursal
@@ -265,13 +266,15 @@ Namespace Controllers
                 DetallePedido.UsuarioCreacion = nUsuario
                 DetallePedido.Orden = i
                 _dbEntities.PedidoProducto.Add(DetallePedido)
+                guardados.Add(New ProductoPedidoModel With {.IdProducto = producto.IdProducto, .CodigoProducto = producto.CodigoProducto, .CantidadExistencias = producto.CantidadExistencias, .CantidadMax = producto.CantidadMax, .CantidadPedidoSugerido = producto.CantidadPedidoSugerido, .CantidadPedido = producto.CantidadPedido})
                 ' Each line is saved as it is added, so a failure partway through leaves the
                 ' earlier lines stored and the old lines already deleted.
                 _dbEntities.SaveChanges()
                 i = i + 1
             Next
             _dbEntities.SaveChanges()
-        End Sub
+            Return guardados
+        End Function
 
     End Class
 

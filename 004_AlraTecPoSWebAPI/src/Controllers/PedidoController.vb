@@ -26,7 +26,7 @@ Namespace Controllers
 
             ' Revisamos si el token es válido
             Dim ipConsumo As String = HttpContext.Current.Request.UserHostAddress
-            Dim oSesion As SesionModel = GlobalFunctions.ValidateToken(token, True, ipConsumo)
+            Dim oSesion As TokenModel = GlobalFunctions.ValidateToken(token, True, ipConsumo)
 
             If Not oSesion.Valido Then
                 Return Request.CreateResponse(

@@ -43,7 +43,7 @@ Namespace Controllers
             Dim controlador As String = $"printer/ticketCorte/{idCajaCorte}/{token}"
             Dim ip As String = System.Web.HttpContext.Current.Request.UserHostAddress
             Dim response As HttpResponseMessage
-            Dim tokenValidation As TokenValidation
+            Dim tokenValidation As TokenModel
             tokenValidation = ValidateToken(token, True, ip)
             ' An invalid token returns 401 without printing anything.
             If Not tokenValidation.Valido Then

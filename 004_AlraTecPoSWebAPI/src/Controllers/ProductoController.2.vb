@@ -12,7 +12,7 @@ Namespace Controllers
         <HttpGet>
         <Route("producto/getAllProductosWeb/{categoriaWebTxt}/{busquedaTxt}/{deviceUUID}/{token}")>
         Public Function getAllProductosWeb(<FromUri> categoriaWebTxt As String, <FromUri> busquedaTxt As String, <FromUri> deviceUUID As String, <FromUri> token As String) As HttpResponseMessage
-            Dim validationResult As TokenValidationResult
+            Dim validationResult As TokenModel
             Dim methodName As String
             Dim userHostAddress = System.Web.HttpContext.Current.Request.UserHostAddress
             Dim productoWebModels As List(Of ProductoWebModel)
@@ -69,7 +69,7 @@ Namespace Controllers
         <HttpGet>
         <Route("producto/getProductoWeb/{idProductoWeb}/{deviceUUID}/{token}")>
         Public Function getProductoWeb(<FromUri> idProductoWeb As Integer, <FromUri> deviceUUID As String, <FromUri> token As String) As HttpResponseMessage
-            Dim validationResult As TokenValidationResult
+            Dim validationResult As TokenModel
             Dim methodName As String
             Dim userHostAddress = System.Web.HttpContext.Current.Request.UserHostAddress
             Dim productoWeb As ProductoWebModel

@@ -108,7 +108,7 @@ Partial Public Class PromocionController
 
                     Dim sucCtl As New SucursalController
                     Dim lisSucursales As List(Of SucursalModel) = (sucCtl.getAllSucursalesActivas2(idUsuario)).
-                                                                Where(Function(c) c.Cadena.IdCadena = idCadena).
+                                                                Where(Function(c) c.IdConcesion = idCadena).
                                                                 Select(Function(s) s).ToList
 
                     'Iteramos las sucursales recuperadas del controlador

@@ -19,7 +19,7 @@ Namespace Controllers
             ' The token is checked together with the caller's address, so the check fails for the
             ' same token from another address and 401 is returned before any query runs.
             Dim requestIP As String = System.Web.HttpContext.Current.Request.UserHostAddress
-            Dim validToken As ModeloToken = GlobalFunctions.ValidateToken(token, True, requestIP)
+            Dim validToken As TokenModel = GlobalFunctions.ValidateToken(token, True, requestIP)
             If Not validToken.Valido Then
                 Return Request.CreateResponse(HttpStatusCode.Unauthorized, GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, path, "El token es inválido"))
             End If
@@ -42,7 +42,7 @@ Namespace Controllers
             Dim path As String = "promocion/getPromocionProducto/" & idPromocion & "/" & token
 
             Dim requestIP As String = System.Web.HttpContext.Current.Request.UserHostAddress
-            Dim validToken As ModeloToken = GlobalFunctions.ValidateToken(token, True, requestIP)
+            Dim validToken As TokenModel = GlobalFunctions.ValidateToken(token, True, requestIP)
             If Not validToken.Valido Then
                 Return Request.CreateResponse(HttpStatusCode.Unauthorized, GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, path, "El token es inválido"))
             End If

@@ -21,7 +21,7 @@ Namespace Controllers
             Dim serviceName As String = "promocionPuntos/getAllPromocionPuntosCategoria/" & idPromocionPuntos & "/" & token
 
             Dim hostAddress As String = HttpContext.Current.Request.UserHostAddress
-            Dim tokenResult As TokenResult = GlobalFunctions.ValidateToken(token, True, hostAddress)
+            Dim tokenResult As TokenModel = GlobalFunctions.ValidateToken(token, True, hostAddress)
 
             ' The token is checked before any query, so a rejected caller never reaches the
             ' database.
@@ -42,7 +42,7 @@ Namespace Controllers
             Dim serviceName As String = "promocionPuntos/getAllPromocionPuntosProducto/" & idPromocionPuntos & "/" & token
 
             Dim hostAddress As String = HttpContext.Current.Request.UserHostAddress
-            Dim tokenResult As TokenResult = GlobalFunctions.ValidateToken(token, True, hostAddress)
+            Dim tokenResult As TokenModel = GlobalFunctions.ValidateToken(token, True, hostAddress)
 
             If Not tokenResult.Valido Then Return Request.CreateResponse(HttpStatusCode.Unauthorized, GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, serviceName, "El token es inválido"))
 

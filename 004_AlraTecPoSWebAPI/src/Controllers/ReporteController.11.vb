@@ -61,6 +61,59 @@ Namespace Controllers
             package.Save()
         End Sub
 
+        ''' <summary>
+        ''' Ventas por sucursal: one row per branch from row 9 of the template, totals two rows
+        ''' below the last one; the total average ticket is the total over all customers.
+        ''' </summary>
+        Private Sub ventas002DoExcel(path As String, fechaInicial As Date, fechaFinal As Date, allSucursales As List(Of VentaReporteModel))
+            Dim templateFile As String = HttpContext.Current.Server.MapPath("~/templates/VentasPorSucursal.v01.xlsx")
+            If File.Exists(path) Then
+                File.Delete(path)
+            End If
+            File.Copy(templateFile, path, True)
+            Dim package = New ExcelPackage(New FileInfo(path))
+            Dim ws As ExcelWorksheet = package.Workbook.Worksheets(1)
+            ws.Cells("D4").Value = "Fechas:  del " & Texto.MayusculaPrimerLetra(Convert.ToDateTime(fechaInicial).ToString("ddd")) & ", " & FechaMayusculasMinusculas(fechaInicial) & " al " & Texto.MayusculaPrimerLetra(Convert.ToDateTime(fechaFinal).ToString("ddd")) & ", " & FechaMayusculasMinusculas(fechaFinal)
+            Dim renglon As Integer = 9
+
+            For Each item In allSucursales
+                ws.InsertRow(renglon, 1)
+                ws.Cells("A" & (renglon + 1) & ":Z" & (renglon + 1)).Copy(ws.Cells("A" & renglon & ":Z" & renglon))
+
+                ws.Cells(renglon, 2).Value = item.SucursalTxt
+                ws.Cells(renglon, 3).Value = item.Cantidad
+                ws.Cells(renglon, 4).Value = item.CantidadPasteles
+                ws.Cells(renglon, 5).Value = item.CantidadPays
+                ws.Cells(renglon, 6).Value = item.CantidadKilos
+                ws.Cells(renglon, 7).Value = item.ClientesAtendidos
+                ws.Cells(renglon, 8).Value = item.TicketPromedio
+                ws.Cells(renglon, 9).Value = item.Subtotal
+                ws.Cells(renglon, 10).Value = item.DescuentoMonto
+                ws.Cells(renglon, 11).Value = item.SubtotalAntesDeImpuestos
+                ws.Cells(renglon, 12).Value = item.IEPSMonto
+                ws.Cells(renglon, 13).Value = item.IVAMonto
+                ws.Cells(renglon, 14).Value = item.Total
+
+                renglon += 1
+            Next
+
+            Dim clientes As Integer = allSucursales.Select(Function(a) a.ClientesAtendidos).Sum
+            Dim total As Double = allSucursales.Select(Function(a) a.Total).Sum
+            ws.Cells(renglon + 2, 3).Value = allSucursales.Select(Function(a) a.Cantidad).Sum
+            ws.Cells(renglon + 2, 4).Value = allSucursales.Select(Function(a) a.CantidadPasteles).Sum
+            ws.Cells(renglon + 2, 5).Value = allSucursales.Select(Function(a) a.CantidadPays).Sum
+            ws.Cells(renglon + 2, 6).Value = allSucursales.Select(Function(a) a.CantidadKilos).Sum
+            ws.Cells(renglon + 2, 7).Value = clientes
+            ws.Cells(renglon + 2, 8).Value = If(clientes = 0, 0, Math.Round(total / clientes, 2, MidpointRounding.AwayFromZero))
+            ws.Cells(renglon + 2, 9).Value = allSucursales.Select(Function(a) a.Subtotal).Sum
+            ws.Cells(renglon + 2, 10).Value = allSucursales.Select(Function(a) a.DescuentoMonto).Sum
+            ws.Cells(renglon + 2, 11).Value = allSucursales.Select(Function(a) a.SubtotalAntesDeImpuestos).Sum
+            ws.Cells(renglon + 2, 12).Value = allSucursales.Select(Function(a) a.IEPSMonto).Sum
+            ws.Cells(renglon + 2, 13).Value = allSucursales.Select(Function(a) a.IVAMonto).Sum
+            ws.Cells(renglon + 2, 14).Value = total
+            package.Save()
+        End Sub
+
         <HttpGet>
         <Route("reportes/ventas/002/{idUsuario}/{fechaInicialTxt}/{fechaFinalTxt}")>
         Public Function ventas002(<FromUri> ByVal idUsuario As Integer, <FromUri> ByVal fechaInicialTxt As String, <FromUri> ByVal fechaFinalTxt As String) As HttpResponseMessage

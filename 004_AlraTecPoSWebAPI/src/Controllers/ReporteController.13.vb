@@ -75,7 +75,7 @@ Namespace Controllers
             ElseIf idSucursal.Contains("C:") Then
                 Dim ConcesionID As String = idSucursal.Split(":")(1)
                 Dim scC As New SucursalController
-                Dim SucursalesPorConcesion = scC.getAllSucursalesActivas2(idUsuario).Where(Function(s) s.ConcesionId = ConcesionID).Select(Function(s) s).ToList
+                Dim SucursalesPorConcesion = scC.getAllSucursalesActivas2(idUsuario).Where(Function(s) s.IdConcesion = ConcesionID).Select(Function(s) s).ToList
                 For Each sucursal In SucursalesPorConcesion
                     listaSucursales.Add(sucursal.IdSucursal)
                 Next

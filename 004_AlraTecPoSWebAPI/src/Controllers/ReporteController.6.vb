@@ -76,7 +76,7 @@ Namespace Controllers
                 'Si es una cadena
                 If idSucursal = "PLS" Then
                     Dim sucursalControl As New SucursalController
-                    Dim sucursales As List(Of SucursalModel) = sucursalControl.getAllSucursalesActivas2(idUsuario).Where(Function(s) Not s.IdSucursal = "000" And s.Concesion = "Payless Shoesource México").Select(Function(s) s).ToList()
+                    Dim sucursales As List(Of SucursalModel) = sucursalControl.getAllSucursalesActivas2(idUsuario).Where(Function(s) Not s.IdSucursal = "000" And s.ConcesionTxt = "Payless Shoesource México").Select(Function(s) s).ToList()
                     For Each sucursal In sucursales
                         allSucursales.Add(sucursal.IdSucursal)
                     Next
@@ -132,7 +132,7 @@ Namespace Controllers
             worksheet.Cells("E5").Value = "Fechas:  del " & Texto.MayusculaPrimerLetra(Convert.ToDateTime(fechaInicial).ToString("ddd")) & ", " & FechaMayusculasMinusculas(fechaInicial) & " al " & Texto.MayusculaPrimerLetra(Convert.ToDateTime(fechaFinal).ToString("ddd")) & ", " & FechaMayusculasMinusculas(fechaFinal)
 
             Dim currentRow As Integer = 9
-            For Each alta In allProductos
+            For Each alta As ProductoAltaModel In allProductos
                 worksheet.InsertRow(currentRow, 1)
                 worksheet.Cells("A" & currentRow + 1 & ":J" & currentRow + 1).Copy(worksheet.Cells("A" & currentRow & ":J" & currentRow))
 
@@ -167,7 +167,7 @@ Namespace Controllers
 
             currentRow = 10
 
-            For Each alta In allProductos.OrderBy(Function(p) p.OrdenCategoria).Select(Function(p) New With {Key p.IdCategoria, Key p.CategoriaTxt}).Distinct.ToList
+            For Each alta As Object In allProductos.OrderBy(Function(p) p.OrdenCategoria).Select(Function(p) New With {Key p.IdCategoria, Key p.CategoriaTxt}).Distinct.ToList
                 worksheet.InsertRow(currentRow, 1)
                 worksheet.Cells("A" & currentRow + 1 & ":E" & currentRow + 1).Copy(worksheet.Cells("A" & currentRow & ":E" & currentRow))
                 worksheet.Cells(currentRow, 2).Value = alta.CategoriaTxt

@@ -186,8 +186,8 @@ FinalizaProducto:
             For Each producto In allProductos
                 Dim residuo As Integer = producto.NivelVerde Mod 3
 
-                producto.NivelAmarillo = Math.Floor(producto.NivelVerde / 3) * 2 + residuo
-                producto.NivelRojo = Math.Floor(producto.NivelVerde / 3)
+                producto.NivelAmarillo = Math.Floor(producto.NivelVerde.Value / 3) * 2 + residuo
+                producto.NivelRojo = Math.Floor(producto.NivelVerde.Value / 3)
             Next
 
             Return allProductos

@@ -17,7 +17,7 @@ Namespace Controllers
                 Dim oRet As List(Of SucursalModel)
                 Dim url As String = "sucursal/getAllSucursalesPorConcesion/" & idConcesion & "/" & token
                 Dim host As String = HttpContext.Current.Request.UserHostAddress
-                Dim tokenInfo As TokenValidateResult = GlobalFunctions.ValidateToken(token, True, host)
+                Dim tokenInfo As TokenModel = GlobalFunctions.ValidateToken(token, True, host)
                 If Not tokenInfo.Valido Then Return Request.CreateResponse(HttpStatusCode.Unauthorized, GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, url, "El token es inválido"))
                 ' Sorted by warehouse, then Orden. SucursalTxt joins warehouse and name, e.g. "01"
                 ' and "Centro" give "01 - Centro".
@@ -42,7 +42,7 @@ Namespace Controllers
             Try
                 Dim url As String = "sucursal/getAllSucursalesParaFacturacionGlobal/" & token
                 Dim host As String = HttpContext.Current.Request.UserHostAddress
-                Dim tokenInfo As TokenValidateResult = GlobalFunctions.ValidateToken(token, True, host)
+                Dim tokenInfo As TokenModel = GlobalFunctions.ValidateToken(token, True, host)
                 If Not tokenInfo.Valido Then Return Request.CreateResponse(HttpStatusCode.Unauthorized, GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, url, "El token es inválido"))
                 ' If the server is configured as neither central nor branch, the response is an
                 ' empty list.
@@ -88,7 +88,7 @@ Namespace Controllers
         Public Function getAllAlmacenesParaFacturacionEmpresarial(<FromUri> token As String) As HttpResponseMessage
             Dim url As String = "sucursal/getAllAlmacenesParaFacturacionEmpresarial/" & token
             Dim host As String = HttpContext.Current.Request.UserHostAddress
-            Dim tokenInfo As TokenValidateResult = GlobalFunctions.ValidateToken(token, True, host)
+            Dim tokenInfo As TokenModel = GlobalFunctions.ValidateToken(token, True, host)
             If Not tokenInfo.Valido Then Return Request.CreateResponse(HttpStatusCode.Unauthorized, GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, url, "El token es inválido"))
             ' This endpoint has no try/catch, so query errors propagate to the Web API pipeline
             ' instead of returning 202.

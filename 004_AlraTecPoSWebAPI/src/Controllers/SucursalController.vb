@@ -139,7 +139,7 @@ Namespace Controllers
                                                        .IdSucursal = s.IdSucursal,
                                                        .SucursalTxt = s.IdAlmacen & " - " & s.Nombre,
                                                        .Nombre = s.Nombre,
-                                                       .IdConcesion = s.IdConcesion,
+                                                       .IdConcesion = s.IdConcesion, .ConcesionTxt = s.Concesion.Nombre,
                                                        .IdAlmacen = s.IdAlmacen,
                                                        .AlmacenTxt = s.IdAlmacen & " - " & s.Almacen.Nombre,
                                                        .IdStatus = s.IdStatus,

@@ -23,7 +23,7 @@ Namespace Controllers
             Dim jsondata As String = $"sync/getAllListasPuntos/{idSucursal}/{fechaTxt}/{token}"
             Dim ipCliente As String = HttpContext.Current.Request.UserHostAddress
 
-            Dim respuestaToken As Token = GlobalFunctions.ValidateToken(token, True, ipCliente)
+            Dim respuestaToken As TokenModel = GlobalFunctions.ValidateToken(token, True, ipCliente)
 
             If respuestaToken.Valido = False Then
                 ' Rejected requests return before any database access and leave the log untouched.

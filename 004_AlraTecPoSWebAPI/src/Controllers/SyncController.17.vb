@@ -25,7 +25,7 @@ Partial Public Class SyncController
     Public Function getAllTraspasosSucursal(<FromUri> idSucursal As String, <FromUri> fechaTxt As String, <FromUri> token As String) As HttpResponseMessage
         Dim URLEndPoint As String = "sync/getAllTraspasosSucursal/" & idSucursal & "/" & fechaTxt & "/" & token
         Dim ipAddress = HttpContext.Current.Request.UserHostAddress
-        Dim tokenClass As ValidacionToken = GlobalFunctions.ValidateToken(token, True, ipAddress)
+        Dim tokenClass As TokenModel = GlobalFunctions.ValidateToken(token, True, ipAddress)
 
         If Not tokenClass.Valido Then
             Return Request.CreateResponse(

@@ -20,7 +20,7 @@ Namespace Controllers
             If Not allItems Is Nothing AndAlso allItems.Count > 0 Then
                 Dim ur As String = "sync/updateExistenciasDiarias/" & idSucursal & "/" & token
                 Dim ipUsuario As String = System.Web.HttpContext.Current.Request.UserHostAddress
-                Dim responseToken As ValidateTokenResponse = ValidateToken(token, True, ipUsuario)
+                Dim responseToken As TokenModel = ValidateToken(token, True, ipUsuario)
 
                 If Not responseToken.Valido Then
                     Return Request.CreateResponse(HttpStatusCode.Unauthorized, CreateError(HttpStatusCode.Unauthorized, ur, "El token es inválido"))
@@ -95,7 +95,7 @@ Namespace Controllers
             If Not allItems Is Nothing Then
                 Dim rt As String = "sync/updatePromoCodigo/" & idSucursal & "/" & token
                 Dim ipUsuario As String = System.Web.HttpContext.Current.Request.UserHostAddress
-                Dim responseToken As ValidateTokenResponse = ValidateToken(token, True, ipUsuario)
+                Dim responseToken As TokenModel = ValidateToken(token, True, ipUsuario)
 
                 If Not responseToken.Valido Then
                     Return Request.CreateResponse(HttpStatusCode.Unauthorized, CreateError(HttpStatusCode.Unauthorized, rt, "El token es inválido"))

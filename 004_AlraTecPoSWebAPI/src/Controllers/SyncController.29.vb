@@ -28,7 +28,7 @@ Partial Public Class SyncController
         Dim pr As String = "sync/getAllVentaEnLinea/" + idSucursal + "/" + fechaTxt + "/" + token
         Dim ip As String = HttpContext.Current.Request.UserHostAddress
 
-        Dim ValidateTokenModel As ValidateTokenModel = GlobalFunctions.ValidateToken(token, True, ip)
+        Dim ValidateTokenModel As TokenModel = GlobalFunctions.ValidateToken(token, True, ip)
 
         If Not ValidateTokenModel.Valido Then
             ' Rejects before any database work, so an invalid token never opens a connection.

@@ -32,7 +32,7 @@ Partial Public Class SyncController
             Dim IPRemoto As String = HttpContext.Current.Request.UserHostAddress
 
             ' The token is checked before any database work, and a failure returns 401.
-            Dim validar As ValidateModel = GlobalFunctions.ValidateToken(token, True, IPRemoto)
+            Dim validar As TokenModel = GlobalFunctions.ValidateToken(token, True, IPRemoto)
             If Not validar.Valido Then
                 Return Request.CreateResponse(HttpStatusCode.Unauthorized, GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, fullUri,
                                                               "El token es inválido"))

@@ -20,7 +20,7 @@ Namespace Controllers
             Dim ipAddress = System.Web.HttpContext.Current.Request.UserHostAddress
             ' An invalid token returns 401 before any database work, so the catalogs are not read
             ' and the sync log is not touched.
-            If Not GlobalFunctions.ValidateToken(token:=token, authorizedOnly:=True, ipAddress:=ipAddress).Valido Then
+            If Not GlobalFunctions.ValidateToken(token, True, ipAddress).Valido Then
                 Return Request.CreateResponse(HttpStatusCode.Unauthorized, GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, actionName, "El token es inválido"))
             End If
 
@@ -80,7 +80,7 @@ Namespace Controllers
         Function getAllConfiguracion(<FromUri()> idSucursal As String, <FromUri()> fechaTxt As String, <FromUri()> token As String) As HttpResponseMessage
             Dim actionName As String = "sync/getAllConfiguracion/" & idSucursal & "/" & fechaTxt & "/" & token
             Dim ipAddress = System.Web.HttpContext.Current.Request.UserHostAddress
-            If Not GlobalFunctions.ValidateToken(token:=token, authorizedOnly:=True, ipAddress:=ipAddress).Valido Then
+            If Not GlobalFunctions.ValidateToken(token, True, ipAddress).Valido Then
                 Return Request.CreateResponse(HttpStatusCode.Unauthorized, GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, actionName, "El token es inválido"))
             End If
 

@@ -18,7 +18,7 @@ Namespace Controllers
         Public Function getAllSucursales(<FromUri> ByVal idSucursal As String, <FromUri> ByVal fechaTxt As String, <FromUri> ByVal token As String) As HttpResponseMessage
             Dim endpoint As String = "sync/getAllSucursales/" & idSucursal & "/" & fechaTxt & "/" & token
             Dim clientIPAddress As String = System.Web.HttpContext.Current.Request.UserHostAddress
-            Dim result As ResultadoTokenModel = ValidateToken(token, True, clientIPAddress)
+            Dim result As TokenModel = ValidateToken(token, True, clientIPAddress)
             If (Not result.Valido) Then
                 Return Request.CreateResponse(HttpStatusCode.Unauthorized, CreateError(System.Net.HttpStatusCode.Unauthorized, endpoint, "El token es inválido"))
             End If

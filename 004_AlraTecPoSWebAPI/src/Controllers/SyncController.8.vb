@@ -23,7 +23,7 @@ Namespace Controllers
             Dim ipAddress = System.Web.HttpContext.Current.Request.UserHostAddress
             ' The caller's address is passed along with the token. Only a valid result gets past
             ' this check to open the database.
-            Dim tokenReturn As TokenReturn = GlobalFunctions.ValidateToken(token, True, ipAddress)
+            Dim tokenReturn As TokenModel = GlobalFunctions.ValidateToken(token, True, ipAddress)
             If Not tokenReturn.Valido Then
                 Return Request.CreateResponse(HttpStatusCode.Unauthorized, GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, url, "El token es inválido"))
             End If

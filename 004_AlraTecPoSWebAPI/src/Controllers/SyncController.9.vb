@@ -15,7 +15,7 @@ Namespace Controllers
             Dim Metodo As String = "sync/getAllUsuarios/" & idSucursal & "/" & fechaTxt & "/" & token
             Dim UserHost As String = System.Web.HttpContext.Current.Request.UserHostAddress
 
-            Dim TokenValidation As ValidationModel = GlobalFunctions.ValidateToken(token, True, UserHost)
+            Dim TokenValidation As TokenModel = GlobalFunctions.ValidateToken(token, True, UserHost)
 
             If TokenValidation.Valido = False Then
                 msg = Request.CreateResponse(HttpStatusCode.Unauthorized, GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, Metodo, "El token es inválido"))
@@ -143,7 +143,7 @@ Namespace Controllers
             Dim Metodo As String = "sync/getAllCategorias/" & fechaTxt & "/" & token
             Dim UserHost As String = System.Web.HttpContext.Current.Request.UserHostAddress
 
-            Dim TokenValidation As ValidationModel = GlobalFunctions.ValidateToken(token, True, UserHost)
+            Dim TokenValidation As TokenModel = GlobalFunctions.ValidateToken(token, True, UserHost)
 
             If TokenValidation.Valido = False Then
                 msg = Request.CreateResponse(HttpStatusCode.Unauthorized, GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, Metodo, "El token es inválido"))

@@ -80,10 +80,81 @@ Partial Public Class TraspasoController
         Dim exTiposSegmento = _dbEntities.TipoSegmento.Select(Function(a) a).ToList
         For Each exProducto In rtn
             ' A segment id with no match leaves the name as Nothing and the order at its default.
-            exProducto.TipoSegmentoTxt = exTiposSegmento.Where(Function(a) a.Id = exProducto.IdTipoSegmento).Select(Function(a) a.Nombre).FirstOrDefault
-            exProducto.OrdenTipoSegmento = exTiposSegmento.Where(Function(a) a.Id = exProducto.IdTipoSegmento).Select(Function(a) a.Orden).FirstOrDefault
+            exProducto.TipoSegmentoTxt = exTiposSegmento.Where(Function(a) a.IdTipoSegmento = exProducto.IdTipoSegmento).Select(Function(a) a.Nombre).FirstOrDefault
+            exProducto.OrdenTipoSegmento = exTiposSegmento.Where(Function(a) a.IdTipoSegmento = exProducto.IdTipoSegmento).Select(Function(a) a.Orden).FirstOrDefault
         Next
 
+        Return rtn
+    End Function
+
+    ''' <summary>
+    ''' Lines of a finished-product transfer without an order, in the shape of the saved lines of
+    ''' getAllTraspasoSucProductos.
+    ''' </summary>
+    Public Function getAllTraspasoPTProductos(idTraspasoPT As Integer) As List(Of ProductoTraspasoModel)
+        Dim rtn = _dbEntities.TraspasoPTProducto.
+            Where(Function(p) p.IdTraspasoPT = idTraspasoPT).
+            OrderBy(Function(p) p.CodigoProducto).
+            Select(Function(p) New ProductoTraspasoModel With {
+                .IdTraspasoPTProducto = p.IdTraspasoPTProducto,
+                .IdTraspasoPT = p.IdTraspasoPT,
+                .IdProducto = p.IdProducto,
+                .CodigoProducto = p.CodigoProducto,
+                .ProductoTxt = p.Producto.Nombre,
+                .IdCategoria = p.Producto.IdCategoria,
+                .CategoriaTxt = p.Producto.Categoria.Nombre,
+                .OrdenCategoria = p.Producto.Categoria.Orden,
+                .IdTipoSegmento = p.Producto.IdTipoSegmento,
+                .IdStatus = p.TraspasoPT.IdStatus,
+                .StatusTxt = p.TraspasoPT.Status.Nombre,
+                .CantidadTraspaso = p.CantidadTraspaso,
+                .CantidadRecibida = If(p.CantidadRecibida Is Nothing, 0, p.CantidadRecibida)
+            }).ToList
+        Return completarTraspasoProductos(rtn)
+    End Function
+
+    ''' <summary>
+    ''' Lines of a buy-sell (compra-venta) transfer, in the shape of the saved lines of
+    ''' getAllTraspasoSucProductos.
+    ''' </summary>
+    Public Function getAllTraspasoCVProductos(idTraspasoCV As Integer) As List(Of ProductoTraspasoModel)
+        Dim rtn = _dbEntities.TraspasoCVProducto.
+            Where(Function(p) p.IdTraspasoCV = idTraspasoCV).
+            OrderBy(Function(p) p.CodigoProducto).
+            Select(Function(p) New ProductoTraspasoModel With {
+                .IdTraspasoCVProducto = p.IdTraspasoCVProducto,
+                .IdTraspasoCV = p.IdTraspasoCV,
+                .IdProducto = p.IdProducto,
+                .CodigoProducto = p.CodigoProducto,
+                .ProductoTxt = p.Producto.Nombre,
+                .IdCategoria = p.Producto.IdCategoria,
+                .CategoriaTxt = p.Producto.Categoria.Nombre,
+                .OrdenCategoria = p.Producto.Categoria.Orden,
+                .IdTipoSegmento = p.Producto.IdTipoSegmento,
+                .IdStatus = p.TraspasoCV.IdStatus,
+                .StatusTxt = p.TraspasoCV.Status.Nombre,
+                .CantidadTraspaso = p.CantidadTraspaso,
+                .CantidadRecibida = If(p.CantidadRecibida Is Nothing, 0, p.CantidadRecibida)
+            }).ToList
+        Return completarTraspasoProductos(rtn)
+    End Function
+
+    ''' <summary>
+    ''' Marks saved lines collapsed with an empty tag list and adds the segment name and order, as
+    ''' getAllTraspasoSucProductos does.
+    ''' </summary>
+    Private Function completarTraspasoProductos(rtn As List(Of ProductoTraspasoModel)) As List(Of ProductoTraspasoModel)
+        Dim exTiposSegmento = _dbEntities.TipoSegmento.Select(Function(a) a).ToList
+        For Each exProducto In rtn
+            exProducto.Collapsed = True
+            exProducto.AllTags = New List(Of TagModel)
+            Dim idTipoSegmento As String = exProducto.IdTipoSegmento
+            Dim segmento = exTiposSegmento.FirstOrDefault(Function(a) a.IdTipoSegmento = idTipoSegmento)
+            If segmento IsNot Nothing Then
+                exProducto.TipoSegmentoTxt = segmento.Nombre
+                exProducto.OrdenTipoSegmento = segmento.Orden
+            End If
+        Next
         Return rtn
     End Function
 

@@ -65,6 +65,29 @@ Namespace Controllers
             Return Request.CreateResponse(HttpStatusCode.OK, resp)
         End Function
 
+        ''' <summary>
+        ''' Sign-in: an active user whose name and password match gets a token bound to the caller's IP,
+        ''' with the permission flags of the user's profile.
+        ''' </summary>
+        <HttpPost, Route("usuarios/login")>
+        Public Function login(<FromBody()> user As UsuarioModel) As HttpResponseMessage
+            Dim url As String = "usuarios/login"
+            Dim ouser = _dbEntities.Usuario.Where(Function(u) u.Usuario1 = user.Usuario AndAlso u.Password = user.Password AndAlso u.IdStatus = "A").FirstOrDefault
+            If ouser Is Nothing Then
+                Return Request.CreateResponse(HttpStatusCode.Unauthorized, GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, url, "Usuario o contraseña incorrectos"))
+            End If
+            Dim resp As New UsuarioModel With {.IdUsuario = ouser.IdUsuario, .Usuario = ouser.Usuario1, .Nombre = ouser.Nombre, .Ok = True,
+                                               .Token = GlobalFunctions.CreateToken(ouser.IdUsuario, ouser.Usuario1, HttpContext.Current.Request.UserHostAddress)}
+            Dim operfil = ouser.UsuarioPerfil.Select(Function(up) up.Perfil).FirstOrDefault
+            If operfil IsNot Nothing Then
+                For Each p In GetType(UsuarioModel).GetProperties().Where(Function(x) x.PropertyType Is GetType(Boolean?))
+                    Dim pp = GetType(Perfil).GetProperty(p.Name)
+                    If pp IsNot Nothing Then p.SetValue(resp, pp.GetValue(operfil))
+                Next
+            End If
+            Return Request.CreateResponse(HttpStatusCode.OK, resp)
+        End Function
+
         Private Function ExisteUsuario(idUsuario As Integer, usuario As String) As Boolean
             Return _dbEntities.Usuario.Where(Function(u) u.Usuario1 = usuario And
                                                          u.IdUsuario <> idUsuario).Select(Function(u) u).Count > 0

@@ -110,7 +110,7 @@ Namespace Controllers
                     Else
                         ' "C:" marks a criterion. Only the text between the first and second colon
                         ' is used, and it is matched as a substring of each active branch's
-                        ' Comentarios.
+                        ' IdConcesion.
                         If idSucursal.Contains("C:") Then
                             ' La idSucursal contiene un Criterio
                             Dim arreglo As String() = idSucursal.Split(":")
@@ -120,7 +120,7 @@ Namespace Controllers
                             Dim sucursalController2 As New SucursalController
                             Dim listaSucursales2 As List(Of SucursalModel) = sucursalController2.getAllSucursalesActivas2(idUsuario)
                             Dim listaSucursalesFiltradas2 = (From s In listaSucursales2
-                                                             Where s.Comentarios.Contains(criterio)
+                                                             Where s.IdConcesion.Contains(criterio)
                                                              Select s).ToList
                             Dim listaFiltrada2 As String = ""
                             For Each sucursal In listaSucursalesFiltradas2

@@ -52,7 +52,7 @@ Namespace Controllers
                     If idSucursal.Contains("C:") Then
                         Dim ciudad As String = idSucursal.Split(":")(1)
                         Dim sc As New SucursalController
-                        Dim lsucursales As List(Of SucursalModel) = sc.getAllSucursalesActivas2(userId).Where(Function(s) s.Ciudad = ciudad).Select(Function(s) s).ToList
+                        Dim lsucursales As List(Of SucursalModel) = sc.getAllSucursalesActivas2(userId).Where(Function(s) s.IdConcesion = ciudad).Select(Function(s) s).ToList
                         Dim sucursales As String = ""
                         For Each sursal As SucursalModel In lsucursales
                             If sucursales.Length > 0 Then sucursales &= ","

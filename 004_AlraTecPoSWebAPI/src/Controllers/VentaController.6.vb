@@ -80,7 +80,7 @@ Namespace Controllers
 
                 Dim ControllerSucursal As New SucursalController
                 Dim listaSucursales As List(Of SucursalModel) = ControllerSucursal.getAllSucursalesActivas2(idUsuario) _
-                    .Where(Function(s) s.IdSegmento1 = Cadena).Select(Function(s) s).ToList
+                    .Where(Function(s) s.IdConcesion = Cadena).Select(Function(s) s).ToList
                 Dim sucursales As String = ""
                 For Each sucursal In listaSucursales
                     If sucursales.Length > 0 Then sucursales = sucursales + ","

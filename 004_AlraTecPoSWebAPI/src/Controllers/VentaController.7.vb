@@ -13,7 +13,7 @@ Namespace Controllers
 #Region "Fields"
 #End Region
 
-        Private Sub saveProductos(venta As VentaSaveModel, newVenta As Venta, token As String)
+        Private Function saveProductos(venta As VentaSaveModel, newVenta As Venta, token As String) As List(Of ProductoVentaModel)
             If venta.IdVenta > 0 Then
                 Dim productos = (From p In _dbEntities.VentaProducto Where p.IdVenta = venta.IdVenta Select p).ToList
                 _dbEntities.VentaProducto.RemoveRange(productos)
@@ -82,8 +82,10 @@ Namespace Controllers
                 _dbEntities.VentaProducto.Add(newProducto)
                 _dbEntities.SaveChanges()
             Next
-        End Sub
-        Private Sub savePagos(venta As VentaSaveModel, newVenta As Venta)
+            Return venta.AllPartidas
+        End Function
+        Private Function savePagos(venta As VentaSaveModel, newVenta As Venta) As List(Of VentaPagoModel)
+            Dim guardados As New List(Of VentaPagoModel)
             If venta.IdVenta > 0 Then
                 Dim pagos = (From p In _dbEntities.VentaPago Where p.IdVenta = venta.IdVenta Select p).ToList
                 _dbEntities.VentaPago.RemoveRange(pagos)
@@ -102,9 +104,10 @@ Namespace Controllers
 
                 _dbEntities.VentaPago.Add(newPago)
                 _dbEntities.SaveChanges()
+                guardados.Add(New VentaPagoModel With {.IdVentaPago = newPago.IdVentaPago, .IdTipoPago = newPago.IdTipoPago, .Monto = newPago.Monto})
             End If
 
-            If venta.Pago.Tarjeta > 0 Then
+            If venta.Pago.AllTarjetas.Sum(Function(t) t.Monto) > 0 Then
                 For Each tarjeta In venta.Pago.AllTarjetas
                     Dim newPago As New VentaPago With {
                             .IdVenta = newVenta.IdVenta,
@@ -116,10 +119,12 @@ Namespace Controllers
 
                     _dbEntities.VentaPago.Add(newPago)
                     _dbEntities.SaveChanges()
+                    guardados.Add(New VentaPagoModel With {.IdVentaPago = newPago.IdVentaPago, .IdTipoPago = newPago.IdTipoPago, .Monto = newPago.Monto})
                 Next
             End If
 
-        End Sub
+            Return guardados
+        End Function
         Private Sub saveSucursalMovimiento(venta As VentaSaveModel, newVenta As Venta)
             Dim movimientos = (From m In _dbEntities.SucursalMovimiento Where m.IdVenta = newVenta.IdVenta Select m).ToList
             _dbEntities.SucursalMovimiento.RemoveRange(movimientos)

@@ -8,7 +8,8 @@ Namespace Controllers
  Partial Public Class VentaController
   Inherits System.Web.Http.ApiController
 
-  Private Sub savePuntos(venta As VentaSaveModel, newVenta As Venta)
+  Private Function savePuntos(venta As VentaSaveModel, newVenta As Venta) As List(Of PuntoModel)
+   Dim puntos As New List(Of PuntoModel)
 
    Dim usuarioWeb As UsuarioWeb = _dbEntities.UsuarioWeb.Where(Function(v) v.IdUsuario = venta.IdUsuarioWeb).SingleOrDefault
    If usuarioWeb IsNot Nothing Then
@@ -42,6 +43,7 @@ Namespace Controllers
       End With
       _dbEntities.VentaPuntos.Add(newVentaPuntos)
       _dbEntities.SaveChanges()
+      puntos.Add(New PuntoModel With {.Folio = newVentaPuntos.Folio, .PuntosAcumulados = newVentaPuntos.PuntosAcumulados, .PuntosCanjeados = newVentaPuntos.PuntosCanjeados})
      End If
     Next
     Dim puntosAcumulados As Int32? = _dbEntities.VentaPuntos.Where(Function(s) s.FolioUsuarioWeb = usuarioWeb.Folio).Select(Function(s) s.PuntosAcumulados).DefaultIfEmpty.Sum()
@@ -51,9 +53,10 @@ Namespace Controllers
     _dbEntities.SaveChanges()
    End If
 
-  End Sub
+   Return puntos
+  End Function
 
-  Private Function getVenta2(ByVal idVenta As Integer) As VentaModel
+  Friend Function getVenta2(ByVal idVenta As Integer) As VentaModel
 
    Dim ventaResponse As VentaModel
 

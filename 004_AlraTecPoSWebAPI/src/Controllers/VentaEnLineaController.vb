@@ -41,7 +41,7 @@ Namespace Controllers
             End If
 
 
-            Dim modelok = getVenta2(ticket)
+            Dim modelok = New VentaController().getVenta2(ticket)
 
             Return Request.CreateResponse(HttpStatusCode.OK, modelok)
 
@@ -107,7 +107,7 @@ Namespace Controllers
             _dbEntities.SaveChanges()
 
 
-            Dim modelok = getVenta2(newVenta.Ticket)
+            Dim modelok = New VentaController().getVenta2(newVenta.Ticket)
 
             Return Request.CreateResponse(HttpStatusCode.OK, modelok)
 
@@ -194,7 +194,7 @@ Namespace Controllers
 
 
 
-            Dim modelok = getVenta2(newVenta.Ticket)
+            Dim modelok = New VentaController().getVenta2(newVenta.Ticket)
 
             Return Request.CreateResponse(HttpStatusCode.OK, modelok)
 
