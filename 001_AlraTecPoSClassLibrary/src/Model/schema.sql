@@ -841,6 +841,8 @@ CREATE TABLE `Perfil` (
 CREATE TABLE `Producto` (
   `IdProducto` INT NOT NULL AUTO_INCREMENT,
   `CodigoProducto` VARCHAR(100) NULL,
+  -- Some of the code's own statements name the product code Codigo (central and warehouse databases).
+  `Codigo` VARCHAR(100) AS (`CodigoProducto`) VIRTUAL,
   `Nombre` VARCHAR(255) NULL,
   `IdCategoria` VARCHAR(100) NULL,
   `IdTipoSegmento` VARCHAR(100) NULL,
