@@ -47,11 +47,23 @@ web=$root/004_AlraTecPoSWebAPI/src
 mkdir -p "$web/uploads" "$web/cfdi" "$web/tmp" "$web/images/productos" "$web/images/promociones"
 mkdir -p "$web/SQLScripts" && cp "$root/001_AlraTecPoSClassLibrary/src/Model/schema.sql" "$web/SQLScripts/"
 start_bg fastcgi fastcgi-mono-server4 --applications=/:"$web" --socket=tcp:127.0.0.1:9000
-sed -e "s|@RUN@|$run|g" -e "s|@WEB@|$web|g" "$root/scripts/nginx.conf.in" >"$run/nginx.conf"
+
+# A branch server beside the central one: the same files, with a Web.config of its own (branch
+# settings, its own database alratecsuc, the central server as ServidorWebAPI).
+suc=$run/sucursal
+mkdir -p "$suc"
+for f in "$web"/*; do [ "$(basename "$f")" = Web.config ] || ln -sfn "$f" "$suc/"; done
+sed -e 's|<setting name="ServidorCentral" serializeAs="String"><value>True|<setting name="ServidorCentral" serializeAs="String"><value>False|' \
+    -e 's|<setting name="ServidorSucursal" serializeAs="String"><value>False|<setting name="ServidorSucursal" serializeAs="String"><value>True|' \
+    -e '/name="AlraTecPoSEntities"/s|database=alratecpos|database=alratecsuc|' "$web/Web.config" >"$suc/Web.config"
+start_bg fastcgi-sucursal fastcgi-mono-server4 --applications=/:"$suc" --socket=tcp:127.0.0.1:9001
+sed -e "s|@RUN@|$run|g" -e "s|@WEB@|$web|g" -e "s|@SUC@|$suc|g" "$root/scripts/nginx.conf.in" >"$run/nginx.conf"
 [ -f "$run/nginx.pid" ] && kill -0 "$(cat "$run/nginx.pid")" 2>/dev/null || nginx -c "$run/nginx.conf"
 
-for _ in $(seq 1 120); do
-    curl -s -o /dev/null -m 60 http://127.0.0.1:8080/ && break
-    sleep 1
+for port in 8080 8081; do
+    for _ in $(seq 1 120); do
+        case $(curl -s -o /dev/null -w '%{http_code}' -m 120 http://127.0.0.1:$port/) in 000|502) ;; *) break ;; esac
+        sleep 1
+    done
 done
-echo "Web API: http://127.0.0.1:8080/"
+echo "Web API: http://127.0.0.1:8080/ (central), http://127.0.0.1:8081/ (branch)"
