@@ -73,7 +73,7 @@ Public Class SapTests
         ' second run skips the invoice because the stand-in wrote their numbers into the PoS rows.
         Assert.Equal(1L, Sql("alratecsap", "SELECT COUNT(*) FROM OINV WHERE NumAtCard = @c"))
         Assert.Equal(2L, Sql("alratecsap", "SELECT COUNT(*) FROM INV1 JOIN OINV ON OINV.DocEntry = INV1.DocEntry WHERE NumAtCard = @c"))
-        Assert.Equal(116D, Sql("alratecsap", "SELECT DocTotal FROM ORCT WHERE NumAtCard = @c"))
+        Assert.Equal(116D, CDec(Sql("alratecsap", "SELECT DocTotal FROM ORCT WHERE NumAtCard = @c")))
         Dim factura = Sql("alratecsap", "SELECT CONCAT(i.DocEntry, '/', p.DocEntry) FROM OINV i, ORCT p WHERE i.NumAtCard = @c AND p.NumAtCard = @c")
         Assert.Equal(factura, Sql("alratecpos", "SELECT CONCAT(SAPInvoiceDocNum, '/', SAPIncomingPaymentDocNum) FROM Factura WHERE IdFactura = @c"))
         Assert.Equal(factura, Sql("alratecpos", "SELECT CONCAT(SAPInvoiceDocEntry, '/', SAPIncomingPaymentDocEntry) FROM Venta WHERE Ticket = @c"))
