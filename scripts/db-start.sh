@@ -46,17 +46,17 @@ sql -e "DROP USER IF EXISTS ''@'localhost', ''@'$(hostname)';
         CREATE USER IF NOT EXISTS 'alratec'@'localhost' IDENTIFIED BY 'alratec';
         CREATE USER IF NOT EXISTS 'alratec'@'127.0.0.1' IDENTIFIED BY 'alratec';"
 
-# load DB SCHEMA_FILE: creates DB and loads the file when DB has no tables.
+# load DB FILE...: creates DB and loads the files when DB has no tables.
 load() {
     sql -e "CREATE DATABASE IF NOT EXISTS \`$1\`;
             GRANT ALL ON \`$1\`.* TO 'alratec'@'localhost';
             GRANT ALL ON \`$1\`.* TO 'alratec'@'127.0.0.1';"
     local n
     n=$(sql -N -e "SELECT COUNT(*) FROM information_schema.tables WHERE table_schema = '$1'")
-    if [ "$n" = 0 ]; then sql "$1" <"$2"; fi
+    if [ "$n" = 0 ]; then cat "${@:2}" | sql "$1"; fi
 }
 
-for db in alratecpos alratecalmacen alratecweb alratecsuc; do load "$db" "$model/schema.sql"; done
+for db in alratecpos alratecalmacen alratecweb alratecsuc; do load "$db" "$model/schema.sql" "$model/seed.sql"; done
 load alratecgestor "$model/gestor.sql"
 load alratecsap "$root/stubs/SapServer/sap.sql"
 echo "MariaDB: 127.0.0.1:3306"

@@ -1,0 +1,2 @@
+-- Rows the program reads as fixed catalogs (codes it writes itself and looks up by name), loaded
+-- with schema.sql into each new PoS database.
