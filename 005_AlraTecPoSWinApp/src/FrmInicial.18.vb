@@ -158,10 +158,11 @@ Partial Public Class FrmInicial
     End Function
 
     ''' <summary>
-    ''' An error's message for the log box, with the token (the last segment of each URL) masked.
+    ''' An error's message for the log box, with the token (the last segment of each URL, where
+    ''' Flurl writes it encoded) masked.
     ''' </summary>
     Private Function MensajeError(ex As Exception) As String
-        Return If(String.IsNullOrEmpty(_token), ex.Message, ex.Message.Replace(_token, "********"))
+        Return If(String.IsNullOrEmpty(_token), ex.Message, ex.Message.Replace(_token, "********").Replace(Flurl.Url.EncodeIllegalCharacters(_token), "********"))
     End Function
 
     ''' <summary>
