@@ -91,8 +91,8 @@ Partial Public Class ProductoController
         Dim ProductoDB As Producto = (From pp In _dbEntities.Producto Where pp.IdProducto = producto.IdProducto).SingleOrDefault()
         If ProductoDB Is Nothing Then
             ProductoDB = New Producto()
-            ' A new id is the current highest plus one, e.g. 41 becomes 42.
-            ProductoDB.IdProducto = (From pp In _dbEntities.Producto Select pp.IdProducto).Max() + 1
+            ' A new id is the current highest plus one, e.g. 41 becomes 42, and 1 for the first product.
+            ProductoDB.IdProducto = (From pp In _dbEntities.Producto Select pp.IdProducto).DefaultIfEmpty().Max() + 1
             _dbEntities.Producto.Add(ProductoDB)
             ProductoDB.IdStatus = producto.IdStatus
             ProductoDB.FechaCreacion = MexicoTime(Now)
@@ -156,6 +156,8 @@ Partial Public Class ProductoController
 
         saveImagenPoS(ProductoDB.IdProducto, producto)
         saveImagenWeb(ProductoDB.IdProducto, producto)
+        ' A new product's kit rows take the id it was just given, not the 0 it was posted with.
+        producto.IdProducto = ProductoDB.IdProducto
         saveProductosKit(producto)
 
         saveSucursalProductos(ProductoDB, producto.AllSucursalProducto1N, producto.AllSucursalProducto3N, token)
