@@ -96,13 +96,13 @@ Namespace Controllers
                 catalogos.AllTipoPago = (From c In _dbEntities.TipoPago
                                          Select New CatalogoSyncModel With {.IdTipoPago = c.IdTipoPago, .Nombre = c.Nombre, .NombreTicket = c.NombreTicket, .MostrarTerminacionTicket = c.MostrarTerminacionTicket, .OrdenFactura = c.OrdenFactura, .IdFormaPago = c.IdFormaPago}).ToList
                 catalogos.AllTipoPedido = (From c In _dbEntities.TipoPedido
-                                           Select New CatalogoSyncModel With {.IdTipoPedido = c.IdTipoPedido, .Nombre = c.Nombre, .Orden = c.Orden}).ToList
+                                           Select New CatalogoSyncModel With {.IdTipoPedido = c.IdTipoPedido, .Nombre = c.Nombre, .Orden = If(c.Orden, 0)}).ToList
                 catalogos.AllTipoProceso = (From c In _dbEntities.TipoProceso
                                             Select New CatalogoSyncModel With {.IdTipoProceso = c.IdTipoProceso, .Nombre = c.Nombre}).ToList
                 catalogos.AllTipoPromocion = (From c In _dbEntities.TipoPromocion
-                                              Select New CatalogoSyncModel With {.IdTipoPromocion = c.IdTipoPromocion, .Nombre = c.Nombre, .Orden = c.Orden, .ValeEmpresarial = c.ValeEmpresarial, .Cupon = c.Cupon, .PublicoGeneral = c.PublicoGeneral}).ToList
+                                              Select New CatalogoSyncModel With {.IdTipoPromocion = c.IdTipoPromocion, .Nombre = c.Nombre, .Orden = If(c.Orden, 0), .ValeEmpresarial = c.ValeEmpresarial, .Cupon = c.Cupon, .PublicoGeneral = c.PublicoGeneral}).ToList
                 catalogos.AllTipoPublico = (From c In _dbEntities.TipoPublico
-                                            Select New CatalogoSyncModel With {.IdTipoPublico = c.IdTipoPublico, .Nombre = c.Nombre, .Orden = c.Orden, .Detalle = c.Detalle}).ToList
+                                            Select New CatalogoSyncModel With {.IdTipoPublico = c.IdTipoPublico, .Nombre = c.Nombre, .Orden = If(c.Orden, 0), .Detalle = c.Detalle}).ToList
                 catalogos.AllTipoRuta = (From c In _dbEntities.TipoRuta
                                          Select New CatalogoSyncModel With {.IdTipoRuta = c.IdTipoRuta, .Nombre = c.Nombre}).ToList
                 catalogos.AllTipoSabor = (From c In _dbEntities.TipoSabor
@@ -112,7 +112,7 @@ Namespace Controllers
                 catalogos.AllTipoTamano = (From c In _dbEntities.TipoTamano
                                            Select New CatalogoSyncModel With {.IdTamano = c.IdTamano, .Nombre = c.Nombre, .Orden = c.Orden}).ToList
                 catalogos.AllTipoTurno = (From c In _dbEntities.TipoTurno
-                                          Select New CatalogoSyncModel With {.IdTipoTurno = c.IdTipoTurno, .Nombre = c.Nombre, .Orden = c.Orden}).ToList
+                                          Select New CatalogoSyncModel With {.IdTipoTurno = c.IdTipoTurno, .Nombre = c.Nombre, .Orden = If(c.Orden, 0)}).ToList
                 catalogos.AllTipoVenta = (From c In _dbEntities.TipoVenta
                                           Select New CatalogoSyncModel With {.IdTipoVenta = c.IdTipoVenta, .Nombre = c.Nombre, .Orden = c.Orden}).ToList
                 catalogos.AllTipoZona = (From c In _dbEntities.TipoZona

@@ -132,7 +132,7 @@ Partial Public Class SyncController
 
                 Dim logEntry As New Log
                 logEntry.Equipo = GlobalFunctions.ValidateToken(token, False, "").IP
-                logEntry.IP = HttpContext.Current.Request.UserHostAddress
+                logEntry.IP = IPRemoto
                 logEntry.Fecha = GlobalFunctions.MexicoTime(Now())
                 logEntry.Usuario = GlobalFunctions.ValidateToken(token, False, "").Usuario
                 logEntry.TipoItem1 = "Sync"

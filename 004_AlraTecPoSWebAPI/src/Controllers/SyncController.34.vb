@@ -356,7 +356,7 @@ Namespace Controllers
                     Dim eventLog = New Log
                     With eventLog
                         .Equipo = GlobalFunctions.ValidateToken(token, False, "").IP
-                        .IP = System.Web.HttpContext.Current.Request.UserHostAddress
+                        .IP = ipAddress
                         .Fecha = GlobalFunctions.MexicoTime(Now)
                         .Usuario = GlobalFunctions.ValidateToken(token, False, "").Usuario
                         .TipoItem1 = "Sync"

@@ -172,8 +172,8 @@ Namespace Controllers
                         _dbEntities2.SaveChanges()
 
                         'Actualizar Ventas a Facturar
-                        Dim ventas As List(Of FacturaVentaSyncModel) = (From v In allItems.AllVentas Where v.Ticket = factura.IdFactura).ToList()
-                        ' A sale in the batch belongs to this invoice when its Ticket equals the
+                        Dim ventas As List(Of FacturaVentaSyncModel) = (From v In allItems.AllVentas Where v.IdFactura = factura.IdFactura).ToList()
+                        ' A sale in the batch belongs to this invoice when its link names the
                         ' invoice's IdFactura. An invoice with no such sales skips this loop and,
                         ' with it, the customer-invoice ERP steps.
                         For Each item In ventas
@@ -206,7 +206,7 @@ Namespace Controllers
                             ' Equipo takes the IP that ValidateToken reports for the token, while
                             ' IP takes the address of this request.
                             iLog0.Equipo = GlobalFunctions.ValidateToken(token, False, "").IP
-                            iLog0.IP = HttpContext.Current.Request.UserHostAddress
+                            iLog0.IP = ip
                             iLog0.Fecha = GlobalFunctions.MexicoTime(Now)
                             iLog0.Usuario = GlobalFunctions.ValidateToken(token, False, "").Usuario
                             iLog0.TipoItem1 = "Sync"
@@ -323,7 +323,7 @@ Namespace Controllers
                         ' base64 throws FormatException and ends the request through the outer
                         ' Catch.
                         If _isInsert Then
-                            Dim _pathCfdi As String = HttpContext.Current.Server.MapPath("~/cfdi")
+                            Dim _pathCfdi As String = System.Web.Hosting.HostingEnvironment.MapPath("~/cfdi")
                             ' The base path ends with a separator so that a sibling folder such as
                             ' "cfdi2" does not pass the prefix test below.
                             Dim _baseCfdi As String = Path.GetFullPath(_pathCfdi).TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar) & Path.DirectorySeparatorChar
@@ -345,7 +345,7 @@ Namespace Controllers
                         If _isInsert Then
                             Dim iLog1 As New Log
                             iLog1.Equipo = GlobalFunctions.ValidateToken(token, False, "").IP
-                            iLog1.IP = HttpContext.Current.Request.UserHostAddress
+                            iLog1.IP = ip
                             iLog1.Fecha = GlobalFunctions.MexicoTime(Now)
                             iLog1.Usuario = GlobalFunctions.ValidateToken(token, False, "").Usuario
                             iLog1.TipoItem1 = "Sync"
@@ -392,7 +392,7 @@ Namespace Controllers
 
                                     Dim iLog_SAP1 As New Log
                                     iLog_SAP1.Equipo = GlobalFunctions.ValidateToken(token, False, "").IP
-                                    iLog_SAP1.IP = HttpContext.Current.Request.UserHostAddress
+                                    iLog_SAP1.IP = ip
                                     iLog_SAP1.Fecha = GlobalFunctions.MexicoTime(Now)
                                     iLog_SAP1.Usuario = GlobalFunctions.ValidateToken(token, False, "").Usuario
                                     iLog_SAP1.TipoItem1 = "Sync"
@@ -405,7 +405,7 @@ Namespace Controllers
                                 Catch ex As Exception
                                     Dim iLog_SAP1 As New Log
                                     iLog_SAP1.Equipo = GlobalFunctions.ValidateToken(token, False, "").IP
-                                    iLog_SAP1.IP = HttpContext.Current.Request.UserHostAddress
+                                    iLog_SAP1.IP = ip
                                     iLog_SAP1.Fecha = GlobalFunctions.MexicoTime(Now)
                                     iLog_SAP1.Usuario = GlobalFunctions.ValidateToken(token, False, "").Usuario
                                     iLog_SAP1.TipoItem1 = "Sync"
@@ -428,7 +428,7 @@ Namespace Controllers
 
                                     Dim iLog_SAP1 As New Log
                                     iLog_SAP1.Equipo = GlobalFunctions.ValidateToken(token, False, "").IP
-                                    iLog_SAP1.IP = HttpContext.Current.Request.UserHostAddress
+                                    iLog_SAP1.IP = ip
                                     iLog_SAP1.Fecha = GlobalFunctions.MexicoTime(Now)
                                     iLog_SAP1.Usuario = GlobalFunctions.ValidateToken(token, False, "").Usuario
                                     iLog_SAP1.TipoItem1 = "Sync"
@@ -441,7 +441,7 @@ Namespace Controllers
                                 Catch ex As Exception
                                     Dim iLog_SAP1 As New Log
                                     iLog_SAP1.Equipo = GlobalFunctions.ValidateToken(token, False, "").IP
-                                    iLog_SAP1.IP = HttpContext.Current.Request.UserHostAddress
+                                    iLog_SAP1.IP = ip
                                     iLog_SAP1.Fecha = GlobalFunctions.MexicoTime(Now)
                                     iLog_SAP1.Usuario = GlobalFunctions.ValidateToken(token, False, "").Usuario
                                     iLog_SAP1.TipoItem1 = "Sync"
@@ -500,7 +500,7 @@ Namespace Controllers
 
                     Dim iLog As New Log
                     iLog.Equipo = GlobalFunctions.ValidateToken(token, False, "").IP
-                    iLog.IP = HttpContext.Current.Request.UserHostAddress
+                    iLog.IP = ip
                     iLog.Fecha = GlobalFunctions.MexicoTime(Now)
                     iLog.Usuario = GlobalFunctions.ValidateToken(token, False, "").Usuario
                     iLog.TipoItem1 = "Sync"

@@ -46,11 +46,12 @@ Namespace Controllers
             ' read in one query.
             Dim allMovs = _dbEntities.SucursalMovimiento.Where(Function(s) idsMovs.Contains(s.IdSucursalMovimiento)).Select(Function(s) s).ToList
 
+            ' The integer links are nullable: comparing a missing one gives Nothing, taken as False.
             ' Each group below adds one entry per source document. A movement linked to several
             ' documents appears in each matching group.
             Dim allSyncDiferencias As New List(Of SyncExistenciasDiferenciaModel2)
             'Pedidos PT
-            For Each pedidoId In allMovs.Where(Function(a) a.IdPedido > 0).Select(Function(a) a.IdPedido).Distinct.ToList
+            For Each pedidoId In allMovs.Where(Function(a) If(a.IdPedido > 0, False)).Select(Function(a) a.IdPedido).Distinct.ToList
                 ' Orders use IdPedido > 0 as the link test, so a zero id counts as no order.
                 Dim syncDif As New SyncExistenciasDiferenciaModel2
                 syncDif.IdSucursal = sucMatriz.IdSuc
@@ -66,11 +67,11 @@ Namespace Controllers
                 syncDif.FechaTxt = GlobalFunctions.FechaMayusculasMinusculas(pedido.Fecha)
 
                 ' Only the first matching movement's type is reported for the whole document.
-                syncDif.IdTipoMovimiento = allMovs.Where(Function(m) m.IdPedido = pedido.IdPedido).Select(Function(a) a.IdTipoMovimiento).First
-                syncDif.CantidadMovs = allMovs.Where(Function(m) m.IdPedido = pedido.IdPedido).Select(Function(a) a).Count
+                syncDif.IdTipoMovimiento = allMovs.Where(Function(m) If(m.IdPedido = pedido.IdPedido, False)).Select(Function(a) a.IdTipoMovimiento).First
+                syncDif.CantidadMovs = allMovs.Where(Function(m) If(m.IdPedido = pedido.IdPedido, False)).Select(Function(a) a).Count
                 ' Sorting by code length and then by code puts numeric codes in numeric order:
                 ' "9", "10", "100" instead of the plain string order "10", "100", "9".
-                syncDif.AllProductos = allMovs.Where(Function(m) m.IdPedido = pedidoId).OrderBy(Function(m) m.CodigoProducto.Length).ThenBy(Function(m) m.CodigoProducto).Select(Function(b) New SyncExistenciasProductoModel() With {.IdSucursalMovimiento = b.IdSucursalMovimiento, .IdProducto = b.IdProducto, .CodigoProducto = b.CodigoProducto, .Cantidad = b.Cantidad}).ToList
+                syncDif.AllProductos = allMovs.Where(Function(m) If(m.IdPedido = pedidoId, False)).OrderBy(Function(m) m.CodigoProducto.Length).ThenBy(Function(m) m.CodigoProducto).Select(Function(b) New SyncExistenciasProductoModel() With {.IdSucursalMovimiento = b.IdSucursalMovimiento, .IdProducto = b.IdProducto, .CodigoProducto = b.CodigoProducto, .Cantidad = b.Cantidad}).ToList
                 For Each producto In syncDif.AllProductos
                     ' Single throws if the product id is missing from the catalogue or appears
                     ' more than once.
@@ -125,9 +126,9 @@ Namespace Controllers
                 syncDif.Fecha = traspaso.FechaTraspaso
                 syncDif.FechaTxt = GlobalFunctions.FechaMayusculasMinusculas(traspaso.FechaTraspaso)
 
-                syncDif.IdTipoMovimiento = allMovs.Where(Function(m) m.IdTraspasoPT = traspasoId).Select(Function(a) a.IdTipoMovimiento).First
-                syncDif.CantidadMovs = allMovs.Where(Function(m) m.IdTraspasoPT = traspasoId).Select(Function(a) a).Count
-                syncDif.AllProductos = allMovs.Where(Function(m) m.IdTraspasoPT = traspasoId).OrderBy(Function(m) m.CodigoProducto.Length).ThenBy(Function(m) m.CodigoProducto).Select(Function(b) New SyncExistenciasProductoModel() With {.IdSucursalMovimiento = b.IdSucursalMovimiento, .IdProducto = b.IdProducto, .CodigoProducto = b.CodigoProducto, .Cantidad = b.Cantidad}).ToList
+                syncDif.IdTipoMovimiento = allMovs.Where(Function(m) If(m.IdTraspasoPT = traspasoId, False)).Select(Function(a) a.IdTipoMovimiento).First
+                syncDif.CantidadMovs = allMovs.Where(Function(m) If(m.IdTraspasoPT = traspasoId, False)).Select(Function(a) a).Count
+                syncDif.AllProductos = allMovs.Where(Function(m) If(m.IdTraspasoPT = traspasoId, False)).OrderBy(Function(m) m.CodigoProducto.Length).ThenBy(Function(m) m.CodigoProducto).Select(Function(b) New SyncExistenciasProductoModel() With {.IdSucursalMovimiento = b.IdSucursalMovimiento, .IdProducto = b.IdProducto, .CodigoProducto = b.CodigoProducto, .Cantidad = b.Cantidad}).ToList
                 For Each producto In syncDif.AllProductos
                     producto.ProductoTxt = allProductos.Where(Function(p) p.IdProducto = producto.IdProducto).Select(Function(a) a.CodigoProducto & " - " & a.Nombre).Single
                 Next
@@ -149,9 +150,9 @@ Namespace Controllers
                 syncDif.Fecha = traspaso.FechaTraspaso
                 syncDif.FechaTxt = GlobalFunctions.FechaMayusculasMinusculas(traspaso.FechaTraspaso)
 
-                syncDif.IdTipoMovimiento = allMovs.Where(Function(m) m.IdTraspasoCV = traspasoCVId).Select(Function(a) a.IdTipoMovimiento).First
-                syncDif.CantidadMovs = allMovs.Where(Function(m) m.IdTraspasoCV = traspasoCVId).Select(Function(a) a).Count
-                syncDif.AllProductos = allMovs.Where(Function(m) m.IdTraspasoCV = traspasoCVId).OrderBy(Function(m) m.CodigoProducto.Length).ThenBy(Function(m) m.CodigoProducto).Select(Function(b) New SyncExistenciasProductoModel() With {.IdSucursalMovimiento = b.IdSucursalMovimiento, .IdProducto = b.IdProducto, .CodigoProducto = b.CodigoProducto, .Cantidad = b.Cantidad}).ToList
+                syncDif.IdTipoMovimiento = allMovs.Where(Function(m) If(m.IdTraspasoCV = traspasoCVId, False)).Select(Function(a) a.IdTipoMovimiento).First
+                syncDif.CantidadMovs = allMovs.Where(Function(m) If(m.IdTraspasoCV = traspasoCVId, False)).Select(Function(a) a).Count
+                syncDif.AllProductos = allMovs.Where(Function(m) If(m.IdTraspasoCV = traspasoCVId, False)).OrderBy(Function(m) m.CodigoProducto.Length).ThenBy(Function(m) m.CodigoProducto).Select(Function(b) New SyncExistenciasProductoModel() With {.IdSucursalMovimiento = b.IdSucursalMovimiento, .IdProducto = b.IdProducto, .CodigoProducto = b.CodigoProducto, .Cantidad = b.Cantidad}).ToList
                 For Each producto In syncDif.AllProductos
                     producto.ProductoTxt = allProductos.Where(Function(p) p.IdProducto = producto.IdProducto).Select(Function(a) a.CodigoProducto & " - " & a.Nombre).Single
                 Next
@@ -209,7 +210,7 @@ Namespace Controllers
             Next
 
             'Ventas
-            For Each ventaId In allMovs.Where(Function(a) a.IdVenta > 0).Select(Function(a) a.IdVenta).Distinct.ToList
+            For Each ventaId In allMovs.Where(Function(a) If(a.IdVenta > 0, False)).Select(Function(a) a.IdVenta).Distinct.ToList
                 ' Sales use IdVenta > 0 as the link test, as orders do.
                 Dim syncDif As New SyncExistenciasDiferenciaModel2
                 syncDif.IdSucursal = sucMatriz.IdSuc
@@ -222,9 +223,9 @@ Namespace Controllers
                 syncDif.Fecha = venta.Fecha
                 syncDif.FechaTxt = GlobalFunctions.FechaMayusculasMinusculas(venta.Fecha)
 
-                syncDif.IdTipoMovimiento = allMovs.Where(Function(m) m.IdVenta = ventaId).Select(Function(a) a.IdTipoMovimiento).First
-                syncDif.CantidadMovs = allMovs.Where(Function(m) m.IdVenta = ventaId).Select(Function(a) a).Count
-                syncDif.AllProductos = allMovs.Where(Function(m) m.IdVenta = ventaId).OrderBy(Function(m) m.CodigoProducto.Length).ThenBy(Function(m) m.CodigoProducto).Select(Function(b) New SyncExistenciasProductoModel() With {.IdSucursalMovimiento = b.IdSucursalMovimiento, .IdProducto = b.IdProducto, .CodigoProducto = b.CodigoProducto, .Cantidad = b.Cantidad}).ToList
+                syncDif.IdTipoMovimiento = allMovs.Where(Function(m) If(m.IdVenta = ventaId, False)).Select(Function(a) a.IdTipoMovimiento).First
+                syncDif.CantidadMovs = allMovs.Where(Function(m) If(m.IdVenta = ventaId, False)).Select(Function(a) a).Count
+                syncDif.AllProductos = allMovs.Where(Function(m) If(m.IdVenta = ventaId, False)).OrderBy(Function(m) m.CodigoProducto.Length).ThenBy(Function(m) m.CodigoProducto).Select(Function(b) New SyncExistenciasProductoModel() With {.IdSucursalMovimiento = b.IdSucursalMovimiento, .IdProducto = b.IdProducto, .CodigoProducto = b.CodigoProducto, .Cantidad = b.Cantidad}).ToList
                 For Each producto In syncDif.AllProductos
                     producto.ProductoTxt = allProductos.Where(Function(p) p.IdProducto = producto.IdProducto).Select(Function(a) a.CodigoProducto & " - " & a.Nombre).Single
                 Next
