@@ -52,7 +52,7 @@ Namespace Controllers
                 parametros.Add(New SqlClient.SqlParameter("@fechaInicial", fechaInicialTxt))
                 parametros.Add(New SqlClient.SqlParameter("@fechaFinal", fechaFinalTxt))
 
-                Dim sSQL = "SELECT b.IdAlta, b.Folio,
+                Dim sSQL As String = "SELECT b.IdAlta, b.Folio,
                                     CONVERT(date, b.fecha) as Fecha, 
 	                                b.IdSucursal, suc.IdAlmacen + ' - ' + suc.Nombre as SucursalTxt, 
 	                                b.IdStatus, st.nombre as StatusTxt

@@ -199,6 +199,8 @@ Namespace Controllers
                         ' Saving here fills newPedido.IdPedido before the product lines are linked
                         ' to it.
                         dbEntities.SaveChanges()
+                        ' The branch's order counter is kept in the PoS database.
+                        _dbEntities.SaveChanges()
 
                         Dim addPedProd As List(Of PedidoProducto) = (From a In newProds Where a.IdSucursal = sucursal Select a).ToList()
 

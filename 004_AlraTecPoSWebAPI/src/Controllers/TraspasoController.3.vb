@@ -12,7 +12,7 @@ Namespace Controllers
 
         ''' <summary>
         ''' Returns the order's product lines sorted by code, followed by extra rows
-        ''' (IdPedidoProducto 0, CantidadPedido 0) built from tagged products, each with its tags
+        ''' (IdPedidoProducto 0, CantidadPedido 0) for tagged products the order lacks, each with its tags
         ''' and quantities.
         ''' </summary>
         Public Function getAllPedidoProductos(idPedido As Integer) As List(Of ProductoTraspasoModel)
@@ -97,7 +97,7 @@ Namespace Controllers
             ' Single throws if no order, or more than one, matches idPedido.
             Dim almacen As String = (From p In entities.Pedido Where p.IdPedido = idPedido Select p.Sucursal.IdAlmacen).Single
             Dim idProductosPedido = productos.Select(Function(y) y.IdProducto).Distinct.ToList
-            Dim idProductosTraspaso = tags.Where(Function(y) idProductosPedido.Contains(y.IdProducto)).Select(Function(y) y.IdProducto).Distinct.ToList
+            Dim idProductosTraspaso = tags.Where(Function(y) Not idProductosPedido.Contains(y.IdProducto)).Select(Function(y) y.IdProducto).Distinct.ToList
 
             Dim productosTraspaso = (From p In entities.Producto
                                      Where idProductosTraspaso.Contains(p.IdProducto)
@@ -124,7 +124,7 @@ Namespace Controllers
                 p.Collapsed = True
                 ' A product with no tags gets an empty list and quantities of 0.
                 p.AllTags = tags.Where(Function(a) a.IdProducto = p.IdProducto).OrderBy(Function(a) a.Tag).Select(Function(a) a).ToList
-                p.CantidadTraspaso = tags.Where(Function(a) a.IdProducto = p.IdProducto).Select(Function(a) a.CantidadRecibida).Sum
+                p.CantidadTraspaso = tags.Where(Function(a) a.IdProducto = p.IdProducto).Select(Function(a) a.Cantidad).Sum
                 p.CantidadRecibida = tags.Where(Function(a) a.IdProducto = p.IdProducto).Select(Function(a) a.CantidadRecibida).Sum
                 ' FirstOrDefault yields Nothing or 0 when no segment matches.
                 p.TipoSegmentoTxt = tipoSegmento.Where(Function(a) a.IdTipoSegmento = p.IdTipoSegmento).Select(Function(a) a.Nombre).FirstOrDefault()
