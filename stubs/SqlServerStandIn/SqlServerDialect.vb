@@ -52,6 +52,8 @@ Friend Module SqlServerDialect
                 Continue For
             End If
             If kind = "q"c Then text = "`" & text.Substring(1, text.Length - 2) & "`"
+            ' SQL Server reads 'yyyyMMdd HH:mm:ss' as a date and time; MariaDB wants the date's dashes.
+            If kind = "s"c Then text = Regex.Replace(text, "^'(\d{4})(\d{2})(\d{2}) (?=\d{1,2}:)", "'$1-$2-$3 ")
             tokens.Add(New Node(kind, text))
         Next
         tokens = DropIdentityInsert(tokens)

@@ -1,10 +1,12 @@
 ' Stands in for SqlCommand. A command the program builds (its CommandText written for SQL Server,
 ' its parameters SqlParameters or any DbParameter) runs on MariaDB in MariaDB's dialect, with
 ' MySqlParameters carrying the same names, values, types and directions, and reads back the types
-' SQL Server would give. A command made from EF's command definitions runs EF's own MySQL SQL
-' untouched.
+' SQL Server would give. A command made from EF's command definitions runs EF's own MySQL SQL,
+' but for the LIKE patterns MySql.Data.Entity writes for StartsWith/Contains/EndsWith of a
+' variable: it quotes the parameter's name ('p__linq__0%'), which the pattern's CONCAT restores.
 Imports System.Data
 Imports System.Data.Common
+Imports System.Text.RegularExpressions
 Imports MySql.Data.MySqlClient
 
 Public Class SqlServerStandInCommand
@@ -25,6 +27,7 @@ Public Class SqlServerStandInCommand
 
     Friend Sub New(efCommand As DbCommand)
         _inner = efCommand
+        _inner.CommandText = Regex.Replace(efCommand.CommandText, "'(%?)(p__linq__\d+)(%?)'", "CONCAT('$1', @$2, '$3')")
         _parameters = efCommand.Parameters
     End Sub
 

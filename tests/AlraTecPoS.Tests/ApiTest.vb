@@ -3,6 +3,9 @@ Imports System.Text
 Imports MySql.Data.MySqlClient
 Imports Newtonsoft.Json.Linq
 
+' The tests share the databases and some routes read whole catalogs: one class at a time.
+<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Base of the tests that go over HTTP to the Web API that scripts/start.sh starts (central on
 ''' 127.0.0.1:8080, branch on 127.0.0.1:8081; ALRATEC_API and

@@ -32,8 +32,8 @@ Partial Public Class CajaCorteController
                 sucursalesID.Add(idSucursal)
             End If
             ' The projection fills only IdSucursalCaja and Nombre. Other properties of the
-            ' returned cajas keep their defaults.
-            Dim listaCajas = _dbEntities.SucursalCaja.Where(Function(c) sucursalesID.Contains(c.IdSucursal)).Select(Function(c) New SucursalCaja With {
+            ' returned cajas keep their defaults; it runs in memory, as EF builds no entity in a query.
+            Dim listaCajas = _dbEntities.SucursalCaja.Where(Function(c) sucursalesID.Contains(c.IdSucursal)).AsEnumerable().Select(Function(c) New SucursalCaja With {
                                                                  .IdSucursalCaja = c.IdSucursalCaja,
                                                                  .Nombre = c.Nombre}).ToList
             Return Request.CreateResponse(HttpStatusCode.OK, listaCajas)
@@ -75,7 +75,7 @@ Partial Public Class CajaCorteController
             End If
             corte.IdCajaApertura = cajaCorte.IdCajaApertura
             ' Fecha is reset to today on every save, including edits of an older closing.
-            corte.Fecha = GlobalFunctions.MexicoTime(Today)
+            corte.Fecha = GlobalFunctions.MexicoTime(Now).Date
             corte.IdSucursal = cajaAperturaActual.IdSucursal
             corte.IdTipoTurno = cajaAperturaActual.IdTipoTurno
             corte.IdSucursalCaja = cajaAperturaActual.IdSucursalCaja

@@ -253,7 +253,7 @@ Namespace Controllers
             Dim fPuntos As List(Of PuntoModel) = savePuntos(venta, fVenta)
 
             Try
-                Dim PrintController As New PrinterController
+                Dim PrintController As New PrinterController With {.ControllerContext = ControllerContext}
                 PrintController.ticket(fVenta.IdVenta, token)
             Catch ex As Exception
                 Dim _ErrorController As New ErrorController
@@ -284,7 +284,7 @@ Namespace Controllers
             Next
             If descuentoFlag Or fVenta.Uber Or fVenta.Rappi Or fVenta.Didi Or fVenta.Vale Then
                 Try
-                    Dim PrintController As New PrinterController
+                    Dim PrintController As New PrinterController With {.ControllerContext = ControllerContext}
                     PrintController.ticket(fVenta.IdVenta, token)
                 Catch ex As Exception
                     Dim _ErrorController As New ErrorController

@@ -66,7 +66,14 @@ Namespace Controllers
        .IdVenta = v.IdVenta,
        .Fecha = v.Fecha,
        .Ticket = v.Ticket,
-       .IdSucursal = v.IdSucursal
+       .IdSucursal = v.IdSucursal,
+       .SucursalTxt = v.Sucursal.Nombre, .IdTipoVenta = v.IdTipoVenta, .IdCajaApertura = If(v.IdCajaApertura, 0), .IdCajaCorte = v.IdCajaCorte,
+       .IdSucursalCaja = If(v.IdSucursalCaja, 0), .Cajero = v.Cajero, .IdStatus = v.IdStatus, .Partidas = v.Partidas, .Cantidad = v.Cantidad,
+       .DescuentoMonto = v.DescuentoMonto, .IEPSPorcentaje = v.IEPSPorcentaje, .IEPSMonto = v.IEPSMonto, .IVAPorcentaje = v.IVAPorcentaje,
+       .IVAMonto = v.IVAMonto, .SubtotalAntesDeImpuestos = v.SubtotalAntesDeImpuestos, .Total = v.Total, .Facturado = v.Facturado,
+       .IdStatusFactura = v.IdStatusFactura, .Cobrado = v.Cobrado, .Uber = v.Uber, .Rappi = v.Rappi, .Didi = v.Didi, .Vale = v.Vale,
+       .PedidoPlataforma = v.PedidoPlataforma, .IdAlmacenTraspaso = v.IdAlmacenTraspaso, .PuntosAcumulados = v.PuntosAcumulados,
+       .PuntosCanjeados = v.PuntosCanjeados, .IdUsuarioWeb = v.IdUsuarioWeb, .FolioUsuarioWeb = v.FolioUsuarioWeb
       }
              ).SingleOrDefault
 
@@ -76,10 +83,36 @@ Namespace Controllers
     ventaResponse.Msg = "No existe venta con este IdVenta"
    Else
     ventaResponse.Ok = True
+    ' Lines and payments, as the sale's readers (ticket lookups, invoicing) take them.
+    ventaResponse.AllPartidas = (From p In _dbEntities.VentaProducto Where p.IdVenta = idVenta Order By p.NumeroPartida
+                                 Select New ProductoVentaModel With {
+                                     .IdVentaProducto = p.IdVentaProducto, .IdVenta = p.IdVenta, .NumeroPartida = p.NumeroPartida,
+                                     .IdProducto = p.IdProducto, .ProductoTxt = p.Producto.Nombre, .CodigoProducto = p.CodigoProducto,
+                                     .Kit = If(p.Kit, False), .IdClaveProdServicio = p.IdClaveProdServicio, .IdClaveUnidad = p.IdClaveUnidad,
+                                     .Cantidad = p.Cantidad, .IdListaPrecio = p.IdListaPrecio, .PrecioLista = p.PrecioLista, .PrecioPublico = p.PrecioPublico,
+                                     .IdPromocion = p.IdPromocion, .DescuentoPorcentaje = p.DescuentoPorcentaje,
+                                     .DescuentoMontoUnitario = p.DescuentoMontoUnitario, .DescuentoMontoTotal = p.DescuentoMontoTotal,
+                                     .IEPSPorcentaje = p.IEPSPorcentaje, .IEPSMonto = p.IEPSMonto, .IVAPorcentaje = p.IVAPorcentaje, .IVAMonto = p.IVAMonto,
+                                     .SubtotalAntesDeImpuestos = p.SubtotalAntesDeImpuestos, .Subtotal = p.Subtotal, .IdAlmacenTraspaso = p.IdAlmacenTraspaso
+                                 }).ToList
+    ventaResponse.AllPagos = (From p In _dbEntities.VentaPago Where p.IdVenta = idVenta Order By p.IdVentaPago
+                              Select New PagoVentaModel With {
+                                  .IdVentaPago = p.IdVentaPago, .IdVenta = p.IdVenta, .IdTipoPago = p.IdTipoPago, .TipoPagoTxt = p.TipoPago.Nombre,
+                                  .Monto = p.Monto, .Terminacion = p.Terminacion, .Aprobacion = p.Aprobacion,
+                                  .EfectivoRecibido = p.EfectivoRecibido, .Cambio = p.Cambio
+                              }).ToList
    End If
 
    Return ventaResponse
 
+  End Function
+
+  ''' <summary>
+  ''' The sale with this ticket, as getVenta2 by IdVenta gives it; Nothing when no sale has it.
+  ''' </summary>
+  Friend Function getVenta2(ByVal ticket As String) As VentaModel
+   Dim id As Integer = (From v In _dbEntities.Venta Where v.Ticket = ticket Select v.IdVenta).FirstOrDefault
+   Return If(id = 0, Nothing, getVenta2(id))
   End Function
 
   <HttpPost, Route("venta/cancelar/{UUID}/{token}")>
