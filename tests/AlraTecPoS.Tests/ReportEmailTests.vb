@@ -1,39 +1,37 @@
 Imports System.IO
-Imports System.Net
+Imports System.Runtime.CompilerServices
 Imports System.Text
 Imports AlraTec.PoS.ClassLibrary
 Imports OfficeOpenXml
 Imports Xunit
 
 ''' <summary>
-''' Over HTTP against the Web API that scripts/start.sh starts on 127.0.0.1:8080: report routes
-''' fill their ~/templates workbook from rows the test commits (and deletes afterwards), and
-''' email/test reaches the SMTP sink (stubs/SmtpSink), which stores the message under .run/mail.
+''' Over HTTP against the started Web API (ApiTest): report routes fill their ~/templates workbook
+''' from rows the test commits (and deletes afterwards), and email/test reaches the SMTP sink
+''' (stubs/SmtpSink), which stores the message under .run/mail.
 ''' </summary>
 Public Class ReportEmailTests
+    Inherits ApiTest
 
-    Private Const Api As String = "http://127.0.0.1:8080/"
-    Private Shared ReadOnly Raiz As String = BuscarRaiz()
-
-    Private Shared Function BuscarRaiz() As String
-        Dim d = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        Do Until File.Exists(Path.Combine(d.FullName, "AlraTecPoS.sln"))
-            d = d.Parent
-        Loop
-        Return d.FullName
+    ''' <summary>The repository's folder, two above this file's.</summary>
+    Private Shared Function Raiz(<CallerFilePath> Optional archivo As String = "") As String
+        Return Path.GetFullPath(Path.Combine(Path.GetDirectoryName(archivo), "..", ".."))
     End Function
 
-    Private Shared Function Libro(ruta As String) As ExcelPackage
-        Using web As New WebClient
-            Dim bytes = web.DownloadData(Api & ruta)
-            Assert.Equal("application/vnd.openxmlformats-officedocument.spreadsheetml.sheet", web.ResponseHeaders("Content-Type"))
-            Return New ExcelPackage(New MemoryStream(bytes))
-        End Using
+    ''' <summary>The log rows email/test leaves.</summary>
+    Protected Overrides Sub Limpiar()
+        Sql("alratecpos", "DELETE FROM Log WHERE Detalle LIKE 'ENVIO DE EMAIL%' AND Item3 = 'Prueba' AND Item2 LIKE 'cliente@correo.example%'")
+    End Sub
+
+    Private Function Libro(ruta As String) As ExcelPackage
+        Dim r = http.GetAsync(Api & ruta).Result
+        Assert.Equal("application/vnd.openxmlformats-officedocument.spreadsheetml.sheet", r.Content.Headers.ContentType.MediaType)
+        Return New ExcelPackage(New MemoryStream(r.Content.ReadAsByteArrayAsync().Result))
     End Function
 
     <Fact>
     Public Sub VentasPorSucursalSumsTheSalesOfTheDay()
-        Dim id = "T" & Guid.NewGuid.ToString("N").Substring(0, 6)
+        Dim id = codigo
         Dim dia As New Date(2031, 3, 17)
         Dim usuario As New Usuario With {.Usuario1 = id, .Nombre = "Reportes", .IdStatus = "A", .Sucursales = id}
         Dim ventas = {
@@ -77,7 +75,7 @@ Public Class ReportEmailTests
 
     <Fact>
     Public Sub ProductCatalogCountsTheProductsOfACategory()
-        Dim id = "T" & Guid.NewGuid.ToString("N").Substring(0, 6)
+        Dim id = codigo
         Dim productos = {"Concha", "Bolillo", "Dona"}.Select(Function(n, i) New Producto With {
             .CodigoProducto = id & i, .Nombre = n, .IdCategoria = id, .IdStatus = "A", .PesoEnKilos = 0.25 * (i + 1), .FechaCreacion = Now}).ToArray()
         Using db As New AlraTecPoSEntities
@@ -106,17 +104,15 @@ Public Class ReportEmailTests
     <Fact>
     Public Sub TestMailReachesTheSinkWithItsAttachments()
         ' The files email/test attaches; stamping writes such files to ~/cfdi.
-        Dim cfdi = Path.Combine(Raiz, "004_AlraTecPoSWebAPI", "src", "cfdi")
+        Dim cfdi = Path.Combine(Raiz(), "004_AlraTecPoSWebAPI", "src", "cfdi")
         Directory.CreateDirectory(cfdi)
         Dim xml = "<cfdi:Comprobante xmlns:cfdi=""http://www.sat.gob.mx/cfd/4"" Folio=""" & Guid.NewGuid.ToString & """/>"
         File.WriteAllText(Path.Combine(cfdi, "cfdi.ART-F210008.20210302.203543.xml"), xml)
         File.WriteAllBytes(Path.Combine(cfdi, "cfdi.ART-F210008.20210302.203543.pdf"), Encoding.ASCII.GetBytes("%PDF-1.4" & vbLf & "%%EOF" & vbLf))
-        Dim buzon = Path.Combine(Raiz, ".run", "mail")
+        Dim buzon = Path.Combine(Raiz(), ".run", "mail")
         Dim antes = If(Directory.Exists(buzon), Directory.GetFiles(buzon, "*.eml"), Array.Empty(Of String)())
 
-        Using web As New WebClient
-            Assert.Equal("true", web.DownloadString(Api & "email/test/prueba"))
-        End Using
+        Assert.Equal("true", http.GetStringAsync(Api & "email/test/prueba").Result)
 
         ' The XML carries a new GUID, so it tells this run's message from earlier ones.
         Dim nuevo = Directory.GetFiles(buzon, "*.eml").Except(antes).Select(Function(f) File.ReadAllText(f)).

@@ -94,10 +94,10 @@ Namespace Controllers
             Dim filename As String = "cfdi." + Factura1.Folio + "." + Now().ToString("yyyyMMdd.HHmmss")
             Dim cfdipath As String = System.Web.HttpContext.Current.Server.MapPath("~/cfdi")
             ' Single throws if the setting is absent or duplicated.
-            Dim Usuario As String = (From c In Configuracion Where c.IdConfiguracion = "FacturaEmisorUsuario" Select c.Valor).Single
-            Dim Pwd As String = (From c In Configuracion Where c.IdConfiguracion = "FacturaEmisorPwd" Select c.Valor).Single
+            Dim Usuario As String = (From c In Configuracion Where c.IdConfiguracion = CFDIPrefix & "Usuario" Select c.Valor).Single
+            Dim Pwd As String = (From c In Configuracion Where c.IdConfiguracion = CFDIPrefix & "Pwd" Select c.Valor).Single
 
-            Dim VersionCFDI As String = (From c In _dbEntities.SucursalConfiguracion Where c.IdConfiguracion = "FacturaVersionSucursal" AndAlso c.IdSucursal = IdSucursal Select c.Valor).FirstOrDefault
+            Dim VersionCFDI As String = (From c In _dbEntities.SucursalConfiguracion Where c.IdConfiguracion = "FacturaVersionSucursal" AndAlso c.IdSucursal = factura.IdSucursal Select c.Valor).FirstOrDefault
             ' A branch with no version setting is stamped as CFDI 3.3.
             If VersionCFDI Is Nothing Then VersionCFDI = "3.3"
 

@@ -77,7 +77,7 @@ Namespace Controllers
             Dim RFCEmisor = Configuraciones.Where(Function(p) p.IdConfiguracion.EndsWith("Usuario")).Select(Function(p) p.Valor).Single()
             Dim PasswordEmisor = Configuraciones.Where(Function(p) p.IdConfiguracion.EndsWith("Pwd")).Select(Function(p) p.Valor).Single()
 
-            Dim VersionRemoto As String = (From c In _dbEntities.SucursalConfiguracion Where c.IdConfiguracion = "FacturaVersionSucursal" AndAlso c.IdSucursal = idSucursal Select c.Valor).FirstOrDefault()
+            Dim VersionRemoto As String = (From c In _dbEntities.SucursalConfiguracion Where c.IdConfiguracion = "FacturaVersionSucursal" AndAlso c.IdSucursal = factura.IdSucursal Select c.Valor).FirstOrDefault()
             ' A branch without its own setting is stamped as 3.3. Any value other than "3.3" or
             ' "4.0" skips stamping and leaves resp as freshly constructed.
             If VersionRemoto Is Nothing Then VersionRemoto = "3.3"

@@ -110,6 +110,8 @@ Namespace Controllers
             f.EmisorRFC = allConfig.Where(Function(p) p.IdConfiguracion.EndsWith("_RFC")).Select(Function(p) p.Valor).Single()
             f.EmisorRegimenFiscal = allConfig.Where(Function(p) p.IdConfiguracion.EndsWith("_RegimenFiscal")).Select(Function(p) p.Valor).Single()
             f.LugarExpedicion = s.CodigoPostal
+            ' A global invoice's receptor has its fiscal address where the invoice is issued.
+            f.ReceptorCodigoPostal = s.CodigoPostal
             f.Fecha = GlobalFunctions.MexicoTime(Now)
 
             f.IdUsoCFDI = factura.IdUsoCFDI
@@ -121,6 +123,7 @@ Namespace Controllers
             f.ReceptorRazonSocial = allConfig.Where(Function(p) p.IdConfiguracion.EndsWith("FacturaGlobalRazonSocial")).Select(Function(p) p.Valor).Single()
             f.ReceptorRFC = allConfig.Where(Function(p) p.IdConfiguracion.EndsWith("FacturaGlobalRFC")).Select(Function(p) p.Valor).Single()
 
+            f.ReceptorRegimenFiscal = factura.ReceptorRegimenFiscal
             f.ReceptorEmail = factura.ReceptorEmail
             f.ReceptorEmail2 = factura.ReceptorEmail2
 

@@ -128,13 +128,12 @@ Namespace Controllers
                                     Order By f.IdFactura
                                     Select f).ToList
 
-            Dim fechaNueva = GlobalFunctions.DateFromWebApp(fechaNuevaTxt)
             For Each f In facturasPorTimbrar
                 If f.IdTipoFactura = "CLI" Then
-                    timbrarFacturaCliente(f, fechaNueva)
+                    timbrarFacturaCliente(f, fechaNuevaTxt)
                 Else
                     f.IdTipoFactura = "GLO"
-                    timbrarFacturaGlobal(f, fechaNueva)
+                    timbrarFacturaGlobal(f, fechaNuevaTxt)
                 End If
             Next
             Return Request.CreateResponse(HttpStatusCode.OK, True)
