@@ -2,6 +2,21 @@ Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
 Imports Xunit
+Imports Xunit.Abstractions
+
+<Assembly: TestCollectionOrderer("AlraTec.PoS.Tests.CfdiAlFinal", "AlraTecPoS.Tests")>
+
+''' <summary>
+''' Runs the CFDI facade tests last: on Mono the SOAP proxies they build load System.Web, whose
+''' configuration system then hides the test project's connection strings from the tests after them.
+''' </summary>
+Public Class CfdiAlFinal
+    Implements ITestCollectionOrderer
+
+    Public Function OrderTestCollections(colecciones As IEnumerable(Of ITestCollection)) As IEnumerable(Of ITestCollection) Implements ITestCollectionOrderer.OrderTestCollections
+        Return colecciones.OrderBy(Function(c) c.DisplayName.Contains(NameOf(CfdiTests)))
+    End Function
+End Class
 
 ''' <summary>
 ''' Starts the PAC stand-in (stubs/PacServer, copied beside the tests) on a free port, with its
