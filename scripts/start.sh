@@ -6,6 +6,8 @@ root=$(cd "$(dirname "$0")/.." && pwd)
 run=$root/.run
 mkdir -p "$run"
 export MONO_IOMAP=all
+# The back end runs as on its host in Mexico: local time and culture of Mexico City.
+export TZ=America/Mexico_City LANG=es_MX.UTF-8
 
 # MexicoTime asks for the Windows zone id.
 ln -sfn America/Mexico_City "/usr/share/zoneinfo/Central Standard Time (Mexico)"

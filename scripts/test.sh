@@ -3,7 +3,7 @@
 # (the WinApp's forms need a display) and stops what it started.
 set -euo pipefail
 root=$(cd "$(dirname "$0")/.." && pwd)
-export MONO_IOMAP=all
+export MONO_IOMAP=all TZ=America/Mexico_City
 dotnet build "$root/AlraTecPoS.sln"
 "$root/scripts/start.sh"
 trap '"$root/scripts/stop.sh"' EXIT

@@ -174,7 +174,7 @@ Namespace Controllers
             End If
 
             dbCajaApertura.IdCajaApertura = cajaApertura.IdCajaApertura
-            dbCajaApertura.Fecha = MexicoTime(Now).Date
+            dbCajaApertura.Fecha = MexicoTime(Today)
             dbCajaApertura.IdTipoTurno = cajaApertura.IdTipoTurno
             dbCajaApertura.Cajero = cajaApertura.Cajero
             dbCajaApertura.Monto = cajaApertura.Monto

@@ -75,7 +75,7 @@ Partial Public Class CajaCorteController
             End If
             corte.IdCajaApertura = cajaCorte.IdCajaApertura
             ' Fecha is reset to today on every save, including edits of an older closing.
-            corte.Fecha = GlobalFunctions.MexicoTime(Now).Date
+            corte.Fecha = GlobalFunctions.MexicoTime(Today)
             corte.IdSucursal = cajaAperturaActual.IdSucursal
             corte.IdTipoTurno = cajaAperturaActual.IdTipoTurno
             corte.IdSucursalCaja = cajaAperturaActual.IdSucursalCaja
