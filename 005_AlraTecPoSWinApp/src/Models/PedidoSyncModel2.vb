@@ -1,24 +1,5 @@
-' An order of AllPedidosSyncModel2 (the Web API's sync/updatePedidos body), dates as yyyyMMddHHmmss texts.
+' An order of AllPedidosSyncModel2; no code of the WinApp reads its members.
 Namespace Models
     Public Class PedidoSyncModel2
-        Public Property IdPedido As Integer
-        Public Property FechaTxt As String
-        Public Property IdSucursal As String
-        Public Property Folio As String
-        Public Property IdTipoPedido As String
-        Public Property IdStatus As String
-        Public Property Armado As Boolean
-        Public Property Enviado As Boolean
-        Public Property IdTemporada As String
-        Public Property IdNivel As String
-        Public Property Comentarios As String
-        Public Property FechaCreacionTxt As String
-        Public Property UsuarioCreacion As String
-        Public Property FechaEnvioTxt As String
-        Public Property UsuarioEnvio As String
-        Public Property FechaEdicionTxt As String
-        Public Property UsuarioEdicion As String
-        Public Property FechaRecepcionTxt As String
-        Public Property UsuarioRecepcion As String
     End Class
 End Namespace
