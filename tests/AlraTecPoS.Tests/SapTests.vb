@@ -1,7 +1,6 @@
-Imports System.Net
 Imports System.Net.Http
 Imports System.Text
-Imports MySql.Data.MySqlClient
+Imports System.Net
 Imports Newtonsoft.Json.Linq
 Imports Xunit
 
@@ -12,29 +11,7 @@ Imports Xunit
 ''' (alratecpos) and the SAP one (alratecsap), and removes them afterwards.
 ''' </summary>
 Public Class SapTests
-    Implements IDisposable
-
-    Private Const Api As String = "http://127.0.0.1:8080/"
-    Private ReadOnly codigo As String = "S" & Guid.NewGuid.ToString("N").Substring(0, 7)
-    Private ReadOnly http As New HttpClient
-
-    ''' <summary>Runs SQL on one database with the test's code as @c; the first value of the last result.</summary>
-    Private Function Sql(db As String, texto As String) As Object
-        Using cn As New MySqlConnection("server=127.0.0.1;port=3306;user id=alratec;password=alratec;SslMode=None;database=" & db),
-              cmd As New MySqlCommand(texto, cn)
-            cmd.Parameters.AddWithValue("@c", codigo)
-            cn.Open()
-            Return cmd.ExecuteScalar()
-        End Using
-    End Function
-
-    ''' <summary>Signs in a user of this test and returns its token.</summary>
-    Private Function Token() As String
-        Sql("alratecpos", "INSERT INTO Usuario (Usuario, Password, IdStatus) VALUES (@c, 'clave', 'A')")
-        Dim cuerpo = New JObject From {{"Usuario", codigo}, {"Password", "clave"}}.ToString()
-        Dim r = http.PostAsync(Api & "usuarios/login", New StringContent(cuerpo, Encoding.UTF8, "application/json")).Result
-        Return JObject.Parse(r.Content.ReadAsStringAsync().Result)("Token").ToString()
-    End Function
+    Inherits ApiTest
 
     <Fact>
     Public Sub WarehouseStockComesFromSap()
@@ -79,13 +56,12 @@ Public Class SapTests
         Assert.Equal(factura, Sql("alratecpos", "SELECT CONCAT(SAPInvoiceDocEntry, '/', SAPIncomingPaymentDocEntry) FROM Venta WHERE Ticket = @c"))
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Protected Overrides Sub Limpiar()
         Sql("alratecpos", "DELETE FROM VentaProducto WHERE IdVenta IN (SELECT IdVenta FROM Venta WHERE Ticket = @c);
                            DELETE FROM Venta WHERE Ticket = @c; DELETE FROM FacturaVenta WHERE IdFactura = @c; DELETE FROM Factura WHERE IdFactura = @c;
-                           DELETE FROM Sucursal WHERE IdSucursal = @c; DELETE FROM Usuario WHERE Usuario = @c")
+                           DELETE FROM Sucursal WHERE IdSucursal = @c")
         Sql("alratecsap", "DELETE FROM INV1 WHERE DocEntry IN (SELECT DocEntry FROM OINV WHERE NumAtCard = @c); DELETE FROM OINV WHERE NumAtCard = @c;
                            DELETE FROM ORCT WHERE NumAtCard = @c; DELETE FROM OITW WHERE ItemCode = @c; DELETE FROM OITM WHERE ItemCode = @c")
-        http.Dispose()
     End Sub
 
 End Class
