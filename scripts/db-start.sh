@@ -56,7 +56,7 @@ load() {
     if [ "$n" = 0 ]; then cat "${@:2}" | sql "$1"; fi
 }
 
-for db in alratecpos alratecalmacen alratecweb alratecsuc; do load "$db" "$model/schema.sql" "$model/seed.sql"; done
+for db in alratecpos alratecweb alratecsuc; do load "$db" "$model/schema.sql" "$model/seed.sql"; done
 load alratecgestor "$model/gestor.sql"
 load alratecsap "$root/stubs/SapServer/sap.sql"
 echo "MariaDB: 127.0.0.1:3306"

@@ -211,7 +211,7 @@ Partial Public Class FrmInicial
             If Not sucursales.Any(Function(s) s.IdSucursal = idSucursal) Then Return
             Using db As New AlraTecPoSEntities
                 Dim activa As SucursalActiva = db.SucursalActiva.FirstOrDefault
-                If activa Is Nothing Then activa = db.SucursalActiva.Add(New SucursalActiva With {.Id = "1"})
+                If activa Is Nothing Then activa = db.SucursalActiva.Add(New SucursalActiva With {.Id = "actual"})
                 activa.IdSucursal = idSucursal
                 db.SaveChanges()
             End Using

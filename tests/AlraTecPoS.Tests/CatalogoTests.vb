@@ -70,6 +70,8 @@ Public Class CatalogoTests
         Assert.Equal({"all", "MONTO", "PORC", "VEMPR"}, tipos.Take(4).Select(Function(t) t("IdTipoPromocion").ToString()))
         Assert.Contains(Obtener("segmento/getAllSegmentos"), Function(s) s("IdTipoSegmento").ToString() = codigo)
         Assert.Contains(Obtener("categoria/getAllCategorias"), Function(c) c("IdCategoria").ToString() = codigo)
+        ' A route whose path holds "ñ": 2021 through this year.
+        Assert.Equal(Now.Year - 2020, Obtener("catalogoSAT/getAllAños").Count())
     End Sub
 
     <Fact>

@@ -14,7 +14,7 @@ Public Class InventarioTests
     Inherits ApiTest
 
     Private ReadOnly hoy As String = Now.ToString("yyyyMMdd")
-    Private Const Dbs As String = "alratecpos alratecsuc alratecalmacen"
+    Private Const Dbs As String = "alratecpos alratecsuc"
 
     ''' <summary>Puts the test's branches (PLS) and product in one database; the product's id.</summary>
     Private Function Catalogo(db As String, Optional codigoProducto As String = Nothing) As Integer
@@ -141,7 +141,6 @@ Public Class InventarioTests
     <Fact>
     Public Sub ArchivoDePedidosImportadoCreaUnPedidoPorSucursalYNoSeRepiteSinPermiso()
         Catalogo("alratecpos")
-        Catalogo("alratecalmacen")
         Dim libro As Byte()
         Using excel As New ExcelPackage()
             Dim hoja = excel.Workbook.Worksheets.Add("Pedidos")
@@ -167,6 +166,12 @@ Public Class InventarioTests
         ' Each import numbers its order with the branch's next folio.
         Assert.Equal(2, pedidos.Select(Function(p) p("Folio").ToString()).Distinct().Count())
         Assert.Equal(6, CInt(GetJson($"pedido/getAllProductos/{codigo}/{pedidos(0)("IdPedido")}/ALTA/ALTO/{Token()}").Single()("CantidadPedido")))
+        ' The order and its file are read, cancelled and deleted on the central, where they were written.
+        Assert.Equal(libro, http.GetByteArrayAsync($"{Api}pedido/getFile/{subido("IdArchivo")}").Result)
+        Dim importado = New JObject From {{"IdPedido", pedidos(0)("IdPedido")}}
+        Assert.Equal("CAN", Movimiento("pedido/cancelar", importado)("IdStatus").ToString())
+        Assert.True(CBool(Movimiento("pedido/eliminar", importado)))
+        Assert.Equal(1L, Sql("alratecpos", "SELECT COUNT(*) FROM Pedido WHERE IdSucursal = @c"))
 
         Dim otro = subida("archivo/upload")
         Assert.Equal(libro, http.GetByteArrayAsync($"{Api}pedido/getFile/{otro("IdArchivo")}").Result)

@@ -103,22 +103,17 @@ Public Class ReportEmailTests
 
     <Fact>
     Public Sub TestMailReachesTheSinkWithItsAttachments()
-        ' The files email/test attaches; stamping writes such files to ~/cfdi.
-        Dim cfdi = Path.Combine(Raiz(), "004_AlraTecPoSWebAPI", "src", "cfdi")
-        Directory.CreateDirectory(cfdi)
-        Dim xml = "<cfdi:Comprobante xmlns:cfdi=""http://www.sat.gob.mx/cfd/4"" Folio=""" & Guid.NewGuid.ToString & """/>"
-        File.WriteAllText(Path.Combine(cfdi, "cfdi.ART-F210008.20210302.203543.xml"), xml)
-        File.WriteAllBytes(Path.Combine(cfdi, "cfdi.ART-F210008.20210302.203543.pdf"), Encoding.ASCII.GetBytes("%PDF-1.4" & vbLf & "%%EOF" & vbLf))
+        ' The files email/test attaches ship with the Web API in ~/cfdi.
+        Dim cfdi = Path.Combine(Raiz(), "004_AlraTecPoSWebAPI", "src", "cfdi", "cfdi.ART-F210008.20210302.203543")
         Dim buzon = Path.Combine(Raiz(), ".run", "mail")
         Dim antes = If(Directory.Exists(buzon), Directory.GetFiles(buzon, "*.eml"), Array.Empty(Of String)())
 
         Assert.Equal("true", http.GetStringAsync(Api & "email/test/prueba").Result)
 
-        ' The XML carries a new GUID, so it tells this run's message from earlier ones.
-        Dim nuevo = Directory.GetFiles(buzon, "*.eml").Except(antes).Select(Function(f) File.ReadAllText(f)).
-            Single(Function(m) Adjunto(m, "cfdi.ART-F210008.20210302.203543.xml") = xml)
+        Dim nuevo = File.ReadAllText(Directory.GetFiles(buzon, "*.eml").Except(antes).Single())
         Assert.Contains("cliente@correo.example", nuevo)
         Assert.Contains("Subject: Prueba", nuevo)
+        Assert.Equal(File.ReadAllText(cfdi & ".xml"), Adjunto(nuevo, "cfdi.ART-F210008.20210302.203543.xml"))
         Assert.StartsWith("%PDF-1.4", Adjunto(nuevo, "cfdi.ART-F210008.20210302.203543.pdf"))
     End Sub
 

@@ -10,7 +10,11 @@ Public Class WebApiTests
     Public Sub StatusPageShowsTheDatabase()
         Dim r = http.GetAsync(Api).Result
         Assert.Equal(HttpStatusCode.OK, r.StatusCode)
-        Assert.Contains("alratecpos@127.0.0.1", r.Content.ReadAsStringAsync().Result)
+        Dim pagina = r.Content.ReadAsStringAsync().Result
+        Assert.Contains("alratecpos@127.0.0.1", pagina)
+        ' The version ends in the build's date and time, not in the 1 January 2000 of no build version.
+        Assert.Matches("v1\.1\.6\.\d{6}\.\d{4}", pagina)
+        Assert.DoesNotContain("v1.1.6.000101.", pagina)
     End Sub
 
     <Fact>

@@ -36,7 +36,7 @@ Public Class WinAppSyncTests
     Public Sub CicloEnviaLaVentaDeLaSucursalYRecibeLaListaDePreciosCentral()
         Token()
         ' The branch serves the test's branch unless one is already active; the central knows it.
-        Sql("alratecsuc", "INSERT IGNORE INTO SucursalActiva (Id, IdSucursal) VALUES ('1', @c)")
+        Sql("alratecsuc", "INSERT IGNORE INTO SucursalActiva (Id, IdSucursal) VALUES ('actual', @c)")
         Sql("alratecpos", "INSERT INTO Sucursal (IdSucursal, Nombre, IdAlmacen, IdStatus, Ticket, TraspasoSucursal, Baja, Factura, Cliente, Alta, Pedido, StockSugerido, FechaCreacion)
                            VALUES (@c, @c, @c, 'A', 0, 0, 0, 0, 0, 0, 0, 0, NOW())")
         Sql("alratecsuc", "INSERT INTO CajaApertura (Fecha, Cajero, Monto, IdSucursal, IdSucursalCaja, IdStatus, FechaCreacion) SELECT NOW(), @c, 0, IdSucursal, 0, 'A', NOW() FROM SucursalActiva LIMIT 1;

@@ -1,4 +1,4 @@
--- MariaDB schema of AlraTecPoSEntities (databases alratecpos, alratecalmacen, alratecweb, alratecsuc).
+-- MariaDB schema of AlraTecPoSEntities (databases alratecpos, alratecweb, alratecsuc).
 -- One table per entity set of the model beside this file (AlraTecPoS.ssdl); no foreign key constraints,
 -- since the code inserts rows before the rows they point to. Run on a database of its own.
 SET NAMES utf8mb4;
