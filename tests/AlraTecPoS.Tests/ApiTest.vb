@@ -1,7 +1,10 @@
+Imports System.IO
 Imports System.Net.Http
 Imports System.Text
 Imports MySql.Data.MySqlClient
 Imports Newtonsoft.Json.Linq
+Imports OfficeOpenXml
+Imports Xunit
 
 ' The tests share the databases and some routes read whole catalogs: one class at a time.
 <Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
@@ -51,6 +54,13 @@ Public MustInherit Class ApiTest
 
     Protected Function PostJson(ruta As String, cuerpo As JToken, Optional baseUrl As String = Nothing) As JToken
         Return JToken.Parse(Post(ruta, cuerpo, baseUrl).Content.ReadAsStringAsync().Result)
+    End Function
+
+    ''' <summary>The workbook a report route answers.</summary>
+    Protected Function Libro(ruta As String, Optional baseUrl As String = Nothing) As ExcelPackage
+        Dim r = http.GetAsync(If(baseUrl, Api) & ruta).Result
+        Assert.Equal("application/vnd.openxmlformats-officedocument.spreadsheetml.sheet", r.Content.Headers.ContentType.MediaType)
+        Return New ExcelPackage(New MemoryStream(r.Content.ReadAsByteArrayAsync().Result))
     End Function
 
     ''' <summary>Removes the test's rows; the user is removed here, the rest by each test class.</summary>

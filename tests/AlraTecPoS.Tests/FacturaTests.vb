@@ -103,12 +103,6 @@ Public Class FacturaTests
         Return XDocument.Parse(http.GetStringAsync($"{Api}cfdi/{xmlFile}.xml").Result)
     End Function
 
-    Private Function Libro(ruta As String) As ExcelPackage
-        Dim r = http.GetAsync(Api & ruta).Result
-        Assert.Equal("application/vnd.openxmlformats-officedocument.spreadsheetml.sheet", r.Content.Headers.ContentType.MediaType)
-        Return New ExcelPackage(New MemoryStream(r.Content.ReadAsByteArrayAsync().Result))
-    End Function
-
     Protected Overrides Sub Limpiar()
         Sql("alratecsap", "
             DELETE FROM INV1 WHERE DocEntry IN (SELECT DocEntry FROM OINV WHERE NumAtCard LIKE CONCAT(@c, '%') OR NumAtCard IN (SELECT IdFactura FROM alratecpos.Factura WHERE IdSucursal = @c));

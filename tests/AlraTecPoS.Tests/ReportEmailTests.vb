@@ -23,12 +23,6 @@ Public Class ReportEmailTests
         Sql("alratecpos", "DELETE FROM Log WHERE Detalle LIKE 'ENVIO DE EMAIL%' AND Item3 = 'Prueba' AND Item2 LIKE 'cliente@correo.example%'")
     End Sub
 
-    Private Function Libro(ruta As String) As ExcelPackage
-        Dim r = http.GetAsync(Api & ruta).Result
-        Assert.Equal("application/vnd.openxmlformats-officedocument.spreadsheetml.sheet", r.Content.Headers.ContentType.MediaType)
-        Return New ExcelPackage(New MemoryStream(r.Content.ReadAsByteArrayAsync().Result))
-    End Function
-
     <Fact>
     Public Sub VentasPorSucursalSumsTheSalesOfTheDay()
         Dim id = codigo
@@ -67,6 +61,39 @@ Public Class ReportEmailTests
             Finally
                 db.Venta.RemoveRange(ventas)
                 db.Usuario.Remove(usuario)
+                db.Sucursal.Remove(db.Sucursal.Find(id))
+                db.SaveChanges()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub VentasPorProductoSumsEachProductShortestCodeFirst()
+        Dim id = codigo
+        Dim dia As New Date(2031, 3, 18)
+        Dim concha As New Producto With {.CodigoProducto = id & "10", .Nombre = "Concha", .IdStatus = "A", .PesoEnKilos = 0.25, .FechaCreacion = Now}
+        Dim bolillo As New Producto With {.CodigoProducto = id & "9", .Nombre = "Bolillo", .IdStatus = "A", .PesoEnKilos = 0.1, .FechaCreacion = Now}
+        Dim ventas = {"A", "A", "CAN"}.Select(Function(s, i) New Venta With {.Fecha = dia.AddHours(10 + i), .IdSucursal = id, .Ticket = CStr(i), .IdStatus = s, .FechaCreacion = Now}).ToArray()
+        Dim lineas = {(0, bolillo, 2), (0, concha, 4), (1, bolillo, 3), (2, concha, 9)}.Select(Function(l) New VentaProducto With {
+            .Venta = ventas(l.Item1), .Producto = l.Item2, .CodigoProducto = l.Item2.CodigoProducto, .Cantidad = l.Item3,
+            .SubtotalAntesDeImpuestos = 10 * l.Item3, .Subtotal = 11.6 * l.Item3}).ToArray()
+        Using db As New AlraTecPoSEntities
+            db.Sucursal.Add(New Sucursal With {.IdSucursal = id, .IdAlmacen = id & "A", .Nombre = "Prueba Reportes", .IdStatus = "A", .FechaCreacion = Now})
+            db.VentaProducto.AddRange(lineas)
+            db.SaveChanges()
+            Try
+                Using xlsx = Libro($"reportes/ventas/005/{id}/20310318/20310318/0")
+                    ' One row per product from row 9, shorter codes first; the cancelled sale is left out.
+                    ' Product, quantity, kilos, before taxes, subtotal.
+                    Dim ws = xlsx.Workbook.Worksheets(1)
+                    Assert.Equal({id & "9 - Bolillo", id & "10 - Concha"}, {9, 10}.Select(Function(r) CStr(ws.Cells(r, 2).Value)))
+                    Assert.Equal({5.0, 0.5, 50, 58}, {3, 4, 5, 6}.Select(Function(c) Math.Round(CDbl(ws.Cells(9, c).Value), 6)))
+                    Assert.Equal({4.0, 1, 40, 46.4}, {3, 4, 5, 6}.Select(Function(c) Math.Round(CDbl(ws.Cells(10, c).Value), 6)))
+                End Using
+            Finally
+                db.VentaProducto.RemoveRange(lineas)
+                db.Venta.RemoveRange(ventas)
+                db.Producto.RemoveRange({concha, bolillo})
                 db.Sucursal.Remove(db.Sucursal.Find(id))
                 db.SaveChanges()
             End Try
