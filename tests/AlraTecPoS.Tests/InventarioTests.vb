@@ -23,8 +23,13 @@ Public Class InventarioTests
                  INSERT INTO TipoSegmento (IdTipoSegmento, Nombre, Orden) VALUES (@c, 'DULCE', 1);
                  INSERT INTO Sucursal (IdSucursal, IdAlmacen, Nombre, IdConcesion, IdStatus, IdTipoSucursal, Orden, PedidoColumnIndex, Ticket, TicketCodigo, TraspasoSucursal, Baja, Factura, Cliente, Alta, Pedido, StockSugerido, FechaCreacion)
                      SELECT CONCAT(@c, s), CONCAT(@c, s), 'CENTRO', @c, 'A', 'PLS', 1, IF(s = '', 'H6', NULL), 0, CONCAT(@c, s), 0, 0, 0, 0, 0, 0, 0, NOW() FROM (SELECT '' s UNION SELECT 'D') x;")
+        Return Producto(db, If(codigoProducto, codigo))
+    End Function
+
+    ''' <summary>A product of the test's category and segment in one database; its id.</summary>
+    Private Function Producto(db As String, codigoProducto As String) As Integer
         Return CInt(Sql(db, "INSERT INTO Producto (CodigoProducto, Nombre, IdCategoria, IdTipoSegmento, IdStatus, Caducidad, DiasCaducidad, Refrigeracion, UtilizaTagRFID, ProductosPorTagRFID, Sucursal, PedidoManual, PedidoAutomatico, MaximoSucursal, MedioSucursal, MinimoSucursal, PesoEnKilos, FechaCreacion)
-                                 VALUES (" & If(codigoProducto Is Nothing, "@c", "'" & codigoProducto & "'") & ", 'CONCHA', @c, @c, 'A', 0, 0, 0, 0, 0, 1, 0, 0, 0, 0, 0, 0, NOW()); SELECT LAST_INSERT_ID()"))
+                                 VALUES ('" & codigoProducto & "', 'CONCHA', @c, @c, 'A', 0, 0, 0, 0, 0, 1, 0, 0, 0, 0, 0, 0, NOW()); SELECT LAST_INSERT_ID()"))
     End Function
 
     Private Function Movimiento(ruta As String, cuerpo As JObject, Optional baseUrl As String = Nothing) As JToken
@@ -103,6 +108,29 @@ Public Class InventarioTests
         Assert.Equal(8, Existencia(codigo, ApiSucursal))
         Assert.True(CBool(Movimiento("inventario/eliminar", conteo(10), ApiSucursal)))
         Assert.Equal(0L, Sql("alratecsuc", "SELECT COUNT(*) FROM SucursalInventario WHERE IdSucursal = @c"))
+    End Sub
+
+    <Fact>
+    Public Sub ReportesDeExistenciasYDeConteoDanCadaCategoriaUnaVez()
+        Dim codigos = {codigo, codigo & "B"}
+        Dim ids = {Catalogo("alratecsuc"), Producto("alratecsuc", codigos(1))}
+        For k = 0 To 1
+            Movimiento("existencias/guardar", New JObject From {{"IdSucursal", codigo}, {"IdProducto", ids(k)}, {"CodigoProducto", codigos(k)}, {"CantidadMax", 9}, {"CantidadMed", 6}, {"CantidadMin", 3}}, ApiSucursal)
+        Next
+        Dim idInventario = CInt(Movimiento("inventario/iniciar", New JObject From {{"IdInventario", 0}, {"FechaTxt", hoy}, {"IdSucursal", codigo}}, ApiSucursal)("IdInventario"))
+        Movimiento("inventario/terminar", New JObject From {{"IdInventario", idInventario}, {"FechaTxt", hoy}, {"IdSucursal", codigo}, {"AllProductos",
+            New JArray({4, 3}.Select(Function(n, k) New JObject From {{"IdProducto", ids(k)}, {"CodigoProducto", codigos(k)}, {"IdStatus", "A"}, {"CantidadExistencias", 0}, {"CantidadInventario", n}}))}}, ApiSucursal)
+        Dim idUsuario = Sql("alratecsuc", "INSERT INTO Usuario (Usuario, Nombre, Password, IdStatus, Sucursales) VALUES (@c, @c, 'clave', 'A', @c); SELECT LAST_INSERT_ID()")
+
+        ' The "Por Categoría" sheets: the category on one row, with its two products' count (4 + 3) or stock.
+        For Each hoja In {(ruta:=$"reportes/inventario/{codigo}/{idInventario}", fila:=10, columna:=5), (ruta:=$"reportes/existencias/{codigo}/{hoy}", fila:=10, columna:=3),
+                          (ruta:=$"reportes/existenciasPorSucursal/{idUsuario}/{hoy}", fila:=9, columna:=3)}
+            Using xlsx = Libro(hoja.ruta, ApiSucursal)
+                Dim ws = xlsx.Workbook.Worksheets(2)
+                Assert.Equal({"PAN", Nothing}, {ws.Cells(hoja.fila, 2).Value, ws.Cells(hoja.fila + 1, 2).Value})
+                Assert.Equal(7.0, CDbl(ws.Cells(hoja.fila, hoja.columna).Value))
+            End Using
+        Next
     End Sub
 
     <Fact>
@@ -254,7 +282,7 @@ Public Class InventarioTests
                      DELETE FROM TraspasoPTProducto WHERE IdTraspasoPT IN (SELECT IdTraspasoPT FROM TraspasoPT WHERE IdSucursal = @c); DELETE FROM TraspasoPT WHERE IdSucursal = @c;
                      DELETE FROM TraspasoCVProducto WHERE IdTraspasoCV IN (SELECT IdTraspasoCV FROM TraspasoCV WHERE IdSucursal = @c); DELETE FROM TraspasoCV WHERE IdSucursal = @c;
                      DELETE FROM TraspasoSucursalProducto WHERE IdTraspasoSucursal IN (SELECT IdTraspasoSucursal FROM TraspasoSucursal WHERE IdSucursalOrigen = @c);
-                     DELETE FROM TraspasoSucursal WHERE IdSucursalOrigen = @c; DELETE FROM Log WHERE Usuario = @c OR Equipo = @c;
+                     DELETE FROM TraspasoSucursal WHERE IdSucursalOrigen = @c; DELETE FROM Log WHERE Usuario = @c OR Equipo = @c; DELETE FROM Usuario WHERE Usuario = @c;
                      DELETE FROM Producto WHERE IdCategoria = @c; DELETE FROM Sucursal WHERE IdSucursal LIKE CONCAT(@c, '%'); DELETE FROM Almacen WHERE IdAlmacen = @c;
                      DELETE FROM TipoSegmento WHERE IdTipoSegmento = @c; DELETE FROM Categoria WHERE IdCategoria = @c; DELETE FROM Concesion WHERE IdConcesion = @c")
         Next

@@ -74,7 +74,7 @@ Namespace Controllers
             ws02.Cells("D4").Value = "Fecha: " & fecha
             ws02.Cells("D5").Value = "Sucursal: " & inv.Sucursal.IdAlmacen & " - " & inv.Sucursal.Nombre
 
-            Dim categorias = (From p In allProductos Order By p.OrdenCategoria Select New With {.IdCategoria = p.IdCategoria, .CategoriaTxt = p.CategoriaTxt}).Distinct.ToList
+            Dim categorias = (From p In allProductos Order By p.OrdenCategoria Select New With {Key .IdCategoria = p.IdCategoria, Key .CategoriaTxt = p.CategoriaTxt}).Distinct.ToList
 
             ' On this sheet the template row sits one row lower than on the product sheet, at row
             ' 10.
@@ -195,7 +195,7 @@ Namespace Controllers
             ws02.Cells("D4").Value = "Fecha: " & fechaTxt
             ws02.Cells("D5").Value = "Sucursal: " & sucursal.IdAlmacen & " - " & sucursal.Nombre
 
-            Dim categorias = (From p In allProductos Order By p.OrdenCategoria Select New With {.IdCategoria = p.IdCategoria, .CategoriaTxt = p.CategoriaTxt}).Distinct.ToList
+            Dim categorias = (From p In allProductos Order By p.OrdenCategoria Select New With {Key .IdCategoria = p.IdCategoria, Key .CategoriaTxt = p.CategoriaTxt}).Distinct.ToList
 
             r = 10
 

@@ -177,7 +177,7 @@ Namespace Controllers
                     If pos = 3 + allExistencias.Count - 1 Then
                         wsHoja2.Cells(idCategoria, pos).Style.Border.Right.Style = ExcelBorderStyle.Thick
                     End If
-                    wsHoja2.Cells(idCategoria, pos).Value = (From a In pbs.AllExistencias Where a.OrdenCategoria = c.IdCategoriaProducto Select a.CantidadExistencias).DefaultIfEmpty.Sum
+                    wsHoja2.Cells(idCategoria, pos).Value = (From a In pbs.AllExistencias Where a.IdCategoria = c.IdCategoriaProducto Select a.CantidadExistencias).DefaultIfEmpty.Sum
                 Next
 
                 ' The three rows after the last category are bordered per branch. Only the last
