@@ -125,6 +125,7 @@ Public Class SqlServerStandInCommand
     End Function
 
     Public Overrides Function ExecuteNonQuery() As Integer
+        If _fromProgram AndAlso SqlServerBackup.Run(_text, _connection.Inner) Then Return -1
         If _fromProgram AndAlso Not PrepareProgramStatement(New Dictionary(Of String, SqlServerDialect.ColumnRule)) Then Return -1
         Return _inner.ExecuteNonQuery()
     End Function

@@ -80,4 +80,20 @@ Public Class SqlServerStandInTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub BackupDatabaseWritesADumpOfItsTables()
+        Dim archivo = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".bak")
+        Using db As New AlraTecPoSEntities, tx = db.Database.BeginTransaction()
+            db.Sucursal.Add(New Sucursal With {.IdSucursal = "RSP", .IdAlmacen = "A1", .Nombre = "Respaldo", .FechaCreacion = Now})
+            db.SaveChanges()
+
+            db.Database.ExecuteSqlCommand(TransactionalBehavior.DoNotEnsureTransaction, $"BACKUP DATABASE alratecpos TO DISK = '{archivo}'")
+        End Using
+
+        Dim dump = IO.File.ReadAllText(archivo)
+        IO.File.Delete(archivo)
+        Assert.Matches("CREATE TABLE .sucursal. \(", dump)
+        Assert.Contains("INSERT INTO `sucursal` VALUES ('RSP','Respaldo',", dump)
+    End Sub
+
 End Class
