@@ -59,6 +59,28 @@ sed -e 's|<setting name="ServidorCentral" serializeAs="String"><value>True|<sett
     -e 's|<setting name="ServidorSucursal" serializeAs="String"><value>False|<setting name="ServidorSucursal" serializeAs="String"><value>True|' \
     -e '/name="AlraTecPoSEntities"/s|database=alratecpos|database=alratecsuc|' "$web/Web.config" >"$suc/Web.config"
 start_bg fastcgi-sucursal fastcgi-mono-server4 --applications=/:"$suc" --socket=tcp:127.0.0.1:9001
+
+# The central's install/ folder, the downloads of the WinApp's update and installation items
+# (FrmInicial.2/.3/.4/.17/.18), each laid out as its item extracts and runs it: the WinApp and the
+# Web API as built here, stubs/Install (the web front end's stand-in, the backup script), and the
+# installers, copy.bat among them, each the SetupProgram stand-in under the installer's name.
+inst=$run/install stage=$run/install.d setup=$root/stubs/SetupProgram/bin/Debug/SetupProgram.exe
+rm -rf "$inst" "$stage" && mkdir -p "$inst" "$stage/webapi/webapi" "$stage/v35" "$stage/v48"
+mkdir -p "$stage/winapp" && cp -r "$root/005_AlraTecPoSWinApp/src/bin" "$stage/winapp/winapp" && cp "$setup" "$stage/winapp/winapp/__copy.txt"
+(cd "$web" && cp -r bin Global.asax Web.config Views App_Browsers email templates tickets "$stage/webapi/webapi/")
+cp "$setup" "$stage/v35/dotNetFramework.v35.sp1.exe" && cp "$setup" "$stage/v48/dotNetFramework.v48.exe"
+for x in x64 x86; do
+    mkdir -p "$stage/sql.$x/sqlServerExpress2014.$x" "$stage/rewrite.$x"
+    cp "$setup" "$stage/sql.$x/sqlServerExpress2014.$x/install.bat" && cp "$setup" "$stage/rewrite.$x/IIS.UrlRewriteModule.$x.msi"
+done
+# zip_dir ZIP DIR: install/ZIP holds what DIR holds.
+zip_dir() { (cd "$2" && zip -qr "$inst/$1" .); }
+zip_dir winapp.zip "$stage/winapp"; zip_dir webapi.zip "$stage/webapi"
+zip_dir webapp.zip "$root/stubs/Install/webapp"; zip_dir db.zip "$root/stubs/Install/db"
+zip_dir dotNetFramework.v35.sp1.zip "$stage/v35"; zip_dir dotNetFramework.v48.zip "$stage/v48"
+for x in x64 x86; do zip_dir "sqlServerExpress2014.$x.zip" "$stage/sql.$x"; zip_dir "IIS.UrlRewriteModule.$x.zip" "$stage/rewrite.$x"; done
+rm -rf "$stage"
+
 sed -e "s|@RUN@|$run|g" -e "s|@WEB@|$web|g" -e "s|@SUC@|$suc|g" "$root/scripts/nginx.conf.in" >"$run/nginx.conf"
 [ -f "$run/nginx.pid" ] && kill -0 "$(cat "$run/nginx.pid")" 2>/dev/null || nginx -c "$run/nginx.conf"
 
