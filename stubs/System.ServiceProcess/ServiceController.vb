@@ -8,17 +8,12 @@ Imports System.Net.Sockets
 
 Public Enum ServiceControllerStatus
     Stopped = 1
-    StartPending = 2
-    StopPending = 3
     Running = 4
-    ContinuePending = 5
-    PausePending = 6
-    Paused = 7
 End Enum
 
 Public Class ServiceController
 
-    Public Const SqlServerService As String = "SQL Server (SQLEXPRESS2014)"
+    Private Const SqlServerService As String = "SQL Server (SQLEXPRESS2014)"
 
     Public Sub New()
     End Sub
