@@ -169,6 +169,9 @@ Public Class InventarioTests
     <Fact>
     Public Sub ArchivoDePedidosImportadoCreaUnPedidoPorSucursalYNoSeRepiteSinPermiso()
         Catalogo("alratecpos")
+        ' A product as producto/guardar stores it, without Caducidad, DiasCaducidad or Refrigeracion.
+        Movimiento("producto/guardar", New JObject From {{"IdProducto", 0}, {"CodigoProducto", codigo & "G"}, {"Nombre", codigo}, {"IdCategoria", codigo}, {"IdStatus", "A"},
+            {"ProductosPorTagRFID", 1}, {"IVA", 16}, {"AllSucursalProducto1N", New JArray}, {"AllSucursalProducto3N", New JArray}})
         Dim libro As Byte()
         Using excel As New ExcelPackage()
             Dim hoja = excel.Workbook.Worksheets.Add("Pedidos")

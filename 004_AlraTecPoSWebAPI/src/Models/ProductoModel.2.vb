@@ -117,11 +117,11 @@ Namespace Models
         Public Property SAPStockTransferDefecto As Boolean
         Public Property SAPStockTransferDocNumDefecto As String
 
-        Public Property Caducidad As Boolean
+        Public Property Caducidad As Boolean?
         Public Property CaducidadTxt As String
-        Public Property DiasCaducidad As Integer
+        Public Property DiasCaducidad As Integer?
 
-        Public Property Refrigeracion As Boolean
+        Public Property Refrigeracion As Boolean?
         Public Property RefrigeracionTxt As String
         Public Property NombreEtiqueta As String
 
