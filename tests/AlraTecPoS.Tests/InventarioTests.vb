@@ -42,8 +42,8 @@ Public Class InventarioTests
             Where(Function(e) e("IdSucursal").ToString() = sucursal).Sum(Function(e) CInt(e("CantidadExistencias")))
     End Function
 
-    Private Function Alta(idProducto As Integer, cantidad As Integer, Optional baseUrl As String = Nothing) As JToken
-        Return Movimiento("alta/guardar", New JObject From {{"IdAlta", "-"}, {"FechaTxt", hoy}, {"IdSucursal", codigo}, {"AllProductos",
+    Private Function Alta(idProducto As Integer, cantidad As Integer, Optional baseUrl As String = Nothing, Optional idAlta As String = "-") As JToken
+        Return Movimiento("alta/guardar", New JObject From {{"IdAlta", idAlta}, {"FechaTxt", hoy}, {"IdSucursal", codigo}, {"AllProductos",
             New JArray(New JObject From {{"IdProducto", idProducto}, {"CodigoProducto", codigo}, {"CantidadAlta", cantidad}, {"IdTipoAlta", "PRO"}})}}, baseUrl)
     End Function
 
@@ -52,6 +52,8 @@ Public Class InventarioTests
         Dim id = Catalogo("alratecpos")
         Assert.Equal("OK", Movimiento("existencias/guardar", New JObject From {{"IdSucursal", codigo}, {"IdProducto", id}, {"CodigoProducto", codigo}, {"CantidadMax", 9}, {"CantidadMed", 6}, {"CantidadMin", 3}}).ToString())
         Dim idAlta = Alta(id, 5)("IdAlta").ToString()
+        ' Saved again, the addition replaces its entry instead of adding a second one.
+        Alta(id, 5, idAlta:=idAlta)
         Dim baja = Movimiento("baja/guardar", New JObject From {{"IdBaja", "-"}, {"FechaTxt", hoy}, {"IdSucursal", codigo}, {"AllProductos",
             New JArray(New JObject From {{"IdProducto", id}, {"CodigoProducto", codigo}, {"CantidadBaja", 2}, {"IdTipoBaja", "MER"}})}})
 

@@ -219,7 +219,7 @@ Namespace Controllers
                 If sucursal.Alta = 0 Then
                     sucursal.Alta = CInt(GlobalFunctions.MexicoTime(Now).ToString("yy") & "001")
                 Else
-                    If sucursal.Alta.ToString.Substring(0, 2) = Now.ToString("yy") Then
+                    If sucursal.Alta.ToString.Substring(0, 2) = GlobalFunctions.MexicoTime(Now).ToString("yy") Then
                         'Este es el caso ideal, es el mismo año
                         sucursal.Alta += 1
                     Else
@@ -256,6 +256,10 @@ Namespace Controllers
                             Where p.IdAlta = newAlta.IdAlta _
                             Select p
                 _dbEntities.AltaProducto.RemoveRange(query.ToList)
+                Dim queryMov = From m In _dbEntities.SucursalMovimiento _
+                               Where m.IdAlta = newAlta.IdAlta _
+                               Select m
+                _dbEntities.SucursalMovimiento.RemoveRange(queryMov.ToList)
                 _dbEntities.SaveChanges()
             End If
 
