@@ -16,6 +16,13 @@ Namespace Controllers
             _dbEntities = New AlraTecPoSEntities()
         End Sub
 
+        Protected Overrides Sub Dispose(disposing As Boolean)
+            If disposing Then
+                _dbEntities.Dispose()
+            End If
+            MyBase.Dispose(disposing)
+        End Sub
+
         <HttpPost>
         <Route("archivo/upload2")>
         Public Function upload2() As HttpResponseMessage
@@ -51,7 +58,7 @@ Namespace Controllers
                 Next
 
                 Dim archivoUpload As String = provider.FileData(0).LocalFileName
-                Dim archivoName As String = Path.GetFileName(provider.Contents(0).Headers.ContentDisposition.FileName _
+                Dim archivoName As String = Path.GetFileName(provider.FileData(0).Headers.ContentDisposition.FileName _
                 .Replace("""", ""))
                 Dim carpetaBase As String = Path.GetFullPath(carpetaDestino).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
                 Dim rutaDestino As String = Path.GetFullPath(Path.Combine(carpetaBase, archivoName))
@@ -89,6 +96,10 @@ Namespace Controllers
 
             Catch ex As Exception
                 Return Request.CreateErrorResponse(HttpStatusCode.InternalServerError, ex)
+            Finally
+                For Each archivoData As MultipartFileData In provider.FileData
+                    File.Delete(archivoData.LocalFileName)
+                Next
             End Try
         End Function
 
