@@ -250,6 +250,10 @@ Namespace Controllers
                                                       Where p.IdBaja = newBaja.IdBaja
                                                       Select p).ToList
                 _dbEntities.BajaProducto.RemoveRange(prods)
+                Dim movs As List(Of SucursalMovimiento) = (From m In _dbEntities.SucursalMovimiento
+                                                           Where m.IdBaja = newBaja.IdBaja
+                                                           Select m).ToList
+                _dbEntities.SucursalMovimiento.RemoveRange(movs)
                 _dbEntities.SaveChanges()
             End If
 
