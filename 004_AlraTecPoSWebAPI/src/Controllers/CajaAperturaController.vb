@@ -64,16 +64,21 @@ Namespace Controllers
 
             If cajero = "all" Or cajero = "-" Then
                 ' Obtener todos los usuarios que tengan acceso a las sucursales.
+                Dim cajerosAgregados As New HashSet(Of String)
                 For Each idSucursalUsuario In listSucursales
                     Dim query = _dbEntities.Usuario.Where(Function(u) u.Sucursales.Contains(idSucursalUsuario))
                     Dim usuarios = query.Select(Function(u) New CatalogoModel With {.Id = u.Usuario1}).ToList
 
                     For Each usuario In usuarios
-                        listaCajeros &= AgregarParametro(listParameters, usuario.Id) & ","
+                        If cajerosAgregados.Add(usuario.Id) Then listaCajeros &= AgregarParametro(listParameters, usuario.Id) & ","
                     Next
                 Next
 
-                If listaCajeros.ElementAt(listaCajeros.Length - 1) = "," Then listaCajeros = listaCajeros.Remove(listaCajeros.Length - 1)
+                If listaCajeros = "" Then
+                    listaCajeros = "NULL"
+                ElseIf listaCajeros.ElementAt(listaCajeros.Length - 1) = "," Then
+                    listaCajeros = listaCajeros.Remove(listaCajeros.Length - 1)
+                End If
             Else
                 listaCajeros = AgregarParametro(listParameters, cajero)
             End If
@@ -164,6 +169,7 @@ Namespace Controllers
 
             If dbCajaApertura Is Nothing Then
                 dbCajaApertura = New CajaApertura
+                dbCajaApertura.Fecha = MexicoTime(Today)
                 dbCajaApertura.FechaCreacion = MexicoTime(Now)
                 dbCajaApertura.UsuarioCreacion = ValidateToken(token, False, "").Usuario
                 dbCajaApertura.IdStatus = "PR"
@@ -174,7 +180,6 @@ Namespace Controllers
             End If
 
             dbCajaApertura.IdCajaApertura = cajaApertura.IdCajaApertura
-            dbCajaApertura.Fecha = MexicoTime(Today)
             dbCajaApertura.IdTipoTurno = cajaApertura.IdTipoTurno
             dbCajaApertura.Cajero = cajaApertura.Cajero
             dbCajaApertura.Monto = cajaApertura.Monto
