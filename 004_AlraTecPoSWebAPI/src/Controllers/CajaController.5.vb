@@ -65,17 +65,17 @@ Namespace Controllers
                             ' A kit's stock is its scarcest component, counted in whole kits:
                             ' components with 10 and 6 units at 2 per kit give 5 and 3, so the kit
                             ' shows 3.
-                            returnExistencias = Convert.ToInt32(existencias.Item(0).CantidadExistencias / kitProducto.Cantidad)
+                            returnExistencias = Convert.ToInt32(Math.Floor(existencias.Item(0).CantidadExistencias / kitProducto.Cantidad))
                         Else
-                            Dim temp As Integer = Convert.ToInt32(existencias.Item(0).CantidadExistencias / kitProducto.Cantidad)
+                            Dim temp As Integer = Convert.ToInt32(Math.Floor(existencias.Item(0).CantidadExistencias / kitProducto.Cantidad))
                             If temp < returnExistencias Then
-                                returnExistencias = Convert.ToInt32(existencias.Item(0).CantidadExistencias / kitProducto.Cantidad)
+                                returnExistencias = Convert.ToInt32(Math.Floor(existencias.Item(0).CantidadExistencias / kitProducto.Cantidad))
                             End If
                         End If
                     End If
                 Next
 
-                getExistencias = returnExistencias
+                getExistencias = returnExistencias.GetValueOrDefault()
 
             Else
                 Dim codigoProducto As String = (From p In _dbEntities.Producto
@@ -121,17 +121,17 @@ Namespace Controllers
                             Exit For
                         Else
                             If returnExistencias Is Nothing Then
-                                returnExistencias = Convert.ToInt32(existencias.Item(0).CantidadExistencias / kit.Cantidad)
+                                returnExistencias = Convert.ToInt32(Math.Floor(existencias.Item(0).CantidadExistencias / kit.Cantidad))
                             Else
-                                Dim temp As Integer = Convert.ToInt32(existencias.Item(0).CantidadExistencias / kit.Cantidad)
+                                Dim temp As Integer = Convert.ToInt32(Math.Floor(existencias.Item(0).CantidadExistencias / kit.Cantidad))
                                 If temp < returnExistencias Then
-                                    returnExistencias = Convert.ToInt32(existencias.Item(0).CantidadExistencias / kit.Cantidad)
+                                    returnExistencias = Convert.ToInt32(Math.Floor(existencias.Item(0).CantidadExistencias / kit.Cantidad))
                                 End If
                             End If
                         End If
                     Next
 
-                    producto.Existencias = returnExistencias
+                    producto.Existencias = returnExistencias.GetValueOrDefault()
                 Else
                     ' Products with no stock row get 0 from DefaultIfEmpty. Several rows for one
                     ' product are added together, unlike the single-product overload, which takes
