@@ -188,7 +188,7 @@ Namespace Controllers
 									      v.IdCajaApertura = " & idCajaApertura & IIf(idCajaCorte > 0, " AND v.IdCajaCorte = " & idCajaCorte, " AND v.IdCajaCorte is null ") &
                 "
 									GROUP BY CONVERT(varchar, v.Fecha,10), v.IdSucursal, v.IdCajaCorte
-									UNION
+									UNION ALL
 									SELECT	2 as Orden, 'TOTAL VENTA NETA E IMPUESTOS', v.IdCajaCorte, 'Impuestos' as Descripcion, 
 											null as Conteo, SUM(v.IEPSMonto + v.IVAMonto) as Total
 									FROM	Venta v
@@ -197,7 +197,7 @@ Namespace Controllers
 									      v.IdCajaApertura = " & idCajaApertura & IIf(idCajaCorte > 0, " AND v.IdCajaCorte = " & idCajaCorte, " AND v.IdCajaCorte is null ") &
                 "
 									GROUP BY CONVERT(varchar, v.Fecha,10), v.IdSucursal, v.IdCajaCorte
-									UNION
+									UNION ALL
 									SELECT	3 as Orden, 'TOTAL VENTA NETA E IMPUESTOS', v.IdCajaCorte, 'Total' as Descripcion, 
 											null as Conteo, SUM(v.Total) as Total
 									FROM	Venta v
@@ -206,7 +206,7 @@ Namespace Controllers
 									      v.IdCajaApertura = " & idCajaApertura & IIf(idCajaCorte > 0, " AND v.IdCajaCorte = " & idCajaCorte, " AND v.IdCajaCorte is null ") &
                 "
 									GROUP BY CONVERT(varchar, v.Fecha,10), v.IdSucursal, v.IdCajaCorte
-									UNION
+									UNION ALL
 									SELECT	4 as Orden, 'TOTAL VENTA NETA E IMPUESTOS', v.IdCajaCorte, 'Descuentos' as Descripcion, 
 											null as Conteo, SUM(v.DescuentoMonto) * (-1) as Total
 									FROM	Venta v
@@ -215,7 +215,7 @@ Namespace Controllers
 									      v.IdCajaApertura = " & idCajaApertura & IIf(idCajaCorte > 0, " AND v.IdCajaCorte = " & idCajaCorte, " AND v.IdCajaCorte is null ") &
                 "
 									GROUP BY CONVERT(varchar, v.Fecha,10), v.IdSucursal, v.IdCajaCorte
-									UNION
+									UNION ALL
 									SELECT	5 as Orden, 'TOTAL VENTA NETA E IMPUESTOS', v.IdCajaCorte, 'Clientes Atendidos' as Descripcion, 
 											COUNT(v.Ticket) as Conteo, 0 as Total 
 									FROM	Venta v
@@ -241,7 +241,7 @@ Namespace Controllers
 									      v.IdCajaApertura = " & idCajaApertura & IIf(idCajaCorte > 0, " AND v.IdCajaCorte = " & idCajaCorte, " AND v.IdCajaCorte is null ") &
                 "
 									GROUP BY CONVERT(varchar, v.Fecha,10), v.IdSucursal, v.IdCajaCorte
-									UNION
+									UNION ALL
 									SELECT  1 as Orden,  'TOTAL FINAL', v.IdCajaCorte, 'Descuentos' as Descripcion,
 												null as Conteo, SUM(v.DescuentoMonto) * (-1) as Total
 									FROM	Venta v
@@ -250,7 +250,7 @@ Namespace Controllers
 									      v.IdCajaApertura = " & idCajaApertura & IIf(idCajaCorte > 0, " AND v.IdCajaCorte = " & idCajaCorte, " AND v.IdCajaCorte is null ") &
                 "
 									GROUP BY CONVERT(varchar, v.Fecha,10), v.IdSucursal, v.IdCajaCorte
-									UNION
+									UNION ALL
 									SELECT  2 as Orden,  'TOTAL FINAL', v.IdCajaCorte, 'Sub-total antes de Imp' as Descripcion,
 												null as Conteo, SUM(v.SubtotalAntesDeImpuestos) as Total
 									FROM	Venta v
@@ -259,7 +259,7 @@ Namespace Controllers
 									      v.IdCajaApertura = " & idCajaApertura & IIf(idCajaCorte > 0, " AND v.IdCajaCorte = " & idCajaCorte, " AND v.IdCajaCorte is null ") &
                 "
 									GROUP BY CONVERT(varchar, v.Fecha,10), v.IdSucursal, v.IdCajaCorte
-									UNION
+									UNION ALL
 									SELECT  3 as Orden, 'TOTAL FINAL', v.IdCajaCorte, 'Impuesto IEPS' as Descripcion,
 												null as Conteo, SUM(v.IEPSMonto) as Total
 									FROM	Venta v
@@ -268,7 +268,7 @@ Namespace Controllers
 									      v.IdCajaApertura = " & idCajaApertura & IIf(idCajaCorte > 0, " AND v.IdCajaCorte = " & idCajaCorte, " AND v.IdCajaCorte is null ") &
                 "
 									GROUP BY CONVERT(varchar, v.Fecha,10), v.IdSucursal, v.IdCajaCorte
-									UNION
+									UNION ALL
 									SELECT  4 as Orden, 'TOTAL FINAL', v.IdCajaCorte, 'Impuesto IVA' as Descripcion,
 												null as Conteo, SUM(v.IVAMonto) as Total
 									FROM	Venta v
@@ -277,7 +277,7 @@ Namespace Controllers
 									      v.IdCajaApertura = " & idCajaApertura & IIf(idCajaCorte > 0, " AND v.IdCajaCorte = " & idCajaCorte, " AND v.IdCajaCorte is null ") &
                 "
 									GROUP BY CONVERT(varchar, v.Fecha,10), v.IdSucursal, v.IdCajaCorte
-									UNION
+									UNION ALL
 									SELECT  5 as Orden, 'TOTAL FINAL', v.IdCajaCorte, 'Total Final' as Descripcion,
 												null as Conteo, SUM(v.Total) as Total
 									FROM	Venta v
@@ -286,7 +286,7 @@ Namespace Controllers
 									      v.IdCajaApertura = " & idCajaApertura & IIf(idCajaCorte > 0, " AND v.IdCajaCorte = " & idCajaCorte, " AND v.IdCajaCorte is null ") &
                 "
 									GROUP BY CONVERT(varchar, v.Fecha,10), v.IdSucursal, v.IdCajaCorte	
-									UNION
+									UNION ALL
 									SELECT	6 as Orden, 'TOTAL FINAL', v.IdCajaCorte, 'Clientes Atendidos Sucursal' as Descripcion, 
 											COUNT(v.Ticket) as Conteo, 0 as Total 
 									FROM	Venta v
@@ -295,7 +295,7 @@ Namespace Controllers
 									      v.IdCajaApertura = " & idCajaApertura & IIf(idCajaCorte > 0, " AND v.IdCajaCorte = " & idCajaCorte, " AND v.IdCajaCorte is null ") &
                 "
 									GROUP BY CONVERT(varchar, v.Fecha,10), v.IdSucursal, v.IdCajaCorte
-									UNION
+									UNION ALL
 									SELECT	7 as Orden, 'TOTAL FINAL', v.IdCajaCorte, 'Clientes Apps' as Descripcion, 
 											COUNT(v.Ticket) as Conteo, 0 as Total 
 									FROM	Venta v
@@ -323,7 +323,7 @@ Namespace Controllers
 										v.IdCajaApertura = " & idCajaApertura & IIf(idCajaCorte > 0, " AND v.IdCajaCorte = " & idCajaCorte, " AND v.IdCajaCorte is null ") &
                 "
 									GROUP BY CONVERT(varchar, v.Fecha, 10), v.IdSucursal, v.IdCajaCorte
-									UNION
+									UNION ALL
 									SELECT  1 as Orden, 'TOTAL APP REPARTO' as Seccion, v.IdCajaCorte, 'Rappi' as Descripcion,
 										SUM(vp.Cantidad) as Cantidad, null as Precio, SUM(vp.SubTotal) as Total
 									FROM	Venta v
@@ -333,7 +333,7 @@ Namespace Controllers
 										v.IdCajaApertura = " & idCajaApertura & IIf(idCajaCorte > 0, " AND v.IdCajaCorte = " & idCajaCorte, " AND v.IdCajaCorte is null ") &
                 "
 									GROUP BY CONVERT(varchar, v.Fecha, 10), v.IdSucursal, v.IdCajaCorte
-									UNION
+									UNION ALL
 									SELECT  2 as Orden, 'TOTAL APP REPARTO' as Seccion, v.IdCajaCorte, 'Didi Food' as Descripcion,
 										SUM(vp.Cantidad) as Cantidad, null as Precio, SUM(vp.SubTotal) as Total
 									FROM	Venta v
@@ -367,7 +367,7 @@ Namespace Controllers
 										v.IdCajaApertura = " & idCajaApertura & IIf(idCajaCorte > 0, " AND v.IdCajaCorte = " & idCajaCorte, " AND v.IdCajaCorte is null ") &
                 "
 									GROUP BY CONVERT(varchar, v.Fecha, 10), v.IdSucursal, v.IdCajaCorte, vp.CodigoProducto, p.Nombre, vp.PrecioLista
-									UNION
+									UNION ALL
 									SELECT  1 as Orden, 'TOTAL APP REPARTO' as Seccion, v.IdCajaCorte, 
 									len(vp.CodigoProducto), vp.CodigoProducto + ' - ' + p.Nombre as Descripcion,
 										SUM(vp.Cantidad) as Cantidad, null as Precio, SUM(vp.SubTotal) as Total
@@ -379,7 +379,7 @@ Namespace Controllers
 										v.IdCajaApertura = " & idCajaApertura & IIf(idCajaCorte > 0, " AND v.IdCajaCorte = " & idCajaCorte, " AND v.IdCajaCorte is null ") &
                 "
 									GROUP BY CONVERT(varchar, v.Fecha, 10), v.IdSucursal, v.IdCajaCorte, vp.CodigoProducto, p.Nombre, vp.PrecioLista
-									UNION
+									UNION ALL
 									SELECT  2 as Orden, 'TOTAL APP REPARTO' as Seccion, v.IdCajaCorte, 
 									len(vp.CodigoProducto), vp.CodigoProducto + ' - ' + p.Nombre as Descripcion,
 										SUM(vp.Cantidad) as Cantidad, null as Precio, SUM(vp.SubTotal) as Total
