@@ -68,8 +68,8 @@ Namespace Controllers
                                       Select s).ToList()
                 End If
 
-                ' If no branch is left, sucursales stays empty and the query reads "IN ()", which
-                ' SQL Server rejects.
+                ' If no branch is left, sucursales stays empty and an empty result is returned
+                ' without running the query.
                 For Each s As SucursalModel In listSucursales
                     If sucursales.Length > 0 Then
                         sucursales &= ","
@@ -80,6 +80,10 @@ Namespace Controllers
                     sucursales &= "@suc" & sucursalList.Count
                     sucursalList.Add(s.IdSucursal)
                 Next
+
+                If sucursales.Length = 0 Then
+                    Return Request.CreateResponse(HttpStatusCode.OK, New List(Of CajaCorteModel))
+                End If
             Else
                 Dim idUsuario As Integer = oToken.IdUsuario
 
