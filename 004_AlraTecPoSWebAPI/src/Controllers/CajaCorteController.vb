@@ -145,15 +145,15 @@ Namespace Controllers
 
             'Obtener las ventas de Uber Eats
             rDatosCorte.VentaUber = (From v In _dbEntities.Venta
-                            Where v.Uber = True And v.IdCajaApertura = idCajaApertura).Select(Of Double)(Function(v) v.Total).DefaultIfEmpty().Sum()
+                            Where v.Uber = True And v.IdStatus <> "CAN" And v.IdCajaApertura = idCajaApertura).Select(Of Double)(Function(v) v.Total).DefaultIfEmpty().Sum()
 
             'Obtener las ventas de Rappi
             rDatosCorte.VentaRappi = (From v In _dbEntities.Venta
-                            Where v.Rappi = True And v.IdCajaApertura = idCajaApertura).Select(Of Double)(Function(v) v.Total).DefaultIfEmpty().Sum()
+                            Where v.Rappi = True And v.IdStatus <> "CAN" And v.IdCajaApertura = idCajaApertura).Select(Of Double)(Function(v) v.Total).DefaultIfEmpty().Sum()
 
             'Obtener las ventas de Didi oficial
             rDatosCorte.VentaDidi = (From v In _dbEntities.Venta
-                            Where v.Didi = True And v.IdCajaApertura = idCajaApertura).Select(Of Double)(Function(v) v.Total).DefaultIfEmpty().Sum()
+                            Where v.Didi = True And v.IdStatus <> "CAN" And v.IdCajaApertura = idCajaApertura).Select(Of Double)(Function(v) v.Total).DefaultIfEmpty().Sum()
 
 
             Return Request.CreateResponse(Of CajaCorteTotalModel)(HttpStatusCode.OK, rDatosCorte)
