@@ -146,9 +146,9 @@ Namespace Controllers
                     ' "04" returns months with Id up to 12 and "05" returns Ids from 13 up. Any
                     ' other value returns an empty list. CDbl compares ids numerically, so "02"
                     ' counts as 2.
-                    StrucCatalogo = (From u In _dbEntities.SATMeses Where CDbl(u.IdMeses) <= 12 Select New CatalogoModel With {.Id = u.IdMeses, .Texto = u.Nombre}).OrderBy(Function(u) u.Id).ToList()
+                    StrucCatalogo = (From u In _dbEntities.SATMeses.AsEnumerable() Where CDbl(u.IdMeses) <= 12 Select New CatalogoModel With {.Id = u.IdMeses, .Texto = u.Nombre}).OrderBy(Function(u) u.Id).ToList()
                 ElseIf idPeriodicidad = "05" Then
-                    StrucCatalogo = (From u In _dbEntities.SATMeses Where CDbl(u.IdMeses) >= 13 Select New CatalogoModel With {.Id = u.IdMeses, .Texto = u.Nombre}).OrderBy(Function(u) u.Id).ToList()
+                    StrucCatalogo = (From u In _dbEntities.SATMeses.AsEnumerable() Where CDbl(u.IdMeses) >= 13 Select New CatalogoModel With {.Id = u.IdMeses, .Texto = u.Nombre}).OrderBy(Function(u) u.Id).ToList()
                 End If
 
                 For Each item In StrucCatalogo
@@ -276,6 +276,13 @@ Namespace Controllers
 
             Return ConfigFacturaGlobal
         End Function
+
+        Protected Overrides Sub Dispose(disposing As Boolean)
+            If disposing Then
+                _dbEntities.Dispose()
+            End If
+            MyBase.Dispose(disposing)
+        End Sub
 
     End Class
 End Namespace
