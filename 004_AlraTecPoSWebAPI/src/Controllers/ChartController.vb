@@ -70,7 +70,7 @@ Namespace Controllers
                                 End If
                                 sucursalesTxtTmp &= suc.IdSucursal
                             Next
-                            sucursalesTxt = sucursalesTxt.Replace(valor, sucursalesTxtTmp)
+                            sucursalesTxt = String.Join(",", sucursalesTxt.Split(",").Select(Function(x) If(x = valor, sucursalesTxtTmp, x)))
                         End If
                     Next
                 End If
@@ -494,7 +494,7 @@ Namespace Controllers
                                 End If
                                 sucursalesTxtTmp &= suc.IdSucursal
                             Next
-                            sucursalesTxt = sucursalesTxt.Replace(valor, sucursalesTxtTmp)
+                            sucursalesTxt = String.Join(",", sucursalesTxt.Split(",").Select(Function(x) If(x = valor, sucursalesTxtTmp, x)))
                         End If
                     Next
                 End If
