@@ -152,12 +152,13 @@ Namespace Controllers
         Public Function migrar(<System.Web.Http.FromUri> ByVal token As String) As System.Net.Http.HttpResponseMessage
             Dim Opcion As String = "cliente/migrar/" & token
             Dim IP As String = System.Web.HttpContext.Current.Request.UserHostAddress
-            If token <> "MIGRATION_TOKEN_PLACEHOLDER" Then Return Request.CreateResponse(Of Models.ErrorModel)(HttpStatusCode.Unauthorized, AlraTec.PoS.WebAPI.GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, Opcion, "El token es inválido"))
+            If token <> System.Configuration.ConfigurationManager.AppSettings("ClienteMigrarToken") Then Return Request.CreateResponse(Of Models.ErrorModel)(HttpStatusCode.Unauthorized, AlraTec.PoS.WebAPI.GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, Opcion, "El token es inválido"))
             _dbEntities.Database.ExecuteSqlCommand("DELETE FROM cliente")
 
             Dim dbGestorEntities As New ClassLibrary.alraTecGestorEntities
 
             Dim clientes As List(Of ClassLibrary.FE100_CLI) = dbGestorEntities.FE100_CLI.OrderBy(Function(a) a.CLIENTE).Select(Function(a) a).ToList
+            dbGestorEntities.Dispose()
             Dim i As Integer = 1
             For Each row As AlraTec.PoS.ClassLibrary.FE100_CLI In clientes
                 Dim insert As String = "INSERT INTO [dbo].[Cliente]
@@ -227,7 +228,7 @@ Namespace Controllers
                 If row.ESTADO Is Nothing Then
                     paramsArray.Add(New SqlClient.SqlParameter("@IdEstado", WebApi.GlobalFunctions.DBNullIfNothingOrEmpty(row.ESTADO)))
                 Else
-                    Dim estado As String = CStr(WebApi.GlobalFunctions.DBNullIfNothingOrEmpty(row.ESTADO))
+                    Dim estado As String = CStr(row.ESTADO)
                     Select Case estado
                         Case "AGS"
                             estado = "AGU"
