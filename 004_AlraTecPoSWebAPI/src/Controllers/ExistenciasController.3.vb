@@ -32,11 +32,15 @@ Namespace Controllers
             ' Drops the time of day so that every branch is queried for the same calendar date.
             Dim Hoy As New Date(Now.Year, Now.Month, Now.Day)
 
-            ' Single throws if no product has this code, or if more than one does, so an unknown
-            ' code fails the whole request instead of returning an empty list.
-            Dim IdProducto As Integer = (From p In _dbEntities.Producto
-                                         Where p.CodigoProducto = codigo
-                                         Select id = p.IdProducto).Single
+            ' If no product has this code, or if more than one does, an error response is returned.
+            Dim IdsProducto As List(Of Integer) = (From p In _dbEntities.Producto
+                                                   Where p.CodigoProducto = codigo
+                                                   Select id = p.IdProducto).Take(2).ToList
+            If IdsProducto.Count <> 1 Then
+                Return Me.Request.CreateResponse(HttpStatusCode.NotFound,
+                                                 GlobalFunctions.CreateError(HttpStatusCode.NotFound, NombreMetodo, "El código de producto no es válido"))
+            End If
+            Dim IdProducto As Integer = IdsProducto(0)
 
             ' Only branches with status "A" are reported, and their order by Orden sets the order
             ' of the rows in the response.
