@@ -31,7 +31,7 @@ Namespace Controllers
                     Dim cantExistDia5 As Nullable(Of Integer) = Nothing
 
                     ' If a kit has no ProductoKit rows, its counts stay Nothing and are written
-                    ' back as Nothing.
+                    ' back as 0.
                     Dim kits = _dbEntities.ProductoKit.Where(Function(a) a.IdProductoCompra = pr.IdProducto).ToList()
                     For Each k In kits
                         ' SingleOrDefault throws if allProductos holds the same IdProducto twice.
@@ -50,48 +50,47 @@ Namespace Controllers
                         End If
 
                         If cantExist Is Nothing Then
-                            ' "/" is floating division in VB, and Convert.ToInt32 rounds half to
-                            ' even. With 7 units and 2 per kit, 3.5 becomes 4; with 5 units, 2.5
-                            ' becomes 2.
-                            cantExist = Convert.ToInt32(pComp.CantidadExistenciasDia1 / k.Cantidad)
-                        ElseIf Convert.ToInt32(pComp.CantidadExistenciasDia1 / k.Cantidad) < cantExist Then
-                            cantExist = Convert.ToInt32(pComp.CantidadExistenciasDia1 / k.Cantidad)
+                            ' Only whole kits count: with 7 units and 2 per kit, 3.5 becomes 3;
+                            ' with 5 units, 2.5 becomes 2.
+                            cantExist = kitsCompletos(pComp.CantidadExistenciasDia1, k.Cantidad)
+                        ElseIf kitsCompletos(pComp.CantidadExistenciasDia1, k.Cantidad) < cantExist Then
+                            cantExist = kitsCompletos(pComp.CantidadExistenciasDia1, k.Cantidad)
                         End If
 
                         If cantExistDia2 Is Nothing Then
-                            cantExistDia2 = Convert.ToInt32(pComp.CantidadExistenciasDia2 / k.Cantidad)
-                        ElseIf Convert.ToInt32(pComp.CantidadExistenciasDia2 / k.Cantidad) < cantExistDia2 Then
-                            cantExistDia2 = Convert.ToInt32(pComp.CantidadExistenciasDia2 / k.Cantidad)
+                            cantExistDia2 = kitsCompletos(pComp.CantidadExistenciasDia2, k.Cantidad)
+                        ElseIf kitsCompletos(pComp.CantidadExistenciasDia2, k.Cantidad) < cantExistDia2 Then
+                            cantExistDia2 = kitsCompletos(pComp.CantidadExistenciasDia2, k.Cantidad)
                         End If
 
                         If cantExistDia3 Is Nothing Then
-                            cantExistDia3 = Convert.ToInt32(pComp.CantidadExistenciasDia3 / k.Cantidad)
-                        ElseIf Convert.ToInt32(pComp.CantidadExistenciasDia3 / k.Cantidad) < cantExistDia3 Then
-                            cantExistDia3 = Convert.ToInt32(pComp.CantidadExistenciasDia3 / k.Cantidad)
+                            cantExistDia3 = kitsCompletos(pComp.CantidadExistenciasDia3, k.Cantidad)
+                        ElseIf kitsCompletos(pComp.CantidadExistenciasDia3, k.Cantidad) < cantExistDia3 Then
+                            cantExistDia3 = kitsCompletos(pComp.CantidadExistenciasDia3, k.Cantidad)
                         End If
 
                         If cantExistDia4 Is Nothing Then
-                            cantExistDia4 = Convert.ToInt32(pComp.CantidadExistenciasDia4 / k.Cantidad)
-                        ElseIf Convert.ToInt32(pComp.CantidadExistenciasDia4 / k.Cantidad) < cantExistDia4 Then
-                            cantExistDia4 = Convert.ToInt32(pComp.CantidadExistenciasDia4 / k.Cantidad)
+                            cantExistDia4 = kitsCompletos(pComp.CantidadExistenciasDia4, k.Cantidad)
+                        ElseIf kitsCompletos(pComp.CantidadExistenciasDia4, k.Cantidad) < cantExistDia4 Then
+                            cantExistDia4 = kitsCompletos(pComp.CantidadExistenciasDia4, k.Cantidad)
                         End If
 
                         If cantExistDia5 Is Nothing Then
-                            cantExistDia5 = Convert.ToInt32(pComp.CantidadExistenciasDia5 / k.Cantidad)
-                        ElseIf Convert.ToInt32(pComp.CantidadExistenciasDia5 / k.Cantidad) < cantExistDia5 Then
-                            cantExistDia5 = Convert.ToInt32(pComp.CantidadExistenciasDia5 / k.Cantidad)
+                            cantExistDia5 = kitsCompletos(pComp.CantidadExistenciasDia5, k.Cantidad)
+                        ElseIf kitsCompletos(pComp.CantidadExistenciasDia5, k.Cantidad) < cantExistDia5 Then
+                            cantExistDia5 = kitsCompletos(pComp.CantidadExistenciasDia5, k.Cantidad)
                         End If
 
                         'codigo del Kit
                         pComp.CodigoProductoKit &= "-" & pr.CodigoProducto
                     Next
                     ' CantidadExistencias takes the day-1 figure.
-                    pr.CantidadExistencias = cantExist
-                    pr.CantidadExistenciasDia1 = cantExist
-                    pr.CantidadExistenciasDia2 = cantExistDia2
-                    pr.CantidadExistenciasDia3 = cantExistDia3
-                    pr.CantidadExistenciasDia4 = cantExistDia4
-                    pr.CantidadExistenciasDia5 = cantExistDia5
+                    pr.CantidadExistencias = cantExist.GetValueOrDefault()
+                    pr.CantidadExistenciasDia1 = cantExist.GetValueOrDefault()
+                    pr.CantidadExistenciasDia2 = cantExistDia2.GetValueOrDefault()
+                    pr.CantidadExistenciasDia3 = cantExistDia3.GetValueOrDefault()
+                    pr.CantidadExistenciasDia4 = cantExistDia4.GetValueOrDefault()
+                    pr.CantidadExistenciasDia5 = cantExistDia5.GetValueOrDefault()
                 End If
 
 
@@ -99,6 +98,10 @@ Namespace Controllers
 
             Return allProductos
 
+        End Function
+
+        Private Function kitsCompletos(existencias As Object, cantidad As Object) As Integer
+            Return Convert.ToInt32(Math.Floor(Convert.ToDecimal(existencias) / Convert.ToDecimal(cantidad)))
         End Function
 
         ''' <summary>
