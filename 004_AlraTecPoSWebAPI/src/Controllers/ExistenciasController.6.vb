@@ -36,11 +36,13 @@ Namespace Controllers
 								 WHERE WhsCode NOT IN ('201', '203', '204', '205', '300', '301', '302')
 								 ORDER BY WhsCode, ItemCode"
 
-            Dim dbSAP As New AlraTecPoSEntities("AlraTecSAPCnx")
+            Dim allMaxsSAP As List(Of ProductoExistenciaConfigModel)
+            Using dbSAP As New AlraTecPoSEntities("AlraTecSAPCnx")
             ' A null MaxStock arrives as 0 because of ISNULL, and those rows are still inserted
             ' with all three levels at 0. The SAP warehouse code is matched against IdSucursal by
             ' plain string equality.
-            Dim allMaxsSAP As List(Of ProductoExistenciaConfigModel) = dbSAP.Database.SqlQuery(Of ProductoExistenciaConfigModel)(strQuery).ToList
+            allMaxsSAP = dbSAP.Database.SqlQuery(Of ProductoExistenciaConfigModel)(strQuery).ToList
+            End Using
 
             ' trae todos los productos
             Dim allPOS = (_dbEntities.Producto.Select(Function(p) New With {p.IdProducto, p.CodigoProducto})).ToList
@@ -49,6 +51,7 @@ Namespace Controllers
             Dim sucursales As List(Of Sucursal) = (From s In _dbEntities.Sucursal Where s.IdStatus = "A" And s.IdTipoSucursal = "PLS" Select s).ToList
 
             For Each cfg As Sucursal In sucursales
+              Using tx = _dbEntities.Database.BeginTransaction()
 
                 Dim strQuery2 As String = "UPDATE sucursalProducto 
 										SET IdStatus = 'I'
@@ -130,6 +133,8 @@ Namespace Controllers
                 ' The raw SQL commands run immediately. This SaveChanges only persists the
                 ' branch's edit stamp.
                 _dbEntities.SaveChanges()
+                tx.Commit()
+              End Using
             Next
 
             ' guarda el registro
