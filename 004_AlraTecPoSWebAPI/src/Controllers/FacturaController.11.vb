@@ -66,9 +66,9 @@ Namespace Controllers
 
 				For Each venta In allVentas
 					For Each partida In venta.AllPartidas
-						' Only codes longer than four characters count as the CV class here.
+						' Only codes of exactly four characters are PT; all others count as the CV class here.
 						' Whatever remains of the target is assigned to PT.
-						If partida.CodigoProducto.Length > 4 Then
+						If partida.CodigoProducto.Length <> 4 Then
 							sumaDisponibleCV += partida.Subtotal
 							sumaElegidaCV += partida.Subtotal + (partida.Subtotal * comisionCV / 100)
 						End If
