@@ -19,6 +19,8 @@ Namespace Controllers
     Partial Public Class FacturaController
         Inherits System.Web.Http.ApiController
 
+        Private Shared ReadOnly _folioPlataformasLock As New Object()
+
         Private Function SaveFacturaPlataformas(ByVal factura As FacturaSaveModel, ByVal facturaSucursal As VentaPorSucursalModel, ByVal allConfig As List(Of ConfiguracionModel), ByVal token As String) As Factura
 
             'En caso de facturas plataformas se creara una nueva factura pero en lugar de venta, el detalle seran los eventos de factura - 2021-01-05'
@@ -29,6 +31,7 @@ Namespace Controllers
             With nFactura
 
                 'Consecutivo
+                SyncLock _folioPlataformasLock
                 Dim nConfiguracion = _dbEntities.Configuracion.Where(Function(c) c.IdConfiguracion = "FacturaPlataformasFolio").Select(Function(c) c).Single()
                 ' The folio is a two-digit year followed by a four-digit counter. For example,
                 ' 240017 in year 24 becomes 240018, and in year 25 it restarts at 250001. A stored
@@ -50,6 +53,7 @@ Namespace Controllers
 
                 ' The id and the folio are the same string, for example PLS-FP240018.
                 .IdFactura = "PLS-FP" & nConfiguracion.Valor
+                End SyncLock
                 .Serie = "PLS-FP"
                 .IdTipoPlataforma = factura.IdPlataforma
                 .IdEventoFactura = facturaSucursal.IdEventoFactura
