@@ -51,8 +51,7 @@ Namespace Controllers
 
             ' Distinct keeps a sale linked more than once from repeating its lines.
             Dim ventas = _dbEntities.FacturaVenta.Where(Function(fv) fv.IdFactura = fac.IdFactura).Select(Function(fv) fv.Venta.IdVenta).Distinct().ToList()
-            ' Ordering by ticket and then line id fixes the order of the concepts and decides
-            ' which line supplies the summary rates.
+            ' Ordering by ticket and then line id fixes the order of the concepts.
             Dim vpro = _dbEntities.VentaProducto.Where(Function(vp) ventas.Contains(vp.IdVenta)).OrderBy(Function(vp) vp.Venta.Ticket).ThenBy(Function(vp) vp.IdVentaProducto).Select(Function(vp) vp).ToList()
 
             Dim conceptos As New List(Of ComprobanteConcepto)
@@ -132,28 +131,29 @@ Namespace Controllers
                 End Select
             Next
             If totalImpuestosTrasladados002 > 0 Then
-                ' The invoice-level rate comes from the first taxed line in ticket order. Lines at
-                ' any other rate still add into this single total.
-                Dim iva As String = vpro.Where(Function(vp) vp.IVAMonto > 0).Select(Function(vp) vp.IVAPorcentaje).First()
-                traslados.Add(
-                    New ComprobanteImpuestosTraslado With {
-                        .Impuesto = "002",
-                        .TipoFactor = "Tasa",
-                        .TasaOCuota = (iva / 100).ToString().PadRight(8, "0"),
-                        .Importe = FormatNumber(totalImpuestosTrasladados002, 4, TriState.UseDefault, TriState.UseDefault, TriState.False)
-                    }
-                )
+                ' One invoice-level entry per distinct rate, each with the sum of its lines.
+                For Each grupoIva In conceptos.Where(Function(c) c.Impuestos IsNot Nothing).SelectMany(Function(c) c.Impuestos.Traslados).Where(Function(t) t.Impuesto = "002").GroupBy(Function(t) t.TasaOCuota)
+                    traslados.Add(
+                        New ComprobanteImpuestosTraslado With {
+                            .Impuesto = "002",
+                            .TipoFactor = "Tasa",
+                            .TasaOCuota = grupoIva.Key,
+                            .Importe = FormatNumber(grupoIva.Sum(Function(t) CDbl(t.Importe)), 4, TriState.UseDefault, TriState.UseDefault, TriState.False)
+                        }
+                    )
+                Next
             End If
             If totalImpuestosTrasladados003 > 0 Then
-                Dim ieps As String = vpro.Where(Function(vp) vp.IEPSMonto > 0).Select(Function(vp) vp.IEPSPorcentaje).First()
-                traslados.Add(
-                    New ComprobanteImpuestosTraslado With {
-                        .Impuesto = "003",
-                        .TipoFactor = "Tasa",
-                        .TasaOCuota = (ieps / 100).ToString().PadRight(8, "0"),
-                        .Importe = FormatNumber(totalImpuestosTrasladados003, 4, TriState.UseDefault, TriState.UseDefault, TriState.False)
-                    }
-                )
+                For Each grupoIeps In conceptos.Where(Function(c) c.Impuestos IsNot Nothing).SelectMany(Function(c) c.Impuestos.Traslados).Where(Function(t) t.Impuesto = "003").GroupBy(Function(t) t.TasaOCuota)
+                    traslados.Add(
+                        New ComprobanteImpuestosTraslado With {
+                            .Impuesto = "003",
+                            .TipoFactor = "Tasa",
+                            .TasaOCuota = grupoIeps.Key,
+                            .Importe = FormatNumber(grupoIeps.Sum(Function(t) CDbl(t.Importe)), 4, TriState.UseDefault, TriState.UseDefault, TriState.False)
+                        }
+                    )
+                Next
             End If
 
             Dim imps As New ComprobanteImpuestos
