@@ -31,7 +31,7 @@ Namespace Controllers
                                 Where c.IdColonia = fac.ReceptorIdColonia AndAlso c.CodigoPostal = fac.ReceptorCodigoPostal
                                 Select c.Nombre).FirstOrDefault
 
-                    .colonia = .colonia.ToUpper
+                    .colonia = .colonia?.ToUpper
                 Else
                     .colonia = fac.ReceptorColonia.ToUpper
                 End If
@@ -75,6 +75,11 @@ Namespace Controllers
                 .colonia = (From c In _dbEntities.Colonia
                             Where c.IdColonia = sucursal.IdColonia And c.CodigoPostal = sucursal.CodigoPostal
                             Select c.Nombre).FirstOrDefault
+                If .colonia Is Nothing Then
+                    .colonia = (From c In _dbEntities.Colonia
+                                Where c.IdColonia = sucursal.IdColonia
+                                Select c.Nombre).FirstOrDefault
+                End If
                 .colonia = .colonia.ToUpper
                 .codigoPostal = sucursal.CodigoPostal
                 ' State, municipality and country names are used as stored, not upper-cased like
@@ -153,7 +158,7 @@ Namespace Controllers
                     .colonia = (From c In _dbEntities.Colonia
                                 Where c.IdColonia = sucursal.IdColonia And c.CodigoPostal = sucursal.CodigoPostal
                                 Select c.Nombre).FirstOrDefault
-                    .colonia = .colonia.ToUpper
+                    .colonia = .colonia?.ToUpper
                     .codigoPostal = sucursal.CodigoPostal
                     .estado = sucursal.EstadoTxt
                     .municipio = sucursal.MunicipioTxt
