@@ -134,6 +134,8 @@ Namespace Controllers
                         Dim imps As New CFDI_v4.ComprobanteConceptoImpuestos
                         imps.Traslados = impConc.ToArray
                         cpt.Impuestos = imps
+                    Else
+                        cpt.ObjetoImp = "01"
                     End If
 
                     conceptos.Add(cpt)
@@ -167,33 +169,28 @@ Namespace Controllers
             Next
 
             If totalIVAValor > 0 Then
-                ' The summary uses one IVA entry, with the rate taken from the first product that
-                ' has a positive rate, in ticket order. All IVA lines are summed under that rate.
-                Dim tasaIVA As String = (From vp In vProductos
-                                         Where vp.IVAPorcentaje > 0
-                                         Select vp.IVAPorcentaje).First
-
-                impGenTras.Add(New CFDI_v4.ComprobanteImpuestosTraslado With {
-                    .Impuesto = "002",
-                    .TipoFactor = "Tasa",
-                    .TasaOCuota = (tasaIVA / 100).ToString.PadRight(8, "0"),
-                    .Base = FormatNumber(totalIVABase, 4, , , TriState.False),
-                    .Importe = FormatNumber(totalIVAValor, 4, , , TriState.False)
-                })
+                ' One summary entry per IVA rate, each with the sums of its lines.
+                For Each grupoIva In conceptos.Where(Function(c) c.Impuestos IsNot Nothing).SelectMany(Function(c) c.Impuestos.Traslados).Where(Function(t) t.Impuesto = "002").GroupBy(Function(t) t.TasaOCuota)
+                    impGenTras.Add(New CFDI_v4.ComprobanteImpuestosTraslado With {
+                        .Impuesto = "002",
+                        .TipoFactor = "Tasa",
+                        .TasaOCuota = grupoIva.Key,
+                        .Base = FormatNumber(grupoIva.Sum(Function(t) CDbl(t.Base)), 4, , , TriState.False),
+                        .Importe = FormatNumber(grupoIva.Sum(Function(t) CDbl(t.Importe)), 4, , , TriState.False)
+                    })
+                Next
             End If
 
             If totalIEPSValor > 0 Then
-                Dim tasaIEPS As String = (From vp In vProductos
-                                          Where vp.IEPSPorcentaje > 0
-                                          Select vp.IEPSPorcentaje).First
-
-                impGenTras.Add(New CFDI_v4.ComprobanteImpuestosTraslado With {
-                    .Impuesto = "003",
-                    .TipoFactor = "Tasa",
-                    .TasaOCuota = (tasaIEPS / 100).ToString.PadRight(8, "0"),
-                    .Base = FormatNumber(totalIEPSBase, 4, , , TriState.False),
-                    .Importe = FormatNumber(totalIEPSValor, 4, , , TriState.False)
-                })
+                For Each grupoIeps In conceptos.Where(Function(c) c.Impuestos IsNot Nothing).SelectMany(Function(c) c.Impuestos.Traslados).Where(Function(t) t.Impuesto = "003").GroupBy(Function(t) t.TasaOCuota)
+                    impGenTras.Add(New CFDI_v4.ComprobanteImpuestosTraslado With {
+                        .Impuesto = "003",
+                        .TipoFactor = "Tasa",
+                        .TasaOCuota = grupoIeps.Key,
+                        .Base = FormatNumber(grupoIeps.Sum(Function(t) CDbl(t.Base)), 4, , , TriState.False),
+                        .Importe = FormatNumber(grupoIeps.Sum(Function(t) CDbl(t.Importe)), 4, , , TriState.False)
+                    })
+                Next
             End If
 
 
