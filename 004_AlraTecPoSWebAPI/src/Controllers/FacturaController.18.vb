@@ -37,7 +37,7 @@ Namespace Controllers
                     ' The customer's colony is looked up by both id and postal code. Without an
                     ' id, the free-text colony is used instead.
                     .colonia = (From c As Colonia In _dbEntities.Colonia Where c.IdColonia = fac.ReceptorIdColonia AndAlso c.CodigoPostal = fac.ReceptorCodigoPostal Select c.Nombre).FirstOrDefault
-                    .colonia = .colonia.ToUpper
+                    .colonia = .colonia?.ToUpper
                 Else
                     .colonia = fac.ReceptorColonia.ToUpper
                 End If
@@ -63,7 +63,7 @@ Namespace Controllers
                 .noExterior = $"{sucursal.NumeroExterior}{If(sucursal.NumeroInterior IsNot Nothing, $" Int. {sucursal.NumeroInterior}", "")}".ToUpper
                 ' A colony only matches on both its id and the branch postal code.
                 .colonia = (From c As Colonia In _dbEntities.Colonia Where c.IdColonia = sucursal.IdColonia And c.CodigoPostal = sucursal.CodigoPostal Select c.Nombre).FirstOrDefault
-                .colonia = .colonia.ToUpper
+                .colonia = .colonia?.ToUpper
                 .codigoPostal = sucursal.CodigoPostal
                 .estado = sucursal.EstadoTxt
                 .municipio = sucursal.MunicipioTxt
