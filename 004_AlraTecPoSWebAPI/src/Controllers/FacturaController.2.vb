@@ -45,10 +45,12 @@ Partial Public Class FacturaController
                                 WHERE f.IdFactura = @IdFactura"
             Dim listParams As New List(Of SqlParameter)
             listParams.Add(New SqlParameter("@IdFactura", cva))
-            ' Single throws when no row matches, so an unknown IdFactura ends in an exception
-            ' rather than an empty response. The inner joins also drop an invoice whose status or
-            ' branch row is missing.
-            Dim resultDb = _dbEntities.Database.SqlQuery(Of FacturaModel)(strQuery, listParams.ToArray).Single
+            ' When no row matches, the call gets a 404 response. The inner joins also drop an
+            ' invoice whose status or branch row is missing.
+            Dim resultDb = _dbEntities.Database.SqlQuery(Of FacturaModel)(strQuery, listParams.ToArray).SingleOrDefault
+            If resultDb Is Nothing Then
+                Return Request.CreateResponse(HttpStatusCode.NotFound, CreateError(HttpStatusCode.NotFound, strParams, "No existe la factura."))
+            End If
 
             resultDb.FechaTxt = DateToWebApp(resultDb.Fecha)
             resultDb.FechaTxt2 = FechaHoraMayusculasMinusculas(resultDb.Fecha)
@@ -145,6 +147,8 @@ Partial Public Class FacturaController
                 Else
                     resultDb.Ok = True
                 End If
+            ElseIf resultDb Is Nothing Then
+                resultDb = New VentaModel With {.Ok = False, .Msg = "No existe venta para ese # de ticket."}
             Else
                 resultDb.Ok = True
             End If
