@@ -17,6 +17,8 @@ Namespace Controllers
     Partial Public Class FacturaController
         Inherits System.Web.Http.ApiController
 
+        Private Shared ReadOnly _eventoFacturaLock As New Object()
+
         <System.Web.Http.HttpPost>
         <Route("factura/guardarPlataformas/{UUID}/{token}")>
         Public Async Function guardarPlataformas(<FromBody()> factura As FacturaSaveModel, <FromUri()> UUID As String, <FromUri()> token As String) As Task(Of HttpResponseMessage)
@@ -31,6 +33,8 @@ Namespace Controllers
             Dim res As String = ""
             Dim nfols As String = ""
             Dim folio As String = ""
+
+            SyncLock _eventoFacturaLock
 
             ' The event number is the last two digits of the current Mexico-time year followed by
             ' a sequence. For example, in 2024 the first one is "24001", and if the highest stored
@@ -113,6 +117,7 @@ Namespace Controllers
                 ' of earlier branches are already saved.
                 _dbEntities.SaveChanges()
             Next
+            End SyncLock
 
             If res = "" Then
                 Dim fm As New FacturaModel()
