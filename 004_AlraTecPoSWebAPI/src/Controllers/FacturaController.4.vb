@@ -55,7 +55,7 @@ Partial Public Class FacturaController
             If sucursalActiva.Factura = 0 Then
                 sucursalActiva.Factura = String. _
                     Concat(GlobalFunctions.MexicoTime(Now).ToString("yy"), "0001")
-            ElseIf sucursalActiva.Factura.ToString.Substring(0, 2) = Now.ToString("yy") Then
+            ElseIf sucursalActiva.Factura.ToString.Substring(0, 2) = GlobalFunctions.MexicoTime(Now).ToString("yy") Then
                 sucursalActiva.Factura += 1
             Else
                 sucursalActiva.Factura = String. _
