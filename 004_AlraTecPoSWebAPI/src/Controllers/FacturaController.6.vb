@@ -22,6 +22,10 @@ Namespace Controllers
 
             Dim message As String = "factura/cancelarTimbradoPorUUID/" + UUID + "/" + token
 
+            If Not GlobalFunctions.ValidateToken(token, False, message).Valido Then
+                Return Request.CreateResponse(HttpStatusCode.Unauthorized)
+            End If
+
             Dim Factura = (From f As Factura In _dbEntities.Factura
                            Where f.UUID = UUID).Single
 
