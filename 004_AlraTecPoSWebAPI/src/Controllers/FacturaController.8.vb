@@ -191,7 +191,7 @@ Namespace Controllers
                     ' The year and month strings are converted implicitly, and non-numeric text
                     ' throws.
                     Dim ultimoDiadelMes As Integer = DateTime.DaysInMonth(año, idMeses)
-                    fechafinalaBuscarVentas = New DateTime(año, idMeses, ultimoDiadelMes)
+                    fechafinalaBuscarVentas = New DateTime(año, idMeses, ultimoDiadelMes).AddDays(1)
                 ElseIf (idPeriodicidad = "05") Then
                     ' Bimestral
                     Dim mesInicio As Integer
@@ -222,7 +222,7 @@ Namespace Controllers
 
                     fechainilaAbuscarVentas = New DateTime(año, mesInicio, 1)
                     Dim ultimoDiadelMes As Integer = DateTime.DaysInMonth(año, mesFinal)
-                    fechafinalaBuscarVentas = New DateTime(año, mesFinal, ultimoDiadelMes)
+                    fechafinalaBuscarVentas = New DateTime(año, mesFinal, ultimoDiadelMes).AddDays(1)
                 End If
 
                 ventasModel = getAllVentasSinFacturar2(idSucursal, fechainilaAbuscarVentas, fechafinalaBuscarVentas, idTipoPago)
