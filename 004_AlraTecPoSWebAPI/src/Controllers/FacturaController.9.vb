@@ -38,7 +38,7 @@ Namespace Controllers
                 Else
                     ' The first two digits hold the year, so a stored folio from an earlier year
                     ' restarts the count at yy0001.
-                    If foliogInicial.Valor.ToString.Substring(0, 2) = Now.ToString("yy") Then
+                    If foliogInicial.Valor.ToString.Substring(0, 2) = (GlobalFunctions.MexicoTime(Now)).ToString("yy") Then
                         foliogInicial.Valor = CStr(foliogInicial.Valor + 1)
                     Else
                         foliogInicial.Valor = (GlobalFunctions.MexicoTime(Now)).ToString("yy") & "0001"
@@ -65,7 +65,7 @@ Namespace Controllers
                 If s.Factura = 0 Then
                     s.Factura = (GlobalFunctions.MexicoTime(Now)).ToString("yy") & "0001"
                 Else
-                    If s.Factura.ToString.Substring(0, 2) = Now.ToString("yy") Then
+                    If s.Factura.ToString.Substring(0, 2) = (GlobalFunctions.MexicoTime(Now)).ToString("yy") Then
                         s.Factura = s.Factura + 1
                     Else
                         s.Factura = (GlobalFunctions.MexicoTime(Now)).ToString("yy") & "0001"
