@@ -97,7 +97,8 @@ Namespace Controllers
             End If
             Dim filtroTicket As String = String.Empty
             If ticket <> "-" Then
-                filtroTicket &= " AND v.Ticket LIKE '%" & ticket & "%' "
+                filtroTicket &= " AND EXISTS (SELECT 1 FROM FacturaVenta v WHERE v.IdFactura = f.IdFactura AND v.Ticket LIKE '%' + @ticket + '%') "
+                parametros.Add(New SqlParameter("@ticket", ticket))
             End If
             Dim filtroError As String = String.Empty
             ' "all" adds no filter, and any value other than "SAP" or "SF" also adds none. "SAP"
@@ -162,8 +163,8 @@ Namespace Controllers
                                     JOIN Status st ON f.IdStatus = st.IdStatus
 	                                JOIN Sucursal suc ON f.IdSucursal = suc.IdSucursal
                                 WHERE f.IdStatus <> 'ERR'
-                                    " & filtro & " " & filtroSuc & " " & filtroFolio & " " & filtroError &
-                                IIf(fechaInicioTxt <> " - " And fechaFinTxt <> " - ",
+                                    " & filtro & " " & filtroSuc & " " & filtroFolio & " " & filtroTicket & " " & filtroError &
+                                IIf(fechaInicioTxt <> "-" And fechaFinTxt <> "-",
                                     " AND (
                                             (convert(date, f.fecha) >= @fechaInicio AND convert(date, f.fecha) <= @fechaFin )
                                             OR
