@@ -62,7 +62,7 @@ Namespace Controllers
                              .Email = u.Email,
                              .Telefono = u.Telefono,
                              .Domicilio = u.Domicilio,
-                             .Password = u.Password,
+                             .Password = Nothing,
                              .FechaCreacion = u.FechaCreacion,
                              .FechaEdicion = u.FechaEdicion,
                              .IdStatus = u.IdStatus,
@@ -86,7 +86,7 @@ Namespace Controllers
 
                     u.FechaNacimientoTxt = DateToWebApp(u.FechaNacimiento)
                     u.FechaNacimientoTxt2 = FechaMayusculasMinusculas(u.FechaNacimiento)
-                    u.TelefonoTxt = "(" & u.Telefono.Substring(0, 3) & ")" & u.Telefono.Substring(3, 3) & "-" & u.Telefono.Substring(6, 4)
+                    u.TelefonoTxt = If(u.Telefono IsNot Nothing AndAlso u.Telefono.Length >= 10, "(" & u.Telefono.Substring(0, 3) & ")" & u.Telefono.Substring(3, 3) & "-" & u.Telefono.Substring(6, 4), u.Telefono)
 
                 Next
 
@@ -190,6 +190,7 @@ Namespace Controllers
                                                        u.Usuario.ToLower.Replace("-", "") = txt1 Or
                                                        u.Folio = folio Or
                                                        u.Telefono = txt2)
+                                                 Order By If(u.Folio = folio Or u.Folio.ToLower.Replace("-", "") = txt1, 0, 1), u.IdUsuario
                                                  Select New UsuarioWebModel With {
                                                      .IdUsuario = u.IdUsuario,
                                                      .Usuario = u.Usuario,
@@ -215,7 +216,7 @@ Namespace Controllers
                                                      .Avatar = u.Avatar,
                                                      .PrimerLogin = u.PrimerLogin,
                                                      .PlayerId = u.PlayerId,
-                                                     .IdFacebook = u.IdFacebook}).SingleOrDefault()
+                                                     .IdFacebook = u.IdFacebook}).FirstOrDefault()
 
             If usuarioWeb Is Nothing Then
 
@@ -227,7 +228,7 @@ Namespace Controllers
                 usuarioWeb.Nombre = Texto.MayusculaPrimerLetra(usuarioWeb.Nombre)
                 usuarioWeb.FechaNacimientoTxt = DateTimeToWebApp(usuarioWeb.FechaNacimiento)
                 usuarioWeb.FechaNacimientoTxt2 = FechaMayusculasMinusculas(usuarioWeb.FechaNacimiento) & " (" & Age(usuarioWeb.FechaNacimiento) & " años)"
-                usuarioWeb.Telefono = "(" & usuarioWeb.Telefono.Substring(0, 3) & ") " & usuarioWeb.Telefono.Substring(3, 3) & "-" & usuarioWeb.Telefono.Substring(6, 4)
+                usuarioWeb.Telefono = If(usuarioWeb.Telefono IsNot Nothing AndAlso usuarioWeb.Telefono.Length >= 10, "(" & usuarioWeb.Telefono.Substring(0, 3) & ") " & usuarioWeb.Telefono.Substring(3, 3) & "-" & usuarioWeb.Telefono.Substring(6, 4), usuarioWeb.Telefono)
                 usuarioWeb.Ok = True
 
             End If
