@@ -198,7 +198,7 @@ Public Class InventarioController
         log.Fecha = MexicoTime(Now)
         log.Usuario = ValidateToken(token, False, "").Usuario
         log.TipoItem1 = "Inventario"
-        log.Item1 = inventario.IdInventario
+        log.Item1 = newInv.IdSucursalInventario
         log.TipoItem2 = "Sucursal"
         log.Item2 = inventario.SucursalTxt
         log.TipoItem3 = "Fecha"
@@ -430,7 +430,8 @@ Public Class InventarioController
         Next
 
         'Creando SucursalInventarioProducto
-        Dim prods = _dbEntities.Producto.Where(Function(p) p.Sucursal = True And p.IdStatus = "A").OrderBy(Function(p) p.CodigoProducto.Length).ThenBy(Function(p) p.CodigoProducto).
+        Dim idsConExistencias = allProductos.Where(Function(a) a.CantidadExistencias > 0).Select(Function(a) a.IdProducto).ToList
+        Dim prods = _dbEntities.Producto.Where(Function(p) p.Sucursal = True And (p.IdStatus = "A" Or idsConExistencias.Contains(p.IdProducto))).OrderBy(Function(p) p.CodigoProducto.Length).ThenBy(Function(p) p.CodigoProducto).
             Select(Function(p) New With {p.IdProducto, p.CodigoProducto}).Distinct.ToList
         For Each prod In prods
             Dim newSucursalInventarioProducto As New SucursalInventarioProducto
