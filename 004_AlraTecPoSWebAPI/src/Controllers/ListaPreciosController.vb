@@ -116,12 +116,14 @@ Namespace Controllers
             saveSucursales(lista, newLista, False, token)
 
             'Ahora en el servidor central
+            If My.Settings.ServidorCentral = True Then
             Dim newListaWeb As ClassLibrary.ListaPrecio = saveListaPrecios(lista, True, token)
-            ' The second pass uses web = True. That selects AlraTecWebCnx only when
-            ' My.Settings.ServidorCentral is True; otherwise these calls go to the default
-            ' connection again.
+            ' The second pass uses web = True, which selects AlraTecWebCnx. It runs only when
+            ' My.Settings.ServidorCentral is True, so the default connection is not written
+            ' again.
             saveProductos(lista, newListaWeb, False, True, token)
             saveSucursales(lista, newListaWeb, True, token)
+            End If
 
             'Actualizamos la fecha de Edici&oacute;n de la lista de Precios para que se sincronice con los clientes
             Dim quSync As ClassLibrary.Sync =
@@ -165,8 +167,7 @@ Namespace Controllers
         ''' callers only read its IdListaPrecio.
         ''' </summary>
         Private Function saveListaPrecios(lista As Models.ListaPrecioSaveModel, ByVal web As Boolean, ByVal token As String) As ClassLibrary.ListaPrecio
-            Dim _dbEntities As New ClassLibrary.AlraTecPoSEntities()
-            If My.Settings.ServidorCentral = True And web = True Then _dbEntities = New ClassLibrary.AlraTecPoSEntities("AlraTecWebCnx")
+            Using _dbEntities As ClassLibrary.AlraTecPoSEntities = If(My.Settings.ServidorCentral = True And web = True, New ClassLibrary.AlraTecPoSEntities("AlraTecWebCnx"), New ClassLibrary.AlraTecPoSEntities())
 
             Dim newLista As ClassLibrary.ListaPrecio =
                 (From i In _dbEntities.ListaPrecio
@@ -196,6 +197,7 @@ Namespace Controllers
             _dbEntities.SaveChanges()
 
             Return newLista
+            End Using
         End Function
 
         ''' <summary>
@@ -206,8 +208,7 @@ Namespace Controllers
         ''' becomes a row.
         ''' </summary>
         Private Sub saveProductos(lista As Models.ListaPrecioSaveModel, newLista As ClassLibrary.ListaPrecio, ByVal soloMayoresCero As Boolean, ByVal web As Boolean, ByVal token As String)
-            Dim _dbEntities As New ClassLibrary.AlraTecPoSEntities()
-            If My.Settings.ServidorCentral = True And web = True Then _dbEntities = New ClassLibrary.AlraTecPoSEntities("AlraTecWebCnx")
+            Using _dbEntities As ClassLibrary.AlraTecPoSEntities = If(My.Settings.ServidorCentral = True And web = True, New ClassLibrary.AlraTecPoSEntities("AlraTecWebCnx"), New ClassLibrary.AlraTecPoSEntities())
 
             If lista.IdListaPrecio > 0 Then
                 'Borramos lo productos de la lista de Precios
@@ -237,6 +238,7 @@ Namespace Controllers
                 End If
             Next
             _dbEntities.SaveChanges()
+            End Using
         End Sub
 
         ''' <summary>
@@ -245,8 +247,7 @@ Namespace Controllers
         ''' table is inserted, matched by exact, case-sensitive string comparison.
         ''' </summary>
         Private Sub saveSucursales(lista As Models.ListaPrecioSaveModel, newLista As ClassLibrary.ListaPrecio, ByVal web As Boolean, ByVal token As String)
-            Dim _dbEntities As New ClassLibrary.AlraTecPoSEntities()
-            If My.Settings.ServidorCentral = True And web = True Then _dbEntities = New ClassLibrary.AlraTecPoSEntities("AlraTecWebCnx")
+            Using _dbEntities As ClassLibrary.AlraTecPoSEntities = If(My.Settings.ServidorCentral = True And web = True, New ClassLibrary.AlraTecPoSEntities("AlraTecWebCnx"), New ClassLibrary.AlraTecPoSEntities())
 
             If lista.IdListaPrecio > 0 Then
                 'Borramos las sucursales de la lista de Precios
@@ -270,6 +271,7 @@ Namespace Controllers
                 End If
             Next
             _dbEntities.SaveChanges()
+            End Using
         End Sub
 
         ''' <summary>
@@ -499,8 +501,10 @@ Namespace Controllers
                                         FROM ITM1 
                                         WHERE PriceList = @PriceList
                                         ORDER BY len(itemCode), itemCode"
-            Dim allItems As List(Of Models.ListaPrecioProductoModel) = (
-                    New ClassLibrary.AlraTecPoSEntities("AlraTecSAPCnx")).Database.SqlQuery(Of Models.ListaPrecioProductoModel)(sqlCmd, New SqlParameter("@PriceList", listasPrecio.IdListaPrecio)).ToList()
+            Dim allItems As List(Of Models.ListaPrecioProductoModel)
+            Using dbSAP As New ClassLibrary.AlraTecPoSEntities("AlraTecSAPCnx")
+                allItems = dbSAP.Database.SqlQuery(Of Models.ListaPrecioProductoModel)(sqlCmd, New SqlParameter("@PriceList", listasPrecio.IdListaPrecio)).ToList()
+            End Using
             Dim allProductos =
                 (From p In _dbEntities.Producto
                  Select p.IdProducto, p.CodigoProducto).ToList()
@@ -568,7 +572,7 @@ Namespace Controllers
             _dbEntities.SaveChanges()
 
             'Ahora sincronizamos el WebAPI de la Central
-            Dim dbCentral As New ClassLibrary.AlraTecPoSEntities("AlraTecWebCnx")
+            Using dbCentral As New ClassLibrary.AlraTecPoSEntities("AlraTecWebCnx")
 
             ' The central context always uses AlraTecWebCnx here, whatever
             ' My.Settings.ServidorCentral says. The delete is committed before the new rows are
@@ -604,6 +608,7 @@ Namespace Controllers
                 End If
             Next
             dbCentral.SaveChanges()
+            End Using
 
             'Actualizamos la fecha de Edici&oacute;n de la lista de Precios para que se sincronice con los clientes
             Dim quSync As ClassLibrary.Sync =
