@@ -282,7 +282,7 @@ Namespace Controllers
                         Where l.IdListaPuntos = idListaPuntos
                         Select l).Single
 
-            Dim newEntity = New AlraTecPoSEntities("AlraTecWebCnx")
+            Using newEntity As New AlraTecPoSEntities("AlraTecWebCnx")
             ' Hosted commands get 300 seconds before timing out.
             newEntity.Database.CommandTimeout = 300
 
@@ -371,6 +371,7 @@ Namespace Controllers
                     dbCtxTran.Commit()
                 End Using
             End If
+            End Using
         End Sub
 
         Private Sub saveProductosHosting(ByVal idListaPuntos As Integer)
@@ -379,7 +380,7 @@ Namespace Controllers
                                 Order By p.CodigoProducto
                                 Select p).ToList
 
-            Dim newEntity = New AlraTecPoSEntities("AlraTecWebCnx")
+            Using newEntity As New AlraTecPoSEntities("AlraTecWebCnx")
             newEntity.Database.CommandTimeout = 300
 
             'Como no tenemos un identificaro, mejor borramos todo y metemos de nuevo (son pocos registros)
@@ -432,6 +433,7 @@ Namespace Controllers
             Next
 
             newEntity.SaveChanges()
+            End Using
         End Sub
 
         Private Sub saveSucursalesHosting(ByVal idListaPuntos As Integer)
@@ -440,7 +442,7 @@ Namespace Controllers
                                 Order By p.IdSucursal
                                 Select p).ToList
 
-            Dim newEntity = New AlraTecPoSEntities("AlraTecWebCnx")
+            Using newEntity As New AlraTecPoSEntities("AlraTecWebCnx")
             newEntity.Database.CommandTimeout = 300
 
             'Como no tenemos un identificaro, mejor borramos todo y metemos de nuevo (son pocos registros)
@@ -481,6 +483,7 @@ Namespace Controllers
             Next
 
             newEntity.SaveChanges()
+            End Using
         End Sub
 
         ''' <summary>
@@ -559,6 +562,17 @@ Namespace Controllers
             parameters = New List(Of SqlParameter)
             parameters.Add(New SqlParameter("@IdListaPuntos", lista.IdListaPuntos))
             _dbEntities.Database.ExecuteSqlCommand(sentence, parameters.ToArray)
+
+            Using newEntity As New AlraTecPoSEntities("AlraTecWebCnx")
+                newEntity.Database.CommandTimeout = 300
+                For Each tabla In {"ListaPuntosProducto", "ListaPuntosSucursal", "ListaPuntos"}
+                    newEntity.Database.ExecuteSqlCommand("DELETE FROM " & tabla & " WHERE IdListaPuntos = @IdListaPuntos", New SqlParameter("@IdListaPuntos", lista.IdListaPuntos))
+                Next
+            End Using
+
+            Dim sync = (From a In _dbEntities.Sync Where a.IdSync = "ListasPuntos").Single
+            sync.FechaEdicion = GlobalFunctions.MexicoTime(Now())
+            sync.UsuarioEdicion = "admin"
 
             'Log
             Dim logItem As New Log
