@@ -74,7 +74,7 @@ Namespace Controllers
 
                     Dim fileUploadObj = provider.FileData(0)
                     Dim tempFilePath = fileUploadObj.LocalFileName
-                    Dim originalFileName = Path.GetFileName(provider.Contents(0).Headers.ContentDisposition.FileName.Replace("""", ""))
+                    Dim originalFileName = Path.GetFileName(fileUploadObj.Headers.ContentDisposition.FileName.Replace("""", ""))
                     Dim uploadFilePath = Path.Combine(root, originalFileName)
                     File.Copy(tempFilePath, uploadFilePath, True)
                     File.Delete(tempFilePath)
@@ -129,6 +129,8 @@ Namespace Controllers
                     Next
 
 
+                    xlPackage.Dispose()
+
                     response.IdArchivo = tr.IdArchivo
                     response.CantidadPedidos = cantidadPedidos
                     response.AllPedidos = allPedidos
@@ -137,6 +139,8 @@ Namespace Controllers
 
                     Return Request.CreateResponse(HttpStatusCode.OK, response)
                 End Using
+            Catch ex As HttpResponseException
+                Throw
             Catch ex As Exception
                 Dim response As ArchivoModel = New ArchivoModel
 
