@@ -136,7 +136,7 @@ Namespace Controllers
                 ' connection, allowing up to 300 seconds. Category and segment details then come
                 ' from the local database, one query per line.
                 If CBool(My.Settings.ServidorCentral) Then
-                    Dim db As New AlraTecPoSEntities("AlraTecAlmacenCnx")
+                    Using db As New AlraTecPoSEntities("AlraTecAlmacenCnx")
                     db.Database.CommandTimeout = 300
                     ' Sorting by code length first keeps shorter codes ahead, so "A12" comes
                     ' before "A100", which plain text order would reverse.
@@ -156,6 +156,7 @@ Namespace Controllers
                                           .CantidadPedido = p.Cantidad,
                                           .CantidadTraspaso = p.CantidadTraspaso
                                       }).ToList
+                    End Using
 
                     For Each row In items
                         ' Single throws if the code is missing from the local Producto table or
