@@ -38,7 +38,8 @@ Namespace Controllers
                                      .OrdenCategoria = p.Categoria.Orden,
                                      .IdTipoSegmento = p.IdTipoSegmento,
                                      .TipoSegmentoTxt = p.TipoSegmento.Nombre,
-                                     .OrdenTipoSegmento = If(p.TipoSegmento Is Nothing, 9999, p.TipoSegmento.Orden)
+                                     .OrdenTipoSegmento = If(p.TipoSegmento Is Nothing, 9999, p.TipoSegmento.Orden),
+                                     .IdStatus = p.IdStatus
                                      }
                                     ).Distinct.ToList
 
@@ -75,23 +76,23 @@ Namespace Controllers
                                                   ' SingleOrDefault expects at most one active branch
                                                   ' row per product. When there is none, it gives the
                                                   ' column's default value.
-                                                  Case "ALTO" : .CantidadMax = (From m In lSucursalProducto Where m.IdProducto = p.IdProducto AndAlso m.Producto.TipoSegmento.IdTipoSegmento = p.IdTipoSegmento Order By m.FechaCreacion Descending).Select(Function(m) m.TemporadaAltaNivelAlto).SingleOrDefault
-                                                  Case "MEDIO" : .CantidadMax = (From m In lSucursalProducto Where m.IdProducto = p.IdProducto AndAlso m.Producto.TipoSegmento.IdTipoSegmento = p.IdTipoSegmento Order By m.FechaCreacion Descending).Select(Function(m) m.TemporadaAltaNivelMedio).SingleOrDefault
-                                                  Case "BAJO" : .CantidadMax = (From m In lSucursalProducto Where m.IdProducto = p.IdProducto AndAlso m.Producto.TipoSegmento.IdTipoSegmento = p.IdTipoSegmento Order By m.FechaCreacion Descending).Select(Function(m) m.TemporadaAltaNivelBajo).SingleOrDefault
+                                                  Case "ALTO" : .CantidadMax = (From m In lSucursalProducto Where m.IdProducto = p.IdProducto AndAlso Object.Equals(m.Producto.IdTipoSegmento, p.IdTipoSegmento) Order By m.FechaCreacion Descending).Select(Function(m) m.TemporadaAltaNivelAlto).SingleOrDefault
+                                                  Case "MEDIO" : .CantidadMax = (From m In lSucursalProducto Where m.IdProducto = p.IdProducto AndAlso Object.Equals(m.Producto.IdTipoSegmento, p.IdTipoSegmento) Order By m.FechaCreacion Descending).Select(Function(m) m.TemporadaAltaNivelMedio).SingleOrDefault
+                                                  Case "BAJO" : .CantidadMax = (From m In lSucursalProducto Where m.IdProducto = p.IdProducto AndAlso Object.Equals(m.Producto.IdTipoSegmento, p.IdTipoSegmento) Order By m.FechaCreacion Descending).Select(Function(m) m.TemporadaAltaNivelBajo).SingleOrDefault
                                               End Select
                                 Case "baja" : Select Case idNivel
-                                                  Case "ALTO" : .CantidadMax = (From m In lSucursalProducto Where m.IdProducto = p.IdProducto AndAlso m.Producto.TipoSegmento.IdTipoSegmento = p.IdTipoSegmento Order By m.FechaCreacion Descending).Select(Function(m) m.TemporadaBajaNivelAlto).SingleOrDefault
-                                                  Case "MEDIO" : .CantidadMax = (From m In lSucursalProducto Where m.IdProducto = p.IdProducto AndAlso m.Producto.TipoSegmento.IdTipoSegmento = p.IdTipoSegmento Order By m.FechaCreacion Descending).Select(Function(m) m.TemporadaBajaNivelMedio).SingleOrDefault
-                                                  Case "BAJO" : .CantidadMax = (From m In lSucursalProducto Where m.IdProducto = p.IdProducto AndAlso m.Producto.TipoSegmento.IdTipoSegmento = p.IdTipoSegmento Order By m.FechaCreacion Descending).Select(Function(m) m.TemporadaBajaNivelBajo).SingleOrDefault
+                                                  Case "ALTO" : .CantidadMax = (From m In lSucursalProducto Where m.IdProducto = p.IdProducto AndAlso Object.Equals(m.Producto.IdTipoSegmento, p.IdTipoSegmento) Order By m.FechaCreacion Descending).Select(Function(m) m.TemporadaBajaNivelAlto).SingleOrDefault
+                                                  Case "MEDIO" : .CantidadMax = (From m In lSucursalProducto Where m.IdProducto = p.IdProducto AndAlso Object.Equals(m.Producto.IdTipoSegmento, p.IdTipoSegmento) Order By m.FechaCreacion Descending).Select(Function(m) m.TemporadaBajaNivelMedio).SingleOrDefault
+                                                  Case "BAJO" : .CantidadMax = (From m In lSucursalProducto Where m.IdProducto = p.IdProducto AndAlso Object.Equals(m.Producto.IdTipoSegmento, p.IdTipoSegmento) Order By m.FechaCreacion Descending).Select(Function(m) m.TemporadaBajaNivelBajo).SingleOrDefault
                                               End Select
                             End Select
                         Else
                             ' On this path the level is ignored, and the season's high-level
                             ' maximum is always used.
                             If idTemporada.ToLower = "alta" Then
-                                .CantidadMax = (From m In lSucursalProducto Where m.IdProducto = p.IdProducto AndAlso m.Producto.TipoSegmento.IdTipoSegmento = p.IdTipoSegmento Order By m.FechaCreacion Descending).Select(Function(m) m.TemporadaAltaNivelAlto).SingleOrDefault
+                                .CantidadMax = (From m In lSucursalProducto Where m.IdProducto = p.IdProducto AndAlso Object.Equals(m.Producto.IdTipoSegmento, p.IdTipoSegmento) Order By m.FechaCreacion Descending).Select(Function(m) m.TemporadaAltaNivelAlto).SingleOrDefault
                             ElseIf idTemporada.ToLower = "baja" Then
-                                .CantidadMax = (From m In lSucursalProducto Where m.IdProducto = p.IdProducto AndAlso m.Producto.TipoSegmento.IdTipoSegmento = p.IdTipoSegmento Order By m.FechaCreacion Descending).Select(Function(m) m.TemporadaBajaNivelAlto).SingleOrDefault
+                                .CantidadMax = (From m In lSucursalProducto Where m.IdProducto = p.IdProducto AndAlso Object.Equals(m.Producto.IdTipoSegmento, p.IdTipoSegmento) Order By m.FechaCreacion Descending).Select(Function(m) m.TemporadaBajaNivelAlto).SingleOrDefault
                             End If
                         End If
 
@@ -117,7 +118,7 @@ Namespace Controllers
             ElseIf My.Settings.ServidorCentral Then
                 ' On the central server, order lines are read through the "AlraTecAlmacenCnx"
                 ' connection, with a 300-second command timeout.
-                Dim _dbEntitiesAux As New AlraTecPoSEntities("AlraTecAlmacenCnx")
+                Using _dbEntitiesAux As New AlraTecPoSEntities("AlraTecAlmacenCnx")
                 _dbEntitiesAux.Database.CommandTimeout = 300
                 ' Ordering by length first puts shorter codes ahead, so "999" comes before "1000".
                 getAllProductos3 = (From p In _dbEntitiesAux.PedidoProducto
@@ -134,6 +135,7 @@ Namespace Controllers
                             .CantidadPedido = p.Cantidad,
                             .CantidadTraspaso = p.CantidadTraspaso
                         }).ToList
+                End Using
 
                 ' The stored lines come from the other connection, so category and segment are
                 ' looked up in the local product table by code. Single fails if the code is
