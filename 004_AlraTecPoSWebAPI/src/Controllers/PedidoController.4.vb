@@ -69,7 +69,7 @@ Namespace Controllers
                 ' The weekday comes from the server clock (Now), not from MexicoTime as used
                 ' elsewhere.
                 Dim today As DayOfWeek = Now.DayOfWeek
-                If TenantTipoTemporada Is Nothing Then
+                If TenantTipoTemporada Is Nothing OrElse TenantTipoTemporada.IdTipoTemporada Is Nothing Then
                     Nivel = "-"
                 ElseIf TenantTipoTemporada.IdTipoTemporada.ToLower = "alta" Then
                     Select Case today
@@ -192,7 +192,7 @@ Namespace Controllers
                 Else
                     ' The counter only continues while its first two digits equal the current
                     ' year. Otherwise numbering restarts at yy0001.
-                    If sucursal.Pedido1.ToString().Substring(0, 2) = Now.ToString("yy") Then
+                    If sucursal.Pedido1.ToString().Substring(0, 2) = GlobalFunctions.MexicoTime(Now).ToString("yy") Then
                         sucursal.Pedido1 = sucursal.Pedido1 + 1
                     Else
                         sucursal.Pedido1 = CInt(GlobalFunctions.MexicoTime(Now).ToString("yy") & "0001")
