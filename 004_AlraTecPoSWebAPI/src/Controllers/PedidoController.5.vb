@@ -29,7 +29,7 @@ Partial Public Class PedidoController
             Else
 
 
-                If sucursal.Pedido1.ToString().Substring(0, 2) = Now.ToString("yy") Then
+                If sucursal.Pedido1.ToString().Substring(0, 2) = GlobalFunctions.MexicoTime(Now).ToString("yy") Then
                     sucursal.Pedido1 = sucursal.Pedido1 + 1
                 Else
                     sucursal.Pedido1 = CInt(GlobalFunctions.MexicoTime(Now).ToString("yy") & "0001")
@@ -62,7 +62,7 @@ Partial Public Class PedidoController
 
     Public Sub saveProductosEnDBAlmacen(pedido As PedidoSaveModel, newPedido As Pedido, token As String)
 
-        Dim dbEntitiesAlmacen As AlraTecPoSEntities = New AlraTecPoSEntities("AlraTecAlmacenCnx")
+        Using dbEntitiesAlmacen As AlraTecPoSEntities = New AlraTecPoSEntities("AlraTecAlmacenCnx")
         Dim sqlCmd As String
         Dim NewPedidoProducto As PedidoProducto
         Dim UsuarioEdicion As String
@@ -115,6 +115,7 @@ Partial Public Class PedidoController
             NumLinea = NumLinea + 1
 
         Next
+        End Using
 
     End Sub
 
