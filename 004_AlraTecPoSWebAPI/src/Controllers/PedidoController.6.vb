@@ -178,6 +178,7 @@ Namespace Controllers
             ' accion.
             If existe And accion = "N" Then
                 Msg = "Existe:" & GlobalFunctions.FechaMayusculasMinusculasIngles(fecha)
+                package.Dispose()
                 Return Request.CreateResponse(HttpStatusCode.OK, Msg)
             End If
 
@@ -191,6 +192,7 @@ Namespace Controllers
                 result = saveNewPedidos(fecha, nuevoFile, "N", token, workSheet, "")
             End If
 
+            package.Dispose()
             Return result
 
         End Function
