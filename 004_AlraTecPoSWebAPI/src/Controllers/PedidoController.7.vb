@@ -136,7 +136,7 @@ Namespace Controllers
                     Dim pedidoExisting As Boolean = pedidos.Where(Function(p) p.IdSucursal = sucursal).Select(Function(p) p.IdPedido).Count() > 0
                     If pedidoExisting AndAlso accion = "R" Then
                         Dim sucPedido As Integer = pedidos.Where(Function(p) p.IdSucursal = sucursal).Select(Function(p) p.IdPedido).Max()
-                        Dim sucPedidos As List(Of PedidoProducto) = (From p In pedidoProductos Where p.IdPedido = sucPedido Or p.IdSucursal = sucursal Select p).ToList()
+                        Dim sucPedidos As List(Of PedidoProducto) = (From p In pedidoProductos Where p.IdPedido = sucPedido AndAlso p.IdSucursal = sucursal Select p).ToList()
                         Dim newSucPedidos As List(Of PedidoProducto) = (From p In newProds Where p.IdSucursal = sucursal Select p).ToList()
                         For Each p In sucPedidos
                             ' SingleOrDefault throws if the same product appears twice for a
@@ -180,7 +180,7 @@ Namespace Controllers
                                 ' prefix, 250017 becomes 250018; otherwise numbering restarts at
                                 ' the new prefix followed by 0001.
                                 Dim years As String = pedNum.ToString.Substring(0, 2)
-                                If years = Now.ToString("yy") Then
+                                If years = MexicoTime(Now).ToString("yy") Then
                                     newSucursal.Pedido1 = newSucursal.Pedido1 + 1
                                 Else
                                     newSucursal.Pedido1 = CInt(MexicoTime(Now).ToString("yy") & "0001")
