@@ -43,7 +43,7 @@ Namespace Controllers
                     Return Request.CreateResponse(Of ErrorModel)(HttpStatusCode.Unauthorized, GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, resource, "El token es inválido"))
                 End If
 
-                Dim _almacenEntities As New AlraTecPoSEntities("AlraTecAlmacenCnx")
+                Using _almacenEntities As New AlraTecPoSEntities("AlraTecAlmacenCnx")
                 _almacenEntities.Database.CommandTimeout = 300
 
                 Dim fecha = GlobalFunctions.ConvertToDate(fechaTxt)
@@ -64,6 +64,7 @@ Namespace Controllers
                 Next
 
                 Return Request.CreateResponse(Of List(Of ArchivoModel))(HttpStatusCode.OK, archivos)
+                End Using
             Catch ex As Exception
                 Return Request.CreateResponse(Of String)(HttpStatusCode.Accepted, ex.Message.ToString())
             End Try
