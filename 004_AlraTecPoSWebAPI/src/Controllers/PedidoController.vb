@@ -113,9 +113,10 @@ Namespace Controllers
             Dim pedidos As New List(Of PedidoModel)
             ' If neither setting is on, no query runs and an empty list is returned.
             If My.Settings.ServidorCentral = True Then
-                Dim dbEntitiesCentral As New AlraTecPoSEntities("AlraTecAlmacenCnx")
-                dbEntitiesCentral.Database.CommandTimeout = 300
-                pedidos = dbEntitiesCentral.Database.SqlQuery(Of PedidoModel)(strSQL, parametros.ToArray()).ToList()
+                Using dbEntitiesCentral As New AlraTecPoSEntities("AlraTecAlmacenCnx")
+                    dbEntitiesCentral.Database.CommandTimeout = 300
+                    pedidos = dbEntitiesCentral.Database.SqlQuery(Of PedidoModel)(strSQL, parametros.ToArray()).ToList()
+                End Using
             ElseIf My.Settings.ServidorSucursal = True Then
                 pedidos = _dbEntities.Database.SqlQuery(Of PedidoModel)(strSQL, parametros.ToArray()).ToList()
             End If
