@@ -65,8 +65,9 @@ Namespace Controllers
             printer.AlignCenter()
             printer.FontA("Tienda Ejemplo")
             ' Throws if the logo file is missing from the site's tickets folder.
-            Dim thumb As Bitmap = Bitmap.FromFile(System.Web.HttpContext.Current.Server.MapPath("~/tickets/logo.550x150.v2.png"))
-            printer.Image(thumb)
+            Using thumb As Bitmap = Bitmap.FromFile(System.Web.HttpContext.Current.Server.MapPath("~/tickets/logo.550x150.v2.png"))
+                printer.Image(thumb)
+            End Using
             If prefijoConfigEmisor IsNot Nothing Then
                 printer.AlignCenter()
                 printer.FontB(nombreEmisor)
