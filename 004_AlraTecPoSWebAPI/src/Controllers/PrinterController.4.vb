@@ -82,8 +82,9 @@ Namespace Controllers
             printer.FontA("Repostería Ejemplo")
 
             '**LOGOTIPO**
-            Dim logo As System.Drawing.Bitmap = CType(System.Drawing.Image.FromFile(HttpContext.Current.Server.MapPath("~/tickets/logo.550x150.png")), System.Drawing.Bitmap)
-            printer.Image(logo)
+            Using logo As System.Drawing.Bitmap = CType(System.Drawing.Image.FromFile(HttpContext.Current.Server.MapPath("~/tickets/logo.550x150.png")), System.Drawing.Bitmap)
+                printer.Image(logo)
+            End Using
 
             If EMpresa IsNot Nothing Then
                 printer.AlignCenter()
