@@ -396,6 +396,7 @@ Namespace Controllers
             p.FullPaperCut()
 
             p.PrintDocument()
+            bmp.Dispose()
 
             Return "OK"
         End Function
