@@ -117,6 +117,8 @@ Namespace Controllers
 
             Ticket.PrintDocument()
 
+            img.Dispose()
+
             ' The print time is returned so the caller can confirm the test ran.
             Return FechaHoraSegundosMayusculasMinusculas(Now)
 
