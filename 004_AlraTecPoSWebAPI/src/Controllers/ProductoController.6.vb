@@ -81,12 +81,12 @@ Namespace Controllers
 
                     End Try
 
-                    ' Copy errors are swallowed. The new UrlImagenPoS is still saved even when no
+                    ' Copy errors are rethrown, so the new UrlImagenPoS is not saved when no
                     ' file reached the productos folder.
                     Try
                         File.Copy(uploadPath & "/" & itemProducto.UrlImagenPoS, uploadProductImg & "/" & itemProducto.UrlImagenPoS, True)
                     Catch ex As Exception
-
+                        Throw
                     End Try
 
                 End If
@@ -132,7 +132,7 @@ Namespace Controllers
                     Try
                         File.Copy(uploadPath & "/" & itemProducto.UrlImagenWeb, uploadProductImg & "/" & itemProducto.UrlImagenWeb, True)
                     Catch ex As Exception
-
+                        Throw
                     End Try
 
                 End If
