@@ -32,6 +32,7 @@ Namespace Controllers
             If Not ModelState.IsValid Then
                 Return Request.CreateResponse(Of ErrorModel)(HttpStatusCode.MethodNotAllowed, CreateError(HttpStatusCode.MethodNotAllowed, route, "El modelo envíado al WebAPI es inválido"))
             End If
+            Dim eliminado As Boolean = False
             Try
                 ' If the second delete throws, the Using block ends without Commit and the
                 ' kit-link delete is rolled back with it.
@@ -48,6 +49,7 @@ Namespace Controllers
                     parameters2.Add(New SqlParameter("@IdProducto", producto.IdProducto))
                     _dbEntities.Database.ExecuteSqlCommand(SQLQuery2, parameters2.ToArray)
                     transaccion.Commit()
+                    eliminado = True
                 End Using
 
                 ' The log entry is saved after the commit in its own SaveChanges, so a failure
@@ -71,6 +73,9 @@ Namespace Controllers
 
                 Return Request.CreateResponse(Of Boolean)(HttpStatusCode.OK, True)
             Catch ex As Exception
+                If eliminado Then
+                    Throw
+                End If
                 Throw New Exception("El producto no puede eliminarse porque esta ligado a mas entidades en el sistema.")
             End Try
         End Function
@@ -213,7 +218,7 @@ Namespace Controllers
                     'si ya existe actualizamos 
 
                     Dim relaciones As IEnumerable(Of Producto) = From r In productos
-                                                                 Where Not If(r.CodigoProducto Is Nothing, False, r.CodigoProducto.Length > 4) _
+                                                                 Where r.CodigoProducto IsNot Nothing _
                                                                      AndAlso r.CodigoProducto = prod.ItemCode
 
                     ' Decides between insert and update using the snapshot taken before the loop.
@@ -268,7 +273,7 @@ Namespace Controllers
                         If tipoSegmento IsNot Nothing Then
                             parameters2.Add(New SqlParameter("@IdTipoSegmento", tipoSegmento))
                         End If
-                        parameters2.Add(New SqlParameter("@IdStatus", "A"))
+                        parameters2.Add(New SqlParameter("@IdStatus", status))
                         parameters2.Add(New SqlParameter("@Barcode", DBNullIfNothing(prod.CodeBars)))
                         parameters2.Add(New SqlParameter("@UtilizaTagRFID", False))
                         ' Fixed defaults for new products: no RFID, 1 product per tag, stock
