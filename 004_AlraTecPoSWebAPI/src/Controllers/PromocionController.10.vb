@@ -28,13 +28,13 @@ Partial Public Class PromocionController
 
         ' Only public, active, web-enabled promotions whose date range includes today are
         ' selected. Distinct drops repeated projected rows.
-        Dim PromocionSel As List(Of PromocionModel) = (From p In _dbEntities.Promocion Order By p.IdPromocion
+        Dim PromocionSel As List(Of PromocionModel) = (From p In _dbEntities.Promocion
                         Where p.IdTipoPublico = "PUB" AndAlso Fecha >= p.FechaInicial AndAlso Fecha <= p.FechaFinal AndAlso p.IdStatus = "A" AndAlso p.Web = True
                         Select New PromocionModel() With {.IdPromocion = p.IdPromocion, .UrlImagenPoS = p.UrlImagenPoS, .UrlImagenWeb = p.UrlImagenWeb,
                                                           .FechaInicial = p.FechaInicial, .FechaFinal = p.FechaFinal, .Texto = p.Texto,
                                                           .Nombre = p.Nombre, .Domingo = p.Domingo, .Lunes = p.Lunes,
                                                           .Martes = p.Martes, .Miercoles = p.Miercoles, .Jueves = p.Jueves,
-                                                          .Viernes = p.Viernes, .Sabado = p.Sabado}).Distinct.ToList
+                                                          .Viernes = p.Viernes, .Sabado = p.Sabado}).Distinct.OrderBy(Function(x) x.IdPromocion).ToList
 
         ' When nothing matches, the list still gets one entry with only the default image set, so
         ' clients always receive a non-empty list.
