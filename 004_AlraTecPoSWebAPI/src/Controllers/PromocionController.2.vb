@@ -50,12 +50,12 @@ Namespace Controllers
                                  .Web = p.Web}
                          Distinct).ToList()
 
-            ' The weekday comes from the server clock (Now), not from fechaTxt. For Each keeps
+            ' The weekday comes from the requested date (fechaTxt). For Each keeps
             ' enumerating the list captured at its start, so reassigning datos inside does not
             ' disturb it. Each pass applies the same filter, giving the same result as one pass.
             ' An empty list skips the loop.
             For Each p In datos
-                Select Case Now.DayOfWeek
+                Select Case fecha.DayOfWeek
                     Case DayOfWeek.Sunday
                         datos = datos.Where(Function(a) a.Domingo).Select(Function(a) a).ToList()
                     Case DayOfWeek.Monday
