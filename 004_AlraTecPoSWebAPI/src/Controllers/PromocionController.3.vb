@@ -136,6 +136,10 @@ Partial Public Class PromocionController
 
         End If
 
+        If Sucursales.Length = 0 Then
+            Return Request.CreateResponse(HttpStatusCode.OK, New List(Of PromocionModel))
+        End If
+
         Dim tipo As String = String.Empty
 
         If idTipoPromocion = "all" Then
