@@ -66,6 +66,9 @@ Namespace Controllers
                                             .CantidadCodigos = q.CantidadCodigos,
                                             .IdAlmacenTraspaso = q.IdAlmacenTraspaso
                                            }).FirstOrDefault
+            If p Is Nothing Then
+                Return Request.CreateResponse(HttpStatusCode.NotFound, GlobalFunctions.CreateError(HttpStatusCode.NotFound, urlService, "La promoción no existe"))
+            End If
             ' Both dates go out as eight-digit year-month-day strings, which sort and compare as
             ' plain text.
             p.FechaInicialTxt = p.FechaInicial.ToString("yyyyMMdd")
@@ -85,11 +88,14 @@ Namespace Controllers
             End If
 
             Dim promociones = _dbEntities.Promocion
-            ' Single throws unless exactly one promotion has this id, so the branch lookup never
-            ' runs for a missing promotion.
+            ' SingleOrDefault returns Nothing when no promotion has this id, so the branch lookup
+            ' never runs for a missing promotion.
             Dim promocion As ClassLibrary.Promocion = (From p In promociones
                                                        Where p.IdPromocion = idPromocion
-                                                       Select p).Single()
+                                                       Select p).SingleOrDefault()
+            If promocion Is Nothing Then
+                Return Request.CreateResponse(HttpStatusCode.NotFound, GlobalFunctions.CreateError(HttpStatusCode.NotFound, urlService, "La promoción no existe"))
+            End If
 
             Dim listSucursales As New List(Of SucursalModel)
 
