@@ -324,10 +324,11 @@ Namespace Controllers
                         End Try
                         Try
                             ' The upload is copied under the same file name, overwriting any
-                            ' existing file. Copy errors are swallowed, so the file name is still
+                            ' existing file. Copy errors are rethrown, so the file name is not
                             ' stored if the copy fails.
                             File.Copy(rutaUploads + "/" + dbPromocion.UrlImagenPoS, rutaImagenes + "/" + dbPromocion.UrlImagenPoS, True)
                         Catch ex As Exception
+                            Throw
                         End Try
                     End If
                     _dbEntities.SaveChanges()
