@@ -64,6 +64,7 @@ Namespace Controllers
 
                 ' The link rows are deleted first so none is left pointing at the removed
                 ' promotion. These statements run right away, not through SaveChanges.
+                Using transaccion As DbContextTransaction = _dbEntities.Database.BeginTransaction()
                 Dim sqlCommand As String = "DELETE FROM PromocionCategoria WHERE IdPromocion = @IdPromocion"
                 Dim sqlParameter As New List(Of SqlClient.SqlParameter)
                 sqlParameter.Add(New SqlClient.SqlParameter("@IdPromocion", promocion.IdPromocion))
@@ -91,6 +92,8 @@ Namespace Controllers
 
                 _dbEntities.Promocion.Remove(dbPromocion)
                 _dbEntities.SaveChanges()
+                transaccion.Commit()
+                End Using
 
             End If
 
