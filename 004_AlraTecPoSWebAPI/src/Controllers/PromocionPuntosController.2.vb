@@ -50,11 +50,11 @@ Namespace Controllers
                          }).Distinct.ToList
 
 
-            ' The weekday filter uses the server's current day (Now), not fechaTxt. Reassigning
+            ' The weekday filter uses the requested date (fechaTxt). Reassigning
             ' query does not disturb the loop, which still walks the first list. Repeating the
             ' same filter leaves the result unchanged, and an empty list skips the loop entirely.
             For Each p In query
-                Select Case Now.DayOfWeek
+                Select Case fecha.DayOfWeek
                     Case DayOfWeek.Sunday
                         query = query.Where(Function(a) a.Domingo).Select(Function(a) a).ToList
                     Case DayOfWeek.Monday
