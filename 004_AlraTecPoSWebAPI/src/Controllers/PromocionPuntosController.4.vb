@@ -64,6 +64,9 @@ Namespace Controllers
                                                      .AplicaAcumulacion = p.AplicaAcumulacion,
                                                      .AplicaCanje = p.AplicaCanje
                                                      }).FirstOrDefault
+            If PromocionPuntos Is Nothing Then
+                Return MyBase.Request.CreateResponse(HttpStatusCode.NotFound, GlobalFunctions.CreateError(HttpStatusCode.NotFound, EndPoint, "La promoción no existe"))
+            End If
             ' The dates go out as eight-digit year, month and day text, zero-padded, so the text
             ' sorts in the same order as the dates.
             PromocionPuntos.FechaInicialTxt = PromocionPuntos.FechaInicial.ToString("yyyyMMdd")
