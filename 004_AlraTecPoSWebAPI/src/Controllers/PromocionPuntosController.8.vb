@@ -17,7 +17,7 @@ Namespace Controllers
 
         ''' <summary>
         ''' Points the promotion's kiosk image at an uploaded file and copies that file into the
-        ''' public images folder. It always returns True, even when nothing is copied.
+        ''' public images folder. It returns False, and saves nothing, when the copy fails.
         ''' </summary>
         Private Function saveImagenPoS(ByVal idPromocionPuntos As Integer, ByVal promocion As PromocionPuntosSaveModel) As Boolean
 
@@ -46,14 +46,14 @@ Namespace Controllers
                     Catch ex As Exception
                     End Try
                     Try
-                        ' Copy errors are swallowed, so the database still records the new file
-                        ' name when the copy fails.
+                        ' When the copy fails, the new id and file name are discarded.
                         File.Copy($"{folderFile}/{queryPromo.UrlImagenPoS}", $"{folderImg}/{queryPromo.UrlImagenPoS}", True)
                     Catch ex As Exception
+                        _dbEntities.Entry(queryPromo).Reload()
+                        Return False
                     End Try
                 End If
-                ' This save also persists the id and name set above, whether or not the file was
-                ' copied.
+                ' This save also persists the id and name set above.
                 _dbEntities.SaveChanges()
             End If
 
@@ -90,6 +90,8 @@ Namespace Controllers
                     Try
                         File.Copy($"{folderFile}/{queryPromo.UrlImagenWeb}", $"{folderImg}/{queryPromo.UrlImagenWeb}", True)
                     Catch ex As Exception
+                        _dbEntities.Entry(queryPromo).Reload()
+                        Return False
                     End Try
                 End If
                 _dbEntities.SaveChanges()
