@@ -20,7 +20,7 @@ Namespace Controllers
             End If
             ' The template is copied to the output path, and only the copy is edited and saved.
             File.Copy(template, path, True)
-            Dim excel = New ExcelPackage(New FileInfo(path))
+            Using excel = New ExcelPackage(New FileInfo(path))
             Dim d = Convert.ToDateTime(pedido.Fecha)
             Dim fechaTxt = Texto.MayusculaPrimerLetra(d.ToString("ddd")) & ", " & FechaMayusculasMinusculas(pedido.Fecha)
 
@@ -112,6 +112,7 @@ Namespace Controllers
             Next
 
             excel.Save()
+            End Using
         End Sub
 
     End Class
