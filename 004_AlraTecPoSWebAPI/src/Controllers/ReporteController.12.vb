@@ -29,7 +29,7 @@ Namespace Controllers
 			' run remain.
 			File.Copy(templateFilePath, path, True)
 
-			Dim package As New ExcelPackage(New FileInfo(path))
+			Using package As New ExcelPackage(New FileInfo(path))
 			Dim ws As ExcelWorksheet = package.Workbook.Worksheets(1)
 
 			ws.Cells("D4").Value = "Fechas:  del " + Texto.MayusculaPrimerLetra(System.Convert.ToDateTime(fechaInicial).ToString("ddd")) + ", " + GlobalFunctions.FechaMayusculasMinusculas(fechaInicial) + " al " + Texto.MayusculaPrimerLetra(System.Convert.ToDateTime(fechaFinal).ToString("ddd")) + ", " + GlobalFunctions.FechaMayusculasMinusculas(fechaFinal)
@@ -97,6 +97,7 @@ Namespace Controllers
 
 			' Writes the filled workbook back over the copy at path.
 			package.Save()
+			End Using
 		End Sub
 
 #End Region
