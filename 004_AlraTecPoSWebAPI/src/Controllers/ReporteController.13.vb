@@ -25,9 +25,11 @@ Namespace Controllers
                 If sucursal Is Nothing Then
                     If idSucursal = "PLS" Then
                         sucursalTxt = "Sucursales PLS"
-                    Else
+                    ElseIf idSucursal.Contains(":") Then
                         Dim ConcesionId As String = idSucursal.Split(":")(1)
-                        sucursalTxt = _dbEntities.Concesion.Where(Function(c) c.IdConcesion = ConcesionId).Select(Function(c) c.Nombre).SingleOrDefault()
+                        sucursalTxt = If(_dbEntities.Concesion.Where(Function(c) c.IdConcesion = ConcesionId).Select(Function(c) c.Nombre).SingleOrDefault(), ConcesionId)
+                    Else
+                        sucursalTxt = idSucursal
                     End If
                 Else
                     sucursalTxt = sucursal.IdAlmacen & " - " & sucursal.Nombre
@@ -83,7 +85,7 @@ Namespace Controllers
                 listaSucursales.Add(idSucursal)
             End If
             Dim ventas005Lista As List(Of VentaReporteModel) = _dbEntities.VentaProducto _
-                .Where(Function(vp) listaSucursales.Contains(vp.Venta.IdSucursal) And vp.Venta.Fecha >= fechaInicial And vp.Venta.Fecha <= filtroFechaFinal And vp.Venta.IdStatus <> "CAN") _
+                .Where(Function(vp) listaSucursales.Contains(vp.Venta.IdSucursal) And vp.Venta.Fecha >= fechaInicial And vp.Venta.Fecha < filtroFechaFinal And vp.Venta.IdStatus <> "CAN") _
                 .GroupBy(Function(vp) New With {
                                 .CodigoProducto = vp.Producto.CodigoProducto,
                                 .Nombre = vp.Producto.Nombre,
