@@ -29,7 +29,7 @@ Namespace Controllers
             ' The report is built on a copy, so the template file itself is never changed.
             File.Copy(template, path, True)
 
-            Dim package = New ExcelPackage(New FileInfo(path))
+            Using package = New ExcelPackage(New FileInfo(path))
             Dim worksheet = package.Workbook.Worksheets(1)
 
             worksheet.Cells("C4").Value = "Sucursal: " & sucursalTxt
@@ -58,6 +58,7 @@ Namespace Controllers
             Next
 
             package.Save()
+            End Using
         End Sub
 #End Region
 #End Region
