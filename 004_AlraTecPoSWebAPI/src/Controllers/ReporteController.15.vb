@@ -23,7 +23,7 @@ Namespace Controllers
 
             Dim file = New FileInfo(path)
 
-            Dim pkg = New ExcelPackage(file)
+            Using pkg = New ExcelPackage(file)
 
             With pkg.Workbook.Worksheets(1)
                 .Cells("D4").Value = "Sucursal: " & sucursalTxt
@@ -44,6 +44,7 @@ Namespace Controllers
                 Next
             End With
             pkg.Save()
+            End Using
         End Sub
 
     End Class
