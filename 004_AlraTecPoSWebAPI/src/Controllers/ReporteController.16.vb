@@ -32,7 +32,7 @@ Namespace Controllers
 
             'getting the file we copied to work with
             Dim excelFile As New FileInfo(path)
-            Dim ePack As New ExcelPackage(excelFile)
+            Using ePack As New ExcelPackage(excelFile)
             Dim workSheet As ExcelWorksheet = ePack.Workbook.Worksheets(1)
 
             'adding report info
@@ -61,6 +61,7 @@ Namespace Controllers
             Next
 
             ePack.Save()
+            End Using
         End Sub
 
     End Class
