@@ -36,7 +36,7 @@ Namespace Controllers
             File.Copy(templateFile, path, True)
 
             Dim excelFile As FileInfo = New FileInfo(path)
-            Dim package As ExcelPackage = New ExcelPackage(excelFile)
+            Using package As ExcelPackage = New ExcelPackage(excelFile)
             Dim ws As ExcelWorksheet = package.Workbook.Worksheets(1)
 
             ws.Cells("E4").Value = "Promoción: " & promo.Nombre
@@ -86,6 +86,7 @@ Namespace Controllers
             ws.Cells(rowNum + 2, 14).Value = allProductos.Select(Function(a) a.Subtotal).Sum()
 
             package.Save()
+            End Using
         End Sub
 
         ''' <summary>
@@ -104,7 +105,7 @@ Namespace Controllers
             File.Copy(templateFile, path, True)
 
             Dim excelFile As FileInfo = New FileInfo(path)
-            Dim package As ExcelPackage = New ExcelPackage(excelFile)
+            Using package As ExcelPackage = New ExcelPackage(excelFile)
             Dim ws As ExcelWorksheet = package.Workbook.Worksheets(1)
 
             ws.Cells("D4").Value = "Promoción: " & promo.Nombre
@@ -154,6 +155,7 @@ Namespace Controllers
             ws.Cells(rowNum + 2, 13).Value = allProductos.Select(Function(a) a.Subtotal).Sum()
 
             package.Save()
+            End Using
         End Sub
     End Class
 End Namespace
