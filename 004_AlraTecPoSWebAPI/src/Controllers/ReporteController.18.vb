@@ -27,7 +27,7 @@ Namespace Controllers
             IO.File.Copy(template, path, True)
             'Let's MAP ...
             Dim NewFile = New IO.FileInfo(path)
-            Dim xlPackage As OfficeOpenXml.ExcelPackage = New OfficeOpenXml.ExcelPackage(NewFile)
+            Using xlPackage As OfficeOpenXml.ExcelPackage = New OfficeOpenXml.ExcelPackage(NewFile)
             Dim worksheet = xlPackage.Workbook.Worksheets(1)
             worksheet.Cells("E4").Value = "Sucursal: " + sucursalTxt
             ' The "ddd" day name follows the current thread culture.
@@ -68,6 +68,7 @@ Namespace Controllers
 
 
             xlPackage.Save()
+            End Using
         End Sub
 
         ''' <summary>
@@ -82,7 +83,7 @@ Namespace Controllers
             IO.File.Copy(template, path, True)
             'Let's MAP ...
             Dim NewFile = New IO.FileInfo(path)
-            Dim xlPackage As OfficeOpenXml.ExcelPackage = New OfficeOpenXml.ExcelPackage(NewFile)
+            Using xlPackage As OfficeOpenXml.ExcelPackage = New OfficeOpenXml.ExcelPackage(NewFile)
             Dim worksheet = xlPackage.Workbook.Worksheets(1)
             worksheet.Cells("E4").Value = "Sucursal: " + sucursalTxt
             worksheet.Cells("E5").Value = "Fechas:  del " + SKIA.FuncionesComunes.v14.Texto.MayusculaPrimerLetra(Convert.ToDateTime(fechaInicial).ToString("ddd")) + ", " +
@@ -128,6 +129,7 @@ Namespace Controllers
             worksheet.Cells(renglon + 2, 19).Value = allProductos.Select(Function(a) a.Subtotal).Sum
 
             xlPackage.Save()
+            End Using
         End Sub
 
 #End Region
