@@ -141,7 +141,7 @@ Namespace Controllers
             System.IO.File.Copy(templateLocation, path, True)
 
             Dim newFile As New System.IO.FileInfo(path)
-            Dim excelPackage = New ExcelPackage(newFile)
+            Using excelPackage = New ExcelPackage(newFile)
 
             Dim excelWorksheet = excelPackage.Workbook.Worksheets(1)
             ' Product rows start at row 8. Each insert pushes the template's style row down one,
@@ -188,6 +188,7 @@ Namespace Controllers
 
 
             excelPackage.Save()
+            End Using
 
         End Sub
 
