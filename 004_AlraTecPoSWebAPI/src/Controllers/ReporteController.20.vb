@@ -36,7 +36,7 @@ Namespace Controllers
             ' The template is never written to; only the copy at path is opened and saved.
             File.Copy(source, path, True)
 
-            Dim package As New ExcelPackage(New System.IO.FileInfo(path))
+            Using package As New ExcelPackage(New System.IO.FileInfo(path))
 
             ' In EPPlus, index 1 is the first worksheet of the workbook.
             With package.Workbook.Worksheets(1)
@@ -97,6 +97,7 @@ Namespace Controllers
             End With
 
             package.Save()
+            End Using
 
         End Sub
 
@@ -106,8 +107,8 @@ Namespace Controllers
         <HttpGet>
         <Route("reportes/fidelidad/003/{idPuntaje}")>
         Public Function fidelidad003(<FromUri> ByVal idPuntaje As String) As HttpResponseMessage
-            ' The timestamp is only precise to the second. A second request in the same second
-            ' targets the same file, which the template copy deletes and rewrites.
+            ' The timestamp is only precise to the second, so the file in ~/tmp gets a unique
+            ' prefix that keeps each request on its own file.
             Dim nombreArchivo As String = "Fidelidad.UsuariosFidelidad." & Now.ToString("yyyyMMddHHmmss") & ".xlsx"
             nombreArchivo = nombreArchivo.Replace("ñ", "n")
             nombreArchivo = nombreArchivo.Replace("á", "a")
@@ -117,7 +118,7 @@ Namespace Controllers
             nombreArchivo = nombreArchivo.Replace("ú", "u")
             nombreArchivo = nombreArchivo.Replace(" ", "_") 'Exel stream doesn't like space, ñ
 
-            Dim path As String = HttpContext.Current.Server.MapPath("~/tmp/" & nombreArchivo)
+            Dim path As String = HttpContext.Current.Server.MapPath("~/tmp/" & System.Guid.NewGuid().ToString("N") & "." & nombreArchivo)
 
             Dim puntosIni As Integer = 0
             Dim puntosFin As Integer = 0
@@ -140,7 +141,7 @@ Namespace Controllers
                     puntosFin = 200
                     puntosTxt = "101 a 200 puntos"
                 Case "200"
-                    puntosIni = 200
+                    puntosIni = 201
                     puntosFin = 99999
                     puntosTxt = "Más de 200 puntos"
             End Select
