@@ -27,7 +27,7 @@ Namespace Controllers
 
             File.Copy(rutaTemplate, path, True)
 
-            Dim excel As New ExcelPackage(New FileInfo(path))
+            Using excel As New ExcelPackage(New FileInfo(path))
             Dim sheet As ExcelWorksheet = Nothing
             sheet = excel.Workbook.Worksheets(1)
             sheet.Cells("C4").Value = puntajeTxt
@@ -61,6 +61,7 @@ Namespace Controllers
             Next
 
             excel.Save()
+            End Using
         End Sub
     End Class
 End Namespace
