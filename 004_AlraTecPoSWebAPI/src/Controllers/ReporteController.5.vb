@@ -67,7 +67,7 @@ Namespace Controllers
             End If
 
             File.Copy(sourceFile, path, True)
-            Dim book = New ExcelPackage(New FileInfo(path))
+            Using book = New ExcelPackage(New FileInfo(path))
 
             Dim _fecha = Convert.ToDateTime(fecha)
             Dim strFecha = Texto.MayusculaPrimerLetra(_fecha.ToString("ddd")) + ", " + GlobalFunctions.FechaMayusculasMinusculas(fecha)
@@ -113,6 +113,7 @@ Namespace Controllers
             Next
 
             book.Save()
+            End Using
         End Sub
 
     End Class
