@@ -93,7 +93,7 @@ Namespace Controllers
                 End If
             End If
 
-            Dim allAltas As List(Of Alta) = _dbEntities.Alta.Where(Function(i) i.Fecha >= fechaInicial AndAlso i.Fecha <= fechaFinalConsulta AndAlso allSucursales.Contains(i.IdSucursal)).Select(Function(i) i).ToList
+            Dim allAltas As List(Of Alta) = _dbEntities.Alta.Where(Function(i) i.Fecha >= fechaInicial AndAlso i.Fecha < fechaFinalConsulta AndAlso allSucursales.Contains(i.IdSucursal)).Select(Function(i) i).ToList
             Dim controlAlta As New AltaController
 
 
@@ -121,7 +121,7 @@ Namespace Controllers
             If System.IO.File.Exists(path) Then System.IO.File.Delete(path)
             System.IO.File.Copy(template, path, True)
             Dim fileInfo As New FileInfo(path)
-            Dim excelPackage As New ExcelPackage(fileInfo)
+            Using excelPackage As New ExcelPackage(fileInfo)
 
 
             '##########################################HOJA 1
@@ -181,6 +181,7 @@ Namespace Controllers
 
 
             excelPackage.Save()
+            End Using
 
 
         End Sub
