@@ -23,7 +23,7 @@ Namespace Controllers
 
             Dim dateAsString As String
 
-            Dim package As New ExcelPackage(New System.IO.FileInfo(path))
+            Using package As New ExcelPackage(New System.IO.FileInfo(path))
             Dim fechaD As DateTime = Convert.ToDateTime(fecha)
             dateAsString = Texto.MayusculaPrimerLetra(fechaD.ToString("ddd")) & ", " & FechaMayusculasMinusculas(fecha)
 
@@ -68,6 +68,7 @@ Namespace Controllers
             Next
 
             package.Save()
+            End Using
         End Sub
 
         <Route("reportes/baja/{idSucursal}/{idBaja}")>
@@ -81,8 +82,8 @@ Namespace Controllers
             Dim sucursal = (From s In _dbEntities.Sucursal Where s.IdSucursal = idSucursal Select s).Single
             ' The timestamp, down to the second, keeps each request's file under tmp distinct.
             Dim index As String = "Baja." & sucursal.IdAlmacen & "-" & sucursal.Nombre.Replace(" ", "_") & "." & registroBaja.IdBaja & "." & Now.ToString("yyyyMMddHHmmss") & date1 & ".xlsx"
-            ' Only lowercase accented letters and spaces are replaced, because the filename goes
-            ' unquoted into the content-disposition header.
+            ' Only lowercase accented letters and spaces are replaced; the content-disposition
+            ' header value below quotes and encodes any other character of the filename.
             index = index.Replace("ñ", "n")
             index = index.Replace("á", "a")
             index = index.Replace("é", "e")
@@ -103,7 +104,7 @@ Namespace Controllers
             Dim result = New HttpResponseMessage(HttpStatusCode.OK)
             result.Content = New StreamContent(fs)
             result.Content.Headers.ContentType = New MediaTypeHeaderValue("application/vnd.openxmlformats-officedocument.spreadsheetml.sheet")
-            result.Content.Headers.Add("content-disposition", "attachment; filename=" & index)
+            result.Content.Headers.ContentDisposition = New ContentDispositionHeaderValue("attachment") With {.FileName = index}
 
             Return result
         End Function
