@@ -95,7 +95,7 @@ Namespace Controllers
                 allSucursalesId.Add(idSucursal)
             End If
 
-            Dim allBajas As List(Of Baja) = Me._dbEntities.Baja.Where(Function(i) i.Fecha >= fechaInicial AndAlso i.Fecha <= fechaFinal2 AndAlso allSucursalesId.Contains(i.IdSucursal)).Select(Function(i) i).ToList
+            Dim allBajas As List(Of Baja) = Me._dbEntities.Baja.Where(Function(i) i.Fecha >= fechaInicial AndAlso i.Fecha < fechaFinal2 AndAlso allSucursalesId.Contains(i.IdSucursal)).Select(Function(i) i).ToList
 
             Dim bajaCtrl As BajaController = New BajaController
             Dim allProductos As New List(Of ProductoBajaModel)
@@ -122,7 +122,7 @@ Namespace Controllers
             IO.File.Copy(templatePath, path, True)
 
             Dim fiExcel As FileInfo = New FileInfo(path)
-            Dim pExcel As ExcelPackage = New ExcelPackage(fiExcel)
+            Using pExcel As ExcelPackage = New ExcelPackage(fiExcel)
             Dim wbExcel As ExcelWorkbook = pExcel.Workbook
             Dim wsExcel As ExcelWorksheet = wbExcel.Worksheets(1)
             wsExcel.Cells("E4").Value = "Sucursal: " & sucursalTxt
@@ -164,6 +164,7 @@ Namespace Controllers
             Next
 
             pExcel.Save()
+            End Using
         End Sub
 
     End Class
