@@ -47,7 +47,7 @@ Namespace Controllers
             traspasoDoExcel(path, traspaso, productos)
 
             ' StreamContent disposes this stream when the response is disposed.
-            Dim stream = New FileStream(path, IO.FileMode.Open, IO.FileAccess.Read)
+            Dim stream = New FileStream(path, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read, 4096, IO.FileOptions.DeleteOnClose)
             Dim msg As Net.Http.HttpResponseMessage = New Net.Http.HttpResponseMessage(Net.HttpStatusCode.OK)
             msg.Content = New Net.Http.StreamContent(stream)
             msg.Content.Headers.ContentType = New MediaTypeHeaderValue("application/vnd.openxmlformats-officedocument.spreadsheetml.sheet")
@@ -65,7 +65,7 @@ Namespace Controllers
             ' EPPlus opens this copy and Save writes back to path, so the template itself is never
             ' changed.
             File.Copy(pathTemplate, path, True)
-            Dim package As New ExcelPackage(New FileInfo(path))
+            Using package As New ExcelPackage(New FileInfo(path))
 
             Dim fecha = Convert.ToDateTime(traspaso.FechaTraspaso)
             Dim fechaTxt = Texto.MayusculaPrimerLetra(fecha.ToString("ddd")) & ", " + GlobalFunctions.FechaMayusculasMinusculas(traspaso.FechaTraspaso)
@@ -120,6 +120,7 @@ Namespace Controllers
             Next
 
             package.Save()
+            End Using
         End Sub
 
 #End Region
