@@ -100,7 +100,7 @@ Namespace Controllers
 
             inventarioDoExcel(file, posProd, productosInventario)
 
-            Dim fs As FileStream = New FileStream(file, FileMode.Open, FileAccess.Read)
+            Dim fs As FileStream = New FileStream(file, FileMode.Open, FileAccess.Read, FileShare.Read, 4096, FileOptions.DeleteOnClose)
 
             Dim result As HttpResponseMessage = New HttpResponseMessage(HttpStatusCode.OK)
             result.Content = New StreamContent(fs)
