@@ -30,7 +30,11 @@ Namespace Controllers
                 Case "webappver", "appver"
                     info.Texto = (From p In _dbEntities.Version Select p.VersionWebApp).FirstOrDefault
                 Case "dblogupdate"
-                    info.Texto = GlobalFunctions.FechaHoraSegundosMayusculasMinusculas((From p In _dbEntities.Log Order By p.Fecha Descending Select p.Fecha).First)
+                    Try
+                        info.Texto = GlobalFunctions.FechaHoraSegundosMayusculasMinusculas((From p In _dbEntities.Log Order By p.Fecha Descending Select p.Fecha).First)
+                    Catch ex As Exception
+                        info.Texto = "-"
+                    End Try
                 Case "test", "dbtest"
                     info.Texto = (From p In _dbEntities.Usuario Select p.IdUsuario).Count
                 Case "time"
@@ -132,6 +136,7 @@ Namespace Controllers
             Dim dbEntities As New ClassLibrary.AlraTecPoSEntities()
             Dim disp As ClassLibrary.Dispositivo = (From d In dbEntities.Dispositivo Where d.UUID = UUID Select d).SingleOrDefault
             If disp Is Nothing Then
+                Using transaccion = dbEntities.Database.BeginTransaction(System.Data.IsolationLevel.Serializable)
                 disp = New ClassLibrary.Dispositivo
                 Dim maxNumeroDispositivo As Integer? = (From d In dbEntities.Dispositivo Select d.NumeroDispositivo).DefaultIfEmpty().Max()
                 If maxNumeroDispositivo Is Nothing Then maxNumeroDispositivo = 0
@@ -139,6 +144,8 @@ Namespace Controllers
                 disp.NumeroDispositivo = maxNumeroDispositivo + 1
                 dbEntities.Dispositivo.Add(disp)
                 dbEntities.SaveChanges()
+                transaccion.Commit()
+                End Using
             End If
             Return New SoporteModel With {.Texto = CType(disp.NumeroDispositivo, String)}
         End Function
