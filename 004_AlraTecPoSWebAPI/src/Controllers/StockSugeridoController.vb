@@ -119,7 +119,7 @@ Namespace Controllers
                 For Each existenciaObj In existencias
                     Dim existenciaDia = allExistencias.Where(Function(e) e.Fecha = existenciaObj.Fecha And e.CodigoProducto = producto.CodigoProducto).SingleOrDefault()
 
-                    If existenciaDia Is Nothing Then
+                    If existenciaDia Is Nothing AndAlso Not allExistencias.Any(Function(e) e.Fecha = existenciaObj.Fecha) Then
                         allExistencias.AddRange(eController.getExistenciasDia(idSucursal, 0, "", existenciaObj.Fecha))
                         existenciaDia = allExistencias.Where(Function(e) e.Fecha = existenciaObj.Fecha And e.CodigoProducto = producto.CodigoProducto).SingleOrDefault()
                     End If
@@ -202,7 +202,7 @@ FinalizaProducto:
             Else
                 Dim eStockSugeridoDate As String = sucursal.StockSugerido1.ToString().Substring(0, 2)
 
-                If eStockSugeridoDate = Now.ToString("yy") Then
+                If eStockSugeridoDate = GlobalFunctions.MexicoTime(Now).ToString("yy") Then
                     sucursal.StockSugerido1 += 1
                 Else
                     sucursal.StockSugerido1 = CInt(GlobalFunctions.MexicoTime(Now).ToString("yy") + "001")
@@ -283,8 +283,14 @@ FinalizaProducto:
         <Route("stockSugerido/importarStock/{token}")>
         <HttpGet>
         Public Function importarStock(<FromUri> token As String) As Boolean
+            Dim userHostAddress As String = HttpContext.Current.Request.UserHostAddress
+            If Not GlobalFunctions.ValidateToken(token, True, userHostAddress).Valido Then
+                Return False
+            End If
+
             Dim excelFile As String = HttpContext.Current.Server.MapPath("~/tmp/" & "PLS.PoS.NivelesPedido.v1.0.datos.xlsx")
-            Dim package As New ExcelPackage(New FileInfo(excelFile))
+            Dim allSucursales As New List(Of SucursalModel)
+            Using package As New ExcelPackage(New FileInfo(excelFile))
             Dim hojas As String() = New String() {
                 "001",
                 "002",
@@ -309,7 +315,6 @@ FinalizaProducto:
                 "018",
                 "019"
             }
-            Dim allSucursales As New List(Of SucursalModel)
 
             For i = 2 To hojas.Length
                 Dim worksheet As ExcelWorksheet = package.Workbook.Worksheets(i)
@@ -351,6 +356,7 @@ FinalizaProducto:
                     End If
                 Next
             Next
+            End Using
 
             Dim sController As New SucursalController()
 
