@@ -105,6 +105,9 @@ Public Class CatalogoTests
         Assert.True(CBool(suc("Ok")))
 
         Assert.Contains(Obtener("sucursal/getAllSucursales/A"), Function(s) s("IdSucursal").ToString() = codigo)
+        ' A user kept to branch "<code>000" sees that branch alone: 000 gives every branch only as an entry of its own.
+        Sql("alratecpos", "UPDATE Usuario SET Sucursales = CONCAT(@c, '000') WHERE Usuario = @c")
+        Assert.DoesNotContain(Obtener("sucursal/getAllSucursales/A"), Function(s) s("IdSucursal").ToString() = codigo)
         Dim pedido = Obtener("sucursal/getAllConfigPedido/" & codigo)
         Assert.Equal("BAJA", pedido("IdTipoTemporada").ToString())
         Assert.Equal("09:30", pedido("HoraTxt").ToString())

@@ -58,9 +58,9 @@ Namespace Controllers
                     ' Single throws if the token's user is missing or duplicated. The catch below
                     ' then answers 202 with the exception message.
                     Dim user = (From u In _dbEntities.Usuario Where u.IdUsuario = idUsuario Select u).Single
-                    ' A null Sucursales list, or one containing "000" anywhere in the string,
+                    ' A null Sucursales list, or one with a comma-separated entry equal to "000",
                     ' means no restriction, so every active PLS branch is returned.
-                    If Not user.Sucursales Is Nothing AndAlso Not user.Sucursales.Contains("000") Then
+                    If Not user.Sucursales Is Nothing AndAlso Not user.Sucursales.Split(","c).Contains("000") Then
                         ' Entries are split on commas only and not trimmed, so each must match
                         ' IdSucursal exactly. "01,02" keeps branches 01 and 02, but "01, 02" keeps
                         ' only 01.
