@@ -136,7 +136,7 @@ Namespace Controllers
                                  Where a.IdSync = "Sucursales"
                                  Select a).Single
                     _sync1.FechaEdicion = GlobalFunctions.MexicoTime(Now)
-                    _sync1.UsuarioEdicion = "admin"
+                    _sync1.UsuarioEdicion = ValidateToken(token, False, "").Usuario
                     _dbEntities.SaveChanges()
 
                     Dim _sync2 = (From a In _dbEntities.Sync
