@@ -82,6 +82,12 @@ Namespace Controllers
         Function getSucursalActiva(<FromUri()> token As String) As System.Net.Http.HttpResponseMessage
             Try
                 Dim url As String = $"sucursal/getSucursalActiva/{token}"
+                Dim userIP As String = HttpContext.Current.Request.UserHostAddress
+                Dim tokenValido As Boolean = ValidateToken(token, True, userIP).Valido
+                If Not tokenValido Then
+                    Return Request.CreateResponse(HttpStatusCode.Unauthorized,
+                         CreateError(HttpStatusCode.Unauthorized, url, "El token es inválido"))
+                End If
                 Dim resultado As SucursalModel = (From sa In _dbEntities.SucursalActiva
                                                   Join s In _dbEntities.Sucursal On sa.IdSucursal Equals s.IdSucursal
                                                   Select New SucursalModel With {
@@ -96,7 +102,7 @@ Namespace Controllers
                                                       .Domicilio = s.Domicilio}).FirstOrDefault
                 Return Request.CreateResponse(HttpStatusCode.OK, resultado)
             Catch ex As Exception
-                Return Request.CreateResponse(HttpStatusCode.Accepted, ex.Message.ToString)
+                Return Request.CreateResponse(HttpStatusCode.InternalServerError, ex.Message.ToString)
             End Try
         End Function
 
