@@ -51,7 +51,7 @@ Namespace Controllers
         <Route("sucursal/getAllSucursales/A/{token}")>
         Public Function getAllSucursalesActivas(<FromUri()> token As String) As HttpResponseMessage
             Try
-                Dim uri As String = "sucursal/getAllSucursales/" & token
+                Dim uri As String = "sucursal/getAllSucursales/A/" & token
                 Dim ip As String = System.Web.HttpContext.Current.Request.UserHostAddress
 
                 If Not ValidateToken(token, True, ip).Valido Then
@@ -156,9 +156,9 @@ Namespace Controllers
             ' When the user has no Sucursales value, no filter applies and all active branches are
             ' returned.
             If Not usuario.Sucursales Is Nothing Then
-                ' A "000" anywhere in the comma-separated text skips the filter, so the user sees
+                ' A "000" entry in the comma-separated text skips the filter, so the user sees
                 ' every active branch.
-                If Not usuario.Sucursales.Contains("000") Then
+                If Not usuario.Sucursales.Split(","c).Contains("000") Then
                     ' Entries are split on commas only, so each one must equal an IdSucursal
                     ' exactly; "001,005" keeps branches 001 and 005 and drops the rest.
                     Dim sucursales As List(Of String) = usuario.Sucursales.Split(","c).ToList
