@@ -19,7 +19,7 @@ Namespace Controllers
             Dim actionName = "getAllPedidos"
             Dim route = controllerName & "/" & actionName & "/v1/" & idSucursal & "/" & fechaTxt & "/" & token
 
-            Dim _dbAlmacen As New AlraTecPoSEntities("AlraTecAlmacenCnx")
+            Using _dbAlmacen As New AlraTecPoSEntities("AlraTecAlmacenCnx")
             _dbAlmacen.Database.CommandTimeout = 300
 
             Dim fecha As DateTime = GlobalFunctions.DateTimeFromWebApp(fechaTxt)
@@ -353,7 +353,7 @@ Namespace Controllers
 
                         For Each c In listaTags
                             c.IdPedido = idPedidoDestino
-                            c.IdPedidoProducto = IdPedidoProductoDestino
+                            c.IdPedidoProducto = k.IdPedidoProducto
                         Next
                     Next
                 End If
@@ -376,6 +376,7 @@ Namespace Controllers
             End If
 
             Return Request.CreateResponse(HttpStatusCode.OK, res)
+            End Using
         End Function
 
     End Class
