@@ -25,7 +25,7 @@ Namespace Controllers
                 Return Request.CreateResponse(HttpStatusCode.Unauthorized, GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, methodName, "El token es inválido"))
             End If
 
-            Dim dbEntities As New AlraTecPoSEntities("AlraTecSAPCnx")
+            Using dbEntities As New AlraTecPoSEntities("AlraTecSAPCnx")
             ' The second call only reads the user name for the audit fields.
             Dim usuarioToken As String = GlobalFunctions.ValidateToken(token, False, "").Usuario
             Dim fecha As DateTime = GlobalFunctions.DateTimeFromWebApp(fechaTxt).Value
@@ -87,11 +87,11 @@ Namespace Controllers
                 paramsSQLTraspasosCV.Add(New SqlParameter("@IdAlmacen", sucursalActual.IdAlmacen))
                 paramsSQLTraspasosCV.Add(New SqlParameter("@Fecha", fecha))
                 If sucursalActual.IdAlmacen.StartsWith("C") Then
-                    ' A null keyword becomes an empty string, and LIKE '%%' then matches any
-                    ' non-null memo or comment. So a "C" warehouse with no keywords keeps every
-                    ' row that has either field set.
-                    paramsSQLTraspasosCV.Add(New SqlParameter("@PalabraClave1", If(sucursalActual.PalabraClave1, "")))
-                    paramsSQLTraspasosCV.Add(New SqlParameter("@PalabraClave2", If(sucursalActual.PalabraClave2, "")))
+                    ' A null keyword takes the other one. With both null they become empty strings,
+                    ' and LIKE '%%' then matches any non-null memo or comment. So a "C" warehouse
+                    ' with no keywords keeps every row that has either field set.
+                    paramsSQLTraspasosCV.Add(New SqlParameter("@PalabraClave1", If(sucursalActual.PalabraClave1, If(sucursalActual.PalabraClave2, ""))))
+                    paramsSQLTraspasosCV.Add(New SqlParameter("@PalabraClave2", If(sucursalActual.PalabraClave2, If(sucursalActual.PalabraClave1, ""))))
                 End If
                 Dim traspasosCV As List(Of TraspasoCVModel) = dbEntities.Database.SqlQuery(Of TraspasoCVModel)(queryTraspasosCV, paramsSQLTraspasosCV.ToArray).ToList()
                 ' All lines of one DocNum share these header fields, so Distinct yields one entry
@@ -134,6 +134,7 @@ Namespace Controllers
                         t14.FechaCreacion = GlobalFunctions.MexicoTime(Now)
                         t14.UsuarioCreacion = usuarioToken
 
+                        Using tx = _dbEntities.Database.BeginTransaction()
                         _dbEntities.TraspasoPT.Add(t14)
                         ' Saved on its own so that IdTraspasoPT holds the stored key before the
                         ' lines below refer to it.
@@ -157,8 +158,8 @@ Namespace Controllers
                             t72.IdTraspasoPT = t14.IdTraspasoPT
 
                             ' Single throws if the ERP item code has no product, or more than one,
-                            ' in Producto. The header is already saved by then, so a later call
-                            ' treats this DocNum as existing.
+                            ' in Producto. The header is saved inside the same transaction, so it
+                            ' is rolled back together with the lines.
                             t72.IdProducto = (From p In catProductos Where p.CodigoProducto = PT.CodigoProducto Select p.IdProducto).Single
                             t72.CodigoProducto = PT.CodigoProducto
                             t72.CantidadTraspaso = PT.CantidadTraspaso
@@ -181,6 +182,8 @@ Namespace Controllers
                             End If
                         Next
                         _dbEntities.SaveChanges()
+                        tx.Commit()
+                        End Using
                     End If
                 Next
 
@@ -285,6 +288,7 @@ Namespace Controllers
                 _dbEntities.SaveChanges()
             End If
             Return Request.CreateResponse(HttpStatusCode.OK, AllTraspasoPT)
+            End Using
         End Function
 
     End Class
