@@ -59,6 +59,7 @@ Partial Public Class SyncController
             '--------------------------------------------------------------
         End If
 
+        Using dbEntities
         For Each suc As Sucursal In sucursales
 
             'Consultar todos los traspasos desde cierta fecha******
@@ -97,10 +98,11 @@ Partial Public Class SyncController
             Dim params As New List(Of SqlParameter)
             params.Add(New SqlParameter("@IdAlmacen", suc.IdAlmacen))
             params.Add(New SqlParameter("@Fecha", fecha))
-            ' A null keyword becomes an empty string because a parameter whose value is Nothing is
+            ' A null keyword takes the other one, so an empty pattern does not match every memo;
+            ' with both null it becomes an empty string because a parameter whose value is Nothing is
             ' not sent to the server.
-            params.Add(New SqlParameter("@PalabraClave1", If(suc.PalabraClave1, "")))
-            params.Add(New SqlParameter("@PalabraClave2", If(suc.PalabraClave2, "")))
+            params.Add(New SqlParameter("@PalabraClave1", If(suc.PalabraClave1, If(suc.PalabraClave2, ""))))
+            params.Add(New SqlParameter("@PalabraClave2", If(suc.PalabraClave2, If(suc.PalabraClave1, ""))))
 
             ' Each row is one transfer line, so a document with several products yields several
             ' rows.
@@ -168,6 +170,7 @@ Partial Public Class SyncController
                                 Dim newTraspasoP As TraspasoCVProducto = (From p In productosTraspaso Where p.CodigoProducto = pr.CodigoProducto Select p).SingleOrDefault()
                                 If newTraspasoP Is Nothing Then
                                     newTraspasoP = New TraspasoCVProducto()
+                                    newTraspasoP.CantidadRecibida = 0
                                     _dbEntities.TraspasoCVProducto.Add(newTraspasoP)
                                 End If
 
@@ -177,9 +180,8 @@ Partial Public Class SyncController
                                 newTraspasoP.IdProducto = allProductoIDs.Where(Function(p) p.CodigoProducto = pr.CodigoProducto).Select(Function(p) p.IdProducto).Single()
                                 newTraspasoP.CodigoProducto = pr.CodigoProducto
                                 newTraspasoP.CantidadTraspaso = pr.CantidadTraspaso
-                                ' Re-saving an existing line also sets its received quantity back
-                                ' to 0.
-                                newTraspasoP.CantidadRecibida = 0
+                                ' Re-saving an existing line keeps its received quantity; only
+                                ' new lines start at 0.
 
                                 _dbEntities.SaveChanges()
 
@@ -218,6 +220,7 @@ Partial Public Class SyncController
 
                         ' A new context starts with an empty change tracker, so later queries read
                         ' current rows instead of entities tracked earlier.
+                        _dbEntities.Dispose()
                         _dbEntities = New AlraTecPoSEntities()
 
                         Sincronizado = True
@@ -280,6 +283,7 @@ Partial Public Class SyncController
 
                     _dbEntities.SaveChanges()
 
+                    _dbEntities.Dispose()
                     _dbEntities = New AlraTecPoSEntities()
 
                     Sincronizado = True
@@ -309,9 +313,11 @@ Partial Public Class SyncController
             End If
 
 
+            _dbEntities.Dispose()
             _dbEntities = New AlraTecPoSEntities()
 
         Next
+        End Using
 
         '*************************************************************
 
