@@ -79,7 +79,12 @@ Namespace Controllers
             ' This is a separate context on the "AlraTecSAPCnx" connection, so the query runs
             ' against the ERP database rather than the PoS one.
             _dbSAP = New AlraTecPoSEntities("AlraTecSAPCnx")
-            Dim result = _dbSAP.Database.SqlQuery(Of ExistenciasSAPSyncModel)(CommandText, listParameters.ToArray()).ToList()
+            Dim result As List(Of ExistenciasSAPSyncModel)
+            Try
+                result = _dbSAP.Database.SqlQuery(Of ExistenciasSAPSyncModel)(CommandText, listParameters.ToArray()).ToList()
+            Finally
+                _dbSAP.Dispose()
+            End Try
 
             Return Request.CreateResponse(Of List(Of ExistenciasSAPSyncModel))(HttpStatusCode.OK, result)
         End Function
