@@ -24,7 +24,7 @@ Namespace Controllers
                     Dim resultOK As String = "OK"
 
                     Try
-                        Dim dbEntities As AlraTecPoSEntities = New AlraTecPoSEntities("AlraTecAlmacenCnx")
+                        Using dbEntities As AlraTecPoSEntities = New AlraTecPoSEntities("AlraTecAlmacenCnx")
                         dbEntities.Database.CommandTimeout = 300
 
                         Dim listOfTags = allItems.AllTags.Select(Function(a) a.IdTag).Distinct.ToList
@@ -38,7 +38,7 @@ Namespace Controllers
                                 tagToUpdate.FechaRecepcion = DateTimeFromWebApp(tag.FechaRecepcionTxt)
                                 tagToUpdate.UsuarioRecepcion = tag.UsuarioRecepcion
                                 tagToUpdate.Sync = True
-                                tagToUpdate.FechaSync = Now
+                                tagToUpdate.FechaSync = MexicoTime(Now)
                             End If
                         Next
                         dbEntities.SaveChanges()
@@ -170,6 +170,7 @@ Namespace Controllers
                         _dbEntities.SaveChanges()
 
                         Return Request.CreateResponse(HttpStatusCode.Accepted, resultOK)
+                        End Using
                     Catch ex As Exception
                         Return Request.CreateResponse(HttpStatusCode.Accepted, LogError(ex))
                     End Try
