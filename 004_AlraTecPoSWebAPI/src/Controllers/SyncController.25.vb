@@ -27,8 +27,10 @@ Namespace Controllers
                 If Not ValidateToken(token, True, useripaddress).Valido Then Return Request.CreateResponse(Net.HttpStatusCode.Unauthorized, CreateError(Net.HttpStatusCode.Unauthorized, url, "El token es inválido"))
 
                 Dim response As String = "OK"
+                Dim tran As System.Data.Entity.DbContextTransaction = Nothing
 
                 Try
+                    tran = _dbEntities.Database.BeginTransaction()
                     For Each sinc As SucursalInventarioSyncModel In allItems.AllSucursalInventario
 
                         Dim p = (From s As SucursalInventario In _dbEntities.SucursalInventario
@@ -237,6 +239,8 @@ Namespace Controllers
                     _dbEntities.SaveChanges()
 
 
+                    tran.Commit()
+
                     Return Request.CreateResponse(Net.HttpStatusCode.Accepted, response)
 
                 Catch ex As Exception
@@ -244,6 +248,9 @@ Namespace Controllers
                     If ex.InnerException IsNot Nothing Then strSql &= " >> " & ex.InnerException.Message
                     If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then strSql &= " >> " & ex.InnerException.InnerException.Message
                     Return Request.CreateResponse(Net.HttpStatusCode.Accepted, strSql)
+                Finally
+                    ' deshace los cambios si no se confirmaron
+                    If tran IsNot Nothing Then tran.Dispose()
                 End Try
             End If
             Return Request.CreateResponse(Net.HttpStatusCode.Accepted, "-")
