@@ -28,8 +28,9 @@ Namespace Controllers
 
                 Dim rsp As String = "OK"
                 Try
-                    Dim dbEntities As New AlraTecPoSEntities
                     Dim fechaExistencias As DateTime = DateTimeFromWebAPI(allItems(0).FechaTxt)
+                    Using dbEntities As New AlraTecPoSEntities
+                    Using tran = dbEntities.Database.BeginTransaction()
 
                     ' REMOVER LAS EXISTENCIAS DE LA FECHA
                     Dim ex = (From e In dbEntities.Existencia
@@ -59,6 +60,9 @@ Namespace Controllers
 
                     ' GRABAR
                     dbEntities.SaveChanges()
+                    tran.Commit()
+                    End Using
+                    End Using
 
                     ' TERMINADO - log
                     Dim suc As Sucursal = _dbEntities.Sucursal.Where(Function(s) s.IdSucursal = idSucursal).Single
@@ -69,7 +73,7 @@ Namespace Controllers
                     logEntry.Usuario = ValidateToken(token, False, "").Usuario
                     logEntry.TipoItem1 = "Sync"
                     logEntry.Item1 = "Sucursal: " & suc.IdSucursal & " - " & suc.Nombre
-                    logEntry.TipoItem1 = "Sync"
+                    logEntry.TipoItem2 = "Sync"
                     logEntry.Item2 = "Fecha: " & FechaMayusculasMinusculas(fechaExistencias)
                     logEntry.Detalle = "SYNC: EXISTENCIAS DIARIAS"
                     _dbEntities.Log.Add(logEntry)
