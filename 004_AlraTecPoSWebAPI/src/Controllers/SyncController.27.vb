@@ -35,7 +35,7 @@ Namespace Controllers
 
                 Try
                     For Each sug In allItems.AllStockSugerido
-                        Dim _dbStockSugerido As New AlraTecPoSEntities
+                        Using _dbStockSugerido As New AlraTecPoSEntities
                         Dim exist = _dbStockSugerido.StockSugerido.Where(Function(p) p.IdStockSugerido = sug.IdStockSugerido).Select(Function(p) p).SingleOrDefault
 
                         If exist Is Nothing Then
@@ -60,10 +60,11 @@ Namespace Controllers
                         exist.FechaSync = Now
 
                         _dbStockSugerido.SaveChanges()
+                        End Using
                     Next
 
                     For Each sug In allItems.AllStockSugeridoProducto
-                        Dim _dbStockSugeridoProducto As New AlraTecPoSEntities
+                        Using _dbStockSugeridoProducto As New AlraTecPoSEntities
                         Dim exist = _dbStockSugeridoProducto.StockSugeridoProducto.Where(Function(p) p.IdStockSugeridoProducto = sug.IdStockSugeridoProducto).Select(Function(p) p).SingleOrDefault
 
                         If exist Is Nothing Then
@@ -92,10 +93,11 @@ Namespace Controllers
                         exist.SugerenciaError = sug.SugerenciaError
 
                         _dbStockSugeridoProducto.SaveChanges()
+                        End Using
                     Next
 
                     For Each sug In allItems.AllStockSugeridoProductoFecha
-                        Dim _dbStockSugeridoProductoFecha As New AlraTecPoSEntities
+                        Using _dbStockSugeridoProductoFecha As New AlraTecPoSEntities
                         Dim exist = _dbStockSugeridoProductoFecha.StockSugeridoProductoFecha.Where(Function(p) p.IdStockSugeridoProductoFecha = sug.IdStockSugeridoProductoFecha).Select(Function(p) p).SingleOrDefault
 
                         If exist Is Nothing Then
@@ -116,6 +118,7 @@ Namespace Controllers
                         exist.Azul = sug.Azul
 
                         _dbStockSugeridoProductoFecha.SaveChanges()
+                        End Using
                     Next
 
                     Dim _LogSync = _dbEntities.LogSync.Where(Function(l) l.IdSucursal = idSucursal And l.Item = "SendStockSugerido").Select(Function(l) l).FirstOrDefault
