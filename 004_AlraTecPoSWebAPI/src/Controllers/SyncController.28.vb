@@ -42,6 +42,7 @@ Namespace Controllers
                             vp.UsuarioCreacion = it.UsuarioCreacion
 
                             _dbEntities.VentaPuntos.Add(vp)
+                            allVentaPuntosWithSameFolio.Add(vp)
 
                         End If
 
