@@ -40,7 +40,7 @@ Partial Public Class SyncController
 
         ' Reads come from the "AlraTecWebCnx" connection. The existence checks and inserts below
         ' use db1, which is built without that name.
-        Dim db As New AlraTecPoSEntities("AlraTecWebCnx")
+        Using db As New AlraTecPoSEntities("AlraTecWebCnx")
         ' 5 * 60 = 300 seconds. This applies only to commands on db, not to db1.
         db.Database.CommandTimeout = 5 * 60
         ' Sync = Nothing is tested as well as False, so rows never flagged either way count as
@@ -162,7 +162,7 @@ Partial Public Class SyncController
 
             ' A new context for each sale. Its checks and inserts are independent of db and of the
             ' other sales' contexts.
-            Dim db1 As New AlraTecPoSEntities
+            Using db1 As New AlraTecPoSEntities
             ' Copies the cart only when its key is absent, so calling again for the same sales
             ' does not insert duplicates. SingleOrDefault throws if the key appears more than
             ' once.
@@ -310,12 +310,14 @@ Partial Public Class SyncController
                 End If
 
             Next
+            End Using
 
         Next
 
         ' This method never sets Sync on the sales it returns. The same sales are returned on
         ' every call until Sync is set to True elsewhere.
         Return Request.CreateResponse(HttpStatusCode.OK, VentaEnLineaColl.ToList)
+        End Using
 
     End Function
 
