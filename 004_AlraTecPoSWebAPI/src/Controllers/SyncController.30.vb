@@ -28,7 +28,7 @@ Namespace Controllers
 
             fecha = GlobalFunctions.DateFromWebApp(fechaTxt)
 
-            Dim db As New AlraTec.PoS.ClassLibrary.AlraTecPoSEntities("AlraTecWebCnx")
+            Using db As New AlraTec.PoS.ClassLibrary.AlraTecPoSEntities("AlraTecWebCnx")
             db.Database.CommandTimeout = 300
 
             Dim dbUsuariosWeb As DbSet(Of AlraTec.PoS.ClassLibrary.UsuarioWeb)
@@ -67,6 +67,7 @@ Namespace Controllers
             }).ToList()
 
             Return Request.CreateResponse(HttpStatusCode.OK, dbUsuarios)
+            End Using
         End Function
 
         <HttpGet>
@@ -85,7 +86,7 @@ Namespace Controllers
 
             fecha = GlobalFunctions.DateFromWebApp(fechaTxt)
 
-            Dim db As New AlraTec.PoS.ClassLibrary.AlraTecPoSEntities("AlraTecWebCnx")
+            Using db As New AlraTec.PoS.ClassLibrary.AlraTecPoSEntities("AlraTecWebCnx")
             db.Database.CommandTimeout = 300
 
             Dim dbVentasPuntos As DbSet(Of AlraTec.PoS.ClassLibrary.VentaPuntos)
@@ -117,6 +118,7 @@ Namespace Controllers
             }).ToList()
 
             Return Request.CreateResponse(HttpStatusCode.OK, dbVentas)
+            End Using
         End Function
 
         <HttpGet>
