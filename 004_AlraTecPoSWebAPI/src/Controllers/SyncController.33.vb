@@ -57,6 +57,7 @@ Partial Public Class SyncController
                         objCliente.FechaCreacion = GlobalFunctions.DateTimeFromWebApp(item.FechaCreacionTxt).Value
                         objCliente.UsuarioCreacion = item.UsuarioCreacion
                         _dbEntities.Cliente.Add(objCliente)
+                        allCliente.Add(objCliente)
                     End If
 
                     objCliente.IdCliente = item.IdCliente
