@@ -28,7 +28,7 @@ Namespace Controllers
 
                     For Each row In allItems.AllCajaApertura
 
-                        Dim LocalContext = New AlraTecPoSEntities
+                        Using LocalContext As New AlraTecPoSEntities
 
                         Dim caja = (From p In LocalContext.CajaApertura Where p.IdSync = row.IdCajaApertura And p.IdSucursal = idSucursal Select p).SingleOrDefault()
 
@@ -56,11 +56,13 @@ Namespace Controllers
 
                         LocalContext.SaveChanges()
 
+                        End Using
+
                     Next
 
                     For Each row In allItems.AllCajaCorte
 
-                        Dim LocalContext = New AlraTecPoSEntities
+                        Using LocalContext As New AlraTecPoSEntities
 
                         Dim caja = (From a In LocalContext.CajaCorte Where a.IdSync = row.IdCajaCorte And a.IdSucursal = idSucursal Select a).SingleOrDefault
                         If caja Is Nothing Then
@@ -91,11 +93,13 @@ Namespace Controllers
 
                         LocalContext.SaveChanges()
 
+                        End Using
+
                     Next
 
                     For Each row In allItems.AllVenta
 
-                        Dim LocalContext = New AlraTecPoSEntities
+                        Using LocalContext As New AlraTecPoSEntities
 
                         Dim sendVentaToSAP As Boolean = False
 
@@ -313,6 +317,8 @@ Namespace Controllers
                                 End If
                             End If
                         End If
+
+                        End Using
 
                     Next
 
