@@ -84,6 +84,7 @@ Partial Public Class SyncController
                                             .WithTimeout(600) _
                                             .GetJsonAsync(Of String)
                                 Catch ex As Exception
+                                    Throw
                                 End Try
                             End If
 
@@ -95,12 +96,13 @@ Partial Public Class SyncController
                                         .WithTimeout(600) _
                                         .GetJsonAsync(Of String)
                             Catch ex As Exception
+                                Throw
                             End Try
                         End If
 
                         'GUARDAR CXC (PAGOS SAP)
                         If factura.SAPIncomingPaymentDocEntry Is Nothing Then
-                            ' Sent after the invoice call, even if that call failed.
+                            ' Sent after the invoice call succeeds.
                             serviceURL = My.Settings.SAPWebService & "/payment/ventaMostrador/save/" & venta.Ticket
                             Try
                                 Dim json = Await (serviceURL & "/" & token) _
@@ -130,6 +132,7 @@ Partial Public Class SyncController
                                         .WithTimeout(600) _
                                         .GetJsonAsync(Of String)
                                 Catch ex As Exception
+                                    Throw
                                 End Try
                             End If
                         Next
