@@ -78,6 +78,7 @@ Namespace Controllers
             '<SUCURSAL-PEDIDO>
             '2
             lsucursales.AllSucursalPedido = (From c In _dbEntities.SucursalPedido
+                                             Where items.Contains(c.IdSucursal)
                                              Select New SucursalPedidoSyncModel With {
                   .IdSucursalPedido = c.IdSucursalPedido,
                   .IdSucursal = c.IdSucursal,
@@ -194,6 +195,7 @@ Namespace Controllers
                 lsucursales.AllSucursalCaja = lsucursales.AllSucursalCaja.Where(Function(i) i.IdSucursal = idSucursal).Select(Function(i) i).ToList()
                 lsucursales.AllSucursalConfiguracion = lsucursales.AllSucursalConfiguracion.Where(Function(i) i.IdSucursal = idSucursal).Select(Function(i) i).ToList()
                 lsucursales.AllSucursalProducto = lsucursales.AllSucursalProducto.Where(Function(i) i.IdSucursal = idSucursal).Select(Function(i) i).ToList()
+                lsucursales.AllSucursalPedido = lsucursales.AllSucursalPedido.Where(Function(i) i.IdSucursal = idSucursal).Select(Function(i) i).ToList()
             End If
 
 
