@@ -30,7 +30,7 @@ Namespace Controllers
                 Return Request.CreateResponse(HttpStatusCode.Unauthorized, GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, operation, "El token es inválido"))
             End If
 
-            Dim dbPos As New AlraTecPoSEntities("AlraTecAlmacenCnx")
+            Using dbPos As New AlraTecPoSEntities("AlraTecAlmacenCnx")
             ' CommandTimeout is in seconds, so 5 * 60 allows 300 seconds for loading whole tables.
             dbPos.Database.CommandTimeout = 5 * 60
 
@@ -103,6 +103,7 @@ Namespace Controllers
 
             ' The whole model is sent in one response, so payload size grows with every table.
             Return Request.CreateResponse(HttpStatusCode.OK, response)
+            End Using
         End Function
 
 #End Region
