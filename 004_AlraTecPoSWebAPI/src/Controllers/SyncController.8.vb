@@ -27,7 +27,7 @@ Namespace Controllers
             If Not tokenReturn.Valido Then
                 Return Request.CreateResponse(HttpStatusCode.Unauthorized, GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, url, "El token es inválido"))
             End If
-            Dim _dbContext As New AlraTecPoSEntities("AlraTecAlmacenCnx")
+            Using _dbContext As New AlraTecPoSEntities("AlraTecAlmacenCnx")
             ' This allows 300 seconds, five minutes, per command. An early fecha matches every row
             ' in all five tables.
             _dbContext.Database.CommandTimeout = 300
@@ -109,6 +109,7 @@ Namespace Controllers
                                                 }).ToList
             ' A table with no matching rows comes back as an empty list, not an error.
             Return Request.CreateResponse(HttpStatusCode.OK, AllRutasSyncModel)
+            End Using
         End Function
 
 #End Region
