@@ -39,8 +39,9 @@ Namespace Controllers
             End If
             ' One SyncLog row per branch per day: a row dated today or later is reused and
             ' overwritten, so repeated calls on the same day keep only the last report. The filter
-            ' compares with the server's Today, while Fecha is written from MexicoTime(Now).
-            Dim ls = _dbEntities.LogSync.Where(Function(l) l.IdSucursal = syncData.IdSucursal And l.Item = "SyncLog" And l.Fecha >= Today).Select(Function(l) l).FirstOrDefault
+            ' compares with today's date in MexicoTime, the same clock that Fecha is written from.
+            Dim hoyMexico As Date = MexicoTime(Now).Date
+            Dim ls = _dbEntities.LogSync.Where(Function(l) l.IdSucursal = syncData.IdSucursal And l.Item = "SyncLog" And l.Fecha >= hoyMexico).Select(Function(l) l).FirstOrDefault
             If ls Is Nothing Then
                 ls = New LogSync
                 _dbEntities.LogSync.Add(ls)
