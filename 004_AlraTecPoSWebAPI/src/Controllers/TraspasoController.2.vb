@@ -61,9 +61,15 @@ Namespace Controllers
             ' On the central server, the query runs against the AlraTecAlmacenCnx connection
             ' instead of the default one.
             If My.Settings.ServidorCentral = True Then
+                cx.Dispose()
                 cx = New AlraTecPoSEntities("AlraTecAlmacenCnx")
             End If
-            Dim tmpEntity = cx.Database.SqlQuery(Of ProductoModel)(SqlQuery, params.ToArray()).ToList()
+            Dim tmpEntity As List(Of ProductoModel)
+            Try
+                tmpEntity = cx.Database.SqlQuery(Of ProductoModel)(SqlQuery, params.ToArray()).ToList()
+            Finally
+                cx.Dispose()
+            End Try
 
             Dim lstTraspasos = New List(Of TraspasoModel)
             ' Each row becomes its own TraspasoModel whose AllProductos holds exactly one product.
