@@ -125,7 +125,7 @@ Partial Public Class TraspasoController
                 Else
                     Dim lastFolio As Integer = sucursal.TraspasoSucursal2
                     Dim year As String = lastFolio.ToString().Substring(0, 2)
-                    If year = Now.ToString("yy") Then
+                    If year = GlobalFunctions.MexicoTime(Now).ToString("yy") Then
                         sucursal.TraspasoSucursal2 = sucursal.TraspasoSucursal2 + 1
                     Else
                         sucursal.TraspasoSucursal2 = String.Concat(GlobalFunctions.MexicoTime(Now).ToString("yy"), "001")
@@ -134,7 +134,7 @@ Partial Public Class TraspasoController
                 End If
                 .IdTraspasoSucursal = String.Concat(sucursal.TicketCodigo, "-T", sucursal.TraspasoSucursal2)
                 .Folio = traspaso.Folio
-                .FechaTraspaso = New Date(Now.Year, Now.Month, Now.Day)
+                .FechaTraspaso = GlobalFunctions.MexicoTime(Now).Date
                 .IdSucursalOrigen = traspaso.IdSucursalOrigen
                 .IdSucursalDestino = traspaso.IdSucursalDestino
 
