@@ -33,12 +33,13 @@ Partial Public Class TraspasoController
 
         If traspaso.TraspasoPT Then
 
-            ' Item updates and the stock movement run before the header lookup. If Single then
-            ' finds no row, or more than one, they are already recorded.
+            ' The header lookup runs before the item updates and the stock movement. If Single
+            ' finds no row, or more than one, nothing has been recorded yet.
+            Dim pedidoRec = _dbEntities.Pedido.Where(Function(m) m.IdPedido = traspaso.IdPedido).Select(Function(m) m).Single
+
             saveTags(traspaso, usuario)
             saveSucursalMovimiento(traspaso, usuario)
 
-            Dim pedidoRec = _dbEntities.Pedido.Where(Function(m) m.IdPedido = traspaso.IdPedido).Select(Function(m) m).Single
             pedidoRec.IdStatus = "REC"
             pedidoRec.FechaRecepcion = MexicoTime(Now)
             pedidoRec.UsuarioRecepcion = usuario
@@ -75,12 +76,13 @@ Partial Public Class TraspasoController
 
         ElseIf traspaso.TraspasoPTSinPedido Then
 
+            Dim pt = _dbEntities.TraspasoPT.Where(Function(m) m.IdTraspasoPT = traspaso.IdTraspasoPT).Select(Function(m) m).Single
+
             ' Only the order-based branch updates tags. The other three call saveProductos
             ' instead.
             saveProductos(traspaso, usuario)
             saveSucursalMovimiento(traspaso, usuario)
 
-            Dim pt = _dbEntities.TraspasoPT.Where(Function(m) m.IdTraspasoPT = traspaso.IdTraspasoPT).Select(Function(m) m).Single
             pt.IdStatus = "REC"
             pt.FechaRecepcion = MexicoTime(Now)
             pt.UsuarioRecepcion = usuario
@@ -112,10 +114,11 @@ Partial Public Class TraspasoController
 
         ElseIf traspaso.TraspasoCV Then
 
+            Dim cv = _dbEntities.TraspasoCV.Where(Function(m) m.IdTraspasoCV = traspaso.IdTraspasoCV).Select(Function(m) m).Single
+
             saveProductos(traspaso, usuario)
             saveSucursalMovimiento(traspaso, usuario)
 
-            Dim cv = _dbEntities.TraspasoCV.Where(Function(m) m.IdTraspasoCV = traspaso.IdTraspasoCV).Select(Function(m) m).Single
             cv.IdStatus = "REC"
             cv.FechaRecepcion = MexicoTime(Now)
             cv.UsuarioRecepcion = usuario
@@ -147,10 +150,11 @@ Partial Public Class TraspasoController
 
         ElseIf traspaso.TraspasoSuc Then
 
+            Dim suc = _dbEntities.TraspasoSucursal.Where(Function(m) m.IdTraspasoSucursal = traspaso.IdTraspasoSucursal).Select(Function(m) m).Single
+
             saveProductos(traspaso, usuario)
             saveSucursalMovimiento(traspaso, usuario)
 
-            Dim suc = _dbEntities.TraspasoSucursal.Where(Function(m) m.IdTraspasoSucursal = traspaso.IdTraspasoSucursal).Select(Function(m) m).Single
             suc.IdStatus = "REC"
             suc.FechaRecepcion = MexicoTime(Now)
             suc.UsuarioRecepcion = usuario
@@ -264,15 +268,19 @@ Partial Public Class TraspasoController
 
     Private Sub saveTags(traspaso As TraspasoSaveModel, usuario As String)
         'GUARDA EL TAG DIRECTAMENTE, ASI EN DROIPS YA NO ME GENERA LA COLA DEL TAG, SINO DIRECTAMENTE GUARDA DEL TAG POR LA DE DEL WEB
-        Dim _dbEntitiesTemp As AlraTecPoSEntities = New AlraTecPoSEntities()
-        ' All updates go out as one batch. @p0 is always the user and @p1 the IdPedido. Every
-        ' other placeholder is the index of a value just added to parametros.
+        Using _dbEntitiesTemp As AlraTecPoSEntities = New AlraTecPoSEntities()
+        Using tx = _dbEntitiesTemp.Database.BeginTransaction()
+        ' Updates go out in batches that stay within the server's limit of 2098 parameters (2100
+        ' less the two sp_executesql takes), all in one transaction. @p0 is always the user and
+        ' @p1 the IdPedido. Every other placeholder is the index of a value just added to
+        ' parametros.
         Dim sql As New Text.StringBuilder
         Dim parametros As New List(Of Object)
         parametros.Add(If(usuario, ""))
         parametros.Add(traspaso.IdPedido)
 
         For Each p In traspaso.AllProductos
+            If parametros.Count > 2096 Then flushTags(_dbEntitiesTemp, sql, parametros)
 
             ' A product sent without individual tags is matched by product code, across all the
             ' pedido's 'TRA' tags.
@@ -310,6 +318,7 @@ Partial Public Class TraspasoController
                 End If
             Else
                 For Each t In p.AllTags
+                    If parametros.Count > 2096 Then flushTags(_dbEntitiesTemp, sql, parametros)
 
                     ' Each tag is judged on its own. A tag counts as received only when its whole
                     ' Cantidad arrived.
@@ -341,7 +350,16 @@ Partial Public Class TraspasoController
         Next 'producto
 
         _dbEntitiesTemp.Database.ExecuteSqlCommand(sql.ToString, parametros.ToArray)
+        tx.Commit()
+        End Using
+        End Using
 
+    End Sub
+
+    Private Sub flushTags(db As AlraTecPoSEntities, sql As Text.StringBuilder, parametros As List(Of Object))
+        db.Database.ExecuteSqlCommand(sql.ToString, parametros.ToArray)
+        sql.Clear()
+        parametros.RemoveRange(2, parametros.Count - 2)
     End Sub
 
 End Class
