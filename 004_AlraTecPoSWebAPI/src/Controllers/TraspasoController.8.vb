@@ -24,6 +24,7 @@ Namespace Controllers
             Dim res As TraspasoModel
 
             If traspaso.TraspasoPT Then
+                Using tran = _dbEntities.Database.BeginTransaction()
 
                 'Actualizo la cantidadRecibida a cero para que se pueda hacer de nuevo la recepcion
                 Dim sqlUpdate As String = "UPDATE tag 
@@ -60,8 +61,11 @@ Namespace Controllers
                 _dbEntities.Log.Add(evento)
 
                 _dbEntities.SaveChanges()
+                tran.Commit()
+                End Using
 
             ElseIf traspaso.TraspasoPTSinPedido Then
+                Using tran = _dbEntities.Database.BeginTransaction()
 
                 'Actualizo la cantidadRecibida a cero para que se pueda hacer de nuevo la recepcion
                 Dim sqlUpdate As String = "UPDATE TraspasoPTProducto 
@@ -97,8 +101,11 @@ Namespace Controllers
                 _dbEntities.Log.Add(evento)
 
                 _dbEntities.SaveChanges()
+                tran.Commit()
+                End Using
 
             ElseIf traspaso.TraspasoCV Then
+                Using tran = _dbEntities.Database.BeginTransaction()
 
                 'Actualizo la cantidadRecibida a cero para que se pueda hacer de nuevo la recepcion
                 Dim sqlUpdate As String = "UPDATE TraspasoCVProducto 
@@ -135,8 +142,11 @@ Namespace Controllers
                 _dbEntities.Log.Add(evento)
 
                 _dbEntities.SaveChanges()
+                tran.Commit()
+                End Using
 
             ElseIf traspaso.TraspasoSuc Then
+                Using tran = _dbEntities.Database.BeginTransaction()
 
                 'Actualizo la cantidadRecibida a cero para que se pueda hacer de nuevo la recepcion
                 Dim sqlUpdate As String = "UPDATE TraspasoSucursalProducto 
@@ -172,6 +182,8 @@ Namespace Controllers
                 _dbEntities.Log.Add(evento)
 
                 _dbEntities.SaveChanges()
+                tran.Commit()
+                End Using
 
             End If
 
@@ -196,6 +208,7 @@ Namespace Controllers
             Dim usuario As String = GlobalFunctions.ValidateToken(token, False, "").Usuario
 
             If traspaso.TraspasoSuc Then
+                Using tran = _dbEntities.Database.BeginTransaction()
 
                 'Actualizo el movimiento
                 Dim sqlDELETE As String = "DELETE FROM sucursalMovimiento 
@@ -225,6 +238,8 @@ Namespace Controllers
                 _dbEntities.Log.Add(evento)
 
                 _dbEntities.SaveChanges()
+                tran.Commit()
+                End Using
 
                 Return Request.CreateResponse(Net.HttpStatusCode.OK, True)
             Else
@@ -279,6 +294,7 @@ Namespace Controllers
             End If
             'Continuo si el token es valido
             Dim usuario As String = GlobalFunctions.ValidateToken(token, False, "").Usuario
+            Using tran = _dbEntities.Database.BeginTransaction()
 
             'Actualizo la cantidadRecibida a cero para que se pueda hacer de nuevo la recepcion
             Dim sqlUpdate As String = "UPDATE TraspasoSucursalProducto 
@@ -316,6 +332,8 @@ Namespace Controllers
             _dbEntities.Log.Add(evento)
 
             _dbEntities.SaveChanges()
+            tran.Commit()
+            End Using
 
             Dim res As TraspasoModel = getTraspaso(traspaso)
             res.Ok = True
