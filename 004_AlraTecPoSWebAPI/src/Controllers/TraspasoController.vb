@@ -143,9 +143,13 @@ Namespace Controllers
                                 "ORDER BY CONVERT(datetime, CONVERT(varchar, p.FechaEnvio, 101)) DESC, suc.Orden"
             Dim ce As New AlraTecPoSEntities
             If My.Settings.ServidorCentral = True Then
+                ce.Dispose()
                 ce = New AlraTecPoSEntities("AlraTecAlmacenCnx")
             End If
-            Dim rs As List(Of TraspasoModel) = ce.Database.SqlQuery(Of TraspasoModel)(sql, crearParametros()).ToList()
+            Dim rs As List(Of TraspasoModel)
+            Using ce
+                rs = ce.Database.SqlQuery(Of TraspasoModel)(sql, crearParametros()).ToList()
+            End Using
             For Each fac As TraspasoModel In rs
                 fac.TraspasoPT = True
                 fac.TraspasoPTSinPedido = False
