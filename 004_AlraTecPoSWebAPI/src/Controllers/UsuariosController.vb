@@ -33,12 +33,14 @@ Namespace Controllers
                 resp = "No existe el usuario"
             Else
                 oup = _dbEntities.UsuarioPerfil.Where(Function(up) up.IdUsuario = user.IdUsuario).Select(Function(up) up).SingleOrDefault
-                operfil = _dbEntities.Perfil.Where(Function(p) p.IdPerfil = oup.IdPerfil).Select(Function(p) p).Single
+                If oup IsNot Nothing Then
+                    operfil = _dbEntities.Perfil.Where(Function(p) p.IdPerfil = oup.IdPerfil).Select(Function(p) p).Single
+                    id_perfil = operfil.IdPerfil
+                    _dbEntities.UsuarioPerfil.Remove(oup)
+                    _dbEntities.Perfil.Remove(operfil)
+                End If
                 id_usuario = ouser.IdUsuario
                 nombreUsuario = ouser.Usuario1
-                id_perfil = operfil.IdPerfil
-                _dbEntities.UsuarioPerfil.Remove(oup)
-                _dbEntities.Perfil.Remove(operfil)
                 _dbEntities.Usuario.Remove(ouser)
                 Try
                     _dbEntities.SaveChanges()
