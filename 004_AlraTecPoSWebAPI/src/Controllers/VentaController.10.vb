@@ -34,9 +34,12 @@ Namespace Controllers
             If Me.ModelState.IsValid = False Then
                 Return Request.CreateResponse(Of ErrorModel)(HttpStatusCode.MethodNotAllowed, GlobalFunctions.CreateError(HttpStatusCode.MethodNotAllowed, requestLineText, "El modelo envíado al WebAPI es inválido"))
             End If
-            ' Single throws unless exactly one sale has this ticket, so a missing or duplicate
-            ' ticket raises an exception instead of an error response.
-            Dim ventaDBNew = (From v In _dbEntities.Venta Where v.Ticket = venta.Ticket Select v).Single
+            ' Exactly one sale must have this ticket; a missing or duplicate ticket gets an error response.
+            Dim ventasDB = (From v In _dbEntities.Venta Where v.Ticket = venta.Ticket Select v).Take(2).ToList()
+            If ventasDB.Count <> 1 Then
+                Return Request.CreateResponse(Of ErrorModel)(HttpStatusCode.NotFound, GlobalFunctions.CreateError(HttpStatusCode.NotFound, requestLineText, "La venta no existe o el ticket está duplicado"))
+            End If
+            Dim ventaDBNew = ventasDB(0)
             ' Only "PLS" branches write a log entry. Other branches go straight to the response.
             If ventaDBNew.Sucursal.IdTipoSucursal = "PLS" Then
 
