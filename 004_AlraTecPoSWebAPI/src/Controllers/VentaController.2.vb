@@ -106,7 +106,7 @@ Namespace Controllers
                             parametros.Add(New SqlParameter("@suc" & parametros.Count, If(sucursal.IdSucursal, String.Empty)))
                             listaFiltrada = listaFiltrada & "@suc" & (parametros.Count - 1)
                         Next
-                        querySucursales = " AND v.IdSucursal IN (" & listaFiltrada & ") "
+                        querySucursales = " AND v.IdSucursal IN (" & If(listaFiltrada.Length > 0, listaFiltrada, "NULL") & ") "
                     Else
                         ' "C:" marks a criterion. Only the text between the first and second colon
                         ' is used, and it is matched as a substring of each active branch's
@@ -130,7 +130,7 @@ Namespace Controllers
                                 parametros.Add(New SqlParameter("@suc" & parametros.Count, If(sucursal.IdSucursal, String.Empty)))
                                 listaFiltrada2 = listaFiltrada2 & "@suc" & (parametros.Count - 1)
                             Next
-                            querySucursales = " AND v.IdSucursal IN (" & listaFiltrada2 & ") "
+                            querySucursales = " AND v.IdSucursal IN (" & If(listaFiltrada2.Length > 0, listaFiltrada2, "NULL") & ") "
                         Else
                             ' se filtra por la sucursal seleccionada en la pantalla de buscar ventas
                             parametros.Add(New SqlParameter("@idSucursal", idSucursal))
@@ -209,9 +209,8 @@ Namespace Controllers
                                     LEFT JOIN UsuarioWeb uWeb ON v.FolioUsuarioWeb = uWeb.Folio
                                 WHERE v.fecha > '2020-01-01' -- Trae inventarios del 2020 para adelante
                                     " & querySucursales & " " & queryTicket & " " & querycajero & " " & querySucursalCaja & " " & queryTipoTurno & " " & queryProducto & " " & queryError &
-                                    IIf(Not fechaInicioTxt = " - " And Not fechaFinTxt = " - ",
-                                        " AND convert(date, v.fecha) >= @fechaInicio 
-                                          AND convert(date, v.fecha) <= @fechaFin ", "") & "
+                                    IIf(Not fechaInicioTxt = "-", " AND convert(date, v.fecha) >= @fechaInicio ", "") &
+                                    IIf(Not fechaFinTxt = "-", " AND convert(date, v.fecha) <= @fechaFin ", "") & "
                                 ORDER BY v.fecha DESC, suc.Orden, v.IdVenta DESC"
                 ' Each returned sale then runs its own invoice, payment and promotion queries, so
                 ' the cost grows with the number of rows.
