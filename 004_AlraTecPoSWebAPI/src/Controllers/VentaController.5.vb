@@ -73,7 +73,7 @@ Partial Public Class VentaController
                 inString &= "'" & suc.IdSucursal & "'"
             Next
 
-            whereSucursal = " AND v.IdSucursal IN (" & inString & ") "
+            whereSucursal = " AND v.IdSucursal IN (" & If(inString.Length > 0, inString, "'x-x'") & ") "
 
         ElseIf idSucursal.Contains("C:") Then
 
@@ -92,7 +92,7 @@ Partial Public Class VentaController
                 inString &= "'" & suc.IdSucursal & "'"
             Next
 
-            whereSucursal = " AND v.IdSucursal IN (" & inString & ") "
+            whereSucursal = " AND v.IdSucursal IN (" & If(inString.Length > 0, inString, "'x-x'") & ") "
 
         Else
 
@@ -137,7 +137,7 @@ Partial Public Class VentaController
         Dim sql As String =
         "SELECT vp.CodigoProducto, p.nombre as ProductoTxt,
 				count(vp.CodigoProducto) as count,
-		        sum(vp.SubtotalAntesDeImpuestos + v.DescuentoMonto) as subtotal,
+		        sum(vp.SubtotalAntesDeImpuestos + vp.DescuentoMontoTotal) as subtotal,
                 sum(vp.DescuentoMontoTotal) * (-1) as DescuentoMonto,
 		        sum(vp.SubtotalAntesDeImpuestos) as SubtotalAntesDeImpuestos,
                 sum(vp.IEPSMonto) as IEPSMonto,
@@ -148,7 +148,7 @@ Partial Public Class VentaController
 				JOIN Producto p ON vp.CodigoProducto = p.CodigoProducto
 				JOIN venta v ON vp.IdVenta = v.IdVenta
                 " & joinVentaPago & "
-            WHERE v.IdStatus = 'A' " & whereSucursal & whereTipoPago & whereProducto & whereCategoria & whereSegmento & IIf(fechaInicioTxt <> " - " And fechaFinTxt <> " - ", " AND convert(date, v.fecha) >= @fechaInicio 
+            WHERE v.IdStatus = 'A' " & whereSucursal & whereTipoPago & whereProducto & whereCategoria & whereSegmento & IIf(fechaInicioTxt <> "-" And fechaFinTxt <> "-", " AND convert(date, v.fecha) >= @fechaInicio 
                                           AND convert(date, v.fecha) <= @fechaFin ", "") & "
             GROUP BY vp.CodigoProducto, p.nombre
             ORDER BY len(vp.CodigoProducto), vp.CodigoProducto"
@@ -220,7 +220,7 @@ Partial Public Class VentaController
 
             Next
 
-            whereSucursal = " AND v.IdSucursal IN (" & inString & ") "
+            whereSucursal = " AND v.IdSucursal IN (" & If(inString.Length > 0, inString, "'x-x'") & ") "
 
         ElseIf idSucursal.Contains("C:") Then
 
@@ -239,7 +239,7 @@ Partial Public Class VentaController
                 inString &= "'" & suc.IdSucursal & "'"
             Next
 
-            whereSucursal = " AND v.IdSucursal IN (" & inString & ") "
+            whereSucursal = " AND v.IdSucursal IN (" & If(inString.Length > 0, inString, "'x-x'") & ") "
 
         Else
 
@@ -263,7 +263,7 @@ Partial Public Class VentaController
         Dim sql As String =
         "SELECT p.IdCategoria, c.Nombre as CategoriaTxt,
 				count(vp.CodigoProducto) as count,
-		        sum(vp.SubtotalAntesDeImpuestos + v.DescuentoMonto) as subtotal,
+		        sum(vp.SubtotalAntesDeImpuestos + vp.DescuentoMontoTotal) as subtotal,
                 sum(vp.DescuentoMontoTotal) * (-1) as DescuentoMonto,
 		        sum(vp.SubtotalAntesDeImpuestos) as SubtotalAntesDeImpuestos,
                 sum(vp.IEPSMonto) as IEPSMonto,
@@ -276,7 +276,7 @@ Partial Public Class VentaController
 				JOIN Venta v ON vp.IdVenta = v.IdVenta
                 JOIN Sucursal suc ON v.IdSucursal = suc.IdSucursal
                 " & joinVentaPago & "
-            WHERE v.IdStatus = 'A' " & whereSucursal & whereTipoPago & IIf(fechaInicioTxt <> " - " And fechaFinTxt <> " - ", " AND convert(date, v.fecha) >= @fechaInicio 
+            WHERE v.IdStatus = 'A' " & whereSucursal & whereTipoPago & IIf(fechaInicioTxt <> "-" And fechaFinTxt <> "-", " AND convert(date, v.fecha) >= @fechaInicio 
                                           AND convert(date, v.fecha) <= @fechaFin ", "") & "
             GROUP BY p.IdCategoria, c.Nombre, c.orden
             ORDER BY c.Orden"
