@@ -72,7 +72,7 @@ Namespace Controllers
                     parametros.Add(New SqlParameter(nombreParametro, sucursal.IdSucursal))
                 Next
 
-                whereSucursal = " AND v.IdSucursal IN (" + sucursales + ") "
+                whereSucursal = " AND v.IdSucursal IN (" + If(sucursales.Length > 0, sucursales, "'x-x'") + ") "
 
             ElseIf idSucursal.Contains("C:") Then
 
@@ -89,7 +89,7 @@ Namespace Controllers
                     parametros.Add(New SqlParameter(nombreParametro, sucursal.IdSucursal))
                 Next
 
-                whereSucursal = " AND v.IdSucursal IN (" + sucursales + ") "
+                whereSucursal = " AND v.IdSucursal IN (" + If(sucursales.Length > 0, sucursales, "'x-x'") + ") "
 
             Else
 
@@ -101,8 +101,8 @@ Namespace Controllers
             Dim fromPago As String = String.Empty
             Dim wherePago As String = String.Empty
             If idTipoPago <> "-" AndAlso idTipoPago <> "all" Then
-                fromPago = " JOIN ventaPago vp ON v.IdVenta = vp.IdVenta "
-                wherePago = " AND vp.IdTipoPago = @idTipoPago "
+                fromPago = " JOIN ventaPago vpa ON v.IdVenta = vpa.IdVenta "
+                wherePago = " AND vpa.IdTipoPago = @idTipoPago "
                 parametros.Add(New SqlParameter("@idTipoPago", idTipoPago))
             End If
 
@@ -111,7 +111,7 @@ Namespace Controllers
 
             Dim sqlArticulo As String = "SELECT p.IdTipoSegmento, ISNULL(s.Nombre, 'Sin Segmento') as SegmentoTxt,
 								count(vp.CodigoProducto) as count,
-		                        sum(vp.SubtotalAntesDeImpuestos + v.DescuentoMonto) as subtotal,
+		                        sum(vp.SubtotalAntesDeImpuestos + vp.DescuentoMontoTotal) as subtotal,
                                 sum(vp.DescuentoMontoTotal) * (-1) as DescuentoMonto,
 		                        sum(vp.SubtotalAntesDeImpuestos) as SubtotalAntesDeImpuestos,
                                 sum(vp.IEPSMonto) as IEPSMonto,
@@ -127,7 +127,7 @@ Namespace Controllers
                             WHERE v.IdStatus = 'A' " +
                              whereSucursal +
                              wherePago &
-                            IIf(fechaInicioTxt <> " - " And fechaFinTxt <> " - ",
+                            IIf(fechaInicioTxt <> "-" And fechaFinTxt <> "-",
                                 " AND convert(date, v.fecha) >= @fechaInicio 
                                           AND convert(date, v.fecha) <= @fechaFin ",
                                 "") & "
@@ -195,7 +195,7 @@ Namespace Controllers
 
             For Each item In venta.AllPartidas
                 If item.IEPSPorcentaje > 0 Then
-                    item.SubtotalAntesDeImpuestos = Math.Round(item.Subtotal / (1 + (item.IEPSPorcentaje / 100)), 6)
+                    item.SubtotalAntesDeImpuestos = Math.Round(item.Subtotal / (1 + ((item.IEPSPorcentaje + item.IVAPorcentaje) / 100)), 6)
                 ElseIf item.IVAPorcentaje > 0 Then
                     item.SubtotalAntesDeImpuestos = Math.Round(item.Subtotal / (1 + (item.IVAPorcentaje / 100)), 6)
                 End If
