@@ -175,6 +175,17 @@ Public Class CajaVentaTests
     End Sub
 
     <Fact>
+    Public Sub VentaCanceladaDosVecesDevuelveSusProductosUnaVez()
+        Dim venta = Vender(AbrirCaja(), Producto("A", "-"), Producto("B", "-"))
+        For i = 1 To 2
+            Assert.True(Post($"venta/cancelar/dev/{T}", New JObject From {{"IdVenta", venta("IdVenta")}}).IsSuccessStatusCode)
+        Next
+        Dim movimientos = Function(tipo As String) Sql("alratecpos", $"SELECT COUNT(*) FROM SucursalMovimiento WHERE IdVenta = {venta("IdVenta")} AND IdTipoMovimiento = '{tipo}'")
+        Assert.Equal(2L, movimientos("S"))
+        Assert.Equal(2L, movimientos("C"))
+    End Sub
+
+    <Fact>
     Public Sub PlataformaCuponValeYCumpleanosDanSuPrecio()
         AbrirCaja()
         Sql("alratecpos", "INSERT INTO ListaPrecio (Nombre, IdStatus, FechaInicial, FechaFinal, FechaCreacion, Uber, Rappi, Didi) VALUES (CONCAT(@c, 'U'), 'A', NOW() - INTERVAL 2 DAY, NOW() + INTERVAL 2 DAY, NOW(), 1, 0, 0);

@@ -48,7 +48,7 @@ Namespace Controllers
     Next
     Dim puntosAcumulados As Int32? = _dbEntities.VentaPuntos.Where(Function(s) s.FolioUsuarioWeb = usuarioWeb.Folio).Select(Function(s) s.PuntosAcumulados).DefaultIfEmpty.Sum()
     Dim puntosCanjeados As Int32? = _dbEntities.VentaPuntos.Where(Function(s) s.FolioUsuarioWeb = usuarioWeb.Folio).Select(Function(s) s.PuntosCanjeados).DefaultIfEmpty.Sum()
-    usuarioWeb.PuntosTotales = puntosAcumulados - puntosCanjeados
+    usuarioWeb.PuntosTotales = If(puntosAcumulados, 0) - If(puntosCanjeados, 0)
     usuarioWeb.FechaEdicion = MexicoTime(Now)
     _dbEntities.SaveChanges()
    End If
@@ -132,6 +132,9 @@ Namespace Controllers
    ' cancelar la venta
    Dim updateManualVenta As Venta
    updateManualVenta = _dbEntities.Venta.Where(Function(v) v.IdVenta = venta.IdVenta).Single
+   If updateManualVenta.IdStatus = "CAN" Then
+    Return Request.CreateResponse(HttpStatusCode.OK, getVenta2(updateManualVenta.IdVenta))
+   End If
    updateManualVenta.IdStatus = "CAN"
    updateManualVenta.FechaEdicion = MexicoTime(Now)
    updateManualVenta.Sync = False
