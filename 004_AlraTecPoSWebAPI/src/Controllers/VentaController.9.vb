@@ -41,7 +41,7 @@ Namespace Controllers
                 Next
                 Dim totalPuntosAcumulados As Integer? = _dbEntities.VentaPuntos.Where(Function(s) s.FolioUsuarioWeb = usuario.Folio).Sum(Function(s) s.PuntosAcumulados)
                 Dim totalPuntosCanjeados As Integer? = _dbEntities.VentaPuntos.Where(Function(s) s.FolioUsuarioWeb = usuario.Folio).Sum(Function(s) s.PuntosCanjeados)
-                usuario.PuntosTotales = totalPuntosAcumulados - totalPuntosCanjeados
+                usuario.PuntosTotales = If(totalPuntosAcumulados, 0) - If(totalPuntosCanjeados, 0)
                 usuario.FechaEdicion = MexicoTime(Now)
                 _dbEntities.SaveChanges()
             End If
@@ -53,7 +53,7 @@ Namespace Controllers
             Dim ventasProductos As List(Of VentaProducto) = _dbEntities.VentaProducto.OrderBy(Function(v) v.IdVentaProducto).Select(Function(v) v).ToList
             For Each vp As VentaProducto In ventasProductos
                 If vp.IEPSPorcentaje > 0 Then
-                    vp.SubtotalAntesDeImpuestos = Math.Round(vp.Subtotal / (1 + (vp.IEPSPorcentaje / 100)), 6)
+                    vp.SubtotalAntesDeImpuestos = Math.Round(vp.Subtotal / (1 + ((vp.IEPSPorcentaje + vp.IVAPorcentaje) / 100)), 6)
                 ElseIf vp.IVAPorcentaje > 0 Then
                     vp.SubtotalAntesDeImpuestos = Math.Round(vp.Subtotal / (1 + (vp.IVAPorcentaje / 100)), 6)
                 End If
