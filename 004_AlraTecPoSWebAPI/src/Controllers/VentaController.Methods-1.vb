@@ -11,6 +11,7 @@ Namespace Controllers
 
         Private Function saveVenta(venta As Models.VentaSaveModel, token As String) As Venta
             Dim v As Venta = (From x In _dbEntities.Venta Where x.IdVenta = venta.IdVenta Select x).SingleOrDefault
+            Dim esNueva As Boolean = (v Is Nothing)
 
             If v Is Nothing Then
                 v = New Venta()
@@ -35,6 +36,7 @@ Namespace Controllers
                 .IdCajaApertura = venta.IdCajaApertura
                 .IdSucursalCaja = venta.IdSucursalCaja
 
+                If esNueva Then
                 If ticketSucursal.Ticket = 0 Then
                     ticketSucursal.Ticket = CInt(GlobalFunctions.MexicoTime(Now()).ToString("yy") & "000001")
                 Else
@@ -48,6 +50,7 @@ Namespace Controllers
                     End If
                 End If
                 .Ticket = ticketSucursal.TicketCodigo & "-" & ticketSucursal.Ticket
+                End If
 
                 .Partidas = venta.AllPartidas.Select(Function(p) p).Count
                 .Cantidad = venta.AllPartidas.Select(Function(p) p.Cantidad).Sum
