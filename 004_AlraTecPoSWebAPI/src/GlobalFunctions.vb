@@ -48,12 +48,12 @@ Public Class GlobalFunctions
     ''' <returns></returns>
     Public Shared Function ValidateToken(token As String, Optional validarIP As Boolean = True, Optional IP As String = "") As Models.TokenModel
         Dim _decrypt As String
-        token = token.Replace("{", "/")
-        token = token.Replace("-", "\")
-        token = token.Replace(",", "*")
-        _decrypt = SKIA.FuncionesComunes.v14.Crypto.Decrypt(token)
         Dim t As New TokenModel
         Try
+            token = token.Replace("{", "/")
+            token = token.Replace("-", "\")
+            token = token.Replace(",", "*")
+            _decrypt = SKIA.FuncionesComunes.v14.Crypto.Decrypt(token)
             t.FechaTxt = _decrypt.Split("-"c)(0)
             Date.TryParseExact(t.FechaTxt, "yyyyMMddHHmmss", New System.Globalization.CultureInfo("es-MX"), System.Globalization.DateTimeStyles.None, t.Fecha)
             t.FechaTxt = FechaHoraMayusculasMinusculas(t.Fecha)
@@ -211,6 +211,7 @@ Public Class GlobalFunctions
                         End Select
                     Case 2, 5, 8
                         'Segunda posicion
+                        isDecimal = "N"
                         Select Case Mid(sparte_entera, posi, 1)
                             Case "1"
                                 'Estoy en las decenas
@@ -386,7 +387,7 @@ Public Class GlobalFunctions
 
                 If k = 4 Then
                     'Caso especial para los miles
-                    If ((Mid(sparte_entera, 6, 1) <> "0") Or (Mid(sparte_entera, 5, 1) <> "0") Or (Mid(sparte_entera, 4, 1) <> "0")) Or (((Mid(sparte_entera, 6, 1) = "0") And (Mid(sparte_entera, 5, 1) = "0") And (Mid(sparte_entera, 4, 1) = "0")) And (Len(sparte_entera) <= 6)) Then
+                    If (Len(sparte_entera) <= 6) OrElse ((Mid(sparte_entera, posi, 1) <> "0") Or (Mid(sparte_entera, posi - 1, 1) <> "0") Or (Mid(sparte_entera, posi - 2, 1) <> "0")) Then
                         sconverted += "Mil "
                     End If
                 End If
@@ -593,7 +594,7 @@ Public Class GlobalFunctions
             DateAdd(DateInterval.WeekOfYear, weekOfYear - 1, startOfYear)
 
         FirstDateOfWeek = _
-            DateAdd(DateInterval.Day, -(CInt(targetDay.DayOfWeek) - 1),
+            DateAdd(DateInterval.Day, -((CInt(targetDay.DayOfWeek) + 6) Mod 7),
                     targetDay)
     End Function
 
@@ -603,7 +604,7 @@ Public Class GlobalFunctions
     Public Shared Function LastDateOfWeek(ByVal year As Integer, ByVal weekOfYear As Integer) As Date
         Dim startOfYear As Date = New DateTime(year, 1, 1)
         Dim targetDay As Date = DateAdd(DateInterval.WeekOfYear, weekOfYear, startOfYear)
-        Return DateAdd(DateInterval.Day, -(CInt(targetDay.DayOfWeek) - 1), targetDay).AddDays(-1.0#)
+        Return DateAdd(DateInterval.Day, -((CInt(targetDay.DayOfWeek) + 6) Mod 7), targetDay).AddDays(-1.0#)
     End Function
 
     Public Shared Function WeekNumber(fecha As DateTime) As Integer
