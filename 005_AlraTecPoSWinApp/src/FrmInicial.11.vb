@@ -247,8 +247,7 @@ Partial Public Class FrmInicial
                     End With
                     ' The save runs per record so a failure can be tied to this IdTipoPedido.
                     ' SaveChanges writes every pending change in ContextLocal. An entity whose
-                    ' save failed stays pending, and each later SaveChanges on this context sends
-                    ' it again, including those in the following sections.
+                    ' save failed is discarded in the Catch, so later saves do not send it again.
                     ContextLocal.SaveChanges()
 
                 Catch ex As Exception
@@ -258,6 +257,7 @@ Partial Public Class FrmInicial
                     Else
                         LlenarTxtMsg("Get >> Pedidos >> ERROR >> IdTipoPedido: " + ServItem.IdTipoPedido + " >> " + ex.Message)
                     End If
+                    DescartarCambiosPendientes(ContextLocal)
 
                 End Try
 
@@ -301,8 +301,8 @@ Partial Public Class FrmInicial
                         .UsuarioEdicion = ServItem.UsuarioEdicion
 
                     End With
-                    ' As with order types, a failed save stays pending in ContextLocal and is sent
-                    ' again by every later SaveChanges on it.
+                    ' As with order types, a failed save is discarded from ContextLocal in the
+                    ' Catch.
                     ContextLocal.SaveChanges()
 
                 Catch ex As Exception
@@ -312,6 +312,7 @@ Partial Public Class FrmInicial
                     Else
                         LlenarTxtMsg("Get >> Pedidos >> ERROR >> IdCamion: " + ServItem.IdCamion + " >> " + ex.Message)
                     End If
+                    DescartarCambiosPendientes(ContextLocal)
 
                 End Try
 
@@ -452,8 +453,7 @@ Partial Public Class FrmInicial
                         .UsuarioEdicion = ServItem.UsuarioEdicion
 
                     End With
-                    ' A failed save here also stays pending and is sent again by any later
-                    ' SaveChanges on this context.
+                    ' A failed save here is also discarded from this context in the Catch.
                     ContextLocal.SaveChanges()
 
                 Catch ex As Exception
@@ -463,6 +463,7 @@ Partial Public Class FrmInicial
                     Else
                         LlenarTxtMsg("Get >> Pedidos >> ERROR >> IdRutaConfiguracion: " + ServItem.IdRutaConfiguracion + " >> " + ex.Message)
                     End If
+                    DescartarCambiosPendientes(ContextLocal)
 
                 End Try
 
@@ -709,6 +710,7 @@ Partial Public Class FrmInicial
             ' A fresh context starts with an empty cache. Rows read in this section therefore
             ' reflect the raw SQL writes above, not entities the earlier context tracked with
             ' older values.
+            ContextLocal.Dispose()
             ContextLocal = New AlraTecPoSEntities
 
             For Each ServItem In ModelResult.AllPedidosProducto
@@ -870,6 +872,7 @@ Partial Public Class FrmInicial
                     ' inside the Try, so a record that throws does not count toward the 50.
                     If ContFilas = 50 Then
                         ContextLocal.SaveChanges()
+                        ContextLocal.Dispose()
                         ContextLocal = New AlraTecPoSEntities
                         ContFilas = 1
                     Else
@@ -900,6 +903,7 @@ Partial Public Class FrmInicial
             ' This uses the same fresh-context batching as the products section, for the same
             ' reasons.
             Dim ContFilas As Integer = 1
+            ContextLocal.Dispose()
             ContextLocal = New AlraTecPoSEntities
 
             For Each ServItem In ModelResult.AllTags
@@ -1300,6 +1304,7 @@ Partial Public Class FrmInicial
                     ' and replaced after every 50 records, and failed records do not count.
                     If ContFilas = 50 Then
                         ContextLocal.SaveChanges()
+                        ContextLocal.Dispose()
                         ContextLocal = New AlraTecPoSEntities
                         ContFilas = 1
                     Else
@@ -1334,10 +1339,23 @@ Partial Public Class FrmInicial
         ' run.
         SyncItemSaveUpdate("Pedidos")
 
+        ContextLocal.Dispose()
+
         ' These are counts of the received lists, not of the rows actually written.
         Return ModelResult.AllPedidos.Count.ToString() & ":" & ModelResult.AllPedidosProducto.Count.ToString() & ":" & ModelResult.AllTags.Count.ToString()
 
     End Function
+
+    Private Sub DescartarCambiosPendientes(ctx As DbContext)
+        For Each entry In ctx.ChangeTracker.Entries().ToList()
+            If entry.State = EntityState.Added Then
+                entry.State = EntityState.Detached
+            ElseIf entry.State = EntityState.Modified Then
+                entry.CurrentValues.SetValues(entry.OriginalValues)
+                entry.State = EntityState.Unchanged
+            End If
+        Next
+    End Sub
 
 #End Region
 
