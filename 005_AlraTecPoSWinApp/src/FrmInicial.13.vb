@@ -1,12 +1,13 @@
 Imports Flurl.Http
 Imports AlraTec.PoS.ClassLibrary
 Imports AlraTec.PoS.WinApp.Models
+Imports System.Data.Entity
 
 Partial Public Class FrmInicial
     Inherits Telerik.WinControls.UI.RadForm
 
     Private Async Function GetTraspasosSucursales() As Task(Of String)
-        Dim syncData As New AlraTecPoSEntities
+        Using syncData As New AlraTecPoSEntities
 
         lblTimer.Text = "Sincronizando...."
         Application.DoEvents()
@@ -121,6 +122,9 @@ Partial Public Class FrmInicial
                     ' Any failure here keeps the sync date from being recorded. The next run then
                     ' asks again from the previous date and retries every transfer.
                     TieneError = True
+                    For Each entrada In syncData.ChangeTracker.Entries().Where(Function(e) e.State <> EntityState.Unchanged).ToList()
+                        entrada.State = EntityState.Detached
+                    Next
 
                     ' Uses the message two levels down when it exists, since the outer exceptions
                     ' often only say that the save failed.
@@ -143,6 +147,7 @@ Partial Public Class FrmInicial
         ' Returns the server counts as "transfers:products", for example "12:40". The counts
         ' include transfers that were skipped or failed.
         Return CStr(movimientosAllTraspasoSucursal.AllTraspasoSucursal.Count) & ":" & CStr(movimientosAllTraspasoSucursal.AllTraspasoSucursalProducto.Count)
+        End Using
     End Function
 
 End Class
