@@ -24,7 +24,7 @@ Partial Public Class FrmInicial
     ''' Returns the number of records sent, as text; "0" when nothing was sent.
     ''' </summary>
     Private Async Function SendClientes() As Task(Of String)
-        Dim c As New AlraTecPoSEntities
+        Using c As New AlraTecPoSEntities
         Dim _url As String
         Dim reply As String
 
@@ -86,6 +86,8 @@ Partial Public Class FrmInicial
                     ' unsynchronized.
                     Dim idClienteList = (From a In c.Cliente Where IdClienteGestor.Contains(a.IdCliente) Select a).ToList
                     For Each item In idClienteList
+                        ' Records edited after the payload was built stay unsynchronized.
+                        If Not AllCliente.AllCliente.Any(Function(x) x.IdCliente = item.IdCliente AndAlso Object.Equals(x.FechaEdicion, item.FechaEdicion)) Then Continue For
                         item.Sync = True
                         item.FechaSync = Now()
                     Next
@@ -100,6 +102,7 @@ Partial Public Class FrmInicial
         Else
             Return "0"
         End If
+        End Using
 
     End Function
 #End Region
