@@ -191,7 +191,7 @@ Partial Public Class FrmInicial
 
                 Dim directories As String() = Directory.GetDirectories(directoriesPath)
                 For Each subDirectory In directories
-                    Directory.Delete(directoriesPath, True)
+                    Directory.Delete(subDirectory, True)
                 Next
 
                 Dim files As String() = Directory.GetFiles(directoriesPath)
