@@ -64,8 +64,10 @@ Partial Public Class FrmInicial
         Dim syncItem As SyncModel = _allSyncItems.Where(Function(a) a.IdSync = idSync).Select(Function(a) a).SingleOrDefault
 
         'Obtenemos Fch Update
-        Dim dbb As New AlraTecPoSEntities
-        Dim syncUpdate As Sync = dbb.Sync.Where(Function(a) a.IdSync = idSync).Select(Function(a) a).SingleOrDefault
+        Dim syncUpdate As Sync
+        Using dbb As New AlraTecPoSEntities
+            syncUpdate = dbb.Sync.Where(Function(a) a.IdSync = idSync).Select(Function(a) a).SingleOrDefault
+        End Using
 
         'Si no existe la marcamos como que requiere actualización
         If syncItem Is Nothing Or syncUpdate Is Nothing Then
@@ -109,10 +111,11 @@ Partial Public Class FrmInicial
     Private Function SyncItemSaveUpdate(idSync As String) As Boolean
 
         'Obtenemos Fch Update
-        Dim dbb As New AlraTecPoSEntities
-        Dim syncUpdate As Sync = dbb.Sync.Where(Function(a) a.IdSync = idSync).Select(Function(a) a).Single
-        syncUpdate.FechaUpdate = MexicoTime(Now)
-        dbb.SaveChanges()
+        Using dbb As New AlraTecPoSEntities
+            Dim syncUpdate As Sync = dbb.Sync.Where(Function(a) a.IdSync = idSync).Select(Function(a) a).Single
+            syncUpdate.FechaUpdate = MexicoTime(Now)
+            dbb.SaveChanges()
+        End Using
 
         Return True
 
@@ -227,7 +230,17 @@ Partial Public Class FrmInicial
     End Sub
 
     Private Sub webClientDotNetFramework35_DownloadFileCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.AsyncCompletedEventArgs)
-        downloadDotNetFramework35_P2()
+        If e.Cancelled OrElse e.Error IsNot Nothing Then
+            lblTimer.Text = ""
+            LlenarTxtMsg("Instalando .NET Framework 3.5 SP1 >> Error >> " & If(e.Error IsNot Nothing, e.Error.Message, "Descarga cancelada"))
+            Return
+        End If
+        Try
+            downloadDotNetFramework35_P2()
+        Catch ex As Exception
+            lblTimer.Text = ""
+            LlenarTxtMsg("Instalando .NET Framework 3.5 SP1 >> Error >> " & ex.Message)
+        End Try
     End Sub
     Private Sub downloadDotNetFramework35_P2()
 
@@ -275,7 +288,7 @@ Partial Public Class FrmInicial
             With psi
                 .UseShellExecute = True
                 .FileName = "C:\www\pos\dotNetFramework\v3.5\dotNetFramework.v35.sp1.exe"
-                .Arguments = " / q / norestart"
+                .Arguments = " /q /norestart"
                 .WindowStyle = ProcessWindowStyle.Normal
                 .Verb = "runas"
             End With
@@ -432,7 +445,17 @@ Partial Public Class FrmInicial
     End Sub
 
     Private Sub webClientDotNetFramework48_DownloadFileCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.AsyncCompletedEventArgs)
-        downloadDotNetFramework48_P2()
+        If e.Cancelled OrElse e.Error IsNot Nothing Then
+            lblTimer.Text = ""
+            LlenarTxtMsg("Instalando .NET Framework 4.8 >> Error >> " & If(e.Error IsNot Nothing, e.Error.Message, "Descarga cancelada"))
+            Return
+        End If
+        Try
+            downloadDotNetFramework48_P2()
+        Catch ex As Exception
+            lblTimer.Text = ""
+            LlenarTxtMsg("Instalando .NET Framework 4.8 >> Error >> " & ex.Message)
+        End Try
     End Sub
     Private Sub downloadDotNetFramework48_P2()
 
@@ -480,7 +503,7 @@ Partial Public Class FrmInicial
             With psi
                 .UseShellExecute = True
                 .FileName = "C:\www\pos\dotNetFramework\v4.8\dotNetFramework.v48.exe"
-                .Arguments = " / q / norestart"
+                .Arguments = " /q /norestart"
                 .WindowStyle = ProcessWindowStyle.Normal
                 .Verb = "runas"
             End With
