@@ -122,6 +122,11 @@ Partial Public Class FrmInicial
 
 
     Private Sub webClientSQLServer_DownloadFileCompleted(sender As Object, e As System.ComponentModel.AsyncCompletedEventArgs)
+        If e.Error IsNot Nothing OrElse e.Cancelled Then
+            Me.lblTimer.Text = ""
+            LlenarTxtMsg("Instalando SQL Server Express 2014 (" & _tipoWinSO & ") >> Error >> " & If(e.Error IsNot Nothing, e.Error.Message, "Cancelado"))
+            Exit Sub
+        End If
         downloadSQLServer_P2()
     End Sub
 
@@ -165,6 +170,12 @@ Partial Public Class FrmInicial
 
             mProcess = Process.Start(mStartInfo)
             mProcess.WaitForExit()
+
+            If mProcess.ExitCode <> 0 Then
+                Me.lblTimer.Text = ""
+                LlenarTxtMsg("Instalando SQL Server Express 2014 (" & _tipoWinSO & ") >> Error >> " & mProcess.ExitCode)
+                Exit Sub
+            End If
 
             LlenarTxtMsg("Instalando SQL Server Express 2014 (" & _tipoWinSO & ") >> Ok ")
             Application.DoEvents()
@@ -295,6 +306,11 @@ Partial Public Class FrmInicial
 
 
     Private Sub webClientDB_DownloadFileCompleted(sender As Object, e As System.ComponentModel.AsyncCompletedEventArgs)
+        If e.Error IsNot Nothing OrElse e.Cancelled Then
+            Me.lblTimer.Text = ""
+            LlenarTxtMsg("Descargando Base de Datos >> Error >> " & If(e.Error IsNot Nothing, e.Error.Message, "Cancelado"))
+            Exit Sub
+        End If
         downloadDB_P2()
     End Sub
 
@@ -429,6 +445,8 @@ Partial Public Class FrmInicial
         listaFeatures.Add("IIS-Security")
         listaFeatures.Add("IIS-RequestFiltering")
 
+        Dim todoOk As Boolean = True
+
 
         For Each item In listaFeatures
             Try
@@ -448,15 +466,25 @@ Partial Public Class FrmInicial
                 mProcess = Process.Start(mStartInfo)
                 mProcess.WaitForExit()
 
-                LlenarTxtMsg("Habilitando Funcionalidades de IIS >> " & item & " >> Ok")
+                If mProcess.ExitCode <> 0 AndAlso mProcess.ExitCode <> 3010 Then
+                    todoOk = False
+                    LlenarTxtMsg("Habilitando Funcionalidades de IIS >> Error >> " & item & " >> " & mProcess.ExitCode)
+                Else
+                    LlenarTxtMsg("Habilitando Funcionalidades de IIS >> " & item & " >> Ok")
+                End If
             Catch ex As Exception
+                todoOk = False
                 Me.lblTimer.Text = ""
                 LlenarTxtMsg("Habilitando Funcionalidades de IIS >> Error >> " & item & " >> " & ex.Message)
             End Try
         Next
 
         Me.lblTimer.Text = ""
-        LlenarTxtMsg("Habilitando Funcionalidades de IIS >> Ok")
+        If todoOk Then
+            LlenarTxtMsg("Habilitando Funcionalidades de IIS >> Ok")
+        Else
+            LlenarTxtMsg("Habilitando Funcionalidades de IIS >> Error")
+        End If
         Application.DoEvents()
 
     End Sub
@@ -579,6 +607,11 @@ Partial Public Class FrmInicial
     End Sub
 
     Private Sub webClientUrlRewrite_DownloadFileCompleted(sender As Object, e As System.ComponentModel.AsyncCompletedEventArgs)
+        If e.Error IsNot Nothing OrElse e.Cancelled Then
+            Me.lblTimer.Text = ""
+            LlenarTxtMsg("Instalando IIS Url-Rewrite (" & _tipoWinSO & ") >> Error >> " & If(e.Error IsNot Nothing, e.Error.Message, "Cancelado"))
+            Exit Sub
+        End If
         downloadUrlRewrite_P2()
     End Sub
 
