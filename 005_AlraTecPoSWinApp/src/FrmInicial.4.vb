@@ -19,6 +19,8 @@ Partial Public Class FrmInicial
 
 #Region " Download "
 
+    Private _iisConfigConError As Boolean = False
+
     Private Sub downloadUrlRewrite_P2()
         LlenarTxtMsg("Instalando IIS Url-Rewrite (" & _tipoWinSO & ") >> Descomprimiendo ZIP")
         Application.DoEvents()
@@ -63,6 +65,7 @@ Partial Public Class FrmInicial
             End With
             instalSqlProc = Process.Start(instProCreate)
             instalSqlProc.WaitForExit()
+            instalSqlProc.Dispose()
 
             LlenarTxtMsg("Instalando IIS Url-Rewrite (" & _tipoWinSO & ") >> " & "Ok ")
             Application.DoEvents()
@@ -75,6 +78,7 @@ Partial Public Class FrmInicial
 
     Private Sub btnConfigurarIIS_Click(sender As System.Object, e As System.EventArgs)
         lblTimer.Text = "Configurando IIS ...."
+        _iisConfigConError = False
 
         'Crear AppPool
         '------------------------------------------------------------------------------------
@@ -93,7 +97,7 @@ Partial Public Class FrmInicial
         crearWebAPIEnIIS()
 
         lblTimer.Text = ""
-        LlenarTxtMsg("Configurando IIS >> " & "Ok")
+        LlenarTxtMsg("Configurando IIS >> " & If(_iisConfigConError, "Error", "Ok"))
         Application.DoEvents()
 
     End Sub
@@ -104,7 +108,7 @@ Partial Public Class FrmInicial
         Application.DoEvents()
 
         Try
-            Dim serverManager As New ServerManager
+            Using serverManager As New ServerManager
             Dim appPoolExists As Boolean = False
             For Each appPool As ApplicationPool In serverManager.ApplicationPools
                 If appPool.Name = "AlraTecPoSAppPool" Then
@@ -131,7 +135,9 @@ Partial Public Class FrmInicial
                 LlenarTxtMsg("Configurando IIS >> Instalación AppPool >> AlraTecPoSAppPool >> " & "Ok")
                 Application.DoEvents()
             End If
+            End Using
         Catch ex As Exception
+            _iisConfigConError = True
             lblTimer.Text = ""
             LlenarTxtMsg("Configurando IIS >> Instalación AppPool >> AlraTecPoSAppPool >> " & "Error >> " & ex.Message)
         End Try
@@ -192,7 +198,7 @@ Partial Public Class FrmInicial
         Application.DoEvents()
 
         Try
-            Dim serverManager As New ServerManager
+            Using serverManager As New ServerManager
             Dim website As Site = serverManager.Sites(0)
 
             Dim appExists As Boolean = False
@@ -216,8 +222,10 @@ Partial Public Class FrmInicial
                 LlenarTxtMsg("Configurando IIS >> Website @ IIS >> " & "Ok")
                 Application.DoEvents()
             End If
+            End Using
 
         Catch ex As Exception
+            _iisConfigConError = True
             lblTimer.Text = ""
             LlenarTxtMsg("Configurando IIS >> Website @ IIS >> " & "Error >> " & ex.Message)
             Exit Sub
@@ -230,7 +238,7 @@ Partial Public Class FrmInicial
         Application.DoEvents()
 
         Try
-            Dim serverManager As New ServerManager
+            Using serverManager As New ServerManager
             Dim webSite As Site = serverManager.Sites(0)
 
             Dim appExists As Boolean = False
@@ -254,8 +262,10 @@ Partial Public Class FrmInicial
                 LlenarTxtMsg("Configurando IIS >> WebAPI @ IIS >> " & "Ok")
                 Application.DoEvents()
             End If
+            End Using
 
         Catch ex As Exception
+            _iisConfigConError = True
             lblTimer.Text = ""
             LlenarTxtMsg("Configurando IIS >> WebAPI @ IIS >> " & "Error >> " & ex.Message)
             Exit Sub
@@ -359,6 +369,12 @@ Partial Public Class FrmInicial
     End Sub
 
     Private Sub webClientWinApp_DownloadFileCompleted(ByVal sender As Object, ByVal e As AsyncCompletedEventArgs)
+        DirectCast(sender, System.Net.WebClient).Dispose()
+        If e.Error IsNot Nothing OrElse e.Cancelled Then
+            lblTimer.Text = ""
+            LlenarTxtMsg("Actualizando WinApp >> " & "Error >> " & If(e.Error IsNot Nothing, e.Error.Message, "Cancelado"))
+            Exit Sub
+        End If
         downloadWinApp_P2()
     End Sub
 
@@ -458,6 +474,12 @@ Partial Public Class FrmInicial
     End Sub
 
     Private Sub webClientWebApp_DownloadFileCompleted(ByVal sender As Object, ByVal e As AsyncCompletedEventArgs)
+        DirectCast(sender, System.Net.WebClient).Dispose()
+        If e.Error IsNot Nothing OrElse e.Cancelled Then
+            lblTimer.Text = ""
+            LlenarTxtMsg("Actualizando WebApp >> " & "Error >> " & If(e.Error IsNot Nothing, e.Error.Message, "Cancelado"))
+            Exit Sub
+        End If
         downloadWebApp_P2()
     End Sub
 
@@ -557,6 +579,12 @@ Partial Public Class FrmInicial
     End Sub
 
     Private Sub webClientWebAPI_DownloadFileCompleted(ByVal sender As Object, ByVal e As AsyncCompletedEventArgs)
+        DirectCast(sender, System.Net.WebClient).Dispose()
+        If e.Error IsNot Nothing OrElse e.Cancelled Then
+            lblTimer.Text = ""
+            LlenarTxtMsg("Actualizando WebAPI >> " & "Error >> " & If(e.Error IsNot Nothing, e.Error.Message, "Cancelado"))
+            Exit Sub
+        End If
         downloadWebAPI_P2()
     End Sub
 

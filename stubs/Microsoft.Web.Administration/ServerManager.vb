@@ -5,6 +5,7 @@
 Imports System.Collections.ObjectModel
 
 Public Class ServerManager
+    Implements IDisposable
 
     Private Shared ReadOnly _lock As New Object
     Private Shared _committedPools As New List(Of ApplicationPool)
@@ -29,6 +30,10 @@ Public Class ServerManager
             _committedPools = ApplicationPools.Select(Function(p) p.Copy()).ToList()
             _committedSites = Sites.Select(Function(s) s.Copy()).ToList()
         End SyncLock
+    End Sub
+
+    ' Holds nothing outside this process; uncommitted changes are simply dropped.
+    Public Sub Dispose() Implements IDisposable.Dispose
     End Sub
 
 End Class
