@@ -11,6 +11,7 @@ Partial Public Class FrmInicial
         ' With no WinApp row in Sync, DefaultIfEmpty makes Max return Nothing instead of throwing,
         ' so a first run skips the server check and only records a sync.
         Dim syncDate = (From a In _db.Sync Where a.IdSync = "WinApp").Select(Function(a) a.FechaUpdate).DefaultIfEmpty().Max()
+        _db.Dispose()
 
         If syncDate.HasValue Then
             Dim syncString = GlobalFunctions.DateTimeToWebAPI(syncDate)
@@ -44,6 +45,7 @@ Partial Public Class FrmInicial
         Dim _db As New ClassLibrary.AlraTecPoSEntities
         ' Same empty-table handling as for WinApp.
         Dim syncDate = (From a In _db.Sync Where a.IdSync = "WebAPI").Select(Function(a) a.FechaUpdate).DefaultIfEmpty().Max()
+        _db.Dispose()
 
         If syncDate.HasValue Then
             Dim syncString = GlobalFunctions.DateTimeToWebAPI(syncDate)
@@ -71,6 +73,7 @@ Partial Public Class FrmInicial
         Dim _db As New ClassLibrary.AlraTecPoSEntities
         ' Same empty-table handling as for WinApp.
         Dim syncDate = (From a In _db.Sync Where a.IdSync = "WebApp").Select(Function(a) a.FechaUpdate).DefaultIfEmpty().Max()
+        _db.Dispose()
 
         If syncDate.HasValue Then
             Dim syncString = GlobalFunctions.DateTimeToWebAPI(syncDate)
