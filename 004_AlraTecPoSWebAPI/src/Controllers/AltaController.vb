@@ -34,7 +34,7 @@ Namespace Controllers
                 If idSucursal = "-" Or idSucursal = "000" Then
                     Dim idUsuario = GlobalFunctions.ValidateToken(token, True, IP).IdUsuario
                     Dim sucs As String = (From u In _dbEntities.Usuario Where u.IdUsuario = idUsuario Select u.Sucursales).Single
-                    If sucs IsNot Nothing AndAlso Not sucs.Contains("000") Then
+                    If sucs IsNot Nothing AndAlso Not sucs.Split(","c).Contains("000") Then
                         sSQLcondSuc = " AND b.IdSucursal IN ('x-x'"
                         Dim indice As Integer = 0
                         For Each elemento As String In sucs.Split(",")

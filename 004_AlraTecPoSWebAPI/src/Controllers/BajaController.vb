@@ -38,7 +38,7 @@ Namespace Controllers
                 Dim idUsuario As Integer = ValidateToken(token, ip:=ip).IdUsuario
                 Dim sucursales As String = _dbEntities.Usuario.Where(Function(u) u.IdUsuario = idUsuario).Select(Function(u) u.Sucursales).Single
                 If Not sucursales Is Nothing Then
-                    If Not sucursales.Contains("000") Then
+                    If Not sucursales.Split(","c).Contains("000") Then
                         filtroSucursal = " AND b.IdSucursal IN ('x-x'"
                         Dim arrSucursales As String() = sucursales.Split(",")
                         For Each suc As String In arrSucursales

@@ -59,7 +59,7 @@ Namespace Controllers
 
                 ' A null branch list, or one containing "000", leaves every branch in; otherwise
                 ' only the listed ids are kept.
-                If Not (sucursalesUsuario Is Nothing) AndAlso Not (sucursalesUsuario.Contains("000")) Then
+                If Not (sucursalesUsuario Is Nothing) AndAlso Not (sucursalesUsuario.Split(","c).Contains("000")) Then
                     Dim listSucursalesUsuario As List(Of String) =
                             sucursalesUsuario.Split(","c).ToList()
 
@@ -94,7 +94,7 @@ Namespace Controllers
 
                 ' Same access rule as the "all" branch: null or "000" allows any branch, otherwise
                 ' the id must be in the comma list.
-                If Not (sucursalesUsuario Is Nothing) AndAlso Not (sucursalesUsuario.Contains("000")) AndAlso
+                If Not (sucursalesUsuario Is Nothing) AndAlso Not (sucursalesUsuario.Split(","c).Contains("000")) AndAlso
                         Not sucursalesUsuario.Split(","c).Contains(idSucursal) Then
                     Return Request.CreateResponse(
                         HttpStatusCode.Unauthorized,

@@ -40,7 +40,7 @@ Namespace Controllers
                 Dim lSucursal = (From s In _dbEntities.Sucursal Select New SucursalModel With {.IdSucursal = s.IdSucursal, .Nombre = s.Nombre}).ToList
                 Dim atq = GlobalFunctions.ValidateToken(token, True, ip).IdUsuario
                 Dim lSucursalFiltra As String = (From u In _dbEntities.Usuario Where u.IdUsuario = atq Select u.Sucursales).Single
-                If Not lSucursalFiltra Is Nothing AndAlso Not lSucursalFiltra.Contains("000") Then
+                If Not lSucursalFiltra Is Nothing AndAlso Not lSucursalFiltra.Split(","c).Contains("000") Then
                     Dim atr = lSucursalFiltra.Split(","c).ToList
                     Dim llSucursal = lSucursal.Where(Function(s) atr.Contains(s.IdSucursal)).ToList
                     lSucursal = (From s In llSucursal Select s).ToList

@@ -28,7 +28,7 @@ Namespace Controllers
                     sucursalesTxt = (From u In _dbEntities.Usuario
                                     Where u.IdUsuario = idUsuario
                                     Select u.Sucursales).Single
-                    If sucursalesTxt Is Nothing OrElse sucursalesTxt.Contains("000") Then
+                    If sucursalesTxt Is Nothing OrElse sucursalesTxt.Split(","c).Contains("000") Then
                         sucursalesTxt = "-"
                     End If
                 End If
@@ -454,7 +454,7 @@ Namespace Controllers
                     sucursalesTxt = (From u In _dbEntities.Usuario
                                     Where u.IdUsuario = idUsuario
                                     Select u.Sucursales).Single
-                    If sucursalesTxt Is Nothing OrElse sucursalesTxt.Contains("000") Then
+                    If sucursalesTxt Is Nothing OrElse sucursalesTxt.Split(","c).Contains("000") Then
                         sucursalesTxt = "-"
                     End If
                 End If

@@ -71,7 +71,7 @@ Namespace Controllers
                                   Where u.IdUsuario = validation.IdUsuario
                                   Select s = u.Sucursales).Single()
 
-                If sucursales IsNot Nothing AndAlso Not sucursales.Contains("000") Then
+                If sucursales IsNot Nothing AndAlso Not sucursales.Split(","c).Contains("000") Then
                     ' The 'x-x' entry lets every real store be appended with a leading comma and
                     ' keeps the IN list from being empty. For example, "01,02" becomes IN
                     ' ('x-x',@suc0,@suc1).

@@ -33,7 +33,7 @@ Public Class InventarioController
         If idSucursal = "-" Or idSucursal = "000" Then
             Dim IdUsuario As Integer = ValidateToken(token, True, IP).IdUsuario
             Dim sucursales As String = _dbEntities.Usuario.Single(Function(u) u.IdUsuario = IdUsuario).Sucursales
-            If Not sucursales Is Nothing AndAlso Not sucursales.Contains("000") Then
+            If Not sucursales Is Nothing AndAlso Not sucursales.Split(","c).Contains("000") Then
                 sucSql = " AND inv.IdSucursal IN ('x-x'"
                 Dim sucs As String() = sucursales.Split(",")
                 For Each suc As String In sucs

@@ -68,7 +68,7 @@ Namespace Controllers
                 Select u.Sucursales).Single
             ' "000" in the user's list means access to every branch, so no filter is added. A user
             ' with no list (Nothing) is not filtered either.
-            If sucursalesAsignadas IsNot Nothing AndAlso Not sucursalesAsignadas.Contains("000") Then   ' Se le asigna "000" para acceso total
+            If sucursalesAsignadas IsNot Nothing AndAlso Not sucursalesAsignadas.Split(","c).Contains("000") Then   ' Se le asigna "000" para acceso total
                 ' The 'x-x' entry keeps the IN list valid, so every real branch can be added with
                 ' a leading comma.
                 strSucursales = " AND p.IdSucursal IN ('x-x'"

@@ -128,7 +128,7 @@ Namespace Controllers
             Dim strSucursales As String = (From u In _dbEntities.Usuario Where u.IdUsuario = idUsuario Select listaSucursales = u.Sucursales).Single
             Dim sucursales As New List(Of String)
             If strSucursales IsNot Nothing Then
-                If strSucursales.Contains("000") Then
+                If strSucursales.Split(","c).Contains("000") Then
                     sucursales = (From s In _dbEntities.Sucursal Select s.IdSucursal).ToList
                 Else
                     For Each idSuc In strSucursales.Split(","c)

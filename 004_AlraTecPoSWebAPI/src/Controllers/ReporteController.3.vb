@@ -57,7 +57,7 @@ Namespace Controllers
 							  Select listaSucursales = u.Sucursales).Single()
 
 			lstSucursales = New List(Of SucursalModel)
-			If sucursales Is Nothing OrElse sucursales.Contains("000") Then
+			If sucursales Is Nothing OrElse sucursales.Split(","c).Contains("000") Then
 				lstSucursales = (From s In _dbEntities.Sucursal
 									Where s.IdStatus = "A"
 									Select New SucursalModel With {.IdSucursal = s.IdSucursal, .Nombre = s.Nombre}).ToList

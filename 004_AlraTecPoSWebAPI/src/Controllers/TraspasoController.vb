@@ -48,7 +48,7 @@ Namespace Controllers
                 Dim id_usuario As Integer = GlobalFunctions.ValidateToken(token, True, ip).IdUsuario
                 Dim sucursalesUsuario = _dbEntities.Usuario.Where(Function(u) u.IdUsuario = id_usuario).Select(Function(u) u.Sucursales).Single
 
-                If sucursalesUsuario IsNot Nothing AndAlso Not sucursalesUsuario.Contains("000") Then
+                If sucursalesUsuario IsNot Nothing AndAlso Not sucursalesUsuario.Split(","c).Contains("000") Then
                     sucursalesParametro = sucursalesUsuario.Split(",")
                     Dim indiceSuc As Integer
 

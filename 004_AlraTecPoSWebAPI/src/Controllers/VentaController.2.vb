@@ -74,7 +74,7 @@ Namespace Controllers
                                            Where u.IdUsuario = idUsuario
                                            Select u.Sucursales).Single
                     If Not listaSucursales Is Nothing Then
-                        If Not listaSucursales.Contains("000") Then
+                        If Not listaSucursales.Split(","c).Contains("000") Then
                             ' Si el usuario NO tiene acceso a todas las sucursales, se cargan solo folios de las sucursales que tiene asignadas
                             querySucursales = " AND v.IdSucursal IN ('x-x'"
                             Dim arrListaSucursales() As String = listaSucursales.Split(",")

@@ -56,7 +56,7 @@ Namespace Controllers
             ' contains "000", no branch filter is added and every branch is included.
             If idSucursal = "-" Or idSucursal = "000" Then
                 Dim sucursales As String = (From u In _dbEntities.Usuario Where u.IdUsuario = id Select listaIds = u.Sucursales).Single
-                If sucursales IsNot Nothing AndAlso sucursales.Contains("000") = False Then
+                If sucursales IsNot Nothing AndAlso sucursales.Split(","c).Contains("000") = False Then
                     ' The literal first item lets every parameter that follows be appended with a
                     ' leading comma. The user's list is split on commas without trimming, so each
                     ' entry must match an IdSucursal exactly.

@@ -30,7 +30,7 @@ Namespace Controllers
             Dim filtroSucursal As String = String.Empty
             If idSucursal = "-" Or idSucursal = "000" Then
                 Dim sucurusales As String = (From u In _dbEntities.Usuario Where u.IdUsuario = userId Select u.Sucursales).Single()
-                If sucurusales IsNot Nothing AndAlso Not sucurusales.Contains("000") Then
+                If sucurusales IsNot Nothing AndAlso Not sucurusales.Split(","c).Contains("000") Then
                     filtroSucursal = " AND v.IdSucursal IN ('x-x'" ' 'x-x' se agrega para evitar dejar un row en false y evitar que truene el query principal
                     Dim sucursalesArr() As String = sucurusales.Split(",")
                     For Each scrsl In sucursalesArr

@@ -44,7 +44,7 @@ Partial Public Class VentaController
                                              Select u.Sucursales).Single()
 
             If (Not (permisoSucursal Is Nothing)) Then
-                If Not permisoSucursal.Contains("000") Then
+                If Not permisoSucursal.Split(","c).Contains("000") Then
 
                     whereSucursal &= " AND v.IdSucursal IN ('x-x'"
 
@@ -190,7 +190,7 @@ Partial Public Class VentaController
                                              Select u.Sucursales).Single()
 
             If (Not (permisoSucursal Is Nothing)) Then
-                If Not permisoSucursal.Contains("000") Then
+                If Not permisoSucursal.Split(","c).Contains("000") Then
 
                     whereSucursal &= " AND v.IdSucursal IN ('x-x'"
 

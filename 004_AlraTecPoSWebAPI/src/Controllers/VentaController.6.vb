@@ -47,7 +47,7 @@ Namespace Controllers
                 Dim sucursalesUsuario As String = _dbEntities.Usuario.Where(Function(u) u.IdUsuario = idUsuario).Select(Function(u) u.Sucursales).Single
 
                 If sucursalesUsuario IsNot Nothing Then
-                    If Not sucursalesUsuario.Contains("000") Then
+                    If Not sucursalesUsuario.Split(","c).Contains("000") Then
                         'Si tiene el cero quiere decir que puede ver todas. Si no tiene el 000 entonces SI existen restricciones por sucursal
                         whereSucursal = " AND v.IdSucursal IN ('x-x'"
                         For Each sucursal In sucursalesUsuario.Split(",")
