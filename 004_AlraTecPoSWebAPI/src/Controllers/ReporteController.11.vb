@@ -23,7 +23,7 @@ Namespace Controllers
                 File.Delete(path)
             End If
             File.Copy(templateFile, path, True)
-            Dim package = New ExcelPackage(New FileInfo(path))
+            Using package = New ExcelPackage(New FileInfo(path))
             Dim ws As ExcelWorksheet = package.Workbook.Worksheets(1)
             ws.Cells("E4").Value = suc.IdAlmacen & " - " & suc.Nombre
             ws.Cells("E5").Value = "Fechas:  del " & Texto.MayusculaPrimerLetra(Convert.ToDateTime(fechaInicial).ToString("ddd")) & ", " & FechaMayusculasMinusculas(fechaInicial) & " al " & Texto.MayusculaPrimerLetra(Convert.ToDateTime(fechaFinal).ToString("ddd")) & ", " & FechaMayusculasMinusculas(fechaFinal)
@@ -59,6 +59,7 @@ Namespace Controllers
             ws.Cells(renglon + 2, 15).Value = allProductos.Select(Function(a) a.IVAMonto).Sum
             ws.Cells(renglon + 2, 16).Value = allProductos.Select(Function(a) a.Subtotal).Sum
             package.Save()
+            End Using
         End Sub
 
         ''' <summary>
@@ -71,7 +72,7 @@ Namespace Controllers
                 File.Delete(path)
             End If
             File.Copy(templateFile, path, True)
-            Dim package = New ExcelPackage(New FileInfo(path))
+            Using package = New ExcelPackage(New FileInfo(path))
             Dim ws As ExcelWorksheet = package.Workbook.Worksheets(1)
             ws.Cells("D4").Value = "Fechas:  del " & Texto.MayusculaPrimerLetra(Convert.ToDateTime(fechaInicial).ToString("ddd")) & ", " & FechaMayusculasMinusculas(fechaInicial) & " al " & Texto.MayusculaPrimerLetra(Convert.ToDateTime(fechaFinal).ToString("ddd")) & ", " & FechaMayusculasMinusculas(fechaFinal)
             Dim renglon As Integer = 9
@@ -112,6 +113,7 @@ Namespace Controllers
             ws.Cells(renglon + 2, 13).Value = allSucursales.Select(Function(a) a.IVAMonto).Sum
             ws.Cells(renglon + 2, 14).Value = total
             package.Save()
+            End Using
         End Sub
 
         <HttpGet>
@@ -121,7 +123,7 @@ Namespace Controllers
             Dim fechaFinal As Date = GlobalFunctions.DateFromWebApp(fechaFinalTxt)
             Dim fileName As String = "VentasPorSucursal." & fechaInicial.ToString("yyyyMMMdd").ToUpper.Replace(".", "") & "-" & fechaFinal.ToString("yyyyMMMdd").ToUpper.Replace(".", "") & "." & Now.ToString("yyyyMMddHHmmss") & ".xlsx"
             fileName = fileName.Replace("ñ", "n").Replace("á", "a").Replace("é", "e").Replace("í", "i").Replace("ó", "o").Replace("ú", "u").Replace(" ", "_")
-            Dim path As String = HttpContext.Current.Server.MapPath("~/tmp/" & fileName)
+            Dim path As String = HttpContext.Current.Server.MapPath("~/tmp/" & System.Guid.NewGuid().ToString("N") & "." & fileName)
 
             fechaFinal.AddDays(1)
 
@@ -230,7 +232,7 @@ Namespace Controllers
             Next
             ventas002DoExcel(path, fechaInicial, fechaFinal, dt)
 
-            Dim stream As New FileStream(path, FileMode.Open, FileAccess.Read)
+            Dim stream As New FileStream(path, FileMode.Open, FileAccess.Read, FileShare.Read, 4096, FileOptions.DeleteOnClose)
             Dim result = New HttpResponseMessage(HttpStatusCode.OK) With {
             .Content = New StreamContent(stream)
         }

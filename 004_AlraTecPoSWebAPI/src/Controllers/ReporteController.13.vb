@@ -110,14 +110,14 @@ Namespace Controllers
 
             ventas005DoExcel(FullFileName, sucursalTxt, fechaInicial, fechaFinal, ventas005Lista)
 
-            Dim stream As New FileStream(FullFileName, FileMode.Open, FileAccess.Read)
+            Dim stream As New FileStream(FullFileName, FileMode.Open, FileAccess.Read, FileShare.Read, 4096, FileOptions.DeleteOnClose)
 
             ' Process response.
             Dim response As New HttpResponseMessage(HttpStatusCode.OK)
             response.Content = New StreamContent(stream)
 
             response.Content.Headers.ContentType = New Headers.MediaTypeHeaderValue("application/vnd.openxmlformats-officedocument.spreadsheetml.sheet")
-            response.Content.Headers.Add("content-disposition", "attachment; filename=" & excelFileName)
+            response.Content.Headers.ContentDisposition = New Headers.ContentDispositionHeaderValue("attachment") With {.FileName = excelFileName}
 
             Return response
         End Function

@@ -60,7 +60,7 @@ Namespace Controllers
             fileNameExcel = fileNameExcel.Replace("ó", "o")
             fileNameExcel = fileNameExcel.Replace("ú", "u")
             fileNameExcel = fileNameExcel.Replace(" ", "_")
-            Dim dest As String = System.Web.HttpContext.Current.Server.MapPath("~/tmp/" + fileNameExcel)
+            Dim dest As String = System.Web.HttpContext.Current.Server.MapPath("~/tmp/" & System.Guid.NewGuid().ToString("N") & "." & fileNameExcel)
 
             Dim filtroIdStatus As New List(Of String)
 
@@ -104,7 +104,7 @@ Namespace Controllers
             Dim result As HttpResponseMessage
             Dim stream As FileStream
 
-            stream = New FileStream(dest, FileMode.Open, FileAccess.Read)
+            stream = New FileStream(dest, FileMode.Open, FileAccess.Read, FileShare.Read, 4096, FileOptions.DeleteOnClose)
             result = New HttpResponseMessage(HttpStatusCode.OK)
             ' StreamContent reads the file only when the response is sent, so the stream stays
             ' open until then.

@@ -23,7 +23,7 @@ Namespace Controllers
             End If
             IO.File.Copy(src, path, True)
 
-            Dim pck As New ExcelPackage(New FileInfo(path))
+            Using pck As New ExcelPackage(New FileInfo(path))
 
             Dim fecha = MayusculaPrimerLetra(Convert.ToDateTime(inv.FechaInventario).ToString("ddd")) & ", " & FechaMayusculasMinusculas(inv.FechaInventario)
 
@@ -107,6 +107,7 @@ Namespace Controllers
             Next
 
             pck.Save()
+            End Using
         End Sub
 
         <HttpGet()>
@@ -131,8 +132,8 @@ Namespace Controllers
             fileName = fileName.Replace("í", "i")
             fileName = fileName.Replace("ó", "o")
             fileName = fileName.Replace("ú", "u")
-            ' With spaces replaced, the unquoted file name in the content-disposition header stays
-            ' a single token.
+            ' Spaces are replaced; the content-disposition header value below quotes and encodes
+            ' any other character of the file name.
             fileName = fileName.Replace(" ", "_")
 
 
@@ -145,13 +146,13 @@ Namespace Controllers
 
             Dim fs1 As FileStream
             ' The stream stays open here because StreamContent reads it while sending, and it is
-            ' closed when the response is disposed. The file itself is left in ~/tmp.
-            fs1 = New FileStream(filePath, FileMode.Open, FileAccess.Read)
+            ' closed when the response is disposed.
+            fs1 = New FileStream(filePath, FileMode.Open, FileAccess.Read, FileShare.Read, 4096, FileOptions.DeleteOnClose)
 
             Dim response As HttpResponseMessage = New HttpResponseMessage(HttpStatusCode.OK)
             response.Content = New StreamContent(fs1)
             response.Content.Headers.ContentType = New MediaTypeHeaderValue("application/vnd.openxmlformats-officedocument.spreadsheetml.sheet")
-            response.Content.Headers.Add("content-disposition", "attachment; filename=" + fileName)
+            response.Content.Headers.ContentDisposition = New ContentDispositionHeaderValue("attachment") With {.FileName = fileName}
 
             Return response
         End Function
@@ -166,7 +167,7 @@ Namespace Controllers
             End If
             IO.File.Copy(src, path, True)
 
-            Dim pck As New ExcelPackage(New FileInfo(path))
+            Using pck As New ExcelPackage(New FileInfo(path))
 
             Dim fechaTxt = MayusculaPrimerLetra(Convert.ToDateTime(fecha).ToString("ddd")) & ", " & FechaMayusculasMinusculas(fecha)
 
@@ -210,6 +211,7 @@ Namespace Controllers
             Next
 
             pck.Save()
+            End Using
         End Sub
 
     End Class

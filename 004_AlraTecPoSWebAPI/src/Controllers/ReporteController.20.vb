@@ -166,9 +166,8 @@ Namespace Controllers
             usuariosWebDoExcel(path, puntosTxt, allUsuarios)
 
             ' The stream stays open after the method returns. StreamContent reads it when the
-            ' response is sent and closes it when the response is disposed. The file itself stays
-            ' in ~/tmp.
-            Dim stream As New FileStream(path, FileMode.Open, FileAccess.Read)
+            ' response is sent and closes it when the response is disposed.
+            Dim stream As New FileStream(path, FileMode.Open, FileAccess.Read, FileShare.Read, 4096, FileOptions.DeleteOnClose)
             Dim result As HttpResponseMessage
 
             result = New HttpResponseMessage(HttpStatusCode.OK)
@@ -198,7 +197,7 @@ Namespace Controllers
             End If
             File.Copy(source, path, True)
 
-            Dim package As New ExcelPackage(New System.IO.FileInfo(path))
+            Using package As New ExcelPackage(New System.IO.FileInfo(path))
 
             With package.Workbook.Worksheets(1)
                 .Cells("D4").Value = "Sucursal: " & sucursalTxt
@@ -248,6 +247,7 @@ Namespace Controllers
             End With
 
             package.Save()
+            End Using
 
         End Sub
 

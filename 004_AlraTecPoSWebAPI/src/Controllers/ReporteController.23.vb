@@ -171,7 +171,7 @@ Namespace Controllers
                 sucursalTxt = _dbEntities.Concesion.Where(Function(c) c.IdConcesion = idConcesion).Select(Function(c) c.Nombre).SingleOrDefault
                 Return activas.Where(Function(s) s.IdConcesion = idConcesion).Select(Function(s) s.IdSucursal).ToList
             End If
-            sucursalTxt = _dbEntities.Sucursal.Where(Function(s) s.IdSucursal = idSucursal).Select(Function(s) s.IdAlmacen & " - " & s.Nombre).Single
+            sucursalTxt = If(_dbEntities.Sucursal.Where(Function(s) s.IdSucursal = idSucursal).Select(Function(s) s.IdAlmacen & " - " & s.Nombre).SingleOrDefault, idSucursal)
             Return New List(Of String) From {idSucursal}
         End Function
 
@@ -223,9 +223,9 @@ Namespace Controllers
         ''' <summary>Fills the workbook in ~/tmp with llenar and answers it as the siblings do.</summary>
         Private Function excelReporte(nombre As String, fechaInicial As Date, fechaFinal As Date, llenar As Action(Of String)) As HttpResponseMessage
             Dim fileName = nombre & "." & fechaInicial.ToString("yyyyMMdd") & "-" & fechaFinal.ToString("yyyyMMdd") & "." & Now.ToString("yyyyMMddHHmmss") & ".xlsx"
-            Dim path = HttpContext.Current.Server.MapPath("~/tmp/" & fileName)
+            Dim path = HttpContext.Current.Server.MapPath("~/tmp/" & System.Guid.NewGuid().ToString("N") & "." & fileName)
             llenar(path)
-            Dim result As New HttpResponseMessage(HttpStatusCode.OK) With {.Content = New StreamContent(New FileStream(path, FileMode.Open, FileAccess.Read))}
+            Dim result As New HttpResponseMessage(HttpStatusCode.OK) With {.Content = New StreamContent(New FileStream(path, FileMode.Open, FileAccess.Read, FileShare.Read, 4096, FileOptions.DeleteOnClose))}
             result.Content.Headers.ContentType = New MediaTypeHeaderValue("application/vnd.openxmlformats-officedocument.spreadsheetml.sheet")
             result.Content.Headers.Add("content-disposition", "attachment; filename=" & fileName)
             Return result

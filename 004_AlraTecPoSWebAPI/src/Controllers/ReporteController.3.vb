@@ -50,7 +50,7 @@ Namespace Controllers
 			nomArchivo = nomArchivo.Replace("ó", "o")
 			nomArchivo = nomArchivo.Replace("ú", "u")
 			nomArchivo = nomArchivo.Replace(" ", "_")
-			rutaArchivo = HttpContext.Current.Server.MapPath("~/tmp/" & nomArchivo)
+			rutaArchivo = HttpContext.Current.Server.MapPath("~/tmp/" & System.Guid.NewGuid().ToString("N") & "." & nomArchivo)
 
 			sucursales = (From u As ClassLibrary.Usuario In _dbEntities.Usuario
 							  Where u.IdUsuario = idUsuario
@@ -85,7 +85,7 @@ Namespace Controllers
 
 			existenciasPorSucursalDoExcel(rutaArchivo, fecha, lstReporte, lstSucursales)
 
-			fs = New System.IO.FileStream(rutaArchivo, IO.FileMode.Open, IO.FileAccess.Read)
+			fs = New System.IO.FileStream(rutaArchivo, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read, 4096, IO.FileOptions.DeleteOnClose)
 			Dim result As New HttpResponseMessage(HttpStatusCode.OK)
 			result.Content = New StreamContent(fs)
 			result.Content.Headers.ContentType = New System.Net.Http.Headers.MediaTypeHeaderValue("application/vnd.openxmlformats-officedocument.spreadsheetml.sheet")

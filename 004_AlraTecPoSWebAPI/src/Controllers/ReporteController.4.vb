@@ -28,7 +28,7 @@ Namespace Controllers
             End If
             System.IO.File.Copy(rutaPlantillaPoliza, path, True)
 
-            Dim pack As ExcelPackage = New ExcelPackage(New System.IO.FileInfo(path))
+            Using pack As ExcelPackage = New ExcelPackage(New System.IO.FileInfo(path))
 
             Dim fechaDia As DateTime = Convert.ToDateTime(fecha)
             ' "ddd" gives the weekday abbreviation in the current thread culture.
@@ -209,6 +209,7 @@ Namespace Controllers
 
             ' Nothing reaches the file at path until Save runs.
             pack.Save()
+            End Using
         End Sub
 
 #End Region

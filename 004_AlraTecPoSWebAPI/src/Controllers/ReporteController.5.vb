@@ -39,7 +39,7 @@ Namespace Controllers
             templateName = templateName.Replace("í", "i")
             templateName = templateName.Replace("ó", "o")
             templateName = templateName.Replace("ú", "u")
-            ' The file name goes unquoted into content-disposition, so spaces are replaced.
+            ' Spaces are replaced; the content-disposition header value below quotes the file name.
             templateName = templateName.Replace(" ", "_")
             Dim exportFile As String = HttpContext.Current.Server.MapPath("~/tmp/" + templateName)
 
@@ -49,11 +49,11 @@ Namespace Controllers
             ' The workbook must be saved before the file is opened for the response.
             altaDoExcel(exportFile, sucursal, altaRegistro.Fecha, allProductos)
 
-            Dim fs = New FileStream(exportFile, FileMode.Open, FileAccess.Read)
+            Dim fs = New FileStream(exportFile, FileMode.Open, FileAccess.Read, FileShare.Read, 4096, FileOptions.DeleteOnClose)
             Dim message As HttpResponseMessage = New HttpResponseMessage(HttpStatusCode.OK)
             message.Content = New StreamContent(fs)
             message.Content.Headers.ContentType = New MediaTypeHeaderValue("application/vnd.openxmlformats-officedocument.spreadsheetml.sheet")
-            message.Content.Headers.Add("content-disposition", "attachment; filename=" + templateName)
+            message.Content.Headers.ContentDisposition = New ContentDispositionHeaderValue("attachment") With {.FileName = templateName}
 
             Return message
 

@@ -36,9 +36,11 @@ Namespace Controllers
                 If sucursal Is Nothing Then
                     If idSucursal = "PLS" Then
                         sucursalTxt = "Sucursales PLS"
-                    Else
+                    ElseIf idSucursal.Contains(":") Then
                         Dim idConcesion As String = idSucursal.Split(":")(1)
-                        sucursalTxt = _dbEntities.Concesion.Where(Function(c) c.IdConcesion = idConcesion).Select(Function(c) c.Nombre).SingleOrDefault
+                        sucursalTxt = If(_dbEntities.Concesion.Where(Function(c) c.IdConcesion = idConcesion).Select(Function(c) c.Nombre).SingleOrDefault, idConcesion)
+                    Else
+                        sucursalTxt = idSucursal
                     End If
                 Else
                     sucursalTxt = sucursal.IdAlmacen & " - " & sucursal.Nombre
@@ -106,14 +108,14 @@ Namespace Controllers
 
             altasPorFechaSucursalDoExcel(path, sucursalTxt, fechaInicial, fechaFinal, allProductos)
 
-            Dim stream = New FileStream(path, FileMode.Open, FileAccess.Read)
+            Dim stream = New FileStream(path, FileMode.Open, FileAccess.Read, FileShare.Read, 4096, FileOptions.DeleteOnClose)
             Dim response As New HttpResponseMessage(HttpStatusCode.OK)
 
             response.Content = New StreamContent(stream)
             response.Content.Headers.ContentType = New  _
                    System.Net.Http.Headers.MediaTypeHeaderValue _
                    ("application/vnd.openxmlformats-officedocument.spreadsheetml.sheet")
-            response.Content.Headers.Add("content-disposition", "attachment; filename=" & fileName)
+            response.Content.Headers.ContentDisposition = New ContentDispositionHeaderValue("attachment") With {.FileName = fileName}
             Return response
         End Function
         Private Sub altasPorFechaSucursalDoExcel(path As String, sucursalTxt As String, fechaInicial As Date, fechaFinal As Date, allProductos As List(Of ProductoAltaModel))

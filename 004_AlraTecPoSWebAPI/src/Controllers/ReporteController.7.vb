@@ -99,7 +99,7 @@ Namespace Controllers
             bajaDoExcel(xspath, sucursal, registroBaja.Fecha, allProductos)
 
             ' The stream stays open after return, because the response content reads from it.
-            Dim fs = New FileStream(xspath, FileMode.Open, FileAccess.Read)
+            Dim fs = New FileStream(xspath, FileMode.Open, FileAccess.Read, FileShare.Read, 4096, FileOptions.DeleteOnClose)
 
             Dim result = New HttpResponseMessage(HttpStatusCode.OK)
             result.Content = New StreamContent(fs)

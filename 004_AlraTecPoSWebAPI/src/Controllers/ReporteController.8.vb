@@ -39,9 +39,11 @@ Namespace Controllers
                 If s Is Nothing Then
                     If idSucursal = "PLS" Then
                         sucursalTxt = "Sucursales PLS"
-                    Else
+                    ElseIf idSucursal.Contains(":") Then
                         Dim idConcesion As String = idSucursal.Split(":")(1)
-                        sucursalTxt = Me._dbEntities.Concesion.Where(Function(c1) c1.IdConcesion = idConcesion).Select(Function(c2) c2.Nombre).SingleOrDefault
+                        sucursalTxt = If(Me._dbEntities.Concesion.Where(Function(c1) c1.IdConcesion = idConcesion).Select(Function(c2) c2.Nombre).SingleOrDefault, idConcesion)
+                    Else
+                        sucursalTxt = idSucursal
                     End If
                 Else
                     sucursalTxt = s.IdAlmacen & " - " & s.Nombre
@@ -106,12 +108,12 @@ Namespace Controllers
 
             bajasPorFechaSucursalDoExcel(tmpPath, sucursalTxt, fechaInicial, fechaFinal, allProductos)
 
-            Dim stream As FileStream = New IO.FileStream(tmpPath, IO.FileMode.Open, IO.FileAccess.Read)
+            Dim stream As FileStream = New IO.FileStream(tmpPath, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read, 4096, IO.FileOptions.DeleteOnClose)
             Dim result As HttpResponseMessage = New HttpResponseMessage(HttpStatusCode.OK)
 
             result.Content = New StreamContent(stream)
             result.Content.Headers.ContentType = New System.Net.Http.Headers.MediaTypeHeaderValue("application/vnd.openxmlformats-officedocument.spreadsheetml.sheet")
-            result.Content.Headers.Add("content-disposition", "attachment; filename=" & filename)
+            result.Content.Headers.ContentDisposition = New System.Net.Http.Headers.ContentDispositionHeaderValue("attachment") With {.FileName = filename}
 
             Return result
         End Function

@@ -31,8 +31,8 @@ Namespace Controllers
             ' The timestamp to the second keeps file names apart, and a same-second repeat of one
             ' transfer maps to the same path.
             Dim nombre As String = "Traspaso." & traspaso.IdTraspasoSucursal & "." & traspaso.IdAlmacenOrigen & "-" & traspaso.Sucursal1.Nombre.Replace(" ", "_") & "." & periodo & "." & Now.ToString("yyyyMMddHHmmss") & ".xlsx"
-            ' Only lowercase accented letters and spaces are replaced, because the name goes
-            ' unquoted into content-disposition.
+            ' Only lowercase accented letters and spaces are replaced; the content-disposition
+            ' header value below quotes and encodes any other character of the name.
             nombre = nombre.Replace("ñ", "n")
             nombre = nombre.Replace("á", "a")
             nombre = nombre.Replace("é", "e")
@@ -51,7 +51,7 @@ Namespace Controllers
             Dim msg As Net.Http.HttpResponseMessage = New Net.Http.HttpResponseMessage(Net.HttpStatusCode.OK)
             msg.Content = New Net.Http.StreamContent(stream)
             msg.Content.Headers.ContentType = New MediaTypeHeaderValue("application/vnd.openxmlformats-officedocument.spreadsheetml.sheet")
-            msg.Content.Headers.Add("content-disposition", "attachment; filename=" & nombre)
+            msg.Content.Headers.ContentDisposition = New ContentDispositionHeaderValue("attachment") With {.FileName = nombre}
             Return msg
         End Function
 
@@ -169,7 +169,7 @@ Namespace Controllers
             Dim sucursal As String = (From s In _dbEntities.Sucursal Where s.IdSucursal = pedidoSel.IdSucursal Select String.Concat(s.IdAlmacen, " - ", s.Nombre)).Single
             pedidoDoExcel(path, pedidoSel, productos, sucursal)
 
-            Dim stream = New FileStream(path, IO.FileMode.Open, IO.FileAccess.Read)
+            Dim stream = New FileStream(path, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read, 4096, IO.FileOptions.DeleteOnClose)
             Dim msg As Net.Http.HttpResponseMessage = New Net.Http.HttpResponseMessage(Net.HttpStatusCode.OK)
             msg.Content = New Net.Http.StreamContent(stream)
             msg.Content.Headers.ContentType = New MediaTypeHeaderValue("application/vnd.openxmlformats-officedocument.spreadsheetml.sheet")

@@ -105,7 +105,7 @@ Namespace Controllers
             Dim result As HttpResponseMessage = New HttpResponseMessage(HttpStatusCode.OK)
             result.Content = New StreamContent(fs)
             result.Content.Headers.ContentType = New MediaTypeHeaderValue("application/vnd.openxmlformats-officedocument.spreadsheetml.sheet")
-            result.Content.Headers.Add("content-disposition", String.Concat("attachment; filename=", fileName))
+            result.Content.Headers.ContentDisposition = New ContentDispositionHeaderValue("attachment") With {.FileName = fileName}
 
             Return result
         End Function
