@@ -100,15 +100,16 @@ Namespace Controllers
             ' subtotal is not above zero.
             Dim totalIVA As Double = allVentas.Select(Function(a) a.IVAMonto).DefaultIfEmpty(0).Sum()
             If totalIVA > 0 Then
-                ' The rate of the first ticket with a nonzero IVA percentage stands for every
-                ' ticket in the summary.
-                Dim ivaPorc As String = (From a In allVentas Where a.IVAPorcentaje > 0).Select(Function(a) a.IVAPorcentaje).First
-                allTraslados.Add(New ComprobanteImpuestosTraslado() With {.Impuesto = "002", .TipoFactor = "Tasa", .TasaOCuota = (ivaPorc / 100).ToString.PadRight(8, "0"c), .Importe = FormatNumber(totalIVA, 4, , , TriState.False)})
+                ' One summary entry per IVA rate, each with the sum of its lines.
+                For Each grupoIva In allConceptos.Where(Function(c) c.Impuestos IsNot Nothing).SelectMany(Function(c) c.Impuestos.Traslados).Where(Function(t) t.Impuesto = "002").GroupBy(Function(t) t.TasaOCuota)
+                    allTraslados.Add(New ComprobanteImpuestosTraslado() With {.Impuesto = "002", .TipoFactor = "Tasa", .TasaOCuota = grupoIva.Key, .Importe = FormatNumber(grupoIva.Sum(Function(t) CDbl(t.Importe)), 4, , , TriState.False)})
+                Next
             End If
             Dim totalIEPS As Double = allVentas.Select(Function(a) a.IEPSMonto).DefaultIfEmpty(0).Sum()
             If totalIEPS > 0 Then
-                Dim iepsPorc As String = (From a In allVentas Where a.IEPSPorcentaje > 0).Select(Function(a) a.IEPSPorcentaje).First
-                allTraslados.Add(New ComprobanteImpuestosTraslado() With {.Impuesto = "003", .TipoFactor = "Tasa", .TasaOCuota = (iepsPorc / 100).ToString.PadRight(8, "0"c), .Importe = FormatNumber(totalIEPS, 4, , , TriState.False)})
+                For Each grupoIeps In allConceptos.Where(Function(c) c.Impuestos IsNot Nothing).SelectMany(Function(c) c.Impuestos.Traslados).Where(Function(t) t.Impuesto = "003").GroupBy(Function(t) t.TasaOCuota)
+                    allTraslados.Add(New ComprobanteImpuestosTraslado() With {.Impuesto = "003", .TipoFactor = "Tasa", .TasaOCuota = grupoIeps.Key, .Importe = FormatNumber(grupoIeps.Sum(Function(t) CDbl(t.Importe)), 4, , , TriState.False)})
+                Next
             End If
 
             Dim impuestos As New ComprobanteImpuestos()

@@ -112,6 +112,8 @@ Namespace Controllers
                         Dim impuestosConcepto As New ComprobanteConceptoImpuestos
                         impuestosConcepto.Traslados = taxes.ToArray
                         concepto.Impuestos = impuestosConcepto
+                    Else
+                        concepto.ObjetoImp = "01"
                     End If
 
                     conceptos.Add(concepto)
@@ -124,26 +126,27 @@ Namespace Controllers
                 'IVA
                 Dim totalIva As Double = (From a In allVentas Select a.IVAMonto).DefaultIfEmpty().Sum()
                 If totalIva > 0 Then
-                    ' Only one IVA rate line is emitted, and its rate comes from the first sale
-                    ' with a positive percentage.
-                    Dim vIva As String = (From a In allVentas Where a.IVAPorcentaje > 0 Select a.IVAPorcentaje).First
-                    taxesGlobal.Add(New ComprobanteImpuestosTraslado() With {
-                    .Impuesto = "002",
-                    .TipoFactor = "Tasa",
-                    .TasaOCuota = CType((CDbl(vIva) / 100.0).ToString.PadRight(8, CChar("0")), Decimal),
-                    .Base = FormatNumber(baseiva, 4, , , False),
-                    .Importe = FormatNumber(totalIva, 4, , , False)})
+                    ' One IVA summary line per rate, each with the sums of its lines.
+                    For Each grupoIva In conceptos.Where(Function(c) c.Impuestos IsNot Nothing).SelectMany(Function(c) c.Impuestos.Traslados).Where(Function(t) t.Impuesto = "002").GroupBy(Function(t) t.TasaOCuota)
+                        taxesGlobal.Add(New ComprobanteImpuestosTraslado() With {
+                        .Impuesto = "002",
+                        .TipoFactor = "Tasa",
+                        .TasaOCuota = grupoIva.Key,
+                        .Base = FormatNumber(grupoIva.Sum(Function(t) CDbl(t.Base)), 4, , , False),
+                        .Importe = FormatNumber(grupoIva.Sum(Function(t) CDbl(t.Importe)), 4, , , False)})
+                    Next
                 End If
                 'IEPS
                 Dim totalIeps As Double = (From a In allVentas Select a.IEPSMonto).DefaultIfEmpty().Sum()
                 If totalIeps > 0 Then
-                    Dim vIeps As String = (From a In allVentas Where a.IEPSPorcentaje > 0 Select a.IEPSPorcentaje).First
-                    taxesGlobal.Add(New ComprobanteImpuestosTraslado() With {
-                    .Impuesto = "003",
-                    .TipoFactor = "Tasa",
-                    .TasaOCuota = CType((CDbl(vIeps) / 100.0).ToString.PadRight(8, CChar("0")), Decimal),
-                    .Base = FormatNumber(baseieps, 4, , , False),
-                    .Importe = FormatNumber(totalIeps, 4, , , False)})
+                    For Each grupoIeps In conceptos.Where(Function(c) c.Impuestos IsNot Nothing).SelectMany(Function(c) c.Impuestos.Traslados).Where(Function(t) t.Impuesto = "003").GroupBy(Function(t) t.TasaOCuota)
+                        taxesGlobal.Add(New ComprobanteImpuestosTraslado() With {
+                        .Impuesto = "003",
+                        .TipoFactor = "Tasa",
+                        .TasaOCuota = grupoIeps.Key,
+                        .Base = FormatNumber(grupoIeps.Sum(Function(t) CDbl(t.Base)), 4, , , False),
+                        .Importe = FormatNumber(grupoIeps.Sum(Function(t) CDbl(t.Importe)), 4, , , False)})
+                    Next
                 End If
 
                 Dim comprobanteImpuestos As New ComprobanteImpuestos

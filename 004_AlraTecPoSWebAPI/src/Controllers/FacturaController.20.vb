@@ -66,11 +66,11 @@ Namespace Controllers
                     ' interior "b" give "12 INT. B".
                     .noExterior = String.Concat(suc.NumeroExterior, If(suc.NumeroInterior IsNot Nothing, String.Concat(" Int. ", suc.NumeroInterior), "")).ToUpper()
                     ' Colony must match both the branch's colony id and postal code; with no match
-                    ' this yields Nothing and the ToUpper below throws.
+                    ' this yields Nothing and the colony stays empty.
                     .colonia = (From c In _dbEntities.Colonia
                         Where c.IdColonia = suc.IdColonia And c.CodigoPostal = suc.CodigoPostal
                         Select c.Nombre).FirstOrDefault
-                    .colonia = .colonia.ToUpper()
+                    .colonia = .colonia?.ToUpper()
                     .codigoPostal = suc.CodigoPostal
                     .estado = suc.EstadoTxt
                     .municipio = suc.MunicipioTxt
