@@ -27,7 +27,6 @@ Namespace Controllers
             ' the same branch more than once.
             Dim datos = (From p In _dbEntities.Promocion
                          Join suc In _dbEntities.PromocionSucursal On p.IdPromocion Equals suc.IdPromocion
-                         Order By p.IdPromocion
                          Where p.IdTipoPublico = "PUB" _
                          AndAlso fecha >= p.FechaInicial _
                          AndAlso fecha <= p.FechaFinal _
@@ -48,7 +47,7 @@ Namespace Controllers
                                  .Sabado = p.Sabado,
                                  .PoS = p.PoS,
                                  .Web = p.Web}
-                         Distinct).ToList()
+                         Distinct).OrderBy(Function(x) x.IdPromocion).ToList()
 
             ' The weekday comes from the requested date (fechaTxt). For Each keeps
             ' enumerating the list captured at its start, so reassigning datos inside does not

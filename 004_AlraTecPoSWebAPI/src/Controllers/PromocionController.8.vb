@@ -12,8 +12,8 @@ Namespace Controllers
         Inherits ApiController
 
         ''' <summary>
-        ''' Throws if the promotion or the referenced file record does not exist; otherwise always
-        ''' returns True.
+        ''' Throws if the promotion or the referenced file record does not exist, or the copy
+        ''' fails; otherwise always returns True.
         ''' </summary>
         Private Function saveImagenWeb(idPromocion As Integer, promocion As PromocionSaveModel) As Boolean
             Dim dbPromocion As Promocion = _dbEntities.Promocion.Single(Function(p) p.IdPromocion = idPromocion)
@@ -25,7 +25,7 @@ Namespace Controllers
                 dbPromocion.IdArchivoImagenWeb = promocion.IdArchivoImagenWeb
                 dbPromocion.UrlImagenWeb = dbArchivo.NombreArchivo
                 ' The upload is copied into the public images folder only when it is not already
-                ' there; copy errors are ignored so the new file name is still saved.
+                ' there; copy errors are rethrown so the new file name is not saved.
                 If Not File.Exists(imagesPath & "/" & dbPromocion.UrlImagenWeb) Then
                     Try
                         File.Delete(imagesPath & "/" & dbPromocion.UrlImagenWeb)
@@ -34,6 +34,7 @@ Namespace Controllers
                     Try
                         File.Copy(rootPath & "/" & dbPromocion.UrlImagenWeb, imagesPath & "/" & dbPromocion.UrlImagenWeb, True)
                     Catch ex As Exception
+                        Throw
                     End Try
                 End If
                 _dbEntities.SaveChanges()

@@ -39,7 +39,6 @@ Namespace Controllers
             ' checked here; the weekday flags are only returned.
             Dim ListaPromocionesJoin = (From p In _dbEntities.Promocion
                                         Join suc In _dbEntities.PromocionSucursal On p.IdPromocion Equals suc.IdPromocion
-                                        Order By p.IdPromocion
                                         Where (p.IdTipoPublico = "PUB" AndAlso
                                                 fechaHoy >= p.FechaInicial AndAlso fechaHoy <= p.FechaFinal) AndAlso
                                                 suc.IdSucursal = idSucursal AndAlso
@@ -58,7 +57,7 @@ Namespace Controllers
                                           .Miercoles = p.Miercoles,
                                           .Jueves = p.Jueves,
                                           .Viernes = p.Viernes,
-                                          .Sabado = p.Sabado}).Distinct.ToList()
+                                          .Sabado = p.Sabado}).Distinct.OrderBy(Function(x) x.IdPromocion).ToList()
 
             ' The placeholder keeps default values for its Id, text and dates, so the loop below
             ' formats Date.MinValue, giving "00010101".

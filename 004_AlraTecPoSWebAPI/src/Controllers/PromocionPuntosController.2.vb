@@ -26,7 +26,6 @@ Namespace Controllers
             ' the branch link repeats.
             Dim query = (From p In _dbEntities.PromocionPuntos
                          Join suc In _dbEntities.PromocionPuntosSucursal On p.IdPromocionPuntos Equals suc.IdPromocionPuntos
-                         Order By p.IdPromocionPuntos
                          Where p.IdTipoPublico = "PUB" _
                          AndAlso fecha >= p.FechaInicial _
                          AndAlso fecha <= p.FechaFinal _
@@ -47,7 +46,7 @@ Namespace Controllers
                              .Sabado = p.Sabado,
                              .PoS = p.PoS,
                              .Web = p.Web
-                         }).Distinct.ToList
+                         }).Distinct.OrderBy(Function(x) x.IdPromocionPuntos).ToList
 
 
             ' The weekday filter uses the requested date (fechaTxt). Reassigning

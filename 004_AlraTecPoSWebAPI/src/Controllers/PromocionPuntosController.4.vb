@@ -87,10 +87,13 @@ Namespace Controllers
                 Return MyBase.Request.CreateResponse(HttpStatusCode.Unauthorized, GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, EndPoint, "El token es inválido"))
             End If
 
-            ' Single throws when no promotion, or more than one, has this id, so the response is
-            ' never built from an ambiguous row.
+            ' SingleOrDefault returns Nothing when no promotion has this id, which gives a 404,
+            ' and throws when more than one has it.
             Dim promocionPuntos = (From p In _dbEntities.PromocionPuntos Where p.IdPromocionPuntos = idPromocionPuntos
-                                   Select p).Single
+                                   Select p).SingleOrDefault
+            If promocionPuntos Is Nothing Then
+                Return MyBase.Request.CreateResponse(HttpStatusCode.NotFound, GlobalFunctions.CreateError(HttpStatusCode.NotFound, EndPoint, "La promoción no existe"))
+            End If
 
             Dim result As New List(Of SucursalModel)
 
