@@ -77,7 +77,9 @@ Namespace Controllers
                     Dim originalFileName = Path.GetFileName(fileUploadObj.Headers.ContentDisposition.FileName.Replace("""", ""))
                     Dim uploadFilePath = Path.Combine(root, originalFileName)
                     File.Copy(tempFilePath, uploadFilePath, True)
-                    File.Delete(tempFilePath)
+                    For Each archivoData As MultipartFileData In provider.FileData
+                        File.Delete(archivoData.LocalFileName)
+                    Next
 
                     Dim tr As New Archivo
                     With tr

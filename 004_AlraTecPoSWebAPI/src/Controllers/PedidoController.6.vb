@@ -28,7 +28,7 @@ Namespace Controllers
             ' On the central server the order is read through a separate "AlraTecAlmacenCnx"
             ' connection. The season and level names are still read through _dbEntities.
             If My.Settings.ServidorCentral = True Then
-                Dim entities As New AlraTecPoSEntities("AlraTecAlmacenCnx")
+                Using entities As New AlraTecPoSEntities("AlraTecAlmacenCnx")
                 ' 300 seconds, so a slow order query gets five minutes before it times out.
                 entities.Database.CommandTimeout = 300
                 Dim p As PedidoModel = entities.Pedido _
@@ -66,6 +66,7 @@ Namespace Controllers
                     p.Ok = True
                 End If
                 Return p
+                End Using
             Else
                 Dim p As PedidoModel = _dbEntities.Pedido _
                                                   .Where(Function(p2) p2.IdPedido = idPedido) _

@@ -86,7 +86,7 @@ Namespace Controllers
 
             Dim sucursal = _dbEntities.SucursalPedido.Where(Function(p) p.IdSucursal = idSucursal).Select(Function(p) p).FirstOrDefault
 
-            If Not sucursal Is Nothing Then
+            If Not sucursal Is Nothing AndAlso sucursal.IdTipoTemporada IsNot Nothing Then
                 Dim tiempoEntrega As Boolean = False
                 Dim estaVigente As Boolean = False
 

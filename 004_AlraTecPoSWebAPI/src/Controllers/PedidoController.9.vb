@@ -30,7 +30,7 @@ Namespace Controllers
 
             ' Only the first matching row is used if the branch has several.
             Dim pedido = _dbEntities.SucursalPedido.Where(Function(p) p.IdSucursal = idSucursal).Select(Function(p) p).FirstOrDefault
-            If pedido IsNot Nothing Then
+            If pedido IsNot Nothing AndAlso pedido.IdTipoTemporada IsNot Nothing Then
                 Dim esDiaPedido As Boolean = False
                 ' Taken from the server's local clock, so the weekday follows the server's time
                 ' zone, not the branch's.
@@ -77,8 +77,8 @@ Namespace Controllers
 
                 Return Request.CreateResponse(HttpStatusCode.OK, esDiaPedido)
             End If
-            ' A branch with no order schedule row gets the same 200 OK with False as a
-            ' non-ordering day, so callers cannot tell the two apart.
+            ' A branch with no order schedule row, or no season, gets the same 200 OK with
+            ' False as a non-ordering day, so callers cannot tell them apart.
             Return Request.CreateResponse(HttpStatusCode.OK, False)
         End Function
 
