@@ -76,7 +76,7 @@ Namespace Controllers
                     If sucursales.Length > 0 Then sucursales = sucursales & ","
                     sucursales = sucursales & agregarParametro(itemSucursal.IdSucursal)
                 Next
-                where = " AND v.IdSucursal IN (" & sucursales & ") "
+                where = " AND v.IdSucursal IN (" & If(sucursales.Length > 0, sucursales, "'x-x'") & ") "
             ElseIf idSucursal.Contains("C:") Then
                 Dim CadenaSeleccionada = idSucursal.Split(":")(1)
                 Dim sucursalController As New SucursalController()
@@ -87,7 +87,7 @@ Namespace Controllers
                     If sucursales.Length > 0 Then sucursales = sucursales & ","
                     sucursales = sucursales & agregarParametro(itemSucursal.IdSucursal)
                 Next
-                where = " AND v.IdSucursal IN (" & sucursales & ") "
+                where = " AND v.IdSucursal IN (" & If(sucursales.Length > 0, sucursales, "'x-x'") & ") "
             Else
                 ' Any other value is taken as a single branch id.
                 where = " AND v.IdSucursal IN (" & agregarParametro(idSucursal) & ") "
@@ -123,7 +123,7 @@ Namespace Controllers
                                             " & join & "
                                         WHERE v.IdStatus = 'A' 
                                             AND v.uber = 0 AND v.didi = 0 AND v.rappi = 0 " & where & pago &
-                                          IIf(fechaInicioTxt <> " - " And fechaFinTxt <> " - ",
+                                          IIf(fechaInicioTxt <> "-" And fechaFinTxt <> "-",
                                               " AND convert(date, v.fecha) >= " & paramFechaInicio & " 
                                           AND convert(date, v.fecha) <= " & paramFechaFin & " ", "") & "
                                 GROUP BY convert(date, v.fecha)
@@ -144,7 +144,7 @@ Namespace Controllers
                                             " & join & "
                                         WHERE v.IdStatus = 'A' 
                                             AND (v.uber = 1 OR v.didi = 1 OR v.rappi = 1) " & where & pago &
-                                              IIf(fechaInicioTxt <> " - " And fechaFinTxt <> " - ",
+                                              IIf(fechaInicioTxt <> "-" And fechaFinTxt <> "-",
                                                   " AND convert(date, v.fecha) >= " & paramFechaInicio & " 
                                                   AND convert(date, v.fecha) <= " & paramFechaFin & " ", "") & "
                                         GROUP BY convert(date, v.fecha)
@@ -205,7 +205,7 @@ Namespace Controllers
                                             " & join & "
                                         WHERE v.IdStatus = 'A' 
                                             AND p.IdCategoria IN ('PAST')" & where & pago &
-                                              IIf(fechaInicioTxt <> " - " And fechaFinTxt <> " - ",
+                                              IIf(fechaInicioTxt <> "-" And fechaFinTxt <> "-",
                                                   " AND convert(date, v.fecha) >= " & paramFechaInicio & " 
                                                   AND convert(date, v.fecha) <= " & paramFechaFin & " ", "") & "
                                         GROUP BY convert(date, v.fecha)
@@ -220,7 +220,7 @@ Namespace Controllers
                                             " & join & "
                                         WHERE v.IdStatus = 'A' 
                                             AND p.IdCategoria IN ('PAY')" & where & pago &
-                                              IIf(fechaInicioTxt <> " - " And fechaFinTxt <> " - ",
+                                              IIf(fechaInicioTxt <> "-" And fechaFinTxt <> "-",
                                                   " AND convert(date, v.fecha) >= " & paramFechaInicio & " 
                                                   AND convert(date, v.fecha) <= " & paramFechaFin & " ", "") & "
                                         GROUP BY convert(date, v.fecha)

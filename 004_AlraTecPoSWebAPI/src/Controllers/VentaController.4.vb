@@ -47,7 +47,7 @@ Namespace Controllers
                         If sucursales.Length > 0 Then sucursales &= ","
                         sucursales &= "'" & sursal.IdSucursal & "'"
                     Next
-                    filtroSucursal = " AND v.IdSucursal IN (" & sucursales & ") "
+                    filtroSucursal = " AND v.IdSucursal IN (" & If(sucursales.Length > 0, sucursales, "'x-x'") & ") "
                 Else
                     If idSucursal.Contains("C:") Then
                         Dim ciudad As String = idSucursal.Split(":")(1)
@@ -58,7 +58,7 @@ Namespace Controllers
                             If sucursales.Length > 0 Then sucursales &= ","
                             sucursales &= "'" & sursal.IdSucursal & "'"
                         Next
-                        filtroSucursal = " AND v.IdSucursal IN (" & sucursales & ") "
+                        filtroSucursal = " AND v.IdSucursal IN (" & If(sucursales.Length > 0, sucursales, "'x-x'") & ") "
                     Else
                         filtroSucursal = " AND v.IdSucursal IN (@idSucursal) "
                     End If
@@ -69,8 +69,8 @@ Namespace Controllers
             Dim filtroJoinPagos As String = String.Empty
             Dim filtroPagos As String = String.Empty
             If idTipoPago <> "-" AndAlso idTipoPago <> "all" Then
-                filtroJoinPagos = " JOIN ventaPago vp ON v.IdVenta = vp.IdVenta "
-                filtroPagos = " AND vp.IdTipoPago = @idTipoPago "
+                filtroJoinPagos = " JOIN ventaPago vpa ON v.IdVenta = vpa.IdVenta "
+                filtroPagos = " AND vpa.IdTipoPago = @idTipoPago "
             End If
 
             Dim parametrosSql As Func(Of Object()) = Function() New Object() {New SqlParameter("@idSucursal", idSucursal),
@@ -92,7 +92,7 @@ Namespace Controllers
                                     " & filtroJoinPagos & "
                                 WHERE v.IdStatus = 'A' 
                                     AND v.uber = 0 AND v.didi = 0 AND v.rappi = 0 " & filtroSucursal & filtroPagos &
-                                    IIf(fechaInicioTxt <> " - " And fechaFinTxt <> " - ", " AND convert(date, v.fecha) >= @fechaInicio 
+                                    IIf(fechaInicioTxt <> "-" And fechaFinTxt <> "-", " AND convert(date, v.fecha) >= @fechaInicio 
                                           AND convert(date, v.fecha) <= @fechaFin ", "") &
                                 "
                                 GROUP BY v.IdSucursal, suc.IdAlmacen, suc.Nombre
@@ -109,7 +109,7 @@ Namespace Controllers
                                             WHERE v.IdStatus = 'A' 
                                                 AND p.IdCategoria IN ('PAST') 
                                                 AND v.uber = 0 AND v.didi = 0 AND v.rappi = 0 " & filtroSucursal & filtroPagos &
-                                                IIf(fechaInicioTxt <> " - " And fechaFinTxt <> " - ", " AND convert(date, v.fecha) >= @fechaInicio 
+                                                IIf(fechaInicioTxt <> "-" And fechaFinTxt <> "-", " AND convert(date, v.fecha) >= @fechaInicio 
                                                       AND convert(date, v.fecha) <= @fechaFin ", "") &
                                             "
                                             GROUP BY v.IdSucursal"
@@ -125,7 +125,7 @@ Namespace Controllers
                                             WHERE v.IdStatus = 'A' 
                                                 AND p.IdCategoria IN ('PAY') 
                                                 AND v.uber = 0 AND v.didi = 0 AND v.rappi = 0 " & filtroSucursal & filtroPagos &
-                                                IIf(fechaInicioTxt <> " - " And fechaFinTxt <> " - ", " AND convert(date, v.fecha) >= @fechaInicio 
+                                                IIf(fechaInicioTxt <> "-" And fechaFinTxt <> "-", " AND convert(date, v.fecha) >= @fechaInicio 
                                                       AND convert(date, v.fecha) <= @fechaFin ", "") &
                                             "
                                             GROUP BY v.IdSucursal"
@@ -146,7 +146,7 @@ Namespace Controllers
                                                 WHERE v.IdStatus = 'A' 
                                                     AND p.PesoEnKilos > 0 
                                                     AND v.uber = 0 AND v.didi = 0 AND v.rappi = 0 " & filtroSucursal & filtroPagos &
-                                                    IIf(fechaInicioTxt <> " - " And fechaFinTxt <> " - ", " AND convert(date, v.fecha) >= @fechaInicio 
+                                                    IIf(fechaInicioTxt <> "-" And fechaFinTxt <> "-", " AND convert(date, v.fecha) >= @fechaInicio 
                                                           AND convert(date, v.fecha) <= @fechaFin ", "") &
                                                 "
                                                 GROUP BY v.IdSucursal, vp.CodigoProducto, p.PesoEnKilos
