@@ -14,7 +14,7 @@ Partial Public Class FrmInicial
     ''' "5:120". Branch assignment rows are not counted.
     ''' </summary>
     Private Async Function GetListasPrecios() As Task(Of String)
-        Dim Db As New AlraTecPoSEntities
+        Using Db As New AlraTecPoSEntities
         Me.lblTimer.Text = "Sincronizando...."
         ' The sync runs on the UI thread between awaits, so DoEvents is what lets the label
         ' repaint before the request starts.
@@ -376,6 +376,7 @@ Partial Public Class FrmInicial
         ' If the service returned Nothing for any of the three collections, the Count checks above
         ' would throw before this line is reached.
         Return CStr(AllListaPrecio.AllListaPrecio.Count) + ":" + CStr(AllListaPrecio.AllListaPrecioProducto.Count)
+        End Using
     End Function
 
 #End Region

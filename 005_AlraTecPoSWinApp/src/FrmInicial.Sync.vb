@@ -15,7 +15,7 @@ Partial Public Class FrmInicial
     ''' written.
     ''' </summary>
     Private Async Function GetSucursales() As Task(Of String)
-        Dim _AlraTecPoSDbContext = New AlraTecPoSEntities
+        Using _AlraTecPoSDbContext As New AlraTecPoSEntities
         ' DefaultIfEmpty makes Max return Nothing instead of throwing when no Sync row exists for
         ' "Sucursales".
         Dim LastFechaSyncDB = (From a In _AlraTecPoSDbContext.Sync
@@ -551,6 +551,7 @@ Partial Public Class FrmInicial
         ' This is reached even when single records failed, since those are only logged.
         SyncItemSaveUpdate("Sucursales")
         Return _AllSucursalSyncModel.AllSucursal.Count & ":" & _AllSucursalSyncModel.AllSucursalProducto.Count & ":" & _AllSucursalSyncModel.AllSucursalCaja.Count
+        End Using
 
     End Function
 

@@ -42,6 +42,7 @@ Partial Public Class SyncController
                         dpto.UsuarioCreacion = postedProd.UsuarioCreacion
 
                         _dbEntities.Alta.Add(dpto)
+                        altas.Add(dpto)
                     End If
 
                     dpto.IdAlta = postedProd.IdAlta
@@ -71,6 +72,7 @@ Partial Public Class SyncController
                         If detalle Is Nothing Then
                             detalle = New AltaProducto
                             _dbEntities.AltaProducto.Add(detalle)
+                            Detalles.Add(detalle)
                         End If
 
                         detalle.IdAltaProducto = postedDet.IdAltaProducto

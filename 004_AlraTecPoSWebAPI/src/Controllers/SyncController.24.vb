@@ -46,6 +46,7 @@ Namespace Controllers
                         If mov Is Nothing Then
                             mov = New Baja With {.FechaCreacion = DateTimeFromWebApp(bajaModel.FechaCreacionTxt), .UsuarioCreacion = bajaModel.UsuarioCreacion}
                             _dbEntities.Baja.Add(mov)
+                            allBaja.Add(mov)
                         End If
                         mov.IdBaja = bajaModel.IdBaja
                         mov.Fecha = DateTimeFromWebApp(bajaModel.FechaTxt)
@@ -68,6 +69,7 @@ Namespace Controllers
                             If bajaP Is Nothing Then
                                 bajaP = New BajaProducto
                                 _dbEntities.BajaProducto.Add(bajaP)
+                                allBajasProductoServer.Add(bajaP)
                             End If
                             bajaP.IdBajaProducto = bajaProductoModel.IdBajaProducto
                             bajaP.IdBaja = mov.IdBaja

@@ -78,7 +78,7 @@ Namespace Controllers
                         Dim canjeados As Integer? = (From s In _dbEntities.VentaPuntos Where s.FolioUsuarioWeb = it.FolioUsuarioWeb).Select(Function(s) s.PuntosCanjeados).DefaultIfEmpty().Sum()
 
                         Dim usuarioWeb = (From s In _dbEntities.UsuarioWeb Where s.Folio = it.FolioUsuarioWeb).Select(Function(s) s).Single
-                        usuarioWeb.PuntosTotales = nuevos - canjeados
+                        usuarioWeb.PuntosTotales = If(nuevos, 0) - If(canjeados, 0)
                         usuarioWeb.FechaEdicion = GlobalFunctions.MexicoTime(Now)
                         _dbEntities.SaveChanges()
 

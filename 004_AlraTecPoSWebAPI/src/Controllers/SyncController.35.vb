@@ -51,7 +51,7 @@ Namespace Controllers
                         ' A fresh context per invoice gives each invoice its own SaveChanges, so
                         ' invoices handled before an early return or exception remain stored. Logs
                         ' and LogSync go through the controller's _dbEntities instead.
-                        Dim _dbEntities2 As AlraTecPoSEntities = New AlraTecPoSEntities
+                        Using _dbEntities2 As AlraTecPoSEntities = New AlraTecPoSEntities
                         'Validar si Factura Existe
                         Dim _factura As Factura = (From p In _dbEntities2.Factura Where p.IdFactura = factura.IdFactura).SingleOrDefault
                         If _factura Is Nothing Then
@@ -481,6 +481,7 @@ Namespace Controllers
                                 End Try
                             End If
                         End If
+                        End Using
                     Next
 
 

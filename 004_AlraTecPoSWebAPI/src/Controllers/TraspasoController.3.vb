@@ -21,6 +21,7 @@ Namespace Controllers
             ' On the central server the context is opened with the "AlraTecAlmacenCnx" connection
             ' instead.
             If My.Settings.ServidorCentral Then
+                entities.Dispose()
                 entities = New AlraTecPoSEntities("AlraTecAlmacenCnx")
             End If
 
@@ -131,6 +132,7 @@ Namespace Controllers
                 p.OrdenTipoSegmento = tipoSegmento.Where(Function(a) a.IdTipoSegmento = p.IdTipoSegmento).Select(Function(a) a.Orden).FirstOrDefault()
             Next
 
+            entities.Dispose()
             Return productos
         End Function
     End Class
