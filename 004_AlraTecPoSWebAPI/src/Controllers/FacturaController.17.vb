@@ -146,9 +146,7 @@ Namespace Controllers
             'impuestos
             Dim impGenTras As New List(Of CFDI_v4.ComprobanteImpuestosTraslado)
 
-            Dim totalIVABase As Double = 0
             Dim totalIVAValor As Double = 0
-            Dim totalIEPSBase As Double = 0
             Dim totalIEPSValor As Double = 0
 
             For Each cpt In conceptos
@@ -159,10 +157,8 @@ Namespace Controllers
                         Case "002"
                             ' The totals are summed from the rounded four-decimal line values, so
                             ' the summary matches the lines.
-                            totalIVABase += impCpte.Base
                             totalIVAValor += impCpte.Importe
                         Case "003"
-                            totalIEPSBase += impCpte.Base
                             totalIEPSValor += impCpte.Importe
                     End Select
                 Next

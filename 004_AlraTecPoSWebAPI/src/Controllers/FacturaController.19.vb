@@ -45,8 +45,6 @@ Namespace Controllers
             Dim conceptos As New List(Of ComprobanteConcepto)
             Dim subtotal As Double = 0.00
             Dim descuento As Double = 0.00
-            Dim baseiva As Double = 0.00
-            Dim baseieps As Double = 0.00
 
             With bill
 
@@ -92,7 +90,6 @@ Namespace Controllers
                         .TasaOCuota = CType((venta.IVAPorcentaje / 100.0).ToString.PadRight(8, CChar("0")), Decimal),
                         .Base = CType(FormatNumber(baseVenta, 4, , , False), Decimal),
                         .Importe = FormatNumber(venta.IVAMonto, 4, , , False)})
-                        baseiva += baseVenta
                     End If
 
                     If venta.IEPSMonto > 0.0 Then
@@ -105,7 +102,6 @@ Namespace Controllers
                         .TasaOCuota = CType((venta.IEPSPorcentaje / 100.0).ToString.PadRight(8, CChar("0")), Decimal),
                         .Base = CType(FormatNumber(baseVenta, 4, , , False), Decimal),
                         .Importe = FormatNumber(venta.IEPSMonto, 4, , , False)})
-                        baseieps += baseVenta
                     End If
 
                     If taxes.Count > 0 Then
