@@ -106,6 +106,7 @@ Partial Public Class FrmInicial
                         ' round trip per received row.
                         bd.SaveChanges()
                     Catch ex As Exception
+                        DescartarCambiosPendientes(bd)
                         ' Entity Framework wraps the database error twice, so the innermost
                         ' message is the one that names the key or column involved. Errors without
                         ' that depth, such as a SingleOrDefault failure, fall back to the outer
@@ -150,6 +151,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoBaja >> {item.IdTipoBaja} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -188,6 +190,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoAlta >> {item.IdTipoAlta} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -224,6 +227,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoCatProdSeg >> {item.IdTipoCatProdSeg} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -262,6 +266,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoCompraDescuento >> {item.IdTipoCompraDescuento} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -298,6 +303,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoConfiguracion >> {item.IdTipoConfiguracion} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -336,6 +342,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoDevolucionCategoria >> {item.IdTipoDevolucionCategoria} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -381,6 +388,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoDevolucion >> {item.IdTipoDevolucion} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -417,6 +425,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoFactura >> {item.IdTipoFactura} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -454,6 +463,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoFrecuencia >> {item.IdTipoFrecuencia} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -496,6 +506,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoInventario >> {item.IdTipoInventario} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -534,6 +545,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdLineaEmpaque >> {item.IdLineaEmpaque} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -570,6 +582,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdLineaPanificacion >> {item.IdLineaPanificacion} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -607,6 +620,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoSegmento >> {item.IdTipoSegmento} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -643,6 +657,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoMovimiento >> {item.IdTipoMovimiento} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -683,6 +698,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdFormaPago >> {item.IdFormaPago} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -727,6 +743,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoPago >> {item.IdTipoPago} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -764,6 +781,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoPedido >> {item.IdTipoPedido} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -801,6 +819,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoProceso >> {item.IdTipoProceso} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -839,6 +858,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoPromocion >> {item.IdTipoPromocion} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -876,6 +896,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoPublico >> {item.IdTipoPublico} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -912,6 +933,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoRuta >> {item.IdTipoRuta} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -949,6 +971,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdSabor >> {item.IdSabor} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -985,6 +1008,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoSucursal >> {item.IdTipoSucursal} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -1023,6 +1047,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTamano >> {item.IdTamano} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -1060,6 +1085,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoTurno >> {item.IdTipoTurno} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -1097,6 +1123,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoVenta >> {item.IdTipoVenta} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -1134,6 +1161,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdZona >> {item.IdZona} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -1171,6 +1199,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdImpuesto >> {item.IdImpuesto} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -1209,6 +1238,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdMetodoPago >> {item.IdMetodoPago} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -1246,6 +1276,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdMoneda >> {item.IdMoneda} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -1284,6 +1315,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdClaveProdServicio >> {item.IdClaveProdServicio} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -1321,6 +1353,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdRegimenFiscal >> {item.IdRegimenFiscal} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -1359,6 +1392,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoComprobante >> {item.IdTipoComprobante} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -1423,10 +1457,13 @@ Partial Public Class FrmInicial
                             ' the 25 statements commit or roll back together. An error here is
                             ' logged under the Id of the item that completed the batch, although
                             ' any statement in it may have caused it.
-                            bd.Database.ExecuteSqlCommand(StrSQL, sqlParams.ToArray())
-                            StrSQL = String.Empty
-                            sqlParams.Clear()
-                            c = 0
+                            Try
+                                bd.Database.ExecuteSqlCommand(StrSQL, sqlParams.ToArray())
+                            Finally
+                                StrSQL = String.Empty
+                                sqlParams.Clear()
+                                c = 0
+                            End Try
 
                             ' Progress moves only at batch boundaries. With 60 units the label
                             ' shows 25 (42%) and then 50 (83%), and the last 10 items pass without
@@ -1447,7 +1484,9 @@ Partial Public Class FrmInicial
                 ' This flushes whatever is left after the loop. With 60 units that is the last 10
                 ' items and 30 parameters. It sits outside the Try, so an error here leaves the
                 ' whole method before SyncItemSaveUpdate.
-                bd.Database.ExecuteSqlCommand(StrSQL, sqlParams.ToArray())
+                If sqlParams.Count > 0 Then
+                    bd.Database.ExecuteSqlCommand(StrSQL, sqlParams.ToArray())
+                End If
             End If
 
 
@@ -1482,6 +1521,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdUsoCFDI >> {item.IdUsoCFDI} >> {ex.InnerException.InnerException.Message}")
                         Else
