@@ -29,7 +29,8 @@ Partial Public Class FrmInicial
         ' This one context serves the whole run. Each per-record transaction below opens on its
         ' connection, and the SET IDENTITY_INSERT statements only take effect because they run on
         ' that same connection.
-        Dim _Context As New AlraTec.PoS.ClassLibrary.AlraTecPoSEntities
+        Using _Context As New AlraTec.PoS.ClassLibrary.AlraTecPoSEntities
+        Dim TieneError As Boolean = False
 
         ' DefaultIfEmpty makes Max return Nothing when no "Usuarios" row exists yet, instead of
         ' failing on an empty sequence.
@@ -189,6 +190,7 @@ Partial Public Class FrmInicial
                         End Using
                     End If
                 Catch ex As Exception
+                    TieneError = True
                     ' The message is taken from two levels down when the exception is wrapped that
                     ' deeply. Otherwise the top-level message is logged. Deeper nesting is not
                     ' followed.
@@ -461,6 +463,7 @@ Partial Public Class FrmInicial
                         End Using
                     End If
                 Catch ex As Exception
+                    TieneError = True
                     ' Profile errors are logged under the same "Get >> Usuarios" prefix as users.
                     ' They can be told apart only by the "IdPerfil" label.
                     If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
@@ -556,6 +559,7 @@ Partial Public Class FrmInicial
                         End Using
                     End If
                 Catch ex As Exception
+                    TieneError = True
                     ' Assignment errors are also logged under the "Get >> Usuarios" prefix,
                     ' labelled with IdUsuarioPerfil.
                     If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
@@ -568,13 +572,14 @@ Partial Public Class FrmInicial
         End If
 
         ' This point is reached even when individual records failed, because those errors are
-        ' caught inside the loops. Only an exception from the download or from a missing list
-        ' skips it.
-        SyncItemSaveUpdate("Usuarios")
+        ' caught inside the loops. The sync date advances only when every record was written, so
+        ' a failed record is requested again on the next run.
+        If Not TieneError Then SyncItemSaveUpdate("Usuarios")
 
         ' For example, 12 users and 3 profiles return "12:3". The number of assignments is not
         ' part of the result.
         Return result.AllUsuarios.Count & ":" & result.AllPerfiles.Count
+        End Using
 
     End Function
 
