@@ -220,9 +220,8 @@ Partial Public Class FrmInicial
                         End With
 
                         ' Saving one item at a time ties each error to its own id. A row that
-                        ' fails to save stays tracked in the context as Added or Modified. Every
-                        ' later SaveChanges on this context, including the uncaught ones in the
-                        ' child sections, tries it again.
+                        ' fails to save is discarded in the Catch, so later SaveChanges calls on
+                        ' this context do not try it again.
                         _context.SaveChanges()
 
                     Catch ex As Exception
@@ -231,6 +230,7 @@ Partial Public Class FrmInicial
                         Else
                             Me.LlenarTxtMsg($"Get >> Promociones >> ERROR >> IdTipoPromocion: {item.IdTipoPromocion} >> {ex.Message}")
                         End If
+                        DescartarCambiosPendientes(_context)
                     End Try
                 Next
             End If
@@ -512,9 +512,8 @@ Partial Public Class FrmInicial
                                                Select c).ToList
 
                 _context.PromocionCategoria.RemoveRange(allPromocionCategoriaDB)
-                ' SaveChanges also pushes any entity still pending from an earlier failed save,
-                ' such as a TipoPromocion. Such a failure can therefore surface here, and this
-                ' call is outside any Try, so it ends the sync.
+                ' SaveChanges also pushes any entity still pending in the context. A failure can
+                ' therefore surface here, and this call is outside any Try, so it ends the sync.
                 _context.SaveChanges()
 
                 ' This is read again after the removal, so it holds only rows of promotions not
@@ -872,12 +871,12 @@ Partial Public Class FrmInicial
                                        Select c.IdPromocion).Distinct.ToList
 
                 Dim allPromocionCodigoDB = (From c In _context.PromocionCodigo
-                                            Where allIdsPromocion.Contains(c.IdPromocion)
+                                            Where allIdsPromocion.Contains(c.IdPromocion) And c.Sync IsNot Nothing
                                             Select c).ToList
 
-                ' Codes of every promotion in this payload are removed here whatever their Sync
-                ' value. So the Sync guard in the UPDATE below only protects rows of promotions
-                ' outside this payload that match by id or by promotion and code.
+                ' Codes of promotions in this payload are removed here unless their Sync is null,
+                ' that is, not yet uploaded. Those stay, and the Sync guard in the UPDATE below
+                ' leaves them as they are.
                 _context.PromocionCodigo.RemoveRange(allPromocionCodigoDB)
                 _context.SaveChanges()
 
