@@ -164,10 +164,11 @@ Partial Public Class FrmInicial
             Application.DoEvents()
             Try
                 sc.Start() 'inicializamos el servicio
+                sc.Refresh()
 
-                ' This loop polls once a second with no time limit, and it ends only when the
-                ' service reports Running. DoEvents lets the messages show while it waits.
-                While Not sc.Status = ServiceControllerStatus.Running
+                ' This loop polls once a second with no time limit, and it ends when the
+                ' service reports Running or Stopped. DoEvents lets the messages show while it waits.
+                While Not sc.Status = ServiceControllerStatus.Running AndAlso Not sc.Status = ServiceControllerStatus.Stopped
                     LlenarTxtMsg("SQL Server >> Wait...")
                     Application.DoEvents()
                     System.Threading.Thread.Sleep(1000)
@@ -195,7 +196,7 @@ Partial Public Class FrmInicial
 
 #Region "SyncTime"
     Private Sub LlenarSyncTime()
-        Dim db = New AlraTecPoSEntities()
+        Using db = New AlraTecPoSEntities()
 
         Try
             Dim syncConf As Configuracion = db.Configuracion.Where(Function(p) p.IdConfiguracion = "SyncTime").SingleOrDefault
@@ -206,12 +207,13 @@ Partial Public Class FrmInicial
                 LlenarTxtMsg("ERROR >> No existe configuración de SyncTime.")
                 ' Rebuilding the DateTime from its parts drops the fraction of a second. For
                 ' example, 10:15:30.750 plus 10 minutes becomes 10:25:30.000.
-                _syncTime = New DateTime(MexicoTime(Now()).AddMinutes(10).Year,
-                                         MexicoTime(Now()).AddMinutes(10).Month,
-                                         MexicoTime(Now()).AddMinutes(10).Day,
-                                         MexicoTime(Now()).AddMinutes(10).Hour,
-                                         MexicoTime(Now()).AddMinutes(10).Minute,
-                                         MexicoTime(Now()).AddMinutes(10).Second)
+                Dim fechaSync = MexicoTime(Now()).AddMinutes(10)
+                _syncTime = New DateTime(fechaSync.Year,
+                                         fechaSync.Month,
+                                         fechaSync.Day,
+                                         fechaSync.Hour,
+                                         fechaSync.Minute,
+                                         fechaSync.Second)
 
                 'si la fecha de la próxima ejecución es menor a la fecha actual, se agrega 1 minuto más
                 If _syncTime < Now() Then
@@ -219,12 +221,13 @@ Partial Public Class FrmInicial
                 End If
             Else
                 'syncronizar después de lo indicado en la configuración al iniciar la aplicación
-                _syncTime = New DateTime(MexicoTime(Now()).AddMinutes(syncConf.Valor).Year,
-                                         MexicoTime(Now()).AddMinutes(syncConf.Valor).Month,
-                                         MexicoTime(Now()).AddMinutes(syncConf.Valor).Day,
-                                         MexicoTime(Now()).AddMinutes(syncConf.Valor).Hour,
-                                         MexicoTime(Now()).AddMinutes(syncConf.Valor).Minute,
-                                         MexicoTime(Now()).AddMinutes(syncConf.Valor).Second)
+                Dim fechaSync = MexicoTime(Now()).AddMinutes(syncConf.Valor)
+                _syncTime = New DateTime(fechaSync.Year,
+                                         fechaSync.Month,
+                                         fechaSync.Day,
+                                         fechaSync.Hour,
+                                         fechaSync.Minute,
+                                         fechaSync.Second)
 
                 'si la fecha de la próxima ejecución es menor a la fecha actual, se agrega 1 minuto más
                 If _syncTime < Now() Then
@@ -234,18 +237,20 @@ Partial Public Class FrmInicial
 
         Catch ex As Exception
             'syncronizar después de 10 minutos al iniciar la aplicación
-            _syncTime = New DateTime(MexicoTime(Now()).AddMinutes(10).Year,
-                                     MexicoTime(Now()).AddMinutes(10).Month,
-                                     MexicoTime(Now()).AddMinutes(10).Day,
-                                     MexicoTime(Now()).AddMinutes(10).Hour,
-                                     MexicoTime(Now()).AddMinutes(10).Minute,
-                                     MexicoTime(Now()).AddMinutes(10).Second)
+            Dim fechaSync = MexicoTime(Now()).AddMinutes(10)
+            _syncTime = New DateTime(fechaSync.Year,
+                                     fechaSync.Month,
+                                     fechaSync.Day,
+                                     fechaSync.Hour,
+                                     fechaSync.Minute,
+                                     fechaSync.Second)
 
             'si la fecha de la próxima ejecución es menor a la fecha actual, se agrega 1 minuto más
             If _syncTime < Now() Then
                 _syncTime = _syncTime.AddMinutes(1)
             End If
         End Try
+        End Using
     End Sub
 #End Region
 
@@ -288,10 +293,11 @@ Partial Public Class FrmInicial
         contents = contents.Replace("GO", "")
         LlenarTxtMsg("Respaldo: C:\www\pos\db\" & fileName)
         Application.DoEvents()
-        Dim db As New AlraTecPoSEntities
+        Using db As New AlraTecPoSEntities
         ' BACKUP DATABASE cannot run inside a user transaction, so Entity Framework must not wrap
         ' the script in one.
         db.Database.ExecuteSqlCommand(TransactionalBehavior.DoNotEnsureTransaction, contents)
+        End Using
         LlenarTxtMsg("Respaldo Ok...")
         Application.DoEvents()
         System.Diagnostics.Process.Start("C:\www\pos\db\")
