@@ -15,6 +15,7 @@ Partial Public Class FrmInicial
     ''' </summary>
     Private Async Function GetListasPrecios() As Task(Of String)
         Using Db As New AlraTecPoSEntities
+        Dim TieneError As Boolean = False
         Me.lblTimer.Text = "Sincronizando...."
         ' The sync runs on the UI thread between awaits, so DoEvents is what lets the label
         ' repaint before the request starts.
@@ -167,6 +168,7 @@ Partial Public Class FrmInicial
                         End Using
                     End If
                 Catch ex As Exception
+                    TieneError = True
                     ' When the exception is nested two levels deep, the deepest message is usually
                     ' the database error, so that one is logged. Otherwise the top message is
                     ' used. In both cases the loop goes on with the next item, so one bad record
@@ -270,6 +272,7 @@ Partial Public Class FrmInicial
                         End Using
                     End If
                 Catch ex As Exception
+                    TieneError = True
                     If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                         ' The message names the failing IdListaPrecioProducto so the record can be
                         ' found in the log.
@@ -283,7 +286,7 @@ Partial Public Class FrmInicial
 
         'Aqui comenzamos a iterar en el resultado para guardar primero el master y despues el detalle
         If AllListaPrecio.AllListaPrecioSucursal.Count > 0 Then
-            Dim listaPrecioIDs = (From a In AllListaPrecio.AllListaPrecioProducto
+            Dim listaPrecioIDs = (From a In AllListaPrecio.AllListaPrecioSucursal
                                   Select a.IdListaPrecio).Distinct.ToList
             Dim AllListaPrecioSucursalDB As List(Of ListaPrecioSucursal) = Db.ListaPrecioSucursal.Where(Function(c) listaPrecioIDs.Contains(c.IdListaPrecio)).Select(Function(c) c).ToList
             ' Branch assignment rows matching listaPrecioIDs are deleted and saved immediately,
@@ -357,6 +360,7 @@ Partial Public Class FrmInicial
                         End Using
                     End If
                 Catch ex As Exception
+                    TieneError = True
                     If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                         LlenarTxtMsg("Get >> Listas de Precios >> ERROR >> IdListaPrecioSucursal: " & itemREST.IdListaPrecioSucursal & " >> " & ex.InnerException.InnerException.Message)
                     Else
@@ -370,9 +374,9 @@ Partial Public Class FrmInicial
         'Vamos a actualizar la tabla de que ya llegue de listas de precios
         Me.lblTimer.Text = "Sincronizando...."
         Application.DoEvents()
-        ' The sync date is recorded even when individual items failed, because failures are only
-        ' logged. The next run then asks for changes after this point.
-        SyncItemSaveUpdate("ListasPrecios")
+        ' The sync date is recorded only when no individual item failed, so failed records are
+        ' fetched again on the next run.
+        If Not TieneError Then SyncItemSaveUpdate("ListasPrecios")
         ' If the service returned Nothing for any of the three collections, the Count checks above
         ' would throw before this line is reached.
         Return CStr(AllListaPrecio.AllListaPrecio.Count) + ":" + CStr(AllListaPrecio.AllListaPrecioProducto.Count)
