@@ -72,6 +72,7 @@ Partial Public Class FrmInicial
                     Else
                         _msg = ex.Message
                     End If
+                    DescartarCambiosPendientes(_AlraTecPoSDbContext)
                     LlenarTxtMsg("Get >> Sucursales >> ERROR >> IdTipoSucursal >> " & TipoSucursalSyncModel.IdTipoSucursal & " >> " & _msg)
                 End Try
 
@@ -103,6 +104,7 @@ Partial Public Class FrmInicial
                     Else
                         _msg = ex.Message
                     End If
+                    DescartarCambiosPendientes(_AlraTecPoSDbContext)
                     LlenarTxtMsg("Get >> Sucursales >> ERROR >> IdTipoZona >> " & TipoZonaSyncModel.IdZona & " >> " & _msg)
                 End Try
             Next
@@ -129,6 +131,7 @@ Partial Public Class FrmInicial
                     Else
                         _msg = ex.Message
                     End If
+                    DescartarCambiosPendientes(_AlraTecPoSDbContext)
                     LlenarTxtMsg("Get >> Sucursales >> ERROR >> IdTipoConfiguracion >> " & TipoConfiguracionSyncModel.IdTipoConfiguracion & " >> " & _msg)
                 End Try
 
@@ -200,6 +203,7 @@ Partial Public Class FrmInicial
                         Else
                             _msg = ex.Message
                         End If
+                        DescartarCambiosPendientes(_AlraTecPoSDbContext)
                         LlenarTxtMsg("Get >> Sucursales >> ERROR >> IdSucursal >> " & SucursalSyncModel.IdSucursal & " >> " & _msg)
                     End Try
 
