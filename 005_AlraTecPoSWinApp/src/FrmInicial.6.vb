@@ -24,6 +24,7 @@ Partial Public Class FrmInicial
         ' download, or a failure in the final SATUnidad flush, leaves the method before
         ' SyncItemSaveUpdate runs.
         Using bd As New AlraTecPoSEntities
+            Dim TieneError As Boolean = False
             ' Obtengo la última fecha de Actualizado
             Dim sl = From a In bd.Sync Where a.IdSync = "Catalogos" Select a
             ' With no matching Sync row, DefaultIfEmpty supplies one Nothing, so Max returns
@@ -106,6 +107,7 @@ Partial Public Class FrmInicial
                         ' round trip per received row.
                         bd.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         DescartarCambiosPendientes(bd)
                         ' Entity Framework wraps the database error twice, so the innermost
                         ' message is the one that names the key or column involved. Errors without
@@ -151,6 +153,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoBaja >> {item.IdTipoBaja} >> {ex.InnerException.InnerException.Message}")
@@ -190,6 +193,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoAlta >> {item.IdTipoAlta} >> {ex.InnerException.InnerException.Message}")
@@ -227,6 +231,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoCatProdSeg >> {item.IdTipoCatProdSeg} >> {ex.InnerException.InnerException.Message}")
@@ -266,6 +271,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoCompraDescuento >> {item.IdTipoCompraDescuento} >> {ex.InnerException.InnerException.Message}")
@@ -303,6 +309,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoConfiguracion >> {item.IdTipoConfiguracion} >> {ex.InnerException.InnerException.Message}")
@@ -342,6 +349,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoDevolucionCategoria >> {item.IdTipoDevolucionCategoria} >> {ex.InnerException.InnerException.Message}")
@@ -388,6 +396,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoDevolucion >> {item.IdTipoDevolucion} >> {ex.InnerException.InnerException.Message}")
@@ -425,6 +434,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoFactura >> {item.IdTipoFactura} >> {ex.InnerException.InnerException.Message}")
@@ -463,6 +473,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoFrecuencia >> {item.IdTipoFrecuencia} >> {ex.InnerException.InnerException.Message}")
@@ -506,6 +517,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoInventario >> {item.IdTipoInventario} >> {ex.InnerException.InnerException.Message}")
@@ -545,6 +557,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdLineaEmpaque >> {item.IdLineaEmpaque} >> {ex.InnerException.InnerException.Message}")
@@ -582,6 +595,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdLineaPanificacion >> {item.IdLineaPanificacion} >> {ex.InnerException.InnerException.Message}")
@@ -620,6 +634,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoSegmento >> {item.IdTipoSegmento} >> {ex.InnerException.InnerException.Message}")
@@ -657,6 +672,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoMovimiento >> {item.IdTipoMovimiento} >> {ex.InnerException.InnerException.Message}")
@@ -698,6 +714,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdFormaPago >> {item.IdFormaPago} >> {ex.InnerException.InnerException.Message}")
@@ -743,6 +760,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoPago >> {item.IdTipoPago} >> {ex.InnerException.InnerException.Message}")
@@ -781,6 +799,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoPedido >> {item.IdTipoPedido} >> {ex.InnerException.InnerException.Message}")
@@ -819,6 +838,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoProceso >> {item.IdTipoProceso} >> {ex.InnerException.InnerException.Message}")
@@ -858,6 +878,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoPromocion >> {item.IdTipoPromocion} >> {ex.InnerException.InnerException.Message}")
@@ -896,6 +917,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoPublico >> {item.IdTipoPublico} >> {ex.InnerException.InnerException.Message}")
@@ -933,6 +955,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoRuta >> {item.IdTipoRuta} >> {ex.InnerException.InnerException.Message}")
@@ -971,6 +994,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdSabor >> {item.IdSabor} >> {ex.InnerException.InnerException.Message}")
@@ -1008,6 +1032,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoSucursal >> {item.IdTipoSucursal} >> {ex.InnerException.InnerException.Message}")
@@ -1047,6 +1072,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTamano >> {item.IdTamano} >> {ex.InnerException.InnerException.Message}")
@@ -1085,6 +1111,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoTurno >> {item.IdTipoTurno} >> {ex.InnerException.InnerException.Message}")
@@ -1123,6 +1150,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoVenta >> {item.IdTipoVenta} >> {ex.InnerException.InnerException.Message}")
@@ -1161,6 +1189,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdZona >> {item.IdZona} >> {ex.InnerException.InnerException.Message}")
@@ -1199,6 +1228,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdImpuesto >> {item.IdImpuesto} >> {ex.InnerException.InnerException.Message}")
@@ -1238,6 +1268,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdMetodoPago >> {item.IdMetodoPago} >> {ex.InnerException.InnerException.Message}")
@@ -1276,6 +1307,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdMoneda >> {item.IdMoneda} >> {ex.InnerException.InnerException.Message}")
@@ -1315,6 +1347,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdClaveProdServicio >> {item.IdClaveProdServicio} >> {ex.InnerException.InnerException.Message}")
@@ -1353,6 +1386,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdRegimenFiscal >> {item.IdRegimenFiscal} >> {ex.InnerException.InnerException.Message}")
@@ -1392,6 +1426,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdTipoComprobante >> {item.IdTipoComprobante} >> {ex.InnerException.InnerException.Message}")
@@ -1473,6 +1508,7 @@ Partial Public Class FrmInicial
                             Application.DoEvents()
                         End If
                     Catch ex As Exception
+                        TieneError = True
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdClaveUnidad >> {item.IdClaveUnidad} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -1521,6 +1557,7 @@ Partial Public Class FrmInicial
                         End With
                         bd.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         DescartarCambiosPendientes(bd)
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             LlenarTxtMsg($"Get >> Catálogos >> ERROR >> IdUsoCFDI >> {item.IdUsoCFDI} >> {ex.InnerException.InnerException.Message}")
@@ -1532,9 +1569,9 @@ Partial Public Class FrmInicial
             End If
 
             ' The argument is the same IdSync value the query at the top filters on, so the two
-            ' strings have to stay identical. This line is reached even when single rows failed
-            ' above and were only logged.
-            SyncItemSaveUpdate("Catalogos")
+            ' strings have to stay identical. The date advances only when no single row failed, so
+            ' a failed row is requested again on the next run.
+            If Not TieneError Then SyncItemSaveUpdate("Catalogos")
 
             ' This is the number of rows received in the lists summed here, not the number
             ' written. Rows that failed and were only logged still count.

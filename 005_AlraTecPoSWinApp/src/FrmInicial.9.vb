@@ -29,6 +29,7 @@ Partial Public Class FrmInicial
     ''' </summary>
     Private Async Function GetPromociones() As Task(Of String)
         Using _context As New AlraTecPoSEntities
+            Dim TieneError As Boolean = False
 
             ' DefaultIfEmpty.Max gives Nothing when no "Promociones" row exists in Sync. The
             ' fallback to 1900-01-01 then asks the server for everything.
@@ -171,6 +172,7 @@ Partial Public Class FrmInicial
                             End Using
                         End If
                     Catch ex As Exception
+                        TieneError = True
                         ' SaveChanges wraps database errors as DbUpdateException, then
                         ' UpdateException, then SqlException, so the message two levels down is
                         ' the one from SQL Server. Otherwise the top message is logged. Errors are
@@ -225,6 +227,7 @@ Partial Public Class FrmInicial
                         _context.SaveChanges()
 
                     Catch ex As Exception
+                        TieneError = True
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             Me.LlenarTxtMsg($"Get >> Promociones >> ERROR >> IdTipoPromocion: {item.IdTipoPromocion} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -488,6 +491,7 @@ Partial Public Class FrmInicial
                             End Using
                         End If
                     Catch ex As Exception
+                        TieneError = True
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             Me.LlenarTxtMsg($"Get >> Promociones >> ERROR >> IdPromocion: {promocion.IdPromocion} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -591,6 +595,7 @@ Partial Public Class FrmInicial
                             End Using
                         End If
                     Catch ex As Exception
+                        TieneError = True
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             Me.LlenarTxtMsg($"Get >> Promociones >> ERROR >> IdPromocionCategoria: {promocionCategoria.IdPromocionCategoria} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -682,6 +687,7 @@ Partial Public Class FrmInicial
                             End Using
                         End If
                     Catch ex As Exception
+                        TieneError = True
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             Me.LlenarTxtMsg($"Get >> Promociones >> ERROR >> IdPromocionProducto: {promocionProducto.IdPromocionProducto} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -771,6 +777,7 @@ Partial Public Class FrmInicial
                             End Using
                         End If
                     Catch ex As Exception
+                        TieneError = True
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             Me.LlenarTxtMsg($"Get >> Promociones >> ERROR >> IdPromocionSegmento: {promocionSegmento.IdPromocionSegmento} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -855,6 +862,7 @@ Partial Public Class FrmInicial
                             End Using
                         End If
                     Catch ex As Exception
+                        TieneError = True
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             Me.LlenarTxtMsg($"Get >> Promociones >> ERROR >> IdPromocionSucursal: {promocionSucursal.IdPromocionSucursal} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -995,6 +1003,7 @@ Partial Public Class FrmInicial
                             End Using
                         End If
                     Catch ex As Exception
+                        TieneError = True
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             Me.LlenarTxtMsg($"Get >> Promociones >> ERROR >> IdPromocionCodigo: {promocionCodigo.IdPromocionCodigo} >> {ex.InnerException.InnerException.Message}")
                         Else
@@ -1057,8 +1066,8 @@ Partial Public Class FrmInicial
 
             End Try
 
-            ' This is reached even when individual rows above failed and were only logged.
-            Me.SyncItemSaveUpdate("Promociones")
+            ' The date advances only when no row above failed, so a failed row is requested again.
+            If Not TieneError Then Me.SyncItemSaveUpdate("Promociones")
 
             ' The counts are joined by colons in the order promotions, products, categories,
             ' segments, branches, for example "12:40:5:3:8". They are counts as received, not as

@@ -16,6 +16,7 @@ Partial Public Class FrmInicial
     ''' </summary>
     Private Async Function GetSucursales() As Task(Of String)
         Using _AlraTecPoSDbContext As New AlraTecPoSEntities
+        Dim TieneError As Boolean = False
         ' DefaultIfEmpty makes Max return Nothing instead of throwing when no Sync row exists for
         ' "Sucursales".
         Dim LastFechaSyncDB = (From a In _AlraTecPoSDbContext.Sync
@@ -63,6 +64,7 @@ Partial Public Class FrmInicial
                     ' the rest are still written.
                     _AlraTecPoSDbContext.SaveChanges()
                 Catch ex As Exception
+                    TieneError = True
                     ' EF wraps provider errors twice (DbUpdateException around UpdateException
                     ' around the SqlException), so the second inner exception carries the SQL
                     ' Server message. Shallower exceptions fall back to their own message.
@@ -98,6 +100,7 @@ Partial Public Class FrmInicial
                     End With
                     _AlraTecPoSDbContext.SaveChanges()
                 Catch ex As Exception
+                    TieneError = True
                     Dim _msg As String = ""
                     If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                         _msg = ex.InnerException.InnerException.Message
@@ -125,6 +128,7 @@ Partial Public Class FrmInicial
                     End With
                     _AlraTecPoSDbContext.SaveChanges()
                 Catch ex As Exception
+                    TieneError = True
                     Dim _msg As String = ""
                     If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                         _msg = ex.InnerException.InnerException.Message
@@ -197,6 +201,7 @@ Partial Public Class FrmInicial
                         End With
                         _AlraTecPoSDbContext.SaveChanges()
                     Catch ex As Exception
+                        TieneError = True
                         Dim _msg As String = ""
                         If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                             _msg = ex.InnerException.InnerException.Message
@@ -209,6 +214,7 @@ Partial Public Class FrmInicial
 
                 Next
             Catch ex As Exception
+                TieneError = True
                 Dim _msg As String = ""
                 If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                     _msg = ex.InnerException.InnerException.Message
@@ -324,6 +330,7 @@ Partial Public Class FrmInicial
 
                     End If
                 Catch ex As Exception
+                    TieneError = True
                     Dim _msg As String = ""
                     If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                         _msg = ex.InnerException.InnerException.Message
@@ -410,6 +417,7 @@ Partial Public Class FrmInicial
                     End If
 
                 Catch ex As Exception
+                    TieneError = True
                     Dim _msg As String = ""
                     If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                         _msg = ex.InnerException.InnerException.Message
@@ -541,6 +549,7 @@ Partial Public Class FrmInicial
                         End Using
                     End If
                 Catch ex As Exception
+                    TieneError = True
                     Dim _msg As String = ""
                     If ex.InnerException IsNot Nothing AndAlso ex.InnerException.InnerException IsNot Nothing Then
                         _msg = ex.InnerException.InnerException.Message
@@ -552,8 +561,8 @@ Partial Public Class FrmInicial
             Next
         End If
 
-        ' This is reached even when single records failed, since those are only logged.
-        SyncItemSaveUpdate("Sucursales")
+        ' The date advances only when no single record failed, so a failed one is requested again.
+        If Not TieneError Then SyncItemSaveUpdate("Sucursales")
         Return _AllSucursalSyncModel.AllSucursal.Count & ":" & _AllSucursalSyncModel.AllSucursalProducto.Count & ":" & _AllSucursalSyncModel.AllSucursalCaja.Count
         End Using
 
