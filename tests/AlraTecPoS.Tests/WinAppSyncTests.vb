@@ -47,6 +47,10 @@ Public Class WinAppSyncTests
                            SELECT @c, 'A', 0, 0, 0, NOW(), NOW(), IFNULL(MAX(FechaUpdate), NOW()) + INTERVAL 1 SECOND FROM alratecsuc.Sync WHERE IdSync = 'ListasPrecios'")
         Sql("alratecpos", "UPDATE Sync SET FechaEdicion = (SELECT FechaCreacion FROM ListaPrecio WHERE Nombre = @c)
                            WHERE IdSync = 'ListasPrecios' AND FechaEdicion < (SELECT FechaCreacion FROM ListaPrecio WHERE Nombre = @c)")
+        ' The list is assigned to this branch alone; the branch still holds an assignment the central dropped.
+        Sql("alratecpos", "INSERT INTO ListaPrecioSucursal (IdListaPrecio, IdSucursal) SELECT IdListaPrecio, @c FROM ListaPrecio WHERE Nombre = @c")
+        Sql("alratecsuc", "INSERT INTO ListaPrecioSucursal (IdListaPrecioSucursal, IdListaPrecio, IdSucursal)
+                           SELECT IdListaPrecioSucursal + 1, IdListaPrecio, CONCAT(@c, '-') FROM alratecpos.ListaPrecioSucursal WHERE IdSucursal = @c")
 
         Dim log As String = Ciclo()
 
@@ -54,6 +58,25 @@ Public Class WinAppSyncTests
         Assert.Equal(1L, Sql("alratecpos", "SELECT COUNT(*) FROM Venta WHERE Ticket = @c AND IdSync IS NOT NULL"))
         Assert.Equal(1L, Sql("alratecsuc", "SELECT COUNT(*) FROM Venta WHERE Ticket = @c AND Sync = 1"))
         Assert.Equal(1L, Sql("alratecsuc", "SELECT COUNT(*) FROM ListaPrecio WHERE Nombre = @c"))
+        Assert.Equal(codigo, Sql("alratecsuc", "SELECT GROUP_CONCAT(s.IdSucursal) FROM ListaPrecioSucursal s JOIN ListaPrecio l ON l.IdListaPrecio = s.IdListaPrecio WHERE l.Nombre = @c"))
+    End Sub
+
+    <Fact>
+    Public Sub CicloConservaElCodigoDePromocionQueLaSucursalUsoYNoHaEnviado()
+        Token()
+        Sql("alratecsuc", "INSERT IGNORE INTO SucursalActiva (Id, IdSucursal) VALUES ('actual', @c)")
+        ' A central promotion with one unused code, made after the branch's last promotion sync.
+        Sql("alratecpos", "INSERT INTO Promocion (Nombre, IdStatus, FechaInicial, FechaFinal, Domingo, Lunes, Martes, Miercoles, Jueves, Viernes, Sabado, Automatica, Web, PoS, AplicaProductoMenorPrecio, FechaCreacion)
+                           SELECT @c, 'A', NOW(), NOW(), 1, 1, 1, 1, 1, 1, 1, 0, 0, 1, 0, IFNULL(MAX(FechaUpdate), NOW()) + INTERVAL 1 SECOND FROM alratecsuc.Sync WHERE IdSync = 'Promociones';
+                           INSERT INTO PromocionCodigo (IdPromocion, Codigo, Usado, FechaCreacion, Sync) SELECT IdPromocion, @c, 0, NOW(), 1 FROM Promocion WHERE Nombre = @c;
+                           UPDATE Sync SET FechaEdicion = (SELECT FechaCreacion FROM Promocion WHERE Nombre = @c)
+                           WHERE IdSync = 'Promociones' AND FechaEdicion < (SELECT FechaCreacion FROM Promocion WHERE Nombre = @c)")
+        ' The branch has used that code in a sale and not sent the use yet (Sync NULL).
+        Sql("alratecsuc", "INSERT INTO PromocionCodigo (IdPromocionCodigo, IdPromocion, Codigo, IdSucursal, Usado, FechaCreacion)
+                           SELECT IdPromocionCodigo, IdPromocion, Codigo, @c, 1, NOW() FROM alratecpos.PromocionCodigo WHERE Codigo = @c")
+
+        Assert.Contains("Get >> Promociones >> Ok", Ciclo())
+        Assert.Equal(1L, Sql("alratecsuc", "SELECT COUNT(*) FROM PromocionCodigo WHERE Codigo = @c AND Usado = 1"))
     End Sub
 
     <Fact>
@@ -67,6 +90,7 @@ Public Class WinAppSyncTests
     Protected Overrides Sub Limpiar()
         For Each db In {"alratecpos", "alratecsuc"}
             Sql(db, "DELETE FROM Venta WHERE Ticket = @c; DELETE FROM CajaApertura WHERE Cajero = @c; DELETE FROM ListaPrecio WHERE Nombre = @c; DELETE FROM Sucursal WHERE IdSucursal = @c;
+                     DELETE FROM ListaPrecioSucursal WHERE IdSucursal LIKE CONCAT(@c, '%'); DELETE FROM Promocion WHERE Nombre = @c; DELETE FROM PromocionCodigo WHERE Codigo = @c;
                      DELETE FROM LogSync WHERE IdSucursal = @c; DELETE FROM Log WHERE Usuario = @c")
         Next
         Sql("alratecsuc", "DELETE FROM SucursalActiva WHERE IdSucursal = @c; DELETE FROM Usuario WHERE Usuario = @c")
