@@ -61,8 +61,8 @@ sed -e 's|<setting name="ServidorCentral" serializeAs="String"><value>True|<sett
 start_bg fastcgi-sucursal fastcgi-mono-server4 --applications=/:"$suc" --socket=tcp:127.0.0.1:9001
 
 # The central's install/ folder, the downloads of the WinApp's update and installation items
-# (FrmInicial.2/.3/.4/.17/.18), each laid out as its item extracts and runs it: the WinApp and the
-# Web API as built here, stubs/Install (the web front end's stand-in, the backup script), and the
+# (FrmInicial.DotNetFramework/.SQLServer/.IIS/.DownloadWinAppWebApp/.Sincronizar), each laid out
+# as its item extracts and runs it: the WinApp and the Web API as built here, stubs/Install (the web front end's stand-in, the backup script), and the
 # installers, copy.bat among them, each the SetupProgram stand-in under the installer's name.
 inst=$run/install stage=$run/install.d setup=$root/stubs/SetupProgram/bin/Debug/SetupProgram.exe
 rm -rf "$inst" "$stage" && mkdir -p "$inst" "$stage/webapi/webapi" "$stage/v35" "$stage/v48"

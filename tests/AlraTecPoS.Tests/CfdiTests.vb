@@ -65,7 +65,7 @@ Public Class CfdiTests
         carpeta = pac.Carpeta
     End Sub
 
-    ' As FacturaController.17 fills it.
+    ' As FacturaController.XMLComprobanteV4 fills it.
     Private Shared Function Factura40() As CFDI_v4.Comprobante
         Return New CFDI_v4.Comprobante With {
             .Version = "4.0", .Serie = "A", .Folio = "17", .Fecha = "2024-05-02T10:00:00", .FormaPago = "01", .MetodoPago = "PUE",

@@ -1,119 +1,145 @@
 Namespace Models
     ''' <summary>
-    ''' Renaming any property changes the JSON key Newtonsoft.Json writes and reads, because no
-    ''' attributes override the names.
+    ''' Public properties are serialized by name when this record passes between the service and its
+    ''' clients, so renaming or retyping one changes the format those clients read.
     ''' </summary>
-    Public Class ProductoInventarioModel
-        Public Property IdProducto As Integer
-        Public Property ProductoTxt As String
-        Public Property CodigoProducto As String
-        Public Property IdCategoria As String
-        Public Property CategoriaTxt As String
-        Public Property OrdenCategoria As Integer
-        Public Property IdTipoSegmento As String
-        Public Property TipoSegmentoTxt As String
-        Public Property OrdenTipoSegmento As Integer
-        Public Property IdStatus As String
-        Public Property Kit As Boolean
-        Public Property CantidadExistencias As Integer
-        Public Property CantidadVenta As Integer
-        Public Property CantidadInventario As Integer
-    End Class
-    ''' <summary>
-    ''' Carries only the id and display text, so it holds no price, stock or category data.
-    ''' </summary>
-    Public Class ProductoParaDDLModel
-        Public Property IdProducto As Integer
-        Public Property ProductoTxt As String
-    End Class
+    Public Class ProductoModel
 
-    ''' <summary>
-    ''' One product line of a sale. Nothing here ties the price, discount, tax and subtotal fields
-    ''' together, so whatever fills them must keep them consistent.
-    ''' </summary>
-    Public Class ProductoVentaModel
-        Public Property IdVenta As Integer
-        Public Property IdVentaProducto As Integer
         Public Property IdProducto As Integer
+        ''' <summary>
+        ''' Each Txt property is stored on its own. Nothing in this class derives it from its Id or
+        ''' date counterpart, so whoever fills the record must set both.
+        ''' </summary>
         Public Property ProductoTxt As String
         Public Property CodigoProducto As String
         Public Property Barcode As String
         Public Property Imagen As String
-
         Public Property IdCategoria As String
         Public Property CategoriaTxt As String
-        Public Property IdTipoSegmento As String
-        Public Property TipoSegmentoTxt As String
         Public Property IdStatus As String
         Public Property StatusTxt As String
-        Public Property Kit As Boolean
 
         Public Property NumeroPartida As Integer
         Public Property Cantidad As Integer
 
         Public Property IdListaPrecio As Integer
         Public Property ListaPrecioTxt As String
-        Public Property PrecioLista As Double
-        Public Property PrecioPublico As Double
+        Public Property PrecioUnitario As Double
 
-        ''' <summary>
-        ''' Nullable, so Nothing stays distinct from an id of 0.
-        ''' </summary>
-        Public Property IdPromocion As Integer?
+        Public Property IdPromocion As Integer
         Public Property PromocionTxt As String
+
         Public Property IdTipoPromocion As String
         Public Property IdTipoPublico As String
-        Public Property IdAlmacenTraspaso As String
-        Public Property AplicaProductoMenorPrecio As Boolean
-
-        Public Property CodigoPromocion As String
         Public Property DescuentoPorcentaje As Double
         Public Property DescuentoMontoUnitario As Double
         Public Property DescuentoMontoTotal As Double
 
         Public Property IEPSPorcentaje As Double
         Public Property IEPSMonto As Double
+
         Public Property IVAPorcentaje As Double
         Public Property IVAMonto As Double
 
-        Public Property IVAMontoPrecioLista As Double
-        Public Property IEPSMontoPrecioLista As Double
-        Public Property SubtotalAntesDeImpuestosPrecioLista As Double
-        Public Property SubtotalPrecioLista As Double
-        Public Property SubtotalAntesDeImpuestos As Double
-        Public Property Subtotal As Double
-        Public Property ValeEmpresarial As Boolean
-        Public Property ValeRestante As Double
-        Public Property Ok As Boolean
-        Public Property Msg As String
-        Public Property ValidarExistencias As Boolean
-        Public Property Existencias As Integer
+        Public Property PrecioSubtotal As Double
+
+        Public Property Recibido As Boolean
+        Public Property CantidadRecibida As Integer
+        Public Property Fecha As DateTime
+        Public Property FechaTxt As String
+
+        Public Property IdPedidoProducto As Integer
+        Public Property IdPedido As Integer
+
+        Public Property Nombre As String
+        Public Property IdLote As String
+
+        Public Property FechaElaboracion As DateTime
+        Public Property FechaElaboracionTxt As String
+        Public Property FechaElaboracionAnterior As Boolean
+
+        ''' <summary>
+        ''' This is nullable so a product can have no expiry date. A non-nullable date like Fecha
+        ''' holds DateTime.MinValue when never set.
+        ''' </summary>
+        Public Property FechaCaducidad As DateTime?
+        Public Property FechaCaducidadTxt As String
+        Public Property IdSucursal As String
+        Public Property SucursalTxt As String
+        Public Property IdAlmacen As String
+        Public Property IdStatus2 As String
+        Public Property IdDefecto As String
+        Public Property DefectoTxt As String
+        Public Property FechaRegistroTag As DateTime
+        Public Property FechaRegistroTagTxt As String
+        Public Property FechaRegistroAnterior As Boolean
+        Public Property HoraRegistroTagTxt As String
+        ''' <summary>
+        ''' This is an Integer while HoraRegistroTagTxt is a String, and nothing here keeps the two
+        ''' in step.
+        ''' </summary>
+        Public Property HoraRegistroTagTxt2 As Integer
+
+        Public Property CantidadPedido As Integer
+        Public Property CantidadArmado As Integer
+        Public Property CantidadTraspaso As Integer
+
+        Public Property CantidadExistencias As Integer
+        Public Property CantidadInventario As Integer
+
+        Public Property CantidadMax As Integer
+        Public Property CantidadMed As Integer
+        Public Property CantidadMin As Integer
+
+        Public Property Armado As Boolean
+        Public Property Enviado As Boolean
+
+        ''' <summary>
+        ''' This is nullable, so an unset creation time is Nothing rather than DateTime.MinValue.
+        ''' </summary>
+        Public Property FechaCreacion As DateTime?
+        Public Property UsuarioCreacion As String
+
+        Public Property Collapsed As Boolean
+
+        ''' <summary>
+        ''' This has no initializer, so it is Nothing until something assigns it; check for Nothing
+        ''' before iterating.
+        ''' </summary>
+        Public Property AllTags As List(Of TagModel)
+
+        Public Property SAPGoodsReceipt As Boolean
+        Public Property SAPGoodsReceiptDocNum As String
+        Public Property SAPGoodsReceiptDefecto As Boolean
+        Public Property SAPGoodsReceiptDocNumDefecto As String
+        Public Property SAPStockTransfer As Boolean
+        Public Property SAPStockTransferDocNum As String
+        Public Property SAPStockTransferDefecto As Boolean
+        Public Property SAPStockTransferDocNumDefecto As String
+
+        Public Property Caducidad As Boolean?
+        Public Property CaducidadTxt As String
+        Public Property DiasCaducidad As Integer?
+
+        Public Property Refrigeracion As Boolean?
+        Public Property RefrigeracionTxt As String
+        Public Property NombreEtiqueta As String
+
+        Public Property UtilizaTagRFID As Boolean
+        Public Property ProductosPorTagRFID As Integer
+        Public Property FechaVerificacion As DateTime?
+        Public Property UsuarioVerificacion As String
+        Public Property FechaVerificacionTxt As String
+
+        Public Property FechaInactivoTxt As String
+
+        Public Property NuevaEstiba As Boolean
+
+        Public Property IdTipoCompraDescuento As String
+
         Public Property IdClaveProdServicio As String
         Public Property IdClaveUnidad As String
         Public Property UnidadTxt As String
 
-        Public Property DescOtroProducto As DescuentoOtroProducto
-        ''' <summary>
-        ''' These initializers give the Boolean default anyway, so a line built without them still
-        ''' reads False.
-        ''' </summary>
-        Public Property NoEditable As Boolean = False
-        Public Property NoEditablePendiente As Boolean = False
-
-        'Puntos
-        Public Property PuntosAcumulados As Integer?
-        ''' <summary>
-        ''' These point fields are nullable, so arithmetic on them yields Nothing whenever any
-        ''' operand is Nothing. Check for Nothing before summing.
-        ''' </summary>
-        Public Property PuntosAcumulables As Integer?
-        Public Property PuntosCanjeados As Integer?
-        Public Property PuntosCanjeables As Integer?
-
-        'Fac Plataforma
-        Public Property SubtotalAntesDeImpuestosFacPlataforma As Double
-        Public Property IVAMontoFacPlataforma As Double
-        Public Property IEPSMontoFacPlataforma As Double
-        Public Property SubtotalFacPlataforma As Double 'SubtotalConImpuestos
     End Class
 End Namespace
