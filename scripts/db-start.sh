@@ -6,7 +6,7 @@ set -euo pipefail
 root=$(cd "$(dirname "$0")/.." && pwd)
 run=$root/.run
 data=$run/mariadb
-model=$root/001_AlraTecPoSClassLibrary/src/Model
+model=$root/AlraTecPoSClassLibrary/src/Model
 cnf=$run/mariadb.cnf
 mkdir -p "$run"
 

@@ -45,9 +45,9 @@ start_bg sap mono "$root/stubs/SapServer/bin/Debug/SapServer.exe" 8091
 mkdir -p "$run/pac"
 start_bg pac mono "$root/stubs/PacServer/bin/Debug/PacServer.exe" 8090 "$run/pac/timbrados.txt"
 
-web=$root/004_AlraTecPoSWebAPI/src
+web=$root/AlraTecPoSWebAPI/src
 mkdir -p "$web/uploads" "$web/cfdi" "$web/tmp" "$web/images/productos" "$web/images/promociones"
-mkdir -p "$web/SQLScripts" && cp "$root/001_AlraTecPoSClassLibrary/src/Model/schema.sql" "$web/SQLScripts/"
+mkdir -p "$web/SQLScripts" && cp "$root/AlraTecPoSClassLibrary/src/Model/schema.sql" "$web/SQLScripts/"
 start_bg fastcgi fastcgi-mono-server4 --applications=/:"$web" --socket=tcp:127.0.0.1:9000
 
 # A branch server beside the central one: the same files, with a Web.config of its own (branch
@@ -66,7 +66,7 @@ start_bg fastcgi-sucursal fastcgi-mono-server4 --applications=/:"$suc" --socket=
 # installers, copy.bat among them, each the SetupProgram stand-in under the installer's name.
 inst=$run/install stage=$run/install.d setup=$root/stubs/SetupProgram/bin/Debug/SetupProgram.exe
 rm -rf "$inst" "$stage" && mkdir -p "$inst" "$stage/webapi/webapi" "$stage/v35" "$stage/v48"
-mkdir -p "$stage/winapp" && cp -r "$root/005_AlraTecPoSWinApp/src/bin" "$stage/winapp/winapp" && cp "$setup" "$stage/winapp/winapp/__copy.txt"
+mkdir -p "$stage/winapp" && cp -r "$root/AlraTecPoSWinApp/src/bin" "$stage/winapp/winapp" && cp "$setup" "$stage/winapp/winapp/__copy.txt"
 (cd "$web" && cp -r bin Global.asax Web.config Views App_Browsers email templates tickets "$stage/webapi/webapi/")
 cp "$setup" "$stage/v35/dotNetFramework.v35.sp1.exe" && cp "$setup" "$stage/v48/dotNetFramework.v48.exe"
 for x in x64 x86; do

@@ -25,4 +25,4 @@ for f in install/winapp/__copy.txt install/winapp/copy.bat db/scripts/backup.sql
 done
 for z in "$root"/.run/install/*.zip; do ln -sfn "$w/C:\\www\\pos\\install\\${z##*/}" "/www/pos/install/${z##*/}"; done
 
-exec mono "$root/005_AlraTecPoSWinApp/src/bin/AlraTecPoSWinApp.exe"
+exec mono "$root/AlraTecPoSWinApp/src/bin/AlraTecPoSWinApp.exe"

@@ -2,7 +2,7 @@
 ' SQL Server check (FrmInicial.IniciarSQLServer). The one service here is "SQL Server
 ' (SQLEXPRESS2014)": the MariaDB server (SQL Server's place). Its status is Running while that
 ' server answers on 127.0.0.1:3306 and Stopped otherwise; Start runs scripts/db-start.sh, found
-' from the WinApp's bin folder (005_AlraTecPoSWinApp/src/bin).
+' from the WinApp's bin folder (AlraTecPoSWinApp/src/bin).
 Imports System.IO
 Imports System.Net.Sockets
 

@@ -131,7 +131,7 @@ Public Class ReportEmailTests
     <Fact>
     Public Sub TestMailReachesTheSinkWithItsAttachments()
         ' The files email/test attaches ship with the Web API in ~/cfdi.
-        Dim cfdi = Path.Combine(Raiz(), "004_AlraTecPoSWebAPI", "src", "cfdi", "cfdi.ART-F210008.20210302.203543")
+        Dim cfdi = Path.Combine(Raiz(), "AlraTecPoSWebAPI", "src", "cfdi", "cfdi.ART-F210008.20210302.203543")
         Dim buzon = Path.Combine(Raiz(), ".run", "mail")
         Dim antes = If(Directory.Exists(buzon), Directory.GetFiles(buzon, "*.eml"), Array.Empty(Of String)())
 
