@@ -129,8 +129,7 @@ Partial Public Class CajaCorteController
                 errorCtrl.save2(ErrorInsert)
             End Try
             ' Returns the id received in the body, not corte.IdCajaCorte.
-            Dim response = Request.CreateResponse(HttpStatusCode.OK, cajaCorte.IdCajaCorte)
-            Return response
+            Return Request.CreateResponse(HttpStatusCode.OK, cajaCorte.IdCajaCorte)
         End If
     End Function
 
@@ -195,8 +194,7 @@ Partial Public Class CajaCorteController
                     Dim Corte = getCorteByIdCajaCorte(corteActual.IdCajaCorte)
                     Corte.Ok = True
                     Corte.Msg = "OK"
-                    Dim response = Request.CreateResponse(HttpStatusCode.OK, Corte)
-                    Return response
+                    Return Request.CreateResponse(HttpStatusCode.OK, Corte)
 
                 Catch ex As Exception
                     ' Every failure still answers 200. Callers have to read Ok and Msg to detect
@@ -204,8 +202,7 @@ Partial Public Class CajaCorteController
                     Dim res = New Models.CajaCorteModel
                     res.Ok = False
                     res.Msg = ex.Message
-                    Dim response = Request.CreateResponse(HttpStatusCode.OK, res)
-                    Return response
+                    Return Request.CreateResponse(HttpStatusCode.OK, res)
                 End Try
 
             End If

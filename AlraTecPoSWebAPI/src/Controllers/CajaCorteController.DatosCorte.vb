@@ -355,7 +355,7 @@ Namespace Controllers
             ' The unnamed len(vp.CodigoProducto) column is there for ORDER BY 1, 4, 5: a UNION can
             ' only be sorted by its output columns. Rows sort by app, then code length, then code,
             ' so code "9" comes before "10".
-            Dim qryTotalPorSapProducto As String =
+            Dim qryTotalPorAppProducto As String =
                 "SELECT  0 as Orden, 'TOTAL APP REPARTO' as Seccion, v.IdCajaCorte, 
 									len(vp.CodigoProducto), vp.CodigoProducto + ' - ' + p.Nombre as Descripcion,
 										SUM(vp.Cantidad) as Cantidad, null as Precio, SUM(vp.SubTotal) as Total
@@ -393,18 +393,18 @@ Namespace Controllers
 									GROUP BY CONVERT(varchar, v.Fecha, 10), v.IdSucursal, v.IdCajaCorte, vp.CodigoProducto, p.Nombre, vp.PrecioLista
 									ORDER BY 1, 4, 5"
 
-            Dim TotalPorSapProducto = _dbEntities.Database.SqlQuery(Of CajaCorteDatosModel)(qryTotalPorSapProducto).ToList()
+            Dim TotalPorAppProducto = _dbEntities.Database.SqlQuery(Of CajaCorteDatosModel)(qryTotalPorAppProducto).ToList()
 
             ' Orden 0, 1 and 2 in the query above tag Uber, Rappi and Didi rows. These filters
             ' split the single result by that tag, so the numbers here and in the SQL must change
             ' together.
-            CajaCorteTotal.TotalUberPorProducto = (From a In TotalPorSapProducto
+            CajaCorteTotal.TotalUberPorProducto = (From a In TotalPorAppProducto
                                                    Where a.Orden = 0).Select(Function(a) a).ToList()
 
-            CajaCorteTotal.TotalRappiPorProducto = (From a In TotalPorSapProducto
+            CajaCorteTotal.TotalRappiPorProducto = (From a In TotalPorAppProducto
                                                     Where a.Orden = 1).Select(Function(a) a).ToList()
 
-            CajaCorteTotal.TotalDidiPorProducto = (From a In TotalPorSapProducto
+            CajaCorteTotal.TotalDidiPorProducto = (From a In TotalPorAppProducto
                                                    Where a.Orden = 2).Select(Function(a) a).ToList()
 
 

@@ -38,11 +38,11 @@ Namespace Controllers
             If idSucursal = "all" Or idSucursal = "-" Then
                 'Obtener todas las sucursales 
                 Dim lSucursal = (From s In _dbEntities.Sucursal Select New SucursalModel With {.IdSucursal = s.IdSucursal, .Nombre = s.Nombre}).ToList
-                Dim atq = GlobalFunctions.ValidateToken(token, True, ip).IdUsuario
-                Dim lSucursalFiltra As String = (From u In _dbEntities.Usuario Where u.IdUsuario = atq Select u.Sucursales).Single
+                Dim idUsuario = GlobalFunctions.ValidateToken(token, True, ip).IdUsuario
+                Dim lSucursalFiltra As String = (From u In _dbEntities.Usuario Where u.IdUsuario = idUsuario Select u.Sucursales).Single
                 If Not lSucursalFiltra Is Nothing AndAlso Not lSucursalFiltra.Split(","c).Contains("000") Then
-                    Dim atr = lSucursalFiltra.Split(","c).ToList
-                    Dim llSucursal = lSucursal.Where(Function(s) atr.Contains(s.IdSucursal)).ToList
+                    Dim idsSucursalesUsuario = lSucursalFiltra.Split(","c).ToList
+                    Dim llSucursal = lSucursal.Where(Function(s) idsSucursalesUsuario.Contains(s.IdSucursal)).ToList
                     lSucursal = (From s In llSucursal Select s).ToList
                 End If
 
@@ -86,12 +86,12 @@ Namespace Controllers
 										  AND ca.IdSucursal in (" & listaSucursales & ")
 									ORDER BY ca.FechaCreacion DESC, s.IdAlmacen, s.IdSucursal"
 
-            Dim Games As List(Of CajaCorteModel) = _dbEntities.Database.SqlQuery(Of CajaCorteModel)(sql, parametros.ToArray()).ToList
-            For Each g As CajaCorteModel In Games
-                g.FechaTxt = GlobalFunctions.FechaMayusculasMinusculas(g.FechaCreacion)
-                g.HoraTxt = Convert.ToDateTime(g.FechaCreacion).ToString("hh:mm tt")
+            Dim cortes As List(Of CajaCorteModel) = _dbEntities.Database.SqlQuery(Of CajaCorteModel)(sql, parametros.ToArray()).ToList
+            For Each corte As CajaCorteModel In cortes
+                corte.FechaTxt = GlobalFunctions.FechaMayusculasMinusculas(corte.FechaCreacion)
+                corte.HoraTxt = Convert.ToDateTime(corte.FechaCreacion).ToString("hh:mm tt")
             Next
-            Return Request.CreateResponse(Of List(Of CajaCorteModel))(HttpStatusCode.OK, Games)
+            Return Request.CreateResponse(Of List(Of CajaCorteModel))(HttpStatusCode.OK, cortes)
         End Function
 
         Public Function getCorteByIdCajaCorte(ByVal idCajaCorte As Integer) As CajaCorteModel
@@ -109,12 +109,12 @@ Namespace Controllers
 										JOIN SucursalCaja sc ON sc.IdSucursalCaja = cc.IdSucursalCaja
 									WHERE cc.idCajaCorte = " & idCajaCorte
 
-            Dim cliente As CajaCorteModel = _dbEntities.Database.SqlQuery(Of CajaCorteModel)(sql).Single
+            Dim corte As CajaCorteModel = _dbEntities.Database.SqlQuery(Of CajaCorteModel)(sql).Single
 
-            cliente.FechaTxt = GlobalFunctions.FechaMayusculasMinusculas(cliente.FechaCreacion)
-            cliente.HoraTxt = Convert.ToDateTime(cliente.FechaCreacion).ToString("hh:mm tt")
+            corte.FechaTxt = GlobalFunctions.FechaMayusculasMinusculas(corte.FechaCreacion)
+            corte.HoraTxt = Convert.ToDateTime(corte.FechaCreacion).ToString("hh:mm tt")
 
-            Return cliente
+            Return corte
         End Function
 
         '/cajaCorte/getAllDatosCajaCorte

@@ -214,7 +214,7 @@ Namespace Controllers
                 ' concession.
                 If idSucursal.Contains(":") Then
                     Dim split As String() = idSucursal.Split(":"c)
-                    Dim concesion = CStr(split(1))
+                    Dim concesion = split(1)
                     idSucursal = (From s In _dbEntities.Sucursal Where s.IdConcesion = concesion Select valorIdSucursal = s.IdSucursal).First
 
                 End If

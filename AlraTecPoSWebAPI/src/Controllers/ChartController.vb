@@ -18,11 +18,11 @@ Namespace Controllers
         Public Function getAllDatosParaChart(<FromUri> tipoChart As String, <FromUri> sucursalesTxt As String, <FromUri> idCategoria As String, <FromUri> idProducto As Integer, <FromUri> fechaInicialTxt As String, <FromUri> fechaFinalTxt As String, <FromUri> idPromocion As Integer, <FromUri> ventaConImpuestos As Integer, <FromUri> token As String) As HttpResponseMessage
 
             Dim requestTxt As String = "chart/getAllDatosParaChart/" & tipoChart & "/" & sucursalesTxt & "/" & idCategoria & "/" & idProducto & "/" & fechaInicialTxt & "/" & fechaFinalTxt & "/" & idPromocion & "/" & ventaConImpuestos & "/" & token
-            Dim validaToken = System.Web.HttpContext.Current.Request.UserHostAddress
-            If Not GlobalFunctions.ValidateToken(token, True, validaToken).Valido Then
+            Dim ip = System.Web.HttpContext.Current.Request.UserHostAddress
+            If Not GlobalFunctions.ValidateToken(token, True, ip).Valido Then
                 Return Request.CreateResponse(HttpStatusCode.Unauthorized, GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, requestTxt, "El token es inválido"))
             Else
-                Dim idUsuario As Integer = GlobalFunctions.ValidateToken(token, True, validaToken).IdUsuario
+                Dim idUsuario As Integer = GlobalFunctions.ValidateToken(token, True, ip).IdUsuario
 
                 If sucursalesTxt = "-" Or sucursalesTxt.Contains("000") Then
                     sucursalesTxt = (From u In _dbEntities.Usuario
@@ -444,11 +444,11 @@ Namespace Controllers
         Public Function getAllDatosParaMap(<FromUri> tipoMap As String, <FromUri> sucursalesTxt As String, <FromUri> idCategoria As String, <FromUri> idProducto As Integer, <FromUri> fechaInicialTxt As String, <FromUri> fechaFinalTxt As String, <FromUri> idPromocion As Integer, <FromUri> ventaConImpuestos As Integer, <FromUri> token As String) As HttpResponseMessage
 
             Dim requestTxt As String = "chart/getAllDatosParaMap/" & tipoMap & "/" & sucursalesTxt & "/" & idCategoria & "/" & idProducto & "/" & fechaInicialTxt & "/" & fechaFinalTxt & "/" & idPromocion & "/" & ventaConImpuestos & "/" & token
-            Dim validaToken = System.Web.HttpContext.Current.Request.UserHostAddress
-            If Not GlobalFunctions.ValidateToken(token, True, validaToken).Valido Then
+            Dim ip = System.Web.HttpContext.Current.Request.UserHostAddress
+            If Not GlobalFunctions.ValidateToken(token, True, ip).Valido Then
                 Return Request.CreateResponse(HttpStatusCode.Unauthorized, GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, requestTxt, "El token es inválido"))
             Else
-                Dim idUsuario As Integer = GlobalFunctions.ValidateToken(token, True, validaToken).IdUsuario
+                Dim idUsuario As Integer = GlobalFunctions.ValidateToken(token, True, ip).IdUsuario
 
                 If sucursalesTxt = "-" Or sucursalesTxt.Contains("000") Then
                     sucursalesTxt = (From u In _dbEntities.Usuario

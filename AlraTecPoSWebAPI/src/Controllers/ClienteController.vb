@@ -228,7 +228,7 @@ Namespace Controllers
                 If row.ESTADO Is Nothing Then
                     paramsArray.Add(New SqlClient.SqlParameter("@IdEstado", WebApi.GlobalFunctions.DBNullIfNothingOrEmpty(row.ESTADO)))
                 Else
-                    Dim estado As String = CStr(row.ESTADO)
+                    Dim estado As String = row.ESTADO
                     Select Case estado
                         Case "AGS"
                             estado = "AGU"

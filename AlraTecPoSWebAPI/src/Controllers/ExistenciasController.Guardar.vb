@@ -19,9 +19,7 @@ Namespace Controllers
         ''' </summary>
         Private Function getExistenciasKit(idSucursal As String, allProductos As List(Of ProductoExistenciaModel))
 
-            Dim existencias = allProductos
-
-            For Each pr In existencias
+            For Each pr In allProductos
 
                 If pr.Kit = True Then
                     Dim cantExist As Nullable(Of Integer) = Nothing

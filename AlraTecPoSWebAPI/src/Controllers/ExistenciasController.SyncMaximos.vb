@@ -102,27 +102,27 @@ Namespace Controllers
                                                     ,@FechaCreacion
                                                     ,@UsuarioCreacion)"
 
-                        Dim lpsu As New List(Of System.Data.SqlClient.SqlParameter)
+                        Dim listSqlParam As New List(Of System.Data.SqlClient.SqlParameter)
                         ' Only the date part is kept, so it matches the day filter used in the
                         ' delete above.
-                        lpsu.Add(New System.Data.SqlClient.SqlParameter("@Fecha", GlobalFunctions.DBNullIfNothing(New DateTime(Now.Year, Now.Month, Now.Day))))
-                        lpsu.Add(New System.Data.SqlClient.SqlParameter("@IdProducto", GlobalFunctions.DBNullIfNothing(existeProducto)))
-                        lpsu.Add(New System.Data.SqlClient.SqlParameter("@CodigoProducto", GlobalFunctions.DBNullIfNothing(cfgP.CodigoProducto)))
-                        lpsu.Add(New System.Data.SqlClient.SqlParameter("@IdSucursal", GlobalFunctions.DBNullIfNothing(cfg.IdSucursal)))
-                        lpsu.Add(New System.Data.SqlClient.SqlParameter("@IdStatus", GlobalFunctions.DBNullIfNothing("A")))
-                        lpsu.Add(New System.Data.SqlClient.SqlParameter("@Maximo", GlobalFunctions.DBNullIfNothing(cfgP.CantidadMax)))
+                        listSqlParam.Add(New System.Data.SqlClient.SqlParameter("@Fecha", GlobalFunctions.DBNullIfNothing(New DateTime(Now.Year, Now.Month, Now.Day))))
+                        listSqlParam.Add(New System.Data.SqlClient.SqlParameter("@IdProducto", GlobalFunctions.DBNullIfNothing(existeProducto)))
+                        listSqlParam.Add(New System.Data.SqlClient.SqlParameter("@CodigoProducto", GlobalFunctions.DBNullIfNothing(cfgP.CodigoProducto)))
+                        listSqlParam.Add(New System.Data.SqlClient.SqlParameter("@IdSucursal", GlobalFunctions.DBNullIfNothing(cfg.IdSucursal)))
+                        listSqlParam.Add(New System.Data.SqlClient.SqlParameter("@IdStatus", GlobalFunctions.DBNullIfNothing("A")))
+                        listSqlParam.Add(New System.Data.SqlClient.SqlParameter("@Maximo", GlobalFunctions.DBNullIfNothing(cfgP.CantidadMax)))
                         ' Medio is two thirds of the maximum and Minimo one third, using floating
                         ' division and rounded to a whole number. For example, a maximum of 10
                         ' gives Medio 6.67, stored as 7, and Minimo 3.33, stored as 3. A maximum
                         ' of 0 gives 0 for both.
                         Dim valMedio As Integer = Math.Round(2 * (cfgP.CantidadMax / 3), 0, MidpointRounding.ToEven)
-                        lpsu.Add(New System.Data.SqlClient.SqlParameter("@Medio", GlobalFunctions.DBNullIfNothing(valMedio)))
+                        listSqlParam.Add(New System.Data.SqlClient.SqlParameter("@Medio", GlobalFunctions.DBNullIfNothing(valMedio)))
                         Dim valMin As Integer = Math.Round(1 * (cfgP.CantidadMax / 3), 0, MidpointRounding.ToEven)
-                        lpsu.Add(New System.Data.SqlClient.SqlParameter("@Minimo", GlobalFunctions.DBNullIfNothing(valMin)))
-                        lpsu.Add(New System.Data.SqlClient.SqlParameter("@FechaCreacion", GlobalFunctions.DBNullIfNothing(GlobalFunctions.MexicoTime(Now))))
-                        lpsu.Add(New System.Data.SqlClient.SqlParameter("@UsuarioCreacion", GlobalFunctions.DBNullIfNothing(GlobalFunctions.ValidateToken(token, False, "").Usuario)))
+                        listSqlParam.Add(New System.Data.SqlClient.SqlParameter("@Minimo", GlobalFunctions.DBNullIfNothing(valMin)))
+                        listSqlParam.Add(New System.Data.SqlClient.SqlParameter("@FechaCreacion", GlobalFunctions.DBNullIfNothing(GlobalFunctions.MexicoTime(Now))))
+                        listSqlParam.Add(New System.Data.SqlClient.SqlParameter("@UsuarioCreacion", GlobalFunctions.DBNullIfNothing(GlobalFunctions.ValidateToken(token, False, "").Usuario)))
 
-                        _dbEntities.Database.ExecuteSqlCommand(strQuery4, lpsu.ToArray)
+                        _dbEntities.Database.ExecuteSqlCommand(strQuery4, listSqlParam.ToArray)
 
                     End If
 

@@ -39,9 +39,8 @@ Namespace Controllers
 
             ' The token is checked before any catalog query runs.
             If Not GlobalFunctions.ValidateToken(token, True, ipAddress).Valido Then
-                Dim unauthorizedResult = Me.Request.CreateResponse(HttpStatusCode.Unauthorized,
-                                                                   GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, actionName, "El token es inválido"))
-                Return unauthorizedResult
+                Return Me.Request.CreateResponse(HttpStatusCode.Unauthorized,
+                                                 GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, actionName, "El token es inválido"))
             End If
 
             ' The date goes on as raw route text; nothing here parses it.

@@ -81,8 +81,8 @@ Namespace Controllers
 
                 If fac.IdTipoFactura = "GLO" Then
 
-                    Dim _cmd = (From v In _dbEntities.Venta Join fv In _dbEntities.FacturaVenta On v.Ticket Equals fv.Ticket Where fv.IdFactura = fac.IdFactura Select v).ToList
-                    For Each v In _cmd
+                    Dim ventasFactura = (From v In _dbEntities.Venta Join fv In _dbEntities.FacturaVenta On v.Ticket Equals fv.Ticket Where fv.IdFactura = fac.IdFactura Select v).ToList
+                    For Each v In ventasFactura
                         v.Facturado = False
                         v.IdStatusFactura = "CAN"
                         v.Sync = False
@@ -101,10 +101,10 @@ Namespace Controllers
 
                 ElseIf fac.IdTipoFactura = "CLI" Then
 
-                    Dim _cmd = (From v In _dbEntities.Venta Join fv In _dbEntities.FacturaVenta On v.Ticket Equals fv.Ticket Where fv.IdFactura = fac.IdFactura Select v).Single
-                    _cmd.Facturado = False
-                    _cmd.IdStatusFactura = "CAN"
-                    _cmd.Sync = False
+                    Dim ventaFactura = (From v In _dbEntities.Venta Join fv In _dbEntities.FacturaVenta On v.Ticket Equals fv.Ticket Where fv.IdFactura = fac.IdFactura Select v).Single
+                    ventaFactura.Facturado = False
+                    ventaFactura.IdStatusFactura = "CAN"
+                    ventaFactura.Sync = False
                     _dbEntities.SaveChanges()
 
                 End If

@@ -39,25 +39,25 @@ Namespace Controllers
                 Return Request.CreateResponse(HttpStatusCode.OK, response)
             End If
 
-            Dim sDocumento As String = ""
-            Dim idUsuario As String = ""
-            Dim idPwd As String = ""
-            Dim Alm As String = ""
+            Dim prefijoEmisor As String = ""
+            Dim usuario As String = ""
+            Dim pwd As String = ""
+            Dim idSucursalActiva As String = ""
 
             If My.Settings.ServidorCentral Then
-                sDocumento = "FacturaEmisor_PLS_"
+                prefijoEmisor = "FacturaEmisor_PLS_"
             ElseIf My.Settings.ServidorSucursal Then
-                Alm = (From a In _dbEntities.SucursalActiva
+                idSucursalActiva = (From a In _dbEntities.SucursalActiva
                        Select a.IdSucursal).FirstOrDefault
-                sDocumento = (From c As SucursalConfiguracion In _dbEntities.SucursalConfiguracion
-                              Where c.IdSucursal = Alm And c.IdConfiguracion = "FacturaEmisor"
+                prefijoEmisor = (From c As SucursalConfiguracion In _dbEntities.SucursalConfiguracion
+                              Where c.IdSucursal = idSucursalActiva And c.IdConfiguracion = "FacturaEmisor"
                               Select c.Valor).SingleOrDefault
 
-                If sDocumento Is Nothing Then
+                If prefijoEmisor Is Nothing Then
                     Throw New Exception("Error en los datos de configuración de la factura.")
                 End If
 
-                sDocumento = "FacturaEmisor_" + sDocumento + "_"
+                prefijoEmisor = "FacturaEmisor_" + prefijoEmisor + "_"
             End If
 
             Dim sQuery2 As String = "SELECT * 
@@ -65,18 +65,18 @@ Namespace Controllers
 								WHERE IdConfiguracion in (@Usuario, @Pwd)"
 
             Dim ConfiFact = _dbEntities.Database.SqlQuery(Of ConfiguracionModel)(sQuery2,
-                                New SqlParameter("@Usuario", sDocumento + "Usuario"),
-                                New SqlParameter("@Pwd", sDocumento + "Pwd")).ToList
+                                New SqlParameter("@Usuario", prefijoEmisor + "Usuario"),
+                                New SqlParameter("@Pwd", prefijoEmisor + "Pwd")).ToList
 
-            idUsuario = (From p As ConfiguracionModel In ConfiFact Where p.IdConfiguracion.EndsWith("Usuario") Select p.Valor).Single
-            idPwd = (From p As ConfiguracionModel In ConfiFact Where p.IdConfiguracion.EndsWith("Pwd") Select p.Valor).Single
+            usuario = (From p As ConfiguracionModel In ConfiFact Where p.IdConfiguracion.EndsWith("Usuario") Select p.Valor).Single
+            pwd = (From p As ConfiguracionModel In ConfiFact Where p.IdConfiguracion.EndsWith("Pwd") Select p.Valor).Single
 
             Dim cancelacion As CancelacionModel = CFDI.CFDI.Cancelar(New FacturaPorCancelarModel() With {
                                 .RFCEmisor = Factura.EmisorRFC,
                                 .RFCReceptor = Factura.ReceptorRFC,
                                 .Total = Factura.Total,
                                 .UUID = Factura.UUID
-                                }, idUsuario, idPwd)
+                                }, usuario, pwd)
 
 
             If cancelacion.Valido Then

@@ -15,10 +15,10 @@ Partial Public Class FacturaController
     ''' </summary>
     <HttpGet, Route("factura/getFactura/{idFactura}/{token}")>
     Public Function getFactura(<FromUri> ByVal idFactura As String, <FromUri> ByVal token As String) As HttpResponseMessage
-        Dim cva = idFactura
+        Dim idFacturaBuscada = idFactura
 
         ' The route is rebuilt here only to identify the call in the error response.
-        Dim strParams = "factura/getFactura/" & cva & "/" & token
+        Dim strParams = "factura/getFactura/" & idFacturaBuscada & "/" & token
         Dim ip = Web.HttpContext.Current.Request.UserHostAddress
         Dim check = ValidateToken(token, True, ip)
 
@@ -44,7 +44,7 @@ Partial Public Class FacturaController
 	                                JOIN Sucursal suc ON f.IdSucursal = suc.IdSucursal
                                 WHERE f.IdFactura = @IdFactura"
             Dim listParams As New List(Of SqlParameter)
-            listParams.Add(New SqlParameter("@IdFactura", cva))
+            listParams.Add(New SqlParameter("@IdFactura", idFacturaBuscada))
             ' When no row matches, the call gets a 404 response. The inner joins also drop an
             ' invoice whose status or branch row is missing.
             Dim resultDb = _dbEntities.Database.SqlQuery(Of FacturaModel)(strQuery, listParams.ToArray).SingleOrDefault
@@ -98,7 +98,7 @@ Partial Public Class FacturaController
             ' The linked sales are read through FacturaVenta using the same invoice id as the
             ' header query.
             resultDb.AllVentas = (From v In _dbEntities.FacturaVenta
-                                  Where v.IdFactura = cva
+                                  Where v.IdFactura = idFacturaBuscada
                                   Select New FacturaVentaModel With
                                       {
                                           .IdFacturaVenta = v.IdFacturaVenta,

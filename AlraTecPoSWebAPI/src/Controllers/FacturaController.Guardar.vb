@@ -74,7 +74,7 @@ Namespace Controllers
 
             ' Single throws unless exactly one loaded row ends in "Usuario". With no branch prefix
             ' these are the plain keys "Usuario" and "Pwd".
-            Dim RFCEmisor = Configuraciones.Where(Function(p) p.IdConfiguracion.EndsWith("Usuario")).Select(Function(p) p.Valor).Single()
+            Dim UsuarioEmisor = Configuraciones.Where(Function(p) p.IdConfiguracion.EndsWith("Usuario")).Select(Function(p) p.Valor).Single()
             Dim PasswordEmisor = Configuraciones.Where(Function(p) p.IdConfiguracion.EndsWith("Pwd")).Select(Function(p) p.Valor).Single()
 
             Dim VersionRemoto As String = (From c In _dbEntities.SucursalConfiguracion Where c.IdConfiguracion = "FacturaVersionSucursal" AndAlso c.IdSucursal = factura.IdSucursal Select c.Valor).FirstOrDefault()
@@ -87,12 +87,12 @@ Namespace Controllers
                 Dim XMLComprobante = generarXMLComprobante(XMLFact)
                 Dim InfoAdicional = generarXMLInfoAdicional(XMLFact)
 
-                resp = CFDI.CFDI.Timbrar(XMLComprobante, InfoAdicional, MapPath, XMLFile, RFCEmisor, PasswordEmisor)
+                resp = CFDI.CFDI.Timbrar(XMLComprobante, InfoAdicional, MapPath, XMLFile, UsuarioEmisor, PasswordEmisor)
             ElseIf VersionRemoto = "4.0" Then
                 Dim XMLComprobante = generarXMLComprobante_v4(XMLFact)
                 Dim InfoAdicional = generarXMLInfoAdicional_v4(XMLFact)
 
-                Dim resp_v4 = CFDI_v4.CFDI_v4.Timbrar(XMLComprobante, InfoAdicional, MapPath, XMLFile, RFCEmisor, PasswordEmisor)
+                Dim resp_v4 = CFDI_v4.CFDI_v4.Timbrar(XMLComprobante, InfoAdicional, MapPath, XMLFile, UsuarioEmisor, PasswordEmisor)
 
                 resp = New CFDI.TimbradoModel With {
                     .Valido = resp_v4.Valido,
@@ -124,11 +124,11 @@ Namespace Controllers
                 Catch ex As Exception
                 End Try
 
-                Dim logCC As String = "SE GUARDO/TIMBRO UNA FACTURA"
+                Dim logDetalle As String = "SE GUARDO/TIMBRO UNA FACTURA"
                 Try
-                    logCC &= " >> Email: " & EnviarEmail(XMLFact.IdFactura)
+                    logDetalle &= " >> Email: " & EnviarEmail(XMLFact.IdFactura)
                 Catch ex As Exception
-                    logCC &= " >> Email: " & ex.Message
+                    logDetalle &= " >> Email: " & ex.Message
                 End Try
                 ' Log Transaction
                 Dim l As Log = New Log()

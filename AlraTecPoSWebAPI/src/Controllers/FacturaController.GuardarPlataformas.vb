@@ -31,8 +31,8 @@ Namespace Controllers
             End If
 
             Dim res As String = ""
-            Dim nfols As String = ""
-            Dim folio As String = ""
+            Dim folios As String = ""
+            Dim idEvento As String = ""
 
             SyncLock _eventoFacturaLock
 
@@ -40,20 +40,20 @@ Namespace Controllers
             ' a sequence. For example, in 2024 the first one is "24001", and if the highest stored
             ' one is "24017" the next is 24018.
             Dim comienzaCon As String = MexicoTime(Now).ToString("yy")
-            folio = (From f In _dbEntities.Factura
+            idEvento = (From f In _dbEntities.Factura
                      Where f.IdEventoFactura.StartsWith(comienzaCon)
                      Order By f.IdEventoFactura Descending
                      Select f.IdEventoFactura).FirstOrDefault
-            If folio Is Nothing Then
-                folio = comienzaCon & "001"
+            If idEvento Is Nothing Then
+                idEvento = comienzaCon & "001"
             Else
-                folio = (Convert.ToInt32(folio) + 1).ToString()
+                idEvento = (Convert.ToInt32(idEvento) + 1).ToString()
             End If
 
             For Each sucursalVenta In factura.AllVentasPorSucursal
                 ' Every branch in this request gets the same event number, so the number
                 ' identifies the request as a whole.
-                sucursalVenta.IdEventoFactura = folio
+                sucursalVenta.IdEventoFactura = idEvento
 
                 ' SingleOrDefault throws if a branch has more than one FacturaEmisor row. Having
                 ' none stops the whole request at the next check.
@@ -100,13 +100,13 @@ Namespace Controllers
                 Dim factPlataformas As Factura = SaveFacturaPlataformas(factura, sucursalVenta, configs, token)
                 saveFacturaPlataformasVentas(factPlataformas, ventas, sucursalVenta)
 
-                If nfols <> "" Then
-                    nfols &= ", "
+                If folios <> "" Then
+                    folios &= ", "
                 End If
 
                 ' The response lists the folios separated by commas, in the order the branches
                 ' were processed.
-                nfols &= factPlataformas.Folio
+                folios &= factPlataformas.Folio
 
                 For Each venta In ventas
                     venta.Facturado = True
@@ -122,7 +122,7 @@ Namespace Controllers
             If res = "" Then
                 Dim fm As New FacturaModel()
                 fm.Ok = True
-                fm.Msg = nfols
+                fm.Msg = folios
                 Return Request.CreateResponse(HttpStatusCode.OK, fm)
             Else
                 Dim fm As New FacturaModel()

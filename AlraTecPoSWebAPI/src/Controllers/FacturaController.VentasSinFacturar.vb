@@ -38,10 +38,10 @@ Namespace Controllers
             Dim ventaMasVieja As DateTime?
             ' The most recent global invoice for the branch, by FechaFinal; its end date is where
             ' the search for uninvoiced sales starts.
-            Dim fechaInicioFacturaGlobal As Factura = (From f In _dbEntities.Factura
+            Dim ultimaFacturaGlobal As Factura = (From f In _dbEntities.Factura
                                                        Where f.IdTipoFactura = "GLO" And f.IdSucursal = idSucursal
                                                        Order By f.FechaFinal Descending).FirstOrDefault()
-            If fechaInicioFacturaGlobal IsNot Nothing Then
+            If ultimaFacturaGlobal IsNot Nothing Then
                 ' Sales count as uninvoiced when not flagged as invoiced or when their status is
                 ' not "FAC"; only collected sales are counted, and Uber, Rappi and Didi sales are
                 ' excluded. Ordering by Ticket returns the first ticket's date, which need not be
@@ -49,7 +49,7 @@ Namespace Controllers
                 ventaMasVieja = (From v In _dbEntities.Venta
                                  Where (v.Facturado = False Or v.IdStatusFactura <> "FAC") And
                                         v.IdSucursal = idSucursal And v.Cobrado = True And
-                                        v.Uber = False And v.Rappi = False And v.Didi = False And v.Fecha >= fechaInicioFacturaGlobal.FechaFinal
+                                        v.Uber = False And v.Rappi = False And v.Didi = False And v.Fecha >= ultimaFacturaGlobal.FechaFinal
                                  Order By v.Ticket
                                  Select v.Fecha).FirstOrDefault()
                 ' With no match, or a date before 2021, the result falls back to today at

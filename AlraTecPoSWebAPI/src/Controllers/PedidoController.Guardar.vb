@@ -60,55 +60,55 @@ Namespace Controllers
             End If
             Dim Nivel As String = "-"
             Dim Temporada As String = "-"
-            Dim TenantTipoTemporada = (From p In _dbEntities.SucursalPedido
-                                       Where p.IdSucursal = idSucursal).FirstOrDefault
+            Dim pedidoSucursal = (From p In _dbEntities.SucursalPedido
+                                  Where p.IdSucursal = idSucursal).FirstOrDefault
 
-            If TenantTipoTemporada Is Nothing Then
+            If pedidoSucursal Is Nothing Then
                 Nivel = "-"
             Else
                 ' The weekday comes from the server clock (Now), not from MexicoTime as used
                 ' elsewhere.
                 Dim today As DayOfWeek = Now.DayOfWeek
-                If TenantTipoTemporada Is Nothing OrElse TenantTipoTemporada.IdTipoTemporada Is Nothing Then
+                If pedidoSucursal Is Nothing OrElse pedidoSucursal.IdTipoTemporada Is Nothing Then
                     Nivel = "-"
-                ElseIf TenantTipoTemporada.IdTipoTemporada.ToLower = "alta" Then
+                ElseIf pedidoSucursal.IdTipoTemporada.ToLower = "alta" Then
                     Select Case today
                         Case DayOfWeek.Monday
-                            Nivel = TenantTipoTemporada.Alta_Lun
+                            Nivel = pedidoSucursal.Alta_Lun
                         Case DayOfWeek.Tuesday
-                            Nivel = TenantTipoTemporada.Alta_Mar
+                            Nivel = pedidoSucursal.Alta_Mar
                         Case DayOfWeek.Wednesday
-                            Nivel = TenantTipoTemporada.Alta_Mie
+                            Nivel = pedidoSucursal.Alta_Mie
                         Case DayOfWeek.Thursday
-                            Nivel = TenantTipoTemporada.Alta_Jue
+                            Nivel = pedidoSucursal.Alta_Jue
                         Case DayOfWeek.Friday
-                            Nivel = TenantTipoTemporada.Alta_Vie
+                            Nivel = pedidoSucursal.Alta_Vie
                         Case DayOfWeek.Saturday
-                            Nivel = TenantTipoTemporada.Alta_Sab
+                            Nivel = pedidoSucursal.Alta_Sab
                         Case DayOfWeek.Sunday
-                            Nivel = TenantTipoTemporada.Alta_Dom
+                            Nivel = pedidoSucursal.Alta_Dom
                     End Select
                     ' An empty level column for today falls back to "ALTO", in both the high and
                     ' the low season.
                     If Nivel Is Nothing Then
                         Nivel = "ALTO"
                     End If
-                ElseIf TenantTipoTemporada.IdTipoTemporada.ToLower = "baja" Then
+                ElseIf pedidoSucursal.IdTipoTemporada.ToLower = "baja" Then
                     Select Case today
                         Case DayOfWeek.Monday
-                            Nivel = TenantTipoTemporada.Baja_Lun
+                            Nivel = pedidoSucursal.Baja_Lun
                         Case DayOfWeek.Tuesday
-                            Nivel = TenantTipoTemporada.Baja_Mar
+                            Nivel = pedidoSucursal.Baja_Mar
                         Case DayOfWeek.Wednesday
-                            Nivel = TenantTipoTemporada.Baja_Mie
+                            Nivel = pedidoSucursal.Baja_Mie
                         Case DayOfWeek.Thursday
-                            Nivel = TenantTipoTemporada.Baja_Jue
+                            Nivel = pedidoSucursal.Baja_Jue
                         Case DayOfWeek.Friday
-                            Nivel = TenantTipoTemporada.Baja_Vie
+                            Nivel = pedidoSucursal.Baja_Vie
                         Case DayOfWeek.Saturday
-                            Nivel = TenantTipoTemporada.Baja_Sab
+                            Nivel = pedidoSucursal.Baja_Sab
                         Case DayOfWeek.Sunday
-                            Nivel = TenantTipoTemporada.Baja_Dom
+                            Nivel = pedidoSucursal.Baja_Dom
                     End Select
                     If Nivel Is Nothing Then
                         Nivel = "ALTO"

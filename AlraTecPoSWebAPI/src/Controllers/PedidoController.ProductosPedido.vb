@@ -135,7 +135,7 @@ Namespace Controllers
                 ' The central server reads the order lines through the AlraTecAlmacenCnx
                 ' connection, allowing up to 300 seconds. Category and segment details then come
                 ' from the local database, one query per line.
-                If CBool(My.Settings.ServidorCentral) Then
+                If My.Settings.ServidorCentral Then
                     Using db As New AlraTecPoSEntities("AlraTecAlmacenCnx")
                     db.Database.CommandTimeout = 300
                     ' Sorting by code length first keeps shorter codes ahead, so "A12" comes
@@ -175,7 +175,7 @@ Namespace Controllers
                         End If
                     Next
 
-                ElseIf CBool(My.Settings.ServidorSucursal) Then
+                ElseIf My.Settings.ServidorSucursal Then
 
                     ' The branch server reads lines and their category and segment details in one
                     ' query, because the order and catalogue share _dbEntities.

@@ -78,14 +78,14 @@ Namespace Controllers
 
             End If
 
-            Dim ipAddress As String = getImpresora(idSucursal)
+            Dim impresora As String = getImpresora(idSucursal)
 
             ' This returns before any Printer is created, so nothing is printed.
-            If (ipAddress = "") Then
+            If (impresora = "") Then
                 Return "No hay impresora configurada para la sucursal"
             End If
 
-            Dim p As PrintTicket.Printer = New PrintTicket.Printer(ipAddress, "IBM860")
+            Dim p As PrintTicket.Printer = New PrintTicket.Printer(impresora, "IBM860")
             p.AlignCenter()
             p.FontA("Dulcería Modelo")
             Dim bmp As Bitmap = CType(Image.FromFile(HttpContext.Current.Server.MapPath("~/tickets/logo.550x150.png")), Bitmap)
@@ -190,11 +190,11 @@ Namespace Controllers
 
             p.Separator("_")
 
-            Dim sqlQueryImprimirProductos As String = _dbEntities.SucursalConfiguracion.Where(Function(c) c.IdSucursal = idSucursal And c.IdConfiguracion = "TicketConProductos").Select(Function(c) c.Valor).SingleOrDefault()
+            Dim imprimirProductos As String = _dbEntities.SucursalConfiguracion.Where(Function(c) c.IdSucursal = idSucursal And c.IdConfiguracion = "TicketConProductos").Select(Function(c) c.Valor).SingleOrDefault()
 
             ' The section prints only if the setting exists and CBool accepts it as true. Text
             ' that is not boolean or numeric throws.
-            If sqlQueryImprimirProductos IsNot Nothing AndAlso CBool(sqlQueryImprimirProductos) Then
+            If imprimirProductos IsNot Nothing AndAlso CBool(imprimirProductos) Then
 
                 p.AlignCenter()
                 p.FontB("TOTALES POR PRODUCTO")

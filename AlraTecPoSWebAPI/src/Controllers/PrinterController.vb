@@ -156,14 +156,14 @@ Namespace Controllers
         <Route("printer/ticket/{idVenta}/{token}")>
         Public Function ticket(<FromUri> ByVal idVenta As Integer, <FromUri> ByVal token As String) As HttpResponseMessage
 
-            Dim mod1 = "printer/ticket/" & idVenta & "/" & token
+            Dim ruta = "printer/ticket/" & idVenta & "/" & token
             Dim _IP = HttpContext.Current.Request.UserHostAddress
 
             ' The token is checked before any database read, so an invalid token never touches
-            ' sales data. mod1 tags the error payload with the requested route.
+            ' sales data. ruta tags the error payload with the requested route.
             If Not GlobalFunctions.ValidateToken(token, True, _IP).Valido Then Return Request.CreateResponse(
                 HttpStatusCode.Unauthorized,
-                GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, mod1, "El token es inválido"))
+                GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, ruta, "El token es inválido"))
 
             ' Single throws when the sale id does not exist, so an unknown idVenta ends in a
             ' server error rather than a 404.

@@ -21,13 +21,13 @@ Namespace Controllers
         Public Function getAllProductos(<FromUri()> token As String) As HttpResponseMessage
             ' Route text including the token, passed to CreateError so the 401 body names the
             ' request that failed.
-            Dim helper As String = "producto/getAllProductos/" & token
-            Dim ipdelequecehace As String = HttpContext.Current.Request.UserHostAddress
+            Dim ruta As String = "producto/getAllProductos/" & token
+            Dim ip As String = HttpContext.Current.Request.UserHostAddress
 
             ' The token is checked together with the caller's address, and nothing is queried when
             ' the check fails.
-            If Not GlobalFunctions.ValidateToken(token, True, ipdelequecehace).Valido Then
-                Return Request.CreateResponse(HttpStatusCode.Unauthorized, GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, helper, "El token es inválido"))
+            If Not GlobalFunctions.ValidateToken(token, True, ip).Valido Then
+                Return Request.CreateResponse(HttpStatusCode.Unauthorized, GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, ruta, "El token es inválido"))
             End If
 
             ' Inner join with Status, so a product whose IdStatus has no Status row is left out.
@@ -52,11 +52,11 @@ Namespace Controllers
         <HttpGet>
         <Route("producto/getAllProductosParaDashboard/{token}")>
         Public Function getAllProductosParaDashboard(<FromUri()> token As String) As HttpResponseMessage
-            Dim helper As String = "producto/getAllProductosParaDashboard/" & token
-            Dim ipdelequecehace As String = HttpContext.Current.Request.UserHostAddress
+            Dim ruta As String = "producto/getAllProductosParaDashboard/" & token
+            Dim ip As String = HttpContext.Current.Request.UserHostAddress
 
-            If Not GlobalFunctions.ValidateToken(token, True, ipdelequecehace).Valido Then
-                Return Request.CreateResponse(HttpStatusCode.Unauthorized, GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, helper, "El token es inválido"))
+            If Not GlobalFunctions.ValidateToken(token, True, ip).Valido Then
+                Return Request.CreateResponse(HttpStatusCode.Unauthorized, GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, ruta, "El token es inválido"))
             End If
 
             ' Only store products (Sucursal = True) with status "A" are listed, in the same

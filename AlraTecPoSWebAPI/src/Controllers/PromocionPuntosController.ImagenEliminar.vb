@@ -128,30 +128,30 @@ Namespace Controllers
 
             ' The linked rows in the five child tables are deleted with raw SQL before the
             ' promotion row itself. This keeps the parent removal last.
-            Dim sqlProducto As String = "DELETE FROM PromocionPuntosCategoria WHERE IdPromocionPuntos = @IdPromocionPuntos"
+            Dim sqlCategoria As String = "DELETE FROM PromocionPuntosCategoria WHERE IdPromocionPuntos = @IdPromocionPuntos"
             Dim ParamsCat As New List(Of SqlParameter)
             ParamsCat.Add(New SqlParameter("@IdPromocionPuntos", promocion.IdPromocionPuntos))
-            _dbEntities.Database.ExecuteSqlCommand(sqlProducto, ParamsCat.ToArray)
+            _dbEntities.Database.ExecuteSqlCommand(sqlCategoria, ParamsCat.ToArray)
 
-            Dim sqlSegmento As String = "DELETE FROM PromocionPuntosProducto WHERE IdPromocionPuntos = @IdPromocionPuntos"
-            Dim ParamsSeg As New List(Of SqlParameter)
-            ParamsSeg.Add(New SqlParameter("@IdPromocionPuntos", promocion.IdPromocionPuntos))
-            _dbEntities.Database.ExecuteSqlCommand(sqlSegmento, ParamsSeg.ToArray)
+            Dim sqlProducto As String = "DELETE FROM PromocionPuntosProducto WHERE IdPromocionPuntos = @IdPromocionPuntos"
+            Dim ParamsProducto As New List(Of SqlParameter)
+            ParamsProducto.Add(New SqlParameter("@IdPromocionPuntos", promocion.IdPromocionPuntos))
+            _dbEntities.Database.ExecuteSqlCommand(sqlProducto, ParamsProducto.ToArray)
 
-            Dim sqlTipoPago As String = "DELETE FROM PromocionPuntosSegmento WHERE IdPromocionPuntos = @IdPromocionPuntos"
-            Dim ParamsTipoPago As New List(Of SqlParameter)
-            ParamsTipoPago.Add(New SqlParameter("@IdPromocionPuntos", promocion.IdPromocionPuntos))
-            _dbEntities.Database.ExecuteSqlCommand(sqlTipoPago, ParamsTipoPago.ToArray)
+            Dim sqlSegmento As String = "DELETE FROM PromocionPuntosSegmento WHERE IdPromocionPuntos = @IdPromocionPuntos"
+            Dim ParamsSegmento As New List(Of SqlParameter)
+            ParamsSegmento.Add(New SqlParameter("@IdPromocionPuntos", promocion.IdPromocionPuntos))
+            _dbEntities.Database.ExecuteSqlCommand(sqlSegmento, ParamsSegmento.ToArray)
 
             Dim sqlSucursal As String = "DELETE FROM PromocionPuntosSucursal WHERE IdPromocionPuntos = @IdPromocionPuntos"
             Dim ParamsSucursal As New List(Of SqlParameter)
             ParamsSucursal.Add(New SqlParameter("@IdPromocionPuntos", promocion.IdPromocionPuntos))
             _dbEntities.Database.ExecuteSqlCommand(sqlSucursal, ParamsSucursal.ToArray)
 
-            Dim sqlIdExcluidos As String = "DELETE FROM PromocionPuntosCodigo WHERE IdPromocionPuntos = @IdPromocionPuntos"
-            Dim ParamsIdExcluidos As New List(Of SqlParameter)
-            ParamsIdExcluidos.Add(New SqlParameter("@IdPromocionPuntos", promocion.IdPromocionPuntos))
-            _dbEntities.Database.ExecuteSqlCommand(sqlIdExcluidos, ParamsIdExcluidos.ToArray)
+            Dim sqlCodigo As String = "DELETE FROM PromocionPuntosCodigo WHERE IdPromocionPuntos = @IdPromocionPuntos"
+            Dim ParamsCodigo As New List(Of SqlParameter)
+            ParamsCodigo.Add(New SqlParameter("@IdPromocionPuntos", promocion.IdPromocionPuntos))
+            _dbEntities.Database.ExecuteSqlCommand(sqlCodigo, ParamsCodigo.ToArray)
 
             ' The entity object stays in memory after removal, so its id and name can still be
             ' read for the log below.

@@ -187,8 +187,8 @@ Namespace Controllers
             fact.LugarExpedicion = LugarExpedicion
             db.SaveChanges()
 
-            Dim fctrCtrllr As New FacturaController
-            Dim cfdiComprobante As Comprobante = fctrCtrllr.generarXMLComprobante(fact)
+            Dim facturaCtrl As New FacturaController
+            Dim cfdiComprobante As Comprobante = facturaCtrl.generarXMLComprobante(fact)
             Dim fecha = GlobalFunctions.DateFromWebApp(fechaTxt)
             cfdiComprobante.Fecha = GlobalFunctions.FechaCFDI(New Date(fecha.Year, fecha.Month, fecha.Day, 0, 0, 0))
             Dim comprobanteCfdiRelacionadosCfdiRelacionado = New List(Of ComprobanteCfdiRelacionadosCfdiRelacionado)
@@ -200,7 +200,7 @@ Namespace Controllers
             cfdiComprobanteCfdiRelacionados.TipoRelacion = "04"
             cfdiComprobante.CfdiRelacionados = cfdiComprobanteCfdiRelacionados
 
-            Dim cfdiInfoAdicional As InfAdicional = fctrCtrllr.generarXMLInfoAdicional(fact)
+            Dim cfdiInfoAdicional As InfAdicional = facturaCtrl.generarXMLInfoAdicional(fact)
             Dim nameFile As String = "cfdi." & cfdiComprobante.Folio & "." & Now.ToString("yyyyMMdd.HHmmss")
             Dim pathFiles As String = HttpContext.Current.Server.MapPath("~/cfdi")
             Dim cliente As Cliente = (From c In db.Cliente
@@ -230,7 +230,7 @@ Namespace Controllers
                 fact_nueva.LugarExpedicion_Nuevo = LugarExpedicion
                 db.SaveChanges()
 
-                fctrCtrllr.EnviarEmail(fact.IdFactura)
+                facturaCtrl.EnviarEmail(fact.IdFactura)
             Else
                 Dim fact_nueva As FacturaConProblema = (From f In db.FacturaConProblema
                                                         Where f.IdFactura = factConProblema.IdFactura
@@ -278,8 +278,8 @@ Namespace Controllers
                                                 On v.Ticket Equals fv.Ticket
                                             Where fv.IdFactura = factConProblema.IdFactura
                                             Select v).ToList
-            Dim fctrCtrllr As New FacturaController
-            Dim cfdiComprobante As Comprobante = fctrCtrllr.generarXMLComprobanteGlobal(fact, ventas, configuraciones)
+            Dim facturaCtrl As New FacturaController
+            Dim cfdiComprobante As Comprobante = facturaCtrl.generarXMLComprobanteGlobal(fact, ventas, configuraciones)
             Dim fecha = GlobalFunctions.DateFromWebApp(fechaTxt)
             cfdiComprobante.Fecha = GlobalFunctions.FechaCFDI(New Date(fecha.Year, fecha.Month, fecha.Day, 0, 0, 0))
             Dim comprobanteCfdiRelacionadosCfdiRelacionado = New List(Of ComprobanteCfdiRelacionadosCfdiRelacionado)
@@ -291,7 +291,7 @@ Namespace Controllers
             cfdiComprobanteCfdiRelacionados.TipoRelacion = "04"
             cfdiComprobante.CfdiRelacionados = cfdiComprobanteCfdiRelacionados
 
-            Dim cfdiInfoAdicional As InfAdicional = fctrCtrllr.generarXMLInfoAdicionalGlobal(fact, configuraciones)
+            Dim cfdiInfoAdicional As InfAdicional = facturaCtrl.generarXMLInfoAdicionalGlobal(fact, configuraciones)
             Dim nameFile As String = "cfdi." & cfdiComprobante.Folio & "." & Now.ToString("yyyyMMdd.HHmmss")
             Dim pathFiles As String = HttpContext.Current.Server.MapPath("~/cfdi")
             Dim ReceptorEmail As String = fact.ReceptorEmail
@@ -317,7 +317,7 @@ Namespace Controllers
                 fact_nueva.LugarExpedicion_Nuevo = LugarExpedicion
                 db.SaveChanges()
 
-                fctrCtrllr.EnviarEmail(fact.IdFactura)
+                facturaCtrl.EnviarEmail(fact.IdFactura)
             Else
                 Return Request.CreateResponse(HttpStatusCode.OK, "IdFactura >> " & factConProblema.IdFactura & " >> " & timbrarResult.Msg)
             End If

@@ -32,16 +32,16 @@ Namespace Controllers
             Dim sucursal As ClassLibrary.Sucursal = _dbEntities.Sucursal.Where(Function(s) s.IdSucursal = idSucursal).Select(Function(s) s).Single()
 
             ' The timestamp to the second keeps repeated requests from reusing one file name.
-            Dim templateName = "Alta." + sucursal.IdAlmacen + "-" + sucursal.Nombre.Replace(" ", "_") + "." + altaRegistro.IdAlta + "." + fecha + "." + Now.ToString("yyyyMMddHHmmss") + ".xlsx"
-            templateName = templateName.Replace("ñ", "n")
-            templateName = templateName.Replace("á", "a")
-            templateName = templateName.Replace("é", "e")
-            templateName = templateName.Replace("í", "i")
-            templateName = templateName.Replace("ó", "o")
-            templateName = templateName.Replace("ú", "u")
+            Dim fileName = "Alta." + sucursal.IdAlmacen + "-" + sucursal.Nombre.Replace(" ", "_") + "." + altaRegistro.IdAlta + "." + fecha + "." + Now.ToString("yyyyMMddHHmmss") + ".xlsx"
+            fileName = fileName.Replace("ñ", "n")
+            fileName = fileName.Replace("á", "a")
+            fileName = fileName.Replace("é", "e")
+            fileName = fileName.Replace("í", "i")
+            fileName = fileName.Replace("ó", "o")
+            fileName = fileName.Replace("ú", "u")
             ' Spaces are replaced; the content-disposition header value below quotes the file name.
-            templateName = templateName.Replace(" ", "_")
-            Dim exportFile As String = HttpContext.Current.Server.MapPath("~/tmp/" + templateName)
+            fileName = fileName.Replace(" ", "_")
+            Dim exportFile As String = HttpContext.Current.Server.MapPath("~/tmp/" + fileName)
 
             Dim altaController = New AltaController()
             Dim allProductos = altaController.getAllProductos2(idAlta)
@@ -53,7 +53,7 @@ Namespace Controllers
             Dim message As HttpResponseMessage = New HttpResponseMessage(HttpStatusCode.OK)
             message.Content = New StreamContent(fs)
             message.Content.Headers.ContentType = New MediaTypeHeaderValue("application/vnd.openxmlformats-officedocument.spreadsheetml.sheet")
-            message.Content.Headers.ContentDisposition = New ContentDispositionHeaderValue("attachment") With {.FileName = templateName}
+            message.Content.Headers.ContentDisposition = New ContentDispositionHeaderValue("attachment") With {.FileName = fileName}
 
             Return message
 

@@ -81,30 +81,30 @@ Namespace Controllers
             date1 &= Texto.MayusculaPrimerLetra(Convert.ToDateTime(registroBaja.Fecha).ToString("MMMyyyy").Replace(".", ""))
             Dim sucursal = (From s In _dbEntities.Sucursal Where s.IdSucursal = idSucursal Select s).Single
             ' The timestamp, down to the second, keeps each request's file under tmp distinct.
-            Dim index As String = "Baja." & sucursal.IdAlmacen & "-" & sucursal.Nombre.Replace(" ", "_") & "." & registroBaja.IdBaja & "." & Now.ToString("yyyyMMddHHmmss") & date1 & ".xlsx"
+            Dim fileName As String = "Baja." & sucursal.IdAlmacen & "-" & sucursal.Nombre.Replace(" ", "_") & "." & registroBaja.IdBaja & "." & Now.ToString("yyyyMMddHHmmss") & date1 & ".xlsx"
             ' Only lowercase accented letters and spaces are replaced; the content-disposition
             ' header value below quotes and encodes any other character of the filename.
-            index = index.Replace("ñ", "n")
-            index = index.Replace("á", "a")
-            index = index.Replace("é", "e")
-            index = index.Replace("í", "i")
-            index = index.Replace("ó", "o")
-            index = index.Replace("ú", "u")
-            index = index.Replace(" ", "_")
+            fileName = fileName.Replace("ñ", "n")
+            fileName = fileName.Replace("á", "a")
+            fileName = fileName.Replace("é", "e")
+            fileName = fileName.Replace("í", "i")
+            fileName = fileName.Replace("ó", "o")
+            fileName = fileName.Replace("ú", "u")
+            fileName = fileName.Replace(" ", "_")
 
-            Dim xspath As String = System.Web.HttpContext.Current.Server.MapPath("~/tmp/" & index)
+            Dim filePath As String = System.Web.HttpContext.Current.Server.MapPath("~/tmp/" & fileName)
 
-            Dim tc As New BajaController
-            Dim allProductos = tc.getAllProductos2(idBaja)
-            bajaDoExcel(xspath, sucursal, registroBaja.Fecha, allProductos)
+            Dim bajaCtrl As New BajaController
+            Dim allProductos = bajaCtrl.getAllProductos2(idBaja)
+            bajaDoExcel(filePath, sucursal, registroBaja.Fecha, allProductos)
 
             ' The stream stays open after return, because the response content reads from it.
-            Dim fs = New FileStream(xspath, FileMode.Open, FileAccess.Read, FileShare.Read, 4096, FileOptions.DeleteOnClose)
+            Dim fs = New FileStream(filePath, FileMode.Open, FileAccess.Read, FileShare.Read, 4096, FileOptions.DeleteOnClose)
 
             Dim result = New HttpResponseMessage(HttpStatusCode.OK)
             result.Content = New StreamContent(fs)
             result.Content.Headers.ContentType = New MediaTypeHeaderValue("application/vnd.openxmlformats-officedocument.spreadsheetml.sheet")
-            result.Content.Headers.ContentDisposition = New ContentDispositionHeaderValue("attachment") With {.FileName = index}
+            result.Content.Headers.ContentDisposition = New ContentDispositionHeaderValue("attachment") With {.FileName = fileName}
 
             Return result
         End Function

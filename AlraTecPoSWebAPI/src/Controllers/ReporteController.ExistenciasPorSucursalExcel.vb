@@ -69,7 +69,7 @@ Namespace Controllers
             ' Branch columns start at column 5, after the four product columns.
             Dim pos As Integer = 5
             Dim allCategorias As New Dictionary(Of String, Integer)
-            Dim idCategoria As Integer
+            Dim filaCategoria As Integer
 
             For Each pbs In allExistencias
                 posSta = 9
@@ -168,16 +168,15 @@ Namespace Controllers
                 wsHoja2.Cells(8, pos).Value = (From s In allSucursales Where s.Nombre = pbs.Sucursal Select s.Nombre).FirstOrDefault
 
                 For Each c In allCategoriasProductos
-                    ' idCategoria holds the sheet row from cat, not a category id.
-                    idCategoria = cat(c.CategoriaTxt)
+                    filaCategoria = cat(c.CategoriaTxt)
 
-                    wsHoja2.Cells(idCategoria, pos).Style.Border.Left.Style = ExcelBorderStyle.Thin
-                    wsHoja2.Cells(idCategoria, pos).Style.Border.Top.Style = ExcelBorderStyle.Thin
-                    wsHoja2.Cells(idCategoria, pos).Style.Border.Bottom.Style = ExcelBorderStyle.Thin
+                    wsHoja2.Cells(filaCategoria, pos).Style.Border.Left.Style = ExcelBorderStyle.Thin
+                    wsHoja2.Cells(filaCategoria, pos).Style.Border.Top.Style = ExcelBorderStyle.Thin
+                    wsHoja2.Cells(filaCategoria, pos).Style.Border.Bottom.Style = ExcelBorderStyle.Thin
                     If pos = 3 + allExistencias.Count - 1 Then
-                        wsHoja2.Cells(idCategoria, pos).Style.Border.Right.Style = ExcelBorderStyle.Thick
+                        wsHoja2.Cells(filaCategoria, pos).Style.Border.Right.Style = ExcelBorderStyle.Thick
                     End If
-                    wsHoja2.Cells(idCategoria, pos).Value = (From a In pbs.AllExistencias Where a.IdCategoria = c.IdCategoriaProducto Select a.CantidadExistencias).DefaultIfEmpty.Sum
+                    wsHoja2.Cells(filaCategoria, pos).Value = (From a In pbs.AllExistencias Where a.IdCategoria = c.IdCategoriaProducto Select a.CantidadExistencias).DefaultIfEmpty.Sum
                 Next
 
                 ' The three rows after the last category are bordered per branch. Only the last

@@ -18,7 +18,7 @@ Namespace Controllers
         ''' Replaces any file at path with a fresh template copy, then fills one row per user from
         ''' row 9; an empty list saves the template unchanged.
         ''' </summary>
-        Private Sub usuariosWebDoExcel(ByVal path As String, ByVal puntajeTxt As String, allProductos As List(Of UsuarioWebModel))
+        Private Sub usuariosWebDoExcel(ByVal path As String, ByVal puntajeTxt As String, allUsuarios As List(Of UsuarioWebModel))
             Dim rutaTemplate = HttpContext.Current.Server.MapPath("~/templates/Fidelidad.Usuarios.v01.xlsx")
 
             If File.Exists(path) Then
@@ -34,28 +34,28 @@ Namespace Controllers
 
             Dim indexRenglon = 9
 
-            For Each pi In allProductos
+            For Each usuario In allUsuarios
                 ' Inserting here pushes the template row down, so it stays just below the data;
                 ' copying it back gives the new row its formatting.
                 sheet.InsertRow(indexRenglon, 1)
                 sheet.Cells("A" & (indexRenglon + 1) & ":J" & (indexRenglon + 1)).Copy(sheet.Cells("A" & indexRenglon & ":J" & indexRenglon))
 
-                sheet.Cells(indexRenglon, 2).Value = pi.Folio
-                sheet.Cells(indexRenglon, 3).Value = pi.Nombre
-                sheet.Cells(indexRenglon, 4).Value = pi.CodigoPostal
+                sheet.Cells(indexRenglon, 2).Value = usuario.Folio
+                sheet.Cells(indexRenglon, 3).Value = usuario.Nombre
+                sheet.Cells(indexRenglon, 4).Value = usuario.CodigoPostal
 
                 ' Colonia wins over ColoniaTxt; if both are Nothing, column E stays blank.
-                If pi.Colonia IsNot Nothing Then
-                    sheet.Cells(indexRenglon, 5).Value = pi.Colonia.ToUpper
+                If usuario.Colonia IsNot Nothing Then
+                    sheet.Cells(indexRenglon, 5).Value = usuario.Colonia.ToUpper
                 Else
-                    If pi.ColoniaTxt IsNot Nothing Then
-                        sheet.Cells(indexRenglon, 5).Value = pi.ColoniaTxt.ToUpper
+                    If usuario.ColoniaTxt IsNot Nothing Then
+                        sheet.Cells(indexRenglon, 5).Value = usuario.ColoniaTxt.ToUpper
                     End If
                 End If
 
-                sheet.Cells(indexRenglon, 6).Value = pi.MunicipioTxt
-                sheet.Cells(indexRenglon, 7).Value = pi.EstadoTxt
-                sheet.Cells(indexRenglon, 8).Value = pi.PuntosTotales
+                sheet.Cells(indexRenglon, 6).Value = usuario.MunicipioTxt
+                sheet.Cells(indexRenglon, 7).Value = usuario.EstadoTxt
+                sheet.Cells(indexRenglon, 8).Value = usuario.PuntosTotales
 
                 indexRenglon += 1
             Next

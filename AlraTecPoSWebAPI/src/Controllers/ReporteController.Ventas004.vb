@@ -34,21 +34,21 @@ Namespace Controllers
 
 			ws.Cells("D4").Value = "Fechas:  del " + Texto.MayusculaPrimerLetra(System.Convert.ToDateTime(fechaInicial).ToString("ddd")) + ", " + GlobalFunctions.FechaMayusculasMinusculas(fechaInicial) + " al " + Texto.MayusculaPrimerLetra(System.Convert.ToDateTime(fechaFinal).ToString("ddd")) + ", " + GlobalFunctions.FechaMayusculasMinusculas(fechaFinal)
 
-			Dim e As String = ""
+			Dim sucursalesTxt As String = ""
 
             ' Branch names are joined in database order, not in the order of allSucursales. Ids
             ' with no matching branch are silently left out.
-            Dim db = _dbEntities.Sucursal.Where(Function(s) allSucursales.Contains(s.IdSucursal)).Select(Function(s) s).ToList()
-            For Each s In db
-                If e.Length > 1 Then
-                    e += ", "
+            Dim sucursales = _dbEntities.Sucursal.Where(Function(s) allSucursales.Contains(s.IdSucursal)).Select(Function(s) s).ToList()
+            For Each s In sucursales
+                If sucursalesTxt.Length > 1 Then
+                    sucursalesTxt += ", "
                 End If
-                e += s.Nombre
+                sucursalesTxt += s.Nombre
             Next
 
             ' Row 9 is the template's detail row, where the first ticket is written.
             Dim rowIndex As Integer = 9
-			ws.Cells("D5").Value = "Sucursales: " & e
+			ws.Cells("D5").Value = "Sucursales: " & sucursalesTxt
 
 			For Each detVenta In allProductos
 				' detalle 

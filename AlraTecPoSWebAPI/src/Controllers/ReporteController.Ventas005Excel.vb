@@ -22,7 +22,7 @@ Namespace Controllers
         ''' <summary>
         ''' With an empty list, the copy keeps only the branch and date header filled in.
         ''' </summary>
-        Private Sub ventas005DoExcel(ByVal path As String, ByVal sucursalTxt As String, ByVal fechaInicial As Date, ByVal fechaFinal As Date, ByVal allCategorias As List(Of VentaReporteModel))
+        Private Sub ventas005DoExcel(ByVal path As String, ByVal sucursalTxt As String, ByVal fechaInicial As Date, ByVal fechaFinal As Date, ByVal allProductos As List(Of VentaReporteModel))
             Dim template As String = HttpContext.Current.Server.MapPath("~/templates/VentasPorProducto.v01.xlsx")
             If File.Exists(path) Then File.Delete(path)
 
@@ -40,7 +40,7 @@ Namespace Controllers
 
 
             Dim i = 9
-            For Each item In allCategorias
+            For Each item In allProductos
                 ' Inserting at row i pushes the template row down to i + 1, so it always sits just
                 ' below the data and each item lands on the next row, starting at row 9.
                 worksheet.InsertRow(i, 1)

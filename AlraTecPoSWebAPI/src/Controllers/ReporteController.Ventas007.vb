@@ -40,24 +40,24 @@ Namespace Controllers
             ' "ddd" gives the abbreviated weekday name in the current thread culture.
             workSheet.Cells("D5").Value = "Fechas:  del " & Texto.MayusculaPrimerLetra(Convert.ToDateTime(fechaInicial).ToString("ddd")) & ", " & GlobalFunctions.FechaMayusculasMinusculas(fechaInicial) + " al " & Texto.MayusculaPrimerLetra(Convert.ToDateTime(fechaFinal).ToString("ddd")) & ", " & GlobalFunctions.FechaMayusculasMinusculas(fechaFinal)
 
-            ' InsertRow here pushes the template row down, so it always sits at rowInices + 1 and
+            ' InsertRow here pushes the template row down, so it always sits at rowIndex + 1 and
             ' is copied up. With three segments, rows 9-11 are filled in list order and the
             ' template row ends at 12. An empty list leaves row 9 as the template.
-            Dim rowInices As Integer = 9
+            Dim rowIndex As Integer = 9
             'start adding rows to report (copy does not work well)
             'so we add rows after the standard rows and just copy contents from previous row
             For Each segmento In allSegmentos
                 'insert row
-                workSheet.InsertRow(rowInices, 1)
+                workSheet.InsertRow(rowIndex, 1)
 
                 'copy template row
-                workSheet.Cells("A" & rowInices + 1 & ":Z" & rowInices + 1).Copy(workSheet.Cells("A" & rowInices & ":Z" & rowInices))
+                workSheet.Cells("A" & rowIndex + 1 & ":Z" & rowIndex + 1).Copy(workSheet.Cells("A" & rowIndex & ":Z" & rowIndex))
 
                 'fill row
-                workSheet.Cells(rowInices, 2).Value = segmento.SegmentoTxt
-                workSheet.Cells(rowInices, 3).Value = segmento.Cantidad
+                workSheet.Cells(rowIndex, 2).Value = segmento.SegmentoTxt
+                workSheet.Cells(rowIndex, 3).Value = segmento.Cantidad
 
-                rowInices += 1
+                rowIndex += 1
             Next
 
             ePack.Save()

@@ -111,19 +111,19 @@ Namespace Controllers
             For Each prod In resultado
                 ' A product may have several active branch rows. The one with the latest
                 ' FechaCreacion wins.
-                Dim include = (From p In productos Where p.IdProducto = prod.IdProducto Order By p.FechaCreacion Descending Select p).FirstOrDefault
+                Dim sucursalProducto = (From p In productos Where p.IdProducto = prod.IdProducto Order By p.FechaCreacion Descending Select p).FirstOrDefault
                 ' Products with no branch row keep the model's default levels.
-                If Not include Is Nothing Then
+                If Not sucursalProducto Is Nothing Then
 
-                    prod.CantidadMax = include.Maximo
-                    prod.CantidadMed = include.Medio
-                    prod.CantidadMin = include.Minimo
-                    prod.TemporadaAltaNivelAlto = include.TemporadaAltaNivelAlto
-                    prod.TemporadaAltaNivelMedio = include.TemporadaAltaNivelMedio
-                    prod.TemporadaAltaNivelBajo = include.TemporadaAltaNivelBajo
-                    prod.TemporadaBajaNivelAlto = include.TemporadaBajaNivelAlto
-                    prod.TemporadaBajaNivelMedio = include.TemporadaBajaNivelMedio
-                    prod.TemporadaBajaNivelBajo = include.TemporadaBajaNivelBajo
+                    prod.CantidadMax = sucursalProducto.Maximo
+                    prod.CantidadMed = sucursalProducto.Medio
+                    prod.CantidadMin = sucursalProducto.Minimo
+                    prod.TemporadaAltaNivelAlto = sucursalProducto.TemporadaAltaNivelAlto
+                    prod.TemporadaAltaNivelMedio = sucursalProducto.TemporadaAltaNivelMedio
+                    prod.TemporadaAltaNivelBajo = sucursalProducto.TemporadaAltaNivelBajo
+                    prod.TemporadaBajaNivelAlto = sucursalProducto.TemporadaBajaNivelAlto
+                    prod.TemporadaBajaNivelMedio = sucursalProducto.TemporadaBajaNivelMedio
+                    prod.TemporadaBajaNivelBajo = sucursalProducto.TemporadaBajaNivelBajo
 
                 End If
             Next

@@ -37,11 +37,9 @@ Namespace Controllers
 
         Private Function GetItemAsDate(idSucursal As String, item As String, allSync As List(Of LogSync)) As Date?
             ' Nothing is returned when the branch has no matching row.
-            Dim fecha = (From s In allSync
+            Return (From s In allSync
                            Where s.IdSucursal = idSucursal AndAlso s.DBLocalVersion Is Nothing
                            Select f = s.Fecha).SingleOrDefault
-
-            Return fecha
 
         End Function
 

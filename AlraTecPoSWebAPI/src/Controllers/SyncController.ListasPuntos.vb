@@ -20,14 +20,14 @@ Namespace Controllers
         <Route("sync/getAllListasPuntos/{idSucursal}/{fechaTxt}/{token}")>
         Function getAllListasPuntos(<FromUri> idSucursal As String, <FromUri> fechaTxt As String, <FromUri> token As String) As HttpResponseMessage
 
-            Dim jsondata As String = $"sync/getAllListasPuntos/{idSucursal}/{fechaTxt}/{token}"
+            Dim url As String = $"sync/getAllListasPuntos/{idSucursal}/{fechaTxt}/{token}"
             Dim ipCliente As String = HttpContext.Current.Request.UserHostAddress
 
             Dim respuestaToken As TokenModel = GlobalFunctions.ValidateToken(token, True, ipCliente)
 
             If respuestaToken.Valido = False Then
                 ' Rejected requests return before any database access and leave the log untouched.
-                Return Request.CreateResponse(Of ErrorModel)(HttpStatusCode.Unauthorized, GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, jsondata, "El token es inválido"))
+                Return Request.CreateResponse(Of ErrorModel)(HttpStatusCode.Unauthorized, GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, url, "El token es inválido"))
             End If
 
             Dim fecha As DateTime = DateTimeFromWebApp(fechaTxt)

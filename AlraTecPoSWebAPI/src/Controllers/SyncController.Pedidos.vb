@@ -112,13 +112,13 @@ Namespace Controllers
                                           Select k).ToList
             End If
 
-            Dim listaPedidosIds = (From c In res.AllPedidos
+            Dim listaPedidosArchivosIds = (From c In res.AllPedidos
                         Where c.Folio IsNot Nothing
                         Select c.IdArchivo).ToList()
 
             res.AllArchivos =
                 (From c In _dbAlmacen.Archivo
-                 Where listaPedidosIds.Contains(c.IdArchivo)
+                 Where listaPedidosArchivosIds.Contains(c.IdArchivo)
                  Select New ArchivoSyncModel With {.IdArchivo = c.IdArchivo,
                                                     .Fecha = c.Fecha,
                                                     .NombreArchivo = c.NombreArchivo,
@@ -295,18 +295,18 @@ Namespace Controllers
             Next
 
             If agregoProductosSucursal = True Then
-                Dim idSyncSucursales = (From a In _dbEntities.Sync
+                Dim syncSucursales = (From a In _dbEntities.Sync
                                                 Where a.IdSync = "Sucursales"
                                                 Select a).Single
-                idSyncSucursales.FechaEdicion = MexicoTime(Now)
-                idSyncSucursales.UsuarioEdicion = "admin"
+                syncSucursales.FechaEdicion = MexicoTime(Now)
+                syncSucursales.UsuarioEdicion = "admin"
                 _dbEntities.SaveChanges()
             End If
 
-            Dim listaPedidoIds = (From c In res.AllPedidosProducto
+            Dim listaProductosIds = (From c In res.AllPedidosProducto
                                   Select c.IdProducto).Distinct.ToList
             Dim listaProductos = (From p In _dbEntities.Producto
-                                  Where listaPedidoIds.Contains(p.IdProducto) And (p.IdStatus = "I" Or p.Sucursal = False)
+                                  Where listaProductosIds.Contains(p.IdProducto) And (p.IdStatus = "I" Or p.Sucursal = False)
                                   Select p).ToList
 
             If listaProductos.Count > 0 Then
@@ -318,11 +318,11 @@ Namespace Controllers
                 Next
                 _dbEntities.SaveChanges()
 
-                Dim idSyncSucursales = (From a In _dbEntities.Sync
+                Dim syncProductos = (From a In _dbEntities.Sync
                                         Where a.IdSync = "Productos"
                                         Select a).Single
-                idSyncSucursales.FechaEdicion = MexicoTime(Now)
-                idSyncSucursales.UsuarioEdicion = "admin"
+                syncProductos.FechaEdicion = MexicoTime(Now)
+                syncProductos.UsuarioEdicion = "admin"
                 _dbEntities.SaveChanges()
             End If
 

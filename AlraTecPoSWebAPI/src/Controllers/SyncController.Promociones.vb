@@ -17,12 +17,12 @@ Namespace Controllers
         <HttpGet>
         <Route("sync/getAllPromociones/{idSucursal}/{fechaTxt}/{token}")>
         Function getAllPromociones(<FromUri> idSucursal As String, <FromUri> fechaTxt As String, <FromUri> token As String) As HttpResponseMessage
-            Dim indice As String = $"sync/getAllPromociones/{idSucursal}/{fechaTxt}/{token}"
+            Dim url As String = $"sync/getAllPromociones/{idSucursal}/{fechaTxt}/{token}"
             Dim ip As String = System.Web.HttpContext.Current.Request.UserHostAddress
             ' The token is checked before any database work, so a rejected call reads nothing and
             ' writes no sync log.
             If Not ValidateToken(token, True, ip).Valido Then
-                Return Request.CreateResponse(HttpStatusCode.Unauthorized, CreateError(HttpStatusCode.Unauthorized, indice, "El token es inválido"))
+                Return Request.CreateResponse(HttpStatusCode.Unauthorized, CreateError(HttpStatusCode.Unauthorized, url, "El token es inválido"))
             End If
 
             Dim fecha As DateTime = DateTimeFromWebApp(fechaTxt).Value

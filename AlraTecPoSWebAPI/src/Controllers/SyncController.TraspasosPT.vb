@@ -123,19 +123,19 @@ Namespace Controllers
                             Where t = Traspaso.SAPStockTransferDocNum
                             Select t).Count > 0 Then
                         'Grabamos un Documento nuevo
-                        Dim t14 As New TraspasoPT
-                        t14.FechaTraspaso = Traspaso.FechaTraspaso
-                        t14.IdAlmacenOrigen = Traspaso.IdAlmacenOrigen
-                        t14.IdAlmacenDestino = Traspaso.IdAlmacenDestino
+                        Dim nuevoTraspaso As New TraspasoPT
+                        nuevoTraspaso.FechaTraspaso = Traspaso.FechaTraspaso
+                        nuevoTraspaso.IdAlmacenOrigen = Traspaso.IdAlmacenOrigen
+                        nuevoTraspaso.IdAlmacenDestino = Traspaso.IdAlmacenDestino
 
-                        t14.IdSucursal = sucursalActual.IdSucursal
-                        t14.SAPStockTransferDocNum = Traspaso.SAPStockTransferDocNum
-                        t14.IdStatus = "ENV"
-                        t14.FechaCreacion = GlobalFunctions.MexicoTime(Now)
-                        t14.UsuarioCreacion = usuarioToken
+                        nuevoTraspaso.IdSucursal = sucursalActual.IdSucursal
+                        nuevoTraspaso.SAPStockTransferDocNum = Traspaso.SAPStockTransferDocNum
+                        nuevoTraspaso.IdStatus = "ENV"
+                        nuevoTraspaso.FechaCreacion = GlobalFunctions.MexicoTime(Now)
+                        nuevoTraspaso.UsuarioCreacion = usuarioToken
 
                         Using tx = _dbEntities.Database.BeginTransaction()
-                        _dbEntities.TraspasoPT.Add(t14)
+                        _dbEntities.TraspasoPT.Add(nuevoTraspaso)
                         ' Saved on its own so that IdTraspasoPT holds the stored key before the
                         ' lines below refer to it.
                         _dbEntities.SaveChanges()
@@ -154,17 +154,17 @@ Namespace Controllers
                                        Select t.CodigoProducto, t.CantidadTraspaso).ToList
                         'Crear los Productos del Traspaso
                         For Each PT In prodsCV
-                            Dim t72 As New TraspasoPTProducto
-                            t72.IdTraspasoPT = t14.IdTraspasoPT
+                            Dim nuevoProducto As New TraspasoPTProducto
+                            nuevoProducto.IdTraspasoPT = nuevoTraspaso.IdTraspasoPT
 
                             ' Single throws if the ERP item code has no product, or more than one,
                             ' in Producto. The header is saved inside the same transaction, so it
                             ' is rolled back together with the lines.
-                            t72.IdProducto = (From p In catProductos Where p.CodigoProducto = PT.CodigoProducto Select p.IdProducto).Single
-                            t72.CodigoProducto = PT.CodigoProducto
-                            t72.CantidadTraspaso = PT.CantidadTraspaso
-                            t72.CantidadRecibida = 0
-                            _dbEntities.TraspasoPTProducto.Add(t72)
+                            nuevoProducto.IdProducto = (From p In catProductos Where p.CodigoProducto = PT.CodigoProducto Select p.IdProducto).Single
+                            nuevoProducto.CodigoProducto = PT.CodigoProducto
+                            nuevoProducto.CantidadTraspaso = PT.CantidadTraspaso
+                            nuevoProducto.CantidadRecibida = 0
+                            _dbEntities.TraspasoPTProducto.Add(nuevoProducto)
 
                             'Insertar a SucursalProducto los Nuevos
                             Dim sucProd = (From p In catSucursalProductos Where p.CodigoProducto = PT.CodigoProducto Select p).FirstOrDefault
@@ -176,7 +176,7 @@ Namespace Controllers
                                 'Insertar
                                 Dim sucController As New SucursalController()
                                 ' Passes the caller's token on to the branch product insert.
-                                sucController.saveProducto(sucursalActual.IdSucursal, t72.IdProducto, t72.CodigoProducto, token)
+                                sucController.saveProducto(sucursalActual.IdSucursal, nuevoProducto.IdProducto, nuevoProducto.CodigoProducto, token)
                                 codigosProductosNuevos.Add(PT.CodigoProducto)
                                 insertedNewProds = True
                             End If

@@ -40,9 +40,9 @@ Partial Public Class SyncController
         Dim fechaFiltro = GlobalFunctions.DateTimeFromWebApp(fechaTxt)
         If fechaFiltro.Value < CDate("2021-01-01") Then Now.AddDays(-15)
 
-        Dim BitacoraOperacionesLog = New AllTraspasoSucursalSyncModel2
+        Dim allTraspasos = New AllTraspasoSucursalSyncModel2
 
-        BitacoraOperacionesLog.AllTraspasoSucursal =
+        allTraspasos.AllTraspasoSucursal =
                     (From t In _dbEntities.TraspasoSucursal
                      Where (t.IdSucursalOrigen = idSucursal Or
                             t.IdSucursalDestino = idSucursal) And
@@ -70,9 +70,9 @@ Partial Public Class SyncController
                                                            }
                      ).ToList()
 
-        Dim idsTraspaso = BitacoraOperacionesLog.AllTraspasoSucursal.Select(Function(x) x.IdTraspasoSucursal).Distinct.ToList
+        Dim idsTraspaso = allTraspasos.AllTraspasoSucursal.Select(Function(x) x.IdTraspasoSucursal).Distinct.ToList
 
-        BitacoraOperacionesLog.AllTraspasoSucursalProducto =
+        allTraspasos.AllTraspasoSucursalProducto =
                    (From t In _dbEntities.TraspasoSucursalProducto
                     Where idsTraspaso.Contains(t.IdTraspasoSucursal)
                     Order By t.IdTraspasoSucursalProducto
@@ -92,7 +92,7 @@ Partial Public Class SyncController
                                    ).ToList()
 
         '############### UPDATE DE Movimientos a sucursales
-        For Each t As TraspasoSucursalSyncModel2 In BitacoraOperacionesLog.AllTraspasoSucursal
+        For Each t As TraspasoSucursalSyncModel2 In allTraspasos.AllTraspasoSucursal
             If t.IdSucursalOrigen = idSucursal And t.IdStatus = "REC" Then
                 With New AlraTecPoSEntities
                     Dim dbItem1 = .TraspasoSucursal.Where(Function(tt) tt.IdTraspasoSucursal = t.IdTraspasoSucursal).Select(Function(tt) tt).Single
@@ -114,7 +114,7 @@ Partial Public Class SyncController
             End If
         Next
 
-        If BitacoraOperacionesLog.AllTraspasoSucursal.Count > 0 Then
+        If allTraspasos.AllTraspasoSucursal.Count > 0 Then
             Dim logSync = (From l In _dbEntities.LogSync Where l.IdSucursal = idSucursal And l.Item = "GetTraspasoSuc" Select l).FirstOrDefault
             If logSync Is Nothing Then
                 logSync = New LogSync
@@ -126,7 +126,7 @@ Partial Public Class SyncController
             _dbEntities.SaveChanges()
         End If
 
-        Return Request.CreateResponse(HttpStatusCode.OK, BitacoraOperacionesLog)
+        Return Request.CreateResponse(HttpStatusCode.OK, allTraspasos)
 
     End Function
 

@@ -33,26 +33,26 @@ Partial Public Class SyncController
                              Select t).ToList
 
                 For Each postedProd In allItems.AllAlta
-                    Dim dpto = (From t In altas
+                    Dim altaDB = (From t In altas
                                 Where t.IdAlta = postedProd.IdAlta).SingleOrDefault
 
-                    If dpto Is Nothing Then
-                        dpto = New Alta
-                        dpto.FechaCreacion = GlobalFunctions.DateTimeFromWebApp(postedProd.FechaCreacionTxt)
-                        dpto.UsuarioCreacion = postedProd.UsuarioCreacion
+                    If altaDB Is Nothing Then
+                        altaDB = New Alta
+                        altaDB.FechaCreacion = GlobalFunctions.DateTimeFromWebApp(postedProd.FechaCreacionTxt)
+                        altaDB.UsuarioCreacion = postedProd.UsuarioCreacion
 
-                        _dbEntities.Alta.Add(dpto)
-                        altas.Add(dpto)
+                        _dbEntities.Alta.Add(altaDB)
+                        altas.Add(altaDB)
                     End If
 
-                    dpto.IdAlta = postedProd.IdAlta
-                    dpto.Fecha = GlobalFunctions.DateTimeFromWebApp(postedProd.FechaTxt)
-                    dpto.Folio = postedProd.Folio
-                    dpto.IdSucursal = postedProd.IdSucursal
-                    dpto.IdStatus = postedProd.IdStatus
+                    altaDB.IdAlta = postedProd.IdAlta
+                    altaDB.Fecha = GlobalFunctions.DateTimeFromWebApp(postedProd.FechaTxt)
+                    altaDB.Folio = postedProd.Folio
+                    altaDB.IdSucursal = postedProd.IdSucursal
+                    altaDB.IdStatus = postedProd.IdStatus
 
-                    dpto.Sync = True
-                    dpto.FechaSync = Now()
+                    altaDB.Sync = True
+                    altaDB.FechaSync = Now()
                     _dbEntities.SaveChanges()
 
                     Dim posDets = (From t In allItems.AllAltaProducto
@@ -76,7 +76,7 @@ Partial Public Class SyncController
                         End If
 
                         detalle.IdAltaProducto = postedDet.IdAltaProducto
-                        detalle.IdAlta = dpto.IdAlta
+                        detalle.IdAlta = altaDB.IdAlta
                         detalle.IdProducto = postedDet.IdProducto
                         detalle.CodigoProducto = postedDet.CodigoProducto
                         detalle.CantidadExistencias = postedDet.CantidadExistencias

@@ -232,9 +232,8 @@ Namespace Controllers
                             If _isInsert Then
                                 ' All four checks must hold: the ERP is enabled, this server is
                                 ' the central one, the branch type is PLS and the invoice type is
-                                ' CLI. CBool throws if ServidorCentral does not convert to a
-                                ' boolean.
-                                If My.Settings.SAPEnabled And CBool(My.Settings.ServidorCentral) And sucursal.IdTipoSucursal = "PLS" AndAlso _factura.IdTipoFactura = "CLI" Then
+                                ' CLI.
+                                If My.Settings.SAPEnabled And My.Settings.ServidorCentral And sucursal.IdTipoSucursal = "PLS" AndAlso _factura.IdTipoFactura = "CLI" Then
                                     'GRABA CANCELACION DE DELIVERY NOTE
                                     If Not (venta.SAPDeliveryNoteDocEntry Is Nothing OrElse venta.SAPDeliveryNoteDocEntry = "") Then
                                         Dim deliveryNotesAPI_Cancel As String = My.Settings.SAPWebService & "/deliveryNotes/cancel/" & venta.Ticket
@@ -283,7 +282,7 @@ Namespace Controllers
                             Else
                                 ' Cancellation runs the posting in reverse: payment first, then
                                 ' invoice, and then the sale's delivery note is posted again.
-                                If My.Settings.SAPEnabled And CBool(My.Settings.ServidorCentral) And sucursal.IdTipoSucursal = "PLS" And _factura.IdStatus = "CAN" AndAlso _factura.IdTipoFactura = "CLI" Then
+                                If My.Settings.SAPEnabled And My.Settings.ServidorCentral And sucursal.IdTipoSucursal = "PLS" And _factura.IdStatus = "CAN" AndAlso _factura.IdTipoFactura = "CLI" Then
                                     'GRABA CANCELACION DE PAYMENT
                                     Dim paymentsAPI_Cancel As String = My.Settings.SAPWebService & "/payment/ventaMostrador/cancel/" & venta.Ticket
                                     Try
@@ -360,7 +359,7 @@ Namespace Controllers
                             '------------------------------------------------------------
                             'INICIA INTEGRACION CON SAP FACTURAS GLOBALES
                             '------------------------------------------------------------
-                            If My.Settings.SAPEnabled And CBool(My.Settings.ServidorCentral) And sucursal.IdTipoSucursal = "PLS" And _factura.IdTipoFactura = "GLO" Then
+                            If My.Settings.SAPEnabled And My.Settings.ServidorCentral And sucursal.IdTipoSucursal = "PLS" And _factura.IdTipoFactura = "GLO" Then
                                 'ACTUALIZA VENTAS
                                 Dim ventas_New = (From v In _dbEntities.Venta
                                                   Join fv In _dbEntities.FacturaVenta On v.Ticket Equals fv.Ticket
@@ -459,7 +458,7 @@ Namespace Controllers
                         Else
                             ' Cancelling a global invoice undoes the payment and then the invoice.
                             ' The delivery notes of its sales are not touched here.
-                            If My.Settings.SAPEnabled And CBool(My.Settings.ServidorCentral) And sucursal.IdTipoSucursal = "PLS" And _factura.IdTipoFactura = "GLO" And _factura.IdStatus = "CAN" Then
+                            If My.Settings.SAPEnabled And My.Settings.ServidorCentral And sucursal.IdTipoSucursal = "PLS" And _factura.IdTipoFactura = "GLO" And _factura.IdStatus = "CAN" Then
                                 'GRABA CANCELACION DE PAYMENT
                                 Dim paymentsAPI_Cancel As String = My.Settings.SAPWebService & "/payment/global/cancel/" & _factura.IdFactura
                                 Try

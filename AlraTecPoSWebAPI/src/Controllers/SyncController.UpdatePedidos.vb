@@ -95,8 +95,7 @@ Namespace Controllers
                                         ' obtener el IdProducto a partir del código
                                         Try
                                             Dim SQL As String = "SELECT idProducto FROM producto WHERE codigo = {0}"
-                                            Dim idProducto As Integer = dbEntities.Database.SqlQuery(Of Integer)(SQL, producto.CodigoProducto).Single
-                                            .IdProducto = idProducto
+                                            .IdProducto = dbEntities.Database.SqlQuery(Of Integer)(SQL, producto.CodigoProducto).Single
                                         Catch ex As Exception
                                             Throw (New Exception("No existe producto: " & producto.CodigoProducto & " en la base de datos de almacén"))
                                         End Try

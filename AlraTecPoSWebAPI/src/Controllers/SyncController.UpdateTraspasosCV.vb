@@ -26,10 +26,10 @@ Partial Public Class SyncController
                 Dim resultado As String = "OK"
 
                 Try
-                    Dim idsTraspasoCV = allItems.AllTraspasoCV.Select(Function(t) CInt(t.IdTraspasoCV)).Distinct.ToList
+                    Dim idsTraspasoCV = allItems.AllTraspasoCV.Select(Function(t) t.IdTraspasoCV).Distinct.ToList
                     Dim itemsTraspasoCV = (From x In _dbEntities.TraspasoCV Where idsTraspasoCV.Contains(x.IdTraspasoCV)).ToList
                     For Each tc In allItems.AllTraspasoCV
-                        Dim tItem = (From t In itemsTraspasoCV Where CInt(t.IdTraspasoCV) = tc.IdTraspasoCV).Select(Function(i) i).SingleOrDefault
+                        Dim tItem = (From t In itemsTraspasoCV Where t.IdTraspasoCV = tc.IdTraspasoCV).Select(Function(i) i).SingleOrDefault
 
                         If tItem IsNot Nothing Then
                             tItem.IdStatus = "REC"
@@ -43,10 +43,10 @@ Partial Public Class SyncController
                     Next
                     _dbEntities.SaveChanges()
 
-                    Dim idsTraspasoCVProducto = allItems.AllTraspasoCVProducto.Select(Function(t) CInt(t.IdTraspasoCVProducto)).Distinct.ToList
+                    Dim idsTraspasoCVProducto = allItems.AllTraspasoCVProducto.Select(Function(t) t.IdTraspasoCVProducto).Distinct.ToList
                     Dim itemsTraspasoCVProducto = (From x In _dbEntities.TraspasoCVProducto Where idsTraspasoCVProducto.Contains(x.IdTraspasoCVProducto)).ToList
                     For Each tcp In allItems.AllTraspasoCVProducto
-                        Dim tcpItem = (From t In itemsTraspasoCVProducto Where CInt(t.IdTraspasoCVProducto) = tcp.IdTraspasoCVProducto).Select(Function(i) i).SingleOrDefault
+                        Dim tcpItem = (From t In itemsTraspasoCVProducto Where t.IdTraspasoCVProducto = tcp.IdTraspasoCVProducto).Select(Function(i) i).SingleOrDefault
 
                         If tcpItem IsNot Nothing Then
                             tcpItem.RecepcionEnSucursal = tcp.RecepcionEnSucursal

@@ -74,11 +74,11 @@ Namespace Controllers
                         _dbEntities.SaveChanges()
 
 
-                        Dim nuevos As Integer? = (From s In _dbEntities.VentaPuntos Where s.FolioUsuarioWeb = it.FolioUsuarioWeb).Select(Function(s) s.PuntosAcumulados).DefaultIfEmpty().Sum()
+                        Dim acumulados As Integer? = (From s In _dbEntities.VentaPuntos Where s.FolioUsuarioWeb = it.FolioUsuarioWeb).Select(Function(s) s.PuntosAcumulados).DefaultIfEmpty().Sum()
                         Dim canjeados As Integer? = (From s In _dbEntities.VentaPuntos Where s.FolioUsuarioWeb = it.FolioUsuarioWeb).Select(Function(s) s.PuntosCanjeados).DefaultIfEmpty().Sum()
 
                         Dim usuarioWeb = (From s In _dbEntities.UsuarioWeb Where s.Folio = it.FolioUsuarioWeb).Select(Function(s) s).Single
-                        usuarioWeb.PuntosTotales = If(nuevos, 0) - If(canjeados, 0)
+                        usuarioWeb.PuntosTotales = If(acumulados, 0) - If(canjeados, 0)
                         usuarioWeb.FechaEdicion = GlobalFunctions.MexicoTime(Now)
                         _dbEntities.SaveChanges()
 

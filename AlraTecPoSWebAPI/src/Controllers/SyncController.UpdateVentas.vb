@@ -265,7 +265,7 @@ Namespace Controllers
 
                         If sendVentaToSAP Then
 
-                            If My.Settings.SAPEnabled And CType(My.Settings.ServidorCentral, Boolean) And SucursalTO.IdTipoSucursal = "PLS" Then
+                            If My.Settings.SAPEnabled And My.Settings.ServidorCentral And SucursalTO.IdTipoSucursal = "PLS" Then
 
                                 If row.IdAlmacenTraspaso IsNot Nothing And Not (row.Uber Or row.Rappi Or row.Didi) And row.Total = 0 Then Continue For
 
@@ -297,7 +297,7 @@ Namespace Controllers
                             If row.IdStatus = "CAN" Then
                                 If row.IdAlmacenTraspaso IsNot Nothing And Not (row.Uber Or row.Rappi Or row.Didi) And row.Total = 0 Then Continue For
                                 If row.IdAlmacenTraspaso IsNot Nothing And (row.Uber Or row.Rappi Or row.Didi) Then Continue For
-                                If My.Settings.SAPEnabled And CType(My.Settings.ServidorCentral, Boolean) And SucursalTO.IdTipoSucursal = "PLS" Then
+                                If My.Settings.SAPEnabled And My.Settings.ServidorCentral And SucursalTO.IdTipoSucursal = "PLS" Then
 
                                     Dim action As String = My.Settings.SAPWebService & "/deliveryNotes/cancel/" & row.Ticket
 

@@ -124,7 +124,6 @@ Namespace Controllers
         <HttpGet>
         <Route("sync/getVentaPuntos/{fechaTxt}/{token}")>
         Public Function getVentaPuntos(<FromUri> ByVal fechaTxt As String, <FromUri> ByVal token As String) As HttpResponseMessage
-            Dim ret As HttpResponseMessage
             Dim fecha As Date
             Dim endPoint As String = "sync/getVentaPuntos/" & fechaTxt & "/" & token
 
@@ -169,8 +168,7 @@ Namespace Controllers
                         .UsuarioEdicion = v.UsuarioEdicion
             }).ToList()
 
-            ret = Request.CreateResponse(HttpStatusCode.OK, dbVentas)
-            Return ret
+            Return Request.CreateResponse(HttpStatusCode.OK, dbVentas)
         End Function
 
 

@@ -156,7 +156,7 @@ Partial Public Class SyncController
             ' With no items, Partidas keeps the value stored on the sale. Otherwise it is replaced
             ' by the number of item rows found.
             If CarritoProductoColl.Count > 0 Then
-                r.Partidas = CInt(CarritoProductoColl.Count)
+                r.Partidas = CarritoProductoColl.Count
                 r.AllCarritoProductos.AddRange(CarritoProductoColl)
             End If
 

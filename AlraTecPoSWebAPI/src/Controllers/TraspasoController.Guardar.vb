@@ -19,14 +19,14 @@ Partial Public Class TraspasoController
             Return Request.CreateResponse(Net.HttpStatusCode.MethodNotAllowed, GlobalFunctions.CreateError(Net.HttpStatusCode.MethodNotAllowed, ruta, "El modelo envíado al WebAPI es inválido"))
         End If
 
-        Dim currentToken As String = GlobalFunctions.ValidateToken(token, False, "").Usuario
+        Dim usuario As String = GlobalFunctions.ValidateToken(token, False, "").Usuario
         If traspaso.TraspasoPT Then
-            saveTags(traspaso, currentToken)
+            saveTags(traspaso, usuario)
             Dim pedido As ClassLibrary.Pedido
             pedido = (From m In _dbEntities.Pedido Where m.IdPedido = traspaso.IdPedido Select m).Single()
             pedido.IdStatus = "EN_REC"
             pedido.FechaEdicion = GlobalFunctions.MexicoTime(Now)
-            pedido.UsuarioEdicion = currentToken
+            pedido.UsuarioEdicion = usuario
             _dbEntities.SaveChanges()
 
             Dim la = New ClassLibrary.Log()
@@ -52,12 +52,12 @@ Partial Public Class TraspasoController
             result.Msg = ""
             Return Request.CreateResponse(Net.HttpStatusCode.OK, result)
         ElseIf traspaso.TraspasoPTSinPedido Then
-            saveProductos(traspaso, currentToken)
+            saveProductos(traspaso, usuario)
             Dim pt As ClassLibrary.TraspasoPT
             pt = (From m In _dbEntities.TraspasoPT Where m.IdTraspasoPT = traspaso.IdTraspasoPT Select m).Single()
             pt.IdStatus = "EN_REC"
             pt.FechaEdicion = GlobalFunctions.MexicoTime(Now)
-            pt.UsuarioEdicion = currentToken
+            pt.UsuarioEdicion = usuario
             _dbEntities.SaveChanges()
 
             Dim la = New ClassLibrary.Log()
@@ -83,13 +83,13 @@ Partial Public Class TraspasoController
             result.Msg = ""
             Return Request.CreateResponse(Net.HttpStatusCode.OK, result)
         ElseIf traspaso.TraspasoCV Then
-            saveProductos(traspaso, currentToken)
+            saveProductos(traspaso, usuario)
 
             Dim cv As ClassLibrary.TraspasoCV
             cv = (From m In _dbEntities.TraspasoCV Where m.IdTraspasoCV = traspaso.IdTraspasoCV Select m).Single()
             cv.IdStatus = "EN_REC"
             cv.FechaEdicion = GlobalFunctions.MexicoTime(Now)
-            cv.UsuarioEdicion = currentToken
+            cv.UsuarioEdicion = usuario
             _dbEntities.SaveChanges()
 
             Dim la = New ClassLibrary.Log()
@@ -148,7 +148,7 @@ Partial Public Class TraspasoController
                 .IdAlmacenDestino = sucursalDestino.IdAlmacen
                 .IdStatus = "ENV"
                 .FechaCreacion = GlobalFunctions.MexicoTime(Now)
-                .UsuarioCreacion = currentToken
+                .UsuarioCreacion = usuario
                 .Sync = Nothing
                 .FechaSync = Nothing
             End With
@@ -190,7 +190,7 @@ Partial Public Class TraspasoController
                         .CodigoProducto = Producto.CodigoProducto
                         .Cantidad = -1 * Producto.CantidadTraspaso
                         .FechaCreacion = GlobalFunctions.MexicoTime(Now)
-                        .UsuarioCreacion = currentToken
+                        .UsuarioCreacion = usuario
                         .Sync = Nothing
                         .FechaSync = Nothing
                     End With

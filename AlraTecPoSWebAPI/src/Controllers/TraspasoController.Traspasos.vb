@@ -22,8 +22,7 @@ Namespace Controllers
             Dim urlAPI As String = "traspaso/getAllTraspasosAllSucursales/" & codigo & "/" & token
             Dim userHost As String = HttpContext.Current.Request.UserHostAddress
             If GlobalFunctions.ValidateToken(token, False, userHost).Valido = False Then
-                Dim err = GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, urlAPI, "El token es inválido")
-                Return Request.CreateResponse(HttpStatusCode.Unauthorized, err)
+                Return Request.CreateResponse(HttpStatusCode.Unauthorized, GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, urlAPI, "El token es inválido"))
             End If
 
             ' The date string is compared as midnight, so any order shipped from the start of
@@ -99,8 +98,7 @@ Namespace Controllers
             Dim urlAPI As String = "traspaso/getAllProductos/" & idTraspaso & "/" & token
             Dim userHost As String = HttpContext.Current.Request.UserHostAddress
             If GlobalFunctions.ValidateToken(token, True, userHost).Valido = False Then
-                Dim err = GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, urlAPI, "El token es inválido")
-                Return Request.CreateResponse(HttpStatusCode.Unauthorized, err)
+                Return Request.CreateResponse(HttpStatusCode.Unauthorized, GlobalFunctions.CreateError(HttpStatusCode.Unauthorized, urlAPI, "El token es inválido"))
             End If
 
             Dim lstProductos As New List(Of ProductoTraspasoModel)

@@ -49,19 +49,19 @@ Namespace Controllers
                     Return Request.CreateResponse(HttpStatusCode.OK, resp)
                 End Try
 
-                Dim ologost As Log = New Log()
-                ologost.Equipo = UUID
-                ologost.IP = GlobalFunctions.ValidateToken(token, False, "").IP
-                ologost.Fecha = GlobalFunctions.MexicoTime(Now)
-                ologost.Usuario = GlobalFunctions.ValidateToken(token, False, "").Usuario
-                ologost.TipoItem1 = "Usuario"
-                ologost.Item1 = nombreUsuario
-                ologost.TipoItem2 = "Usuario"
-                ologost.Item2 = CStr(id_usuario)
-                ologost.TipoItem3 = "Perfil"
-                ologost.Item3 = CStr(id_perfil)
-                ologost.Detalle = "SE ELIMINO UN USUARIO"
-                _dbEntities.Log.Add(ologost)
+                Dim olog As Log = New Log()
+                olog.Equipo = UUID
+                olog.IP = GlobalFunctions.ValidateToken(token, False, "").IP
+                olog.Fecha = GlobalFunctions.MexicoTime(Now)
+                olog.Usuario = GlobalFunctions.ValidateToken(token, False, "").Usuario
+                olog.TipoItem1 = "Usuario"
+                olog.Item1 = nombreUsuario
+                olog.TipoItem2 = "Usuario"
+                olog.Item2 = CStr(id_usuario)
+                olog.TipoItem3 = "Perfil"
+                olog.Item3 = CStr(id_perfil)
+                olog.Detalle = "SE ELIMINO UN USUARIO"
+                _dbEntities.Log.Add(olog)
                 _dbEntities.SaveChanges()
             End If
             Return Request.CreateResponse(HttpStatusCode.OK, resp)

@@ -173,10 +173,7 @@ Namespace Controllers
    _dbEntities.Log.Add(newLog)
    _dbEntities.SaveChanges()
 
-   Dim response As VentaModel
-   response = getVenta2(updateManualVenta.IdVenta)
-
-   Return Request.CreateResponse(HttpStatusCode.OK, response)
+   Return Request.CreateResponse(HttpStatusCode.OK, getVenta2(updateManualVenta.IdVenta))
 
   End Function
 

@@ -162,9 +162,7 @@ Namespace Controllers
 
             If ValidateToken(token, True, ipAddress).Valido = False Then Return Request.CreateResponse(Of ErrorModel)(HttpStatusCode.Unauthorized, CreateError(HttpStatusCode.Unauthorized, metodo, "El token es inválido"))
 
-            Dim venta As VentaModel = getVenta2(ticket)
-
-            Return Request.CreateResponse(Of VentaModel)(HttpStatusCode.OK, venta)
+            Return Request.CreateResponse(Of VentaModel)(HttpStatusCode.OK, getVenta2(ticket))
 
         End Function
 
@@ -183,8 +181,8 @@ Namespace Controllers
                 tarjetas = "Nothing"
             Else
                 tarjetas = "Efectivo >> " & venta.Pago.Efectivo & " >> Tarjetas >> "
-                For Each foo In venta.Pago.AllTarjetas
-                    tarjetas = tarjetas & " >>>>> " & foo.IdTipoTarjeta & " >> " & foo.Terminacion & " >> " & foo.Monto
+                For Each tarjeta In venta.Pago.AllTarjetas
+                    tarjetas = tarjetas & " >>>>> " & tarjeta.IdTipoTarjeta & " >> " & tarjeta.Terminacion & " >> " & tarjeta.Monto
                 Next
             End If
 
@@ -204,7 +202,7 @@ Namespace Controllers
                 item.IEPSMonto = Math.Round(item.SubtotalAntesDeImpuestos * (item.IEPSPorcentaje / 100), 6)
             Next
 
-            'Validación #2020030818
+            'Validación
             For Each item In venta.AllPartidas
                 Dim Cantidad As Double = item.Cantidad
                 Dim PrecioPublico As Double = item.PrecioPublico
@@ -343,8 +341,7 @@ Namespace Controllers
 
 
             '***** Retornar *****
-            Dim v2 As VentaModel = getVenta2(fVenta.IdVenta)
-            Return Request.CreateResponse(Of VentaModel)(HttpStatusCode.OK, v2)
+            Return Request.CreateResponse(Of VentaModel)(HttpStatusCode.OK, getVenta2(fVenta.IdVenta))
 
         End Function
 

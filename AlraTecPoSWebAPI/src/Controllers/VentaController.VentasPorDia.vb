@@ -70,9 +70,9 @@ Namespace Controllers
             ElseIf idSucursal = "PLS" Then
                 Dim sucursalController As New SucursalController()
                 Dim listaSucursales = sucursalController.getAllSucursalesActivas2(id)
-                Dim listaSucusales3 = (From s In listaSucursales Where s.IdTipoSucursal = "PLS" Select s).ToList()
+                Dim listaSucursalesPLS = (From s In listaSucursales Where s.IdTipoSucursal = "PLS" Select s).ToList()
                 Dim sucursales As String = ""
-                For Each itemSucursal In listaSucusales3
+                For Each itemSucursal In listaSucursalesPLS
                     If sucursales.Length > 0 Then sucursales = sucursales & ","
                     sucursales = sucursales & agregarParametro(itemSucursal.IdSucursal)
                 Next

@@ -29,12 +29,12 @@ Namespace Controllers
 
             Dim filtroSucursal As String = String.Empty
             If idSucursal = "-" Or idSucursal = "000" Then
-                Dim sucurusales As String = (From u In _dbEntities.Usuario Where u.IdUsuario = userId Select u.Sucursales).Single()
-                If sucurusales IsNot Nothing AndAlso Not sucurusales.Split(","c).Contains("000") Then
+                Dim sucursalesUsuario As String = (From u In _dbEntities.Usuario Where u.IdUsuario = userId Select u.Sucursales).Single()
+                If sucursalesUsuario IsNot Nothing AndAlso Not sucursalesUsuario.Split(","c).Contains("000") Then
                     filtroSucursal = " AND v.IdSucursal IN ('x-x'" ' 'x-x' se agrega para evitar dejar un row en false y evitar que truene el query principal
-                    Dim sucursalesArr() As String = sucurusales.Split(",")
-                    For Each scrsl In sucursalesArr
-                        filtroSucursal &= ",'" & scrsl & "'"
+                    Dim sucursalesArr() As String = sucursalesUsuario.Split(",")
+                    For Each sucursal In sucursalesArr
+                        filtroSucursal &= ",'" & sucursal & "'"
                     Next
                     filtroSucursal &= ") "
                 End If
@@ -43,9 +43,9 @@ Namespace Controllers
                     Dim sc As New SucursalController
                     Dim lsucursales As List(Of SucursalModel) = sc.getAllSucursalesActivas2(userId).Where(Function(s) s.IdTipoSucursal = "PLS").Select(Function(s) s).ToList
                     Dim sucursales As String = ""
-                    For Each sursal As SucursalModel In lsucursales
+                    For Each sucursal As SucursalModel In lsucursales
                         If sucursales.Length > 0 Then sucursales &= ","
-                        sucursales &= "'" & sursal.IdSucursal & "'"
+                        sucursales &= "'" & sucursal.IdSucursal & "'"
                     Next
                     filtroSucursal = " AND v.IdSucursal IN (" & If(sucursales.Length > 0, sucursales, "'x-x'") & ") "
                 Else
@@ -54,9 +54,9 @@ Namespace Controllers
                         Dim sc As New SucursalController
                         Dim lsucursales As List(Of SucursalModel) = sc.getAllSucursalesActivas2(userId).Where(Function(s) s.IdConcesion = ciudad).Select(Function(s) s).ToList
                         Dim sucursales As String = ""
-                        For Each sursal As SucursalModel In lsucursales
+                        For Each sucursal As SucursalModel In lsucursales
                             If sucursales.Length > 0 Then sucursales &= ","
-                            sucursales &= "'" & sursal.IdSucursal & "'"
+                            sucursales &= "'" & sucursal.IdSucursal & "'"
                         Next
                         filtroSucursal = " AND v.IdSucursal IN (" & If(sucursales.Length > 0, sucursales, "'x-x'") & ") "
                     Else
