@@ -421,7 +421,7 @@ Public Class GlobalFunctions
         If ent Then
             Return "00/100 M.N."
         Else
-            Return (System.Math.Round(CDec((numero - Math.Truncate(numero)) * 100), 0)).ToString().PadLeft(2, "0"c) & "/100 M.N."
+            Return (System.Math.Round((numero - Math.Truncate(numero)) * 100, 0)).ToString().PadLeft(2, "0"c) & "/100 M.N."
         End If
     End Function
 
@@ -690,16 +690,15 @@ Public Class GlobalFunctions
     ''' <param name="tag">El tag de 16 digitos</param>
     ''' <returns></returns>
     Public Shared Function SplitTag(tag As String) As String
-        Dim x As String = tag.Substring(0, 4) & "-" & tag.Substring(4, 5) & "-" & Convert.ToInt64(tag.Substring(10, 14)).ToString.PadLeft(4, "0")
-        Return x
+        Return tag.Substring(0, 4) & "-" & tag.Substring(4, 5) & "-" & Convert.ToInt64(tag.Substring(10, 14)).ToString.PadLeft(4, "0")
     End Function
 
 #End Region
 
 #Region "Age"
     Public Shared Function Age(DOfB As DateTime) As String
-        If CInt(Month(Date.Today)) * 100 + Date.Today.Day >=
-          CInt(Month(DOfB)) * 100 + DOfB.Day Then
+        If Month(Date.Today) * 100 + Date.Today.Day >=
+          Month(DOfB) * 100 + DOfB.Day Then
             Return DateDiff(DateInterval.Year, DOfB, Date.Today, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
         End If
 
