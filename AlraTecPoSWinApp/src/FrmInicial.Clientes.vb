@@ -33,10 +33,10 @@ Partial Public Class FrmInicial
         If Sucursal <> "000" Then
             Dim AllCliente As New AllClienteSyncModel
             'Obteniendo los datos de la sucursal antes de enviarlos
-            Dim IdClienteGestor = (From t In c.Cliente Where (t.Sync = False Or t.Sync Is Nothing) Select t.IdCliente).Distinct.ToList()
+            Dim IdsCliente = (From t In c.Cliente Where (t.Sync = False Or t.Sync Is Nothing) Select t.IdCliente).Distinct.ToList()
             ' With no pending records the service is not called.
-            If IdClienteGestor.Count > 0 Then
-                AllCliente.AllCliente = (From t In c.Cliente Where IdClienteGestor.Contains(t.IdCliente) Select New ClienteSyncModel With {
+            If IdsCliente.Count > 0 Then
+                AllCliente.AllCliente = (From t In c.Cliente Where IdsCliente.Contains(t.IdCliente) Select New ClienteSyncModel With {
                 .IdCliente = t.IdCliente,
                 .IdClienteGestor = t.IdClienteGestor,
                 .RazonSocial = t.RazonSocial,
@@ -84,8 +84,8 @@ Partial Public Class FrmInicial
                 If reply = "OK" Then
                     ' Reloads by the same ID list, so records created after the send stay
                     ' unsynchronized.
-                    Dim idClienteList = (From a In c.Cliente Where IdClienteGestor.Contains(a.IdCliente) Select a).ToList
-                    For Each item In idClienteList
+                    Dim clienteList = (From a In c.Cliente Where IdsCliente.Contains(a.IdCliente) Select a).ToList
+                    For Each item In clienteList
                         ' Records edited after the payload was built stay unsynchronized.
                         If Not AllCliente.AllCliente.Any(Function(x) x.IdCliente = item.IdCliente AndAlso Object.Equals(x.FechaEdicion, item.FechaEdicion)) Then Continue For
                         item.Sync = True

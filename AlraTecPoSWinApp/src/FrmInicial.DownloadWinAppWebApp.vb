@@ -86,7 +86,7 @@ Partial Public Class FrmInicial
 
             Dim SucursalID As String = GetSucursalActiva()
             Dim _URL = _webAPIUrl & "/sync/getWinApp/" & SucursalID
-            Dim token = Await (_URL & "/" & _token).WithTimeout(1800).GetJsonAsync(Of String)()
+            Dim respuesta = Await (_URL & "/" & _token).WithTimeout(1800).GetJsonAsync(Of String)()
             lblTimer.Text = ""
 
             LlenarTxtMsg("Actualizando WinApp >> Ok")
@@ -229,7 +229,7 @@ Partial Public Class FrmInicial
 
             Dim SucursalID As String = GetSucursalActiva()
             Dim _URL = _webAPIUrl & "/sync/getWebApp/" & SucursalID
-            Dim token = Await (_URL & "/" & _token).WithTimeout(1800).GetJsonAsync(Of String)()
+            Dim respuesta = Await (_URL & "/" & _token).WithTimeout(1800).GetJsonAsync(Of String)()
             lblTimer.Text = ""
 
             LlenarTxtMsg("WebApp >> Ok")

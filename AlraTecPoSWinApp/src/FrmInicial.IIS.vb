@@ -56,16 +56,16 @@ Partial Public Class FrmInicial
             Application.DoEvents()
 
             Dim instProCreate As New ProcessStartInfo()
-            Dim instalSqlProc As New Process()
+            Dim instalUrlRewriteProc As New Process()
             With instProCreate
                 .UseShellExecute = True
                 .FileName = "C:\www\pos\urlRewrite\IIS.UrlRewriteModule." & _tipoWinSO & ".msi"
                 .WindowStyle = ProcessWindowStyle.Normal
                 .Verb = "runas"
             End With
-            instalSqlProc = Process.Start(instProCreate)
-            instalSqlProc.WaitForExit()
-            instalSqlProc.Dispose()
+            instalUrlRewriteProc = Process.Start(instProCreate)
+            instalUrlRewriteProc.WaitForExit()
+            instalUrlRewriteProc.Dispose()
 
             LlenarTxtMsg("Instalando IIS Url-Rewrite (" & _tipoWinSO & ") >> " & "Ok ")
             Application.DoEvents()

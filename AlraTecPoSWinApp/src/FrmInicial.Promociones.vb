@@ -42,16 +42,14 @@ Partial Public Class FrmInicial
             Dim dtlastsync = GlobalFunctions.DateTimeToWebAPI(lastSync)
             Dim sucursalActiva = Me.GetSucursalActiva()
 
-            Dim json = $"{_webAPIUrl}/sync/getAllPromociones/{sucursalActiva}/{dtlastsync}"
+            Dim urlPromociones = $"{_webAPIUrl}/sync/getAllPromociones/{sucursalActiva}/{dtlastsync}"
             ' The logged URL leaves out the token, which is appended only on the request itself.
-            LlenarTxtMsg($"Get >> Promociones >> {json}")
+            LlenarTxtMsg($"Get >> Promociones >> {urlPromociones}")
             ' WithTimeout takes seconds, so 1800 allows the download up to 30 minutes. If the
             ' request or the JSON parse fails, the exception leaves this method before anything is
             ' written and before the sync is stamped. When called from the UI thread, the Await
             ' resumes there, and the loops below set lblTimer directly.
-            Dim requestResult = Await $"{json}/{_token}".WithTimeout(1800).GetJsonAsync(Of AllPromocionSyncModel)()
-
-            Dim allPromocionSync = requestResult
+            Dim allPromocionSync = Await $"{urlPromociones}/{_token}".WithTimeout(1800).GetJsonAsync(Of AllPromocionSyncModel)()
 
             ' Each collection in the payload must be present, even when empty. Count on a missing
             ' one throws and ends the sync.
@@ -1072,9 +1070,7 @@ Partial Public Class FrmInicial
             ' The counts are joined by colons in the order promotions, products, categories,
             ' segments, branches, for example "12:40:5:3:8". They are counts as received, not as
             ' saved. Files, types and codes are not included.
-            Dim cadena As String = $"{allPromocionSync.AllPromocion.Count}:{allPromocionSync.AllPromocionProducto.Count}:{allPromocionSync.AllPromocionCategoria.Count}:{allPromocionSync.AllPromocionSegmento.Count}:{allPromocionSync.AllPromocionSucursal.Count}"
-
-            Return cadena
+            Return $"{allPromocionSync.AllPromocion.Count}:{allPromocionSync.AllPromocionProducto.Count}:{allPromocionSync.AllPromocionCategoria.Count}:{allPromocionSync.AllPromocionSegmento.Count}:{allPromocionSync.AllPromocionSucursal.Count}"
 
         End Using
 

@@ -37,9 +37,9 @@ Partial Public Class FrmInicial
                 ' Drops the time of day and goes back two more days, so a last sync at 15:40 on
                 ' the 10th requests records from 00:00 on the 8th. Records already synced are sent
                 ' again. The insert-or-update below keeps them from being inserted twice.
-                Dim fromIdTraspasoCV As DateTime = New DateTime(Convert.ToDateTime(LastSyncTraspasoCV).Year, Convert.ToDateTime(LastSyncTraspasoCV).Month, Convert.ToDateTime(LastSyncTraspasoCV).Day).AddDays(-2)
+                Dim fechaDesde As DateTime = New DateTime(Convert.ToDateTime(LastSyncTraspasoCV).Year, Convert.ToDateTime(LastSyncTraspasoCV).Month, Convert.ToDateTime(LastSyncTraspasoCV).Day).AddDays(-2)
 
-                Dim fromDate As String = DateTimeToWebAPI(fromIdTraspasoCV)
+                Dim fromDate As String = DateTimeToWebAPI(fechaDesde)
                 Dim IdSucursal As String = GetSucursalActiva()
 
                 Dim postURL As String = _webAPIUrl & "/sync/getAllTraspasosCV/" & IdSucursal & "/" & fromDate

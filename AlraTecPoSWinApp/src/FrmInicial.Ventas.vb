@@ -191,8 +191,7 @@ Partial Public Class FrmInicial
 
                 ' Only the first three tables are counted. Payments and sale lines were synced too
                 ' but do not appear in this string.
-                Dim regsOK As String = allVentasSyncModel.AllCajaApertura.Count & ":" & allVentasSyncModel.AllCajaCorte.Count & ":" & allVentasSyncModel.AllVenta.Count
-                Return regsOK
+                Return allVentasSyncModel.AllCajaApertura.Count & ":" & allVentasSyncModel.AllCajaCorte.Count & ":" & allVentasSyncModel.AllVenta.Count
             End If
             Return "0:0:0"
 
