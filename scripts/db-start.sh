@@ -1,7 +1,7 @@
 #!/usr/bin/env bash
-# Starts MariaDB (SQL Server's place, PLAN.md) with its own data folder .run/mariadb on
+# Starts MariaDB (SQL Server's place) with its own data folder .run/mariadb on
 # 127.0.0.1:3306, and creates the user alratec and, when missing or empty, the databases behind
-# the code's connection names, loaded with 001's schema. Safe to run again while it runs.
+# the code's connection names, loaded with the class library's schema. Safe to run again while it runs.
 set -euo pipefail
 root=$(cd "$(dirname "$0")/.." && pwd)
 run=$root/.run

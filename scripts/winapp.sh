@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# Starts the WinApp (005), the branch's sync program, on stand-ins of its Windows host; the back end
+# Starts the WinApp, the branch's sync program, on stand-ins of its Windows host; the back end
 # (scripts/start.sh) first. WinForms needs a display: run it under xvfb-run or with DISPLAY set.
 # - Its folder C:\www\pos is /www/pos: Mono starts a program named C:\x\y from /x/y. Any other
 #   Windows path Mono takes for one file name in the working folder, .run/winapp. There each

@@ -1,7 +1,7 @@
 Imports SKIA.FuncionesComunes.v14
 
 ''' <summary>
-''' Helpers the WinApp calls unqualified or as GlobalFunctions.X, in the form the Web API (004) uses.
+''' Helpers the WinApp calls unqualified or as GlobalFunctions.X, in the form the Web API uses.
 ''' </summary>
 Public Module GlobalFunctions
 

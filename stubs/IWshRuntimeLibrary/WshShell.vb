@@ -1,5 +1,5 @@
 ' Stand-in for the Windows Script Host interop (IWshRuntimeLibrary): WshShell.CreateShortcut and the
-' shortcut members 005 sets. Save writes the shortcut as a small text file (an .lnk is a Windows shell format).
+' shortcut members the WinApp sets. Save writes the shortcut as a small text file (an .lnk is a Windows shell format).
 Public Class WshShell
 
     Public Function CreateShortcut(pathLink As String) As IWshShortcut

@@ -1,5 +1,5 @@
 ' Stand-in for IIS's Microsoft.Web.Administration (ServerManager and the pool/site/application objects
-' 005 uses). There is no IIS here: the server's configuration is an in-memory model of this process,
+' the WinApp uses). There is no IIS here: the server's configuration is an in-memory model of this process,
 ' holding one site ("Default Web Site"). A ServerManager works on its own copy of it; CommitChanges
 ' makes that copy the configuration that later ServerManagers read.
 Imports System.Collections.ObjectModel

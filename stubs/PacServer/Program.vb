@@ -1,5 +1,5 @@
 ' Stand-in for the PAC: the authorised provider that seals, stamps and cancels CFDI e-invoices,
-' reached by the CFDI libraries (002, 003) over SOAP 1.1 rpc/literal, namespace
+' reached by the CFDI libraries over SOAP 1.1 rpc/literal, namespace
 ' http://ws.pcc.vital.com/. It answers the two calls they make:
 '   /WSTimbradoRFCImpService     timbrarComprobanteCorreo(xml, ws_usuario, ws_password, correos, infAdicional)
 '   /WSCancelacionesImpService   cancelarComprobantes(ws_usuario, ws_password, rfc, facturas, certificadoB64, llaveB64)

@@ -1,5 +1,5 @@
 ' Stand-in for Crypto of the maker's private library SKIA.FuncionesComunes (v14): the reversible text
-' cipher 004 builds its API tokens with. AES with this stand-in's own key; the cipher text is Base64.
+' cipher the Web API builds its API tokens with. AES with this stand-in's own key; the cipher text is Base64.
 Imports System.Security.Cryptography
 Imports System.Text
 

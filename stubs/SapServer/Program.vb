@@ -1,4 +1,4 @@
-' Stand-in for the SAP Business One web service that the Web API (004) calls through Flurl at
+' Stand-in for the SAP Business One web service that the Web API calls through Flurl at
 ' My.Settings.SAPWebService; its database is sap.sql (database alratecsap). Every call is a GET
 ' whose path ends in /{key}/{token}. The answer is a JSON string: "true" when the document was
 ' created or cancelled, "false" when there was nothing to do (already created, nothing open to

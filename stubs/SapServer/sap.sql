@@ -1,4 +1,4 @@
--- Stand-in for the SAP Business One company database, read by the Web API (004) through the
+-- Stand-in for the SAP Business One company database, read by the Web API through the
 -- connection AlraTecSAPCnx and written by the web-service stand-in (Program.vb). Loaded into the
 -- database alratecsap by scripts/db-start.sh when that database has no tables.
 

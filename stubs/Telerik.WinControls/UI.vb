@@ -1,4 +1,4 @@
-' Stand-in for Telerik UI for WinForms (Telerik.WinControls.UI): the controls 005 places on its
+' Stand-in for Telerik UI for WinForms (Telerik.WinControls.UI): the controls the WinApp places on its
 ' forms, as thin subclasses of the WinForms controls they resemble.
 Imports System.Windows.Forms
 

@@ -4,7 +4,7 @@ Imports AlraTec.PoS.ClassLibrary
 Imports Xunit
 
 ''' <summary>
-''' The entity model (001's embedded metadata) on the MariaDB that scripts/db-start.sh starts. Each
+''' The entity model (the class library's embedded metadata) on the MariaDB that scripts/db-start.sh starts. Each
 ''' test works inside a transaction it never commits, so it leaves no rows behind.
 ''' </summary>
 Public Class DatabaseTests

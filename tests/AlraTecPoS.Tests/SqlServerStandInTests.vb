@@ -4,12 +4,12 @@ Imports AlraTec.PoS.ClassLibrary
 Imports Xunit
 
 ''' <summary>
-''' Raw SQL in SQL Server's dialect with SqlParameters, as 004 and 005 send it through
+''' Raw SQL in SQL Server's dialect with SqlParameters, as the Web API and the WinApp send it through
 ''' AlraTecPoSEntities, running on MariaDB through the SQL Server stand-in (stubs/SqlServerStandIn).
 ''' </summary>
 Public Class SqlServerStandInTests
 
-    ''' <summary>The columns of the sales summary by branch (VentaController), as 004's model reads them.</summary>
+    ''' <summary>The columns of the sales summary by branch (VentaController), as the Web API's model reads them.</summary>
     Public Class VentaPorSucursal
         Public Property IdSucursal As String
         Public Property SucursalTxt As String

@@ -3,7 +3,7 @@ Imports AlraTec.PoS.WinApp
 Imports Xunit
 
 ''' <summary>
-''' The WinApp's main window (005), built by its own InitializeComponent. WinForms on Mono needs an
+''' The WinApp's main window, built by its own InitializeComponent. WinForms on Mono needs an
 ''' X display: run the tests under xvfb-run (or with DISPLAY set).
 ''' </summary>
 Public Class WinAppTests
