@@ -238,6 +238,40 @@ Public Class FacturaTests
         Dim cfdi = Xml(CStr(Sql("alratecpos", $"SELECT XMLFile FROM Factura WHERE UUID = '{nueva}'"))).Root
         Assert.Equal(anterior, cfdi.Descendants.Single(Function(e) e.Name.LocalName = "CfdiRelacionado").@UUID)
         Assert.StartsWith(Dia.ToString("yyyy-MM-dd"), cfdi.@Fecha)
+        ' Cancelling the day again sends the old UUID, which the PAC refuses, and not the new one.
+        Assert.Contains("ya estaba cancelado", GetJson($"Refacturar/cancelar/sat/{dia:yyyyMMdd}/{Tk()}").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub RefacturarPorUUIDGuardaElAcuseAvisaDelErrorYTimbraUnaVez()
+        Sql("alratecpos", Tienda & Configuracion)
+        Dim anterior = Facturar(Venta("1", 100))("UUID").ToString()
+        Sql("alratecpos", $"INSERT INTO FacturaConProblema (IdFactura, IdTipoFactura, Fecha, Folio, IdSucursal, UUID)
+                            SELECT IdFactura, IdTipoFactura, NOW(), Folio, IdSucursal, UUID FROM Factura WHERE UUID = '{anterior}'")
+        Dim guardar = Function() GetJson($"Refacturar/save/sat/UUID/{anterior}/{Dia:yyyyMMdd}/{Tk()}")
+        Dim nueva = Function() Sql("alratecpos", $"SELECT UUID_Nuevo FROM FacturaConProblema WHERE UUID = '{anterior}' AND AcuseCancelacion IS NOT NULL")
+
+        Assert.True(GetJson($"Refacturar/cancelar/sat/UUID/{anterior}/{Tk()}").Value(Of Boolean))
+        ' Without the branch's postal code the PAC refuses the new CFDI, and the answer says so.
+        Sql("alratecpos", "UPDATE Sucursal SET CodigoPostal = '' WHERE IdSucursal = @c")
+        Threading.Thread.Sleep(1000)
+        Assert.Contains("LugarExpedicion", guardar().ToString())
+        Sql("alratecpos", "UPDATE Sucursal SET CodigoPostal = '25000' WHERE IdSucursal = @c")
+        Threading.Thread.Sleep(1000)
+        Assert.True(guardar().Value(Of Boolean))
+        Dim uuid = nueva()
+        Assert.Matches("^[0-9A-F-]{36}$", CStr(uuid))
+        ' Saving again stamps nothing more.
+        Threading.Thread.Sleep(1000)
+        Assert.True(guardar().Value(Of Boolean))
+        Assert.Equal(uuid, nueva())
+    End Sub
+
+    <Fact>
+    Public Sub FacturaDeUnClienteCuyaColoniaEsDeOtroCodigoPostalSeTimbra()
+        Sql("alratecpos", Tienda & Configuracion & "UPDATE Cliente SET IdColonia = @c, CodigoPostal = '25010' WHERE IdCliente = @c;")
+        Dim factura = Facturar(Venta("1", 100))
+        Assert.True(factura("Ok").Value(Of Boolean), factura.ToString())
     End Sub
 
     <Fact>
@@ -279,6 +313,16 @@ Public Class FacturaTests
 
         Assert.Equal({30, 18}, JArray.Parse(http.GetStringAsync($"{Api}fidelidad/getAllVentaPuntos/{codigo}/{Tk()}").Result).Select(Function(p) p("Saldo").Value(Of Integer)))
         Assert.Equal(18, GetJson($"fidelidad/getUsuarioWeb/{codigo}/{Tk()}")("PuntosTotales").Value(Of Integer))
+    End Sub
+
+    <Fact>
+    Public Sub UsuarioWebSinFechaDeNacimientoSeGuardaSinLosPuntosQueManda()
+        Dim usuario = PostJson($"fidelidad/guardarUsuarioWeb/servidor/{codigo}/{Tk()}", New JObject From {
+            {"IdUsuario", Convert.ToInt32(codigo.Substring(1), 16)}, {"Folio", codigo}, {"Nombre", "ana lopez"}, {"Email", codigo & "@Correo.example"}, {"Password", "x"}, {"IdStatus", "A"},
+            {"Telefono", "(844) 123-4567"}, {"PuntosTotales", 500}})
+        ' The points come from the sales alone.
+        Assert.Equal(0, usuario("PuntosTotales").Value(Of Integer))
+        Assert.Equal(0, GetJson($"fidelidad/getUsuarioWeb/{codigo}/{Tk()}")("PuntosTotales").Value(Of Integer))
     End Sub
 
     <Fact>

@@ -23,7 +23,7 @@ Namespace Controllers
                 .AllAtachments.Add("~/cfdi/cfdi.ART-F210008.20210302.203543.xml")
                 .AllAtachments.Add("~/cfdi/cfdi.ART-F210008.20210302.203543.pdf")
             End With
-            Dim sent As Boolean = sendEmail(email)
+            Dim sent As Boolean = (sendEmail(email) = CStr(True))
 
             Return Request.CreateResponse(Of Boolean)(HttpStatusCode.OK, sent)
         End Function
@@ -92,18 +92,6 @@ Namespace Controllers
 
             Catch ex As Exception
                 'Aquí el mensaje si hubiese error 
-                Dim smtp As New System.Net.Mail.SmtpClient()
-                smtp.Host = "smtp.tienda.example"
-                smtp.Port = 587
-                smtp.UseDefaultCredentials = False
-                smtp.EnableSsl = True
-                smtp.DeliveryMethod = System.Net.Mail.SmtpDeliveryMethod.Network
-                smtp.Credentials = New System.Net.NetworkCredential(email.Sender.Address, email.Sender.Password)
-                smtp.Timeout = 10000
-
-                'Enviamos el mensaje      
-                smtp.Send(correo)
-
                 Dim registro As New Log
                 registro.IP = System.Web.HttpContext.Current.Request.UserHostAddress
                 registro.Fecha = MexicoTime(Now)

@@ -104,7 +104,7 @@ Partial Public Class FacturaController
         newFactura.ReceptorNumeroInterior = cliente.NumeroInterior
         newFactura.ReceptorIdColonia = cliente.IdColonia
         ' Without a catalogue id the free-text colonia is used. Otherwise the name must match both
-        ' id and postal code, and First throws if none does.
+        ' id and postal code, and is left empty if none does.
         If (cliente.IdColonia Is Nothing) Then
             newFactura.ReceptorColonia = cliente.Colonia
         Else
@@ -112,9 +112,9 @@ Partial Public Class FacturaController
                 From a In _dbEntities.Colonia _
                 Where a.IdColonia = cliente.IdColonia _
                 AndAlso a.CodigoPostal = cliente.CodigoPostal _
-                Select a).First
+                Select a).FirstOrDefault
 
-            newFactura.ReceptorColonia = colonia.Nombre
+            newFactura.ReceptorColonia = colonia?.Nombre
         End If
         newFactura.ReceptorCodigoPostal = cliente.CodigoPostal
         newFactura.ReceptorEmail = cliente.Email

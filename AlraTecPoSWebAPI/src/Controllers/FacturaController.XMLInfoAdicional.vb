@@ -33,7 +33,7 @@ Namespace Controllers
 
                     .colonia = .colonia?.ToUpper
                 Else
-                    .colonia = fac.ReceptorColonia.ToUpper
+                    .colonia = fac.ReceptorColonia?.ToUpper
                 End If
 
                 .municipio = (From c In _dbEntities.Municipio

@@ -39,7 +39,7 @@ Namespace Controllers
                     .colonia = (From c As Colonia In _dbEntities.Colonia Where c.IdColonia = fac.ReceptorIdColonia AndAlso c.CodigoPostal = fac.ReceptorCodigoPostal Select c.Nombre).FirstOrDefault
                     .colonia = .colonia?.ToUpper
                 Else
-                    .colonia = fac.ReceptorColonia.ToUpper
+                    .colonia = fac.ReceptorColonia?.ToUpper
                 End If
                 .municipio = (From c As Municipio In _dbEntities.Municipio Where c.IdMunicipio = fac.ReceptorIdMunicipio Select c.Nombre).FirstOrDefault
                 .estado = (From c As Estado In _dbEntities.Estado Where c.IdEstado = fac.ReceptorIdEstado Select c.Nombre).FirstOrDefault

@@ -84,7 +84,7 @@ Namespace Controllers
 
                 For Each u In lista
 
-                    u.FechaNacimientoTxt = DateToWebApp(u.FechaNacimiento)
+                    u.FechaNacimientoTxt = If(u.FechaNacimiento.HasValue, DateToWebApp(u.FechaNacimiento), Nothing)
                     u.FechaNacimientoTxt2 = FechaMayusculasMinusculas(u.FechaNacimiento)
                     u.TelefonoTxt = If(u.Telefono IsNot Nothing AndAlso u.Telefono.Length >= 10, "(" & u.Telefono.Substring(0, 3) & ")" & u.Telefono.Substring(3, 3) & "-" & u.Telefono.Substring(6, 4), u.Telefono)
 
@@ -226,8 +226,8 @@ Namespace Controllers
             Else
 
                 usuarioWeb.Nombre = Texto.MayusculaPrimerLetra(usuarioWeb.Nombre)
-                usuarioWeb.FechaNacimientoTxt = DateTimeToWebApp(usuarioWeb.FechaNacimiento)
-                usuarioWeb.FechaNacimientoTxt2 = FechaMayusculasMinusculas(usuarioWeb.FechaNacimiento) & " (" & Age(usuarioWeb.FechaNacimiento) & " años)"
+                usuarioWeb.FechaNacimientoTxt = If(usuarioWeb.FechaNacimiento.HasValue, DateTimeToWebApp(usuarioWeb.FechaNacimiento), Nothing)
+                usuarioWeb.FechaNacimientoTxt2 = If(usuarioWeb.FechaNacimiento.HasValue, FechaMayusculasMinusculas(usuarioWeb.FechaNacimiento) & " (" & Age(usuarioWeb.FechaNacimiento) & " años)", String.Empty)
                 usuarioWeb.Telefono = If(usuarioWeb.Telefono IsNot Nothing AndAlso usuarioWeb.Telefono.Length >= 10, "(" & usuarioWeb.Telefono.Substring(0, 3) & ") " & usuarioWeb.Telefono.Substring(3, 3) & "-" & usuarioWeb.Telefono.Substring(6, 4), usuarioWeb.Telefono)
                 usuarioWeb.Ok = True
 
@@ -290,7 +290,7 @@ Namespace Controllers
                         .FechaNacimiento = DateFromWebApp(usuarioWeb.FechaNacimientoTxt)
                     End If
                     .Sexo = usuarioWeb.Sexo
-                    .PuntosTotales = usuarioWeb.PuntosTotales
+                    .PuntosTotales = If(.PuntosTotales, 0)
                     .PrimerLogin = usuarioWeb.PrimerLogin
                     .PlayerId = usuarioWeb.PlayerId
                     .IdFacebook = usuarioWeb.IdFacebook
@@ -367,7 +367,7 @@ Namespace Controllers
                         .FechaNacimiento = DateFromWebApp(usuarioWeb.FechaNacimientoTxt)
                     End If
                     .Sexo = usuarioWeb.Sexo
-                    .PuntosTotales = usuarioWeb.PuntosTotales
+                    .PuntosTotales = If(.PuntosTotales, 0)
                     .PrimerLogin = usuarioWeb.PrimerLogin
                     .PlayerId = usuarioWeb.PlayerId
                     .IdFacebook = usuarioWeb.IdFacebook

@@ -46,7 +46,7 @@ Namespace Controllers
                                                   .RFCEmisor = fact.EmisorRFC,
                                                   .RFCReceptor = fact.ReceptorRFC,
                                                   .Total = fact.Total,
-                                                  .UUID = fact.UUID
+                                                  .UUID = f.UUID
                                            },
                                            pacUsr,
                                            pacPwd
@@ -99,7 +99,7 @@ Namespace Controllers
                                                   .RFCEmisor = fact.EmisorRFC,
                                                   .RFCReceptor = fact.ReceptorRFC,
                                                   .Total = fact.Total,
-                                                  .UUID = fact.UUID
+                                                  .UUID = f.UUID
                                            },
                                            pacUsr,
                                            pacPwd
@@ -108,6 +108,12 @@ Namespace Controllers
                 If Not result.Valido Then
                     Return Request.CreateResponse(HttpStatusCode.OK, "IdFactura >> " & f.IdFactura & " >> " & result.Msg)
                 End If
+                fact.AcuseCancelacion = result.AcuseCancelacion
+                fact.AcuseConsultaEstatus = result.AcuseConsultaEstatus
+                fact.ErrorTimbrado = "Cancelado por LugarExpedicion"
+                f.AcuseCancelacion = result.AcuseCancelacion
+                f.AcuseConsultaEstatus = result.AcuseConsultaEstatus
+                db.SaveChanges()
             Next
 
             Return Request.CreateResponse(HttpStatusCode.OK, True)
@@ -129,12 +135,15 @@ Namespace Controllers
                                     Select f).ToList
 
             For Each f In facturasPorTimbrar
+                Dim resultado As HttpResponseMessage
                 If f.IdTipoFactura = "CLI" Then
-                    timbrarFacturaCliente(f, fechaNuevaTxt)
+                    resultado = timbrarFacturaCliente(f, fechaNuevaTxt)
                 Else
                     f.IdTipoFactura = "GLO"
-                    timbrarFacturaGlobal(f, fechaNuevaTxt)
+                    resultado = timbrarFacturaGlobal(f, fechaNuevaTxt)
                 End If
+                Dim timbrado As Boolean
+                If Not resultado.TryGetContentValue(timbrado) Then Return resultado
             Next
             Return Request.CreateResponse(HttpStatusCode.OK, True)
         End Function
@@ -144,17 +153,22 @@ Namespace Controllers
         Public Function saveSATPorUUID(<FromUri> ByVal UUID As String, <FromUri> ByVal fechaTxt As String, <FromUri> ByVal token As String) As HttpResponseMessage
             Dim db As New AlraTecPoSEntities
             Dim facturasPorTimbrar = (From f In db.FacturaConProblema
-                                    Where f.UUID = UUID
+                                    Where f.UUID = UUID And
+                                        f.AcuseCancelacion IsNot Nothing And
+                                        f.UUID_Nuevo Is Nothing
                                     Order By f.IdFactura
                                     Select f).ToList
 
             For Each f In facturasPorTimbrar
+                Dim resultado As HttpResponseMessage
                 If f.IdTipoFactura = "CLI" Then
-                    timbrarFacturaCliente(f, fechaTxt)
+                    resultado = timbrarFacturaCliente(f, fechaTxt)
                 Else
                     f.IdTipoFactura = "GLO"
-                    timbrarFacturaGlobal(f, fechaTxt)
+                    resultado = timbrarFacturaGlobal(f, fechaTxt)
                 End If
+                Dim timbrado As Boolean
+                If Not resultado.TryGetContentValue(timbrado) Then Return resultado
             Next
             Return Request.CreateResponse(HttpStatusCode.OK, True)
         End Function
@@ -207,7 +221,7 @@ Namespace Controllers
                                   Where c.IdCliente = fact.IdCliente
                                   Select c
                         ).Single
-            Dim ReceptorEmail As String = cliente.Email.Trim
+            Dim ReceptorEmail As String = If(cliente.Email, "").Trim
             If cliente.Email2 IsNot Nothing AndAlso cliente.Email2.Trim <> "" Then
                 ReceptorEmail = ReceptorEmail & "," & cliente.Email2
             End If
@@ -319,6 +333,11 @@ Namespace Controllers
 
                 facturaCtrl.EnviarEmail(fact.IdFactura)
             Else
+                Dim fact_nueva As FacturaConProblema = (From f In db.FacturaConProblema
+                                                        Where f.IdFactura = factConProblema.IdFactura
+                                                        Select f).Single
+                fact_nueva.ErrorTimbrado = timbrarResult.Msg
+                db.SaveChanges()
                 Return Request.CreateResponse(HttpStatusCode.OK, "IdFactura >> " & factConProblema.IdFactura & " >> " & timbrarResult.Msg)
             End If
             Return Request.CreateResponse(HttpStatusCode.OK, True)
