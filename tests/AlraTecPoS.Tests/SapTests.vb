@@ -56,12 +56,31 @@ Public Class SapTests
         Assert.Equal(factura, Sql("alratecpos", "SELECT CONCAT(SAPInvoiceDocEntry, '/', SAPIncomingPaymentDocEntry) FROM Venta WHERE Ticket = @c"))
     End Sub
 
+    <Fact>
+    Public Sub SaleStoredWithoutItsDeliveryNoteIsHandedToSapWhenSentAgain()
+        ' The central already holds the branch's sale 7001, stored while SAP did not take its delivery note.
+        Sql("alratecpos", "INSERT INTO Sucursal (IdSucursal, IdAlmacen, Nombre, IdStatus, IdTipoSucursal, Ticket, TraspasoSucursal, Baja, Factura, Cliente, Alta, Pedido, StockSugerido, FechaCreacion)
+                               VALUES (@c, @c, 'SUCURSAL SAP', 'A', 'PLS', 0, 0, 0, 0, 0, 0, 0, 0, NOW());
+                           INSERT INTO Venta (IdSync, Fecha, IdSucursal, Ticket, IdStatus, Partidas, Cantidad, DescuentoMonto, IEPSMonto, IEPSPorcentaje, IVAMonto, IVAPorcentaje, SubtotalAntesDeImpuestos, Total, Facturado, Cobrado, Uber, Rappi, Didi, Vale, FechaCreacion)
+                               VALUES (7001, NOW(), @c, @c, 'A', 1, 1, 0, 0, 0, 8, 16, 50, 58, 0, 1, 0, 0, 0, 0, NOW())")
+        Dim ventas = JObject.Parse($"{{'AllVenta': [{{'IdVenta': 7001, 'FechaTxt': '20240102090000', 'IdSucursal': '{codigo}', 'Ticket': '{codigo}', 'IdStatus': 'A',
+            'Partidas': 1, 'Cantidad': 1, 'SubtotalAntesDeImpuestos': 50, 'Total': 58, 'Cobrado': true, 'FechaCreacionTxt': '20240102090000'}}]}}")
+
+        Dim r = http.PostAsync($"{Api}sync/updateVentas/{codigo}/{Token()}", New StringContent(ventas.ToString(), Encoding.UTF8, "application/json")).Result
+        Assert.Equal("""OK""", r.Content.ReadAsStringAsync().Result)
+        Dim nota = Sql("alratecsap", "SELECT DocEntry FROM ODLN WHERE NumAtCard = @c")
+        Assert.NotNull(nota)
+        Assert.Equal(nota.ToString(), Sql("alratecpos", "SELECT SAPDeliveryNoteDocEntry FROM Venta WHERE Ticket = @c").ToString())
+    End Sub
+
     Protected Overrides Sub Limpiar()
         Sql("alratecpos", "DELETE FROM VentaProducto WHERE IdVenta IN (SELECT IdVenta FROM Venta WHERE Ticket = @c);
                            DELETE FROM Venta WHERE Ticket = @c; DELETE FROM FacturaVenta WHERE IdFactura = @c; DELETE FROM Factura WHERE IdFactura = @c;
+                           DELETE FROM LogSync WHERE IdSucursal = @c; DELETE FROM Log WHERE Item1 LIKE CONCAT('Sucursal: ', @c, ' %');
                            DELETE FROM Sucursal WHERE IdSucursal = @c")
         Sql("alratecsap", "DELETE FROM INV1 WHERE DocEntry IN (SELECT DocEntry FROM OINV WHERE NumAtCard = @c); DELETE FROM OINV WHERE NumAtCard = @c;
-                           DELETE FROM ORCT WHERE NumAtCard = @c; DELETE FROM OITW WHERE ItemCode = @c; DELETE FROM OITM WHERE ItemCode = @c")
+                           DELETE FROM ORCT WHERE NumAtCard = @c; DELETE FROM DLN1 WHERE DocEntry IN (SELECT DocEntry FROM ODLN WHERE NumAtCard = @c);
+                           DELETE FROM ODLN WHERE NumAtCard = @c; DELETE FROM OITW WHERE ItemCode = @c; DELETE FROM OITM WHERE ItemCode = @c")
     End Sub
 
 End Class

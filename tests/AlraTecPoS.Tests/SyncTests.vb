@@ -69,6 +69,24 @@ Public Class SyncTests
     End Sub
 
     <Fact>
+    Public Sub InvoiceWaitingForItsSaleDoesNotHoldBackTheOthers()
+        CrearSucursal()
+        Sql("alratecpos", "INSERT INTO Venta (IdSync, Fecha, IdSucursal, Ticket, IdStatus, Partidas, Cantidad, DescuentoMonto, IEPSMonto, IEPSPorcentaje, IVAMonto, IVAPorcentaje, SubtotalAntesDeImpuestos, Total, Facturado, Cobrado, Uber, Rappi, Didi, Vale, FechaCreacion)
+                               VALUES (7001, NOW(), @c, CONCAT(@c, '-1'), 'A', 1, 2, 0, 0, 0, 8, 16, 50, 58, 1, 1, 0, 0, 0, 0, NOW())")
+        ' The first invoice names ticket -2, which the branch has not sent yet.
+        Dim facturas = JObject.Parse($"{{'AllFacturas': [
+            {{'IdFactura': '{codigo}P', 'FechaTxt': '{Fecha}', 'IdTipoFactura': 'CLI', 'IdSucursal': '{codigo}', 'IdStatus': 'A', 'Version': 4, 'FechaCreacionTxt': '{Fecha}'}},
+            {{'IdFactura': '{codigo}', 'FechaTxt': '{Fecha}', 'IdTipoFactura': 'CLI', 'IdSucursal': '{codigo}', 'IdStatus': 'A', 'Version': 4, 'FechaCreacionTxt': '{Fecha}'}}],
+            'AllVentas': [{{'IdFacturaVenta': '{codigo}P', 'IdFactura': '{codigo}P', 'IdVenta': 7002, 'Ticket': '{codigo}-2'}},
+                          {{'IdFacturaVenta': '{codigo}', 'IdFactura': '{codigo}', 'IdVenta': 7001, 'Ticket': '{codigo}-1'}}]}}")
+
+        Assert.NotEqual("""OK""", Post($"sync/updateFacturas/{codigo}/{Token()}", facturas).Content.ReadAsStringAsync().Result)
+        ' The second invoice is stored and linked; the first waits for its sale.
+        Assert.Equal(7001, CInt(Sql("alratecpos", "SELECT v.IdSync FROM FacturaVenta f JOIN Venta v ON v.IdVenta = f.IdVenta WHERE f.IdFactura = @c")))
+        Assert.Equal(0L, Sql("alratecpos", "SELECT COUNT(*) FROM Factura WHERE IdFactura = CONCAT(@c, 'P')"))
+    End Sub
+
+    <Fact>
     Public Sub TransferSentByOneBranchIsPulledOnceByTheOther()
         CrearSucursal()
         Dim traspaso = JObject.Parse($"{{
@@ -125,7 +143,7 @@ Public Class SyncTests
     End Function
 
     Protected Overrides Sub Limpiar()
-        Sql("alratecpos", "DELETE FROM FacturaVenta WHERE IdFactura = @c; DELETE FROM Factura WHERE IdFactura = @c;
+        Sql("alratecpos", "DELETE FROM FacturaVenta WHERE IdFactura LIKE CONCAT(@c, '%'); DELETE FROM Factura WHERE IdFactura LIKE CONCAT(@c, '%');
                            DELETE FROM VentaProducto WHERE IdVenta IN (SELECT IdVenta FROM Venta WHERE IdSucursal = @c);
                            DELETE FROM VentaPago WHERE IdVenta IN (SELECT IdVenta FROM Venta WHERE IdSucursal = @c);
                            DELETE FROM Venta WHERE IdSucursal = @c; DELETE FROM CajaApertura WHERE IdSucursal = @c;

@@ -23,7 +23,8 @@ Namespace Controllers
         ''' Upserts each posted invoice and its sale links, then runs the ERP steps for the branch.
         ''' Every outcome except a bad token answers 202 Accepted, so callers must read the body.
         ''' "OK" means every invoice finished. Any other text is an error or an ERP reply, and
-        ''' invoices after that point in the batch were not processed.
+        ''' invoices after that point in the batch were not processed; or it names an invoice whose
+        ''' sales have not arrived yet, which alone was skipped.
         ''' </summary>
         <Http.HttpPost, Http.HttpOptions> _
         <Route("sync/updateFacturas/{idSucursal}/{token}")>
@@ -52,6 +53,12 @@ Namespace Controllers
                         ' invoices handled before an early return or exception remain stored. Logs
                         ' and LogSync go through the controller's _dbEntities instead.
                         Using _dbEntities2 As AlraTecPoSEntities = New AlraTecPoSEntities
+                        ' An invoice linked to a ticket this server does not have yet for the branch
+                        ' is not stored; the reply is not OK, so the branch sends it again later.
+                        If allItems.AllVentas.Any(Function(fv) fv.IdFactura = factura.IdFactura AndAlso Not _dbEntities2.Venta.Any(Function(v) v.Ticket = fv.Ticket And v.IdSucursal = idSucursal)) Then
+                            ok = "No existe la venta de la factura " & factura.IdFactura
+                            Continue For
+                        End If
                         'Validar si Factura Existe
                         Dim _factura As Factura = (From p In _dbEntities2.Factura Where p.IdFactura = factura.IdFactura).SingleOrDefault
                         If _factura Is Nothing Then

@@ -110,6 +110,9 @@ Namespace Controllers
                             ventaItem.FechaCreacion = GlobalFunctions.DateTimeFromWebApp(row.FechaCreacionTxt)
                             ventaItem.UsuarioCreacion = row.UsuarioCreacion
                             LocalContext.Venta.Add(ventaItem)
+                        ElseIf ventaItem.SAPDeliveryNoteDocEntry Is Nothing AndAlso ventaItem.SAPDeliveryNoteDocNum Is Nothing AndAlso row.IdStatus <> "CAN" Then
+                            ' A stored sale whose delivery note has not reached SAP yet is sent again.
+                            sendVentaToSAP = True
                         End If
 
                         With ventaItem
@@ -284,11 +287,11 @@ Namespace Controllers
                                     Select Case apiResult.ToLower
                                         Case "true", "false"
                                         Case Else
-                                            Return Request.CreateResponse(HttpStatusCode.Accepted, action & " >> " & apiResult)
+                                            localResult = action & " >> " & apiResult
                                     End Select
 
                                 Catch ex As Exception
-                                    Return Request.CreateResponse(HttpStatusCode.Accepted, action & " >> " & LogError(ex))
+                                    localResult = action & " >> " & LogError(ex)
                                 End Try
 
                             End If
@@ -308,10 +311,10 @@ Namespace Controllers
                                         Select Case apiResult.ToLower
                                             Case "true", "false"
                                             Case Else
-                                                Return Request.CreateResponse(HttpStatusCode.Accepted, apiResult)
+                                                localResult = apiResult
                                         End Select
                                     Catch ex As Exception
-                                        Return Request.CreateResponse(HttpStatusCode.Accepted, LogError(ex))
+                                        localResult = LogError(ex)
                                     End Try
 
                                 End If
