@@ -117,6 +117,15 @@ Public Class CatalogoTests
     End Sub
 
     <Fact>
+    Public Sub SucursalQueFallaAlGuardarSusProductosConservaSusNiveles()
+        Sql("alratecpos", "INSERT INTO SucursalProducto (Fecha, IdProducto, CodigoProducto, IdSucursal, IdStatus, Maximo, Medio, Minimo) VALUES (CURDATE(), 1, @c, @c, 'A', 9, 6, 3)")
+        ' Without AllProductos the products step fails after it set the old rows aside.
+        Dim r = Post($"sucursal/guardar/{codigo}/{Token()}", Json("{IdSucursal:'@c', Nombre:'@c', AllConfiguraciones:[], ConfiguracionPedido:{IdTipoTemporada:'BAJA'}}"))
+        Assert.Equal(HttpStatusCode.InternalServerError, r.StatusCode)
+        Assert.Equal(1L, Sql("alratecpos", "SELECT COUNT(*) FROM SucursalProducto WHERE IdSucursal = @c AND IdStatus = 'A'"))
+    End Sub
+
+    <Fact>
     Public Sub SucursalSinTemporadaQuedaSinPedido()
         Dim suc = Guardar("sucursal/guardar", "{IdSucursal:'@c', Nombre:'@c', AllConfiguraciones:[], AllProductos:[], ConfiguracionPedido:{IdTipoTemporada:''}}")
 

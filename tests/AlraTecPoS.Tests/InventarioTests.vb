@@ -136,6 +136,27 @@ Public Class InventarioTests
     End Sub
 
     <Fact>
+    Public Sub ExistenciasPorSucursalDanLaCategoriaQueSoloTieneLaSegundaSucursal()
+        Dim id = Catalogo("alratecsuc")
+        Sql("alratecsuc", $"INSERT INTO SucursalMovimiento (Fecha, IdTipoMovimiento, IdSucursal, IdProducto, CodigoProducto, Cantidad, FechaCreacion) VALUES (NOW(), 'A', CONCAT(@c, 'D'), {id}, @c, 5, NOW())")
+        Dim idUsuario = Sql("alratecsuc", "INSERT INTO Usuario (Usuario, Nombre, Password, IdStatus, Sucursales) VALUES (@c, @c, 'clave', 'A', CONCAT(@c, ',', @c, 'D')); SELECT LAST_INSERT_ID()")
+        Using xlsx = Libro($"reportes/existenciasPorSucursal/{idUsuario}/{hoy}", ApiSucursal)
+            Dim ws = xlsx.Workbook.Worksheets(2)
+            Assert.Equal("PAN", ws.Cells(9, 2).Value)
+            Assert.Equal(5.0, CDbl(ws.Cells(9, 4).Value))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ConcesionesSonLasDeLasSucursalesDelUsuario()
+        Catalogo("alratecpos")
+        Dim t = Token()
+        ' The branch's warehouse ("<code>D") is not its concession ("<code>").
+        Sql("alratecpos", "UPDATE Usuario SET Sucursales = CONCAT(@c, 'D') WHERE Usuario = @c")
+        Assert.Contains(GetJson($"sucursal/getAllSucursales/C/{t}"), Function(s) s("IdSucursal").ToString() = "C:" & codigo)
+    End Sub
+
+    <Fact>
     Public Sub MaximosDeSapDanMedioYMinimo()
         Dim id = Catalogo("alratecsuc")
         Sql("alratecsap", "INSERT INTO OITW (ItemCode, WhsCode, OnHand, MaxStock) VALUES (@c, @c, 0, 10)")

@@ -130,15 +130,15 @@ Namespace Controllers
             Dim wsHoja2 As ExcelWorksheet = pack.Workbook.Worksheets(2)
 
 
-            ' Sheet 2 takes its category list from the first branch only, so an empty
-            ' allExistencias throws here, and a category missing from that branch gets no row.
+            ' Sheet 2 takes its category list from every branch, so a category missing from the
+            ' first branch still gets a row. An empty allExistencias throws here.
             Dim tmpDato As ProductosPorSucursalModel = allExistencias(0)
 
             Dim cat As New Dictionary(Of String, Integer)
 
             wsHoja2.Cells("D4").Value = "Fecha: " & fechaTxt
 
-            Dim allCategoriasProductos = (From p In tmpDato.AllExistencias Order By p.OrdenCategoria Select IdCategoriaProducto = p.IdCategoria, p.CategoriaTxt).Distinct.ToList
+            Dim allCategoriasProductos = (From p In allExistencias.SelectMany(Function(x) x.AllExistencias) Order By p.OrdenCategoria Select IdCategoriaProducto = p.IdCategoria, p.CategoriaTxt).Distinct.ToList
 
             For Each de In allCategoriasProductos
                 ' cat maps each category name to its row on sheet 2. A repeated name makes Add

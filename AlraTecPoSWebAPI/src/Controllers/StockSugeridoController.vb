@@ -316,7 +316,7 @@ FinalizaProducto:
                 "019"
             }
 
-            For i = 2 To hojas.Length
+            For i = 2 To hojas.Length + 1
                 Dim worksheet As ExcelWorksheet = package.Workbook.Worksheets(i)
                 Dim idSucursal As String = hojas(i - 2)
                 Dim curVal = allSucursales.Where(Function(s) s.IdSucursal = idSucursal).SingleOrDefault()

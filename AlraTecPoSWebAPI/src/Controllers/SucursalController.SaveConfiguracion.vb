@@ -82,8 +82,9 @@ Partial Public Class SucursalController
     Public Sub saveSucursalProductos(suc As SucursalModel, token As String)
         ' Every earlier row for the branch goes inactive and today's rows are deleted, so saving
         ' twice in a day replaces today's set. Older days stay as inactive history. These commands
-        ' run at once, apart from SaveChanges, so a later failure leaves the old rows already
-        ' changed.
+        ' and SaveChanges share one transaction, so a later failure leaves the old rows as they
+        ' were.
+        Using tx = _dbEntities.Database.BeginTransaction()
         Dim sSQL = "UPDATE sucursalProducto SET IdStatus = 'I' WHERE idSucursal = @p0"
         _dbEntities.Database.ExecuteSqlCommand(sSQL, If(suc.IdSucursal, ""))
 
@@ -219,11 +220,14 @@ Partial Public Class SucursalController
             Next
         End If
         _dbEntities.SaveChanges()
+        tx.Commit()
+        End Using
     End Sub
 
     Public Sub saveProducto(idSucursal As String, idProducto As Integer, codigoProducto As String, token As String)
         ' For a single product the same deactivate-then-delete-today step runs, and a new active
         ' row starts at zero levels.
+        Using tx = _dbEntities.Database.BeginTransaction()
         Dim sSQL = "UPDATE sucursalProducto 
                                 SET IdStatus = 'I' 
                                 WHERE idSucursal = @p0 
@@ -253,6 +257,8 @@ Partial Public Class SucursalController
         _dbEntities.SucursalProducto.Add(sp)
 
         _dbEntities.SaveChanges()
+        tx.Commit()
+        End Using
     End Sub
 
 End Class

@@ -86,9 +86,8 @@ Namespace Controllers
                 Dim idUsuario As Integer = ValidateToken(token, True, ip).IdUsuario
 
                 Dim items As List(Of Models.SucursalModel) = getAllSucursalesActivas2(idUsuario)
-                ' These are IdAlmacen values, and the query below matches them against
-                ' IdConcesion.
-                Dim idsSucursales = items.Select(Function(a) a.IdAlmacen).Distinct.ToList
+                ' These are the concessions of the user's branches, which the query below lists.
+                Dim idsSucursales = items.Select(Function(a) a.IdConcesion).Distinct.ToList
 
                 Dim concesiones = (From c In _dbEntities.Concesion
                                    Where idsSucursales.Contains(c.IdConcesion)
